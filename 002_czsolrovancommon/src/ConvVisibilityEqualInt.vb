@@ -1,0 +1,26 @@
+Imports System.Windows
+
+''' <summary>
+''' Porovnava se pomoci ToInteger
+''' </summary>
+Public Class ConvVisibilityEqualInt
+    Inherits ConvFunctionWithParam
+
+    Private Shared Function porovnej(value As Object, param As Object) As Visibility
+        Try
+            ' CInt rounds and turns null into 0, so null equals "0" and 2.6 equals "3".
+            If CInt(value) = CInt(param) Then
+                Return Visibility.Visible
+            Else
+                Return Visibility.Collapsed
+            End If
+        Catch ex As Exception
+            Return Visibility.Collapsed
+        End Try
+    End Function
+
+    Public Sub New()
+        MyBase.New(AddressOf porovnej)
+    End Sub
+
+End Class

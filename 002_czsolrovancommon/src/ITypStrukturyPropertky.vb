@@ -1,0 +1,16 @@
+Imports System.Reflection
+
+Public Interface ITypStrukturyPropertky
+
+       ReadOnly Property Nazev() As String
+
+       ReadOnly Property JmennyProstor() As String
+
+	''' <summary>
+	''' Array form alongside the single JmennyProstor; both are read-only.
+	''' </summary>
+	ReadOnly Property JmenneProstory() As String()
+
+	ReadOnly Property MyPropertyInfo() As PropertyInfo
+
+End Interface

@@ -1,0 +1,45 @@
+Imports System.Windows.Markup
+Imports System.Windows.Data
+Imports System.Windows
+
+''' <summary>
+''' Visible when the first value is not Nothing and the second, as an Integer, is above zero. Unlike
+''' MultiConvVisibilityNotNothingNotZero, a conversion failure collapses. CInt rounds, so 0.6 counts
+''' as 1 and 0.4 as 0.
+''' </summary>
+Public Class MultiConvVisibilityZobrazeniPrehledu
+    Inherits MarkupExtension
+    Implements IMultiValueConverter
+
+    Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
+        Return New MultiConvVisibilityZobrazeniPrehledu
+    End Function
+    Public Sub New()
+        MyBase.New()
+    End Sub
+    Public Sub New(ByVal Funct As System.Func(Of Object, Object))
+        MyBase.New()
+    End Sub
+    Public Sub New(ByVal Funct As System.Func(Of Object, Object), ByVal FunctBack As System.Func(Of Object, Object))
+        MyBase.New()
+    End Sub
+
+    Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IMultiValueConverter.Convert
+        Try
+            If values(0) IsNot Nothing Then
+                If CInt(values(1)) > 0 Then
+                    Return Visibility.Visible
+                End If
+            End If
+            Return Visibility.Collapsed
+        Catch ex As Exception
+            Return Visibility.Collapsed
+        End Try
+
+
+    End Function
+
+    Public Function ConvertBack(value As Object, targetTypes() As Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object() Implements System.Windows.Data.IMultiValueConverter.ConvertBack
+        Return Nothing
+    End Function
+End Class

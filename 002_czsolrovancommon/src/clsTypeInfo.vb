@@ -1,0 +1,80 @@
+Imports System.Windows
+
+''' <summary>
+''' Per-type registry of display names, template, icon and navigation delegates, shared across the
+''' application.
+''' </summary>
+Public Class clsTypeInfo
+    ''' <summary>
+    ''' Holds one entry per type. Entries are created on first request and never removed.
+    ''' </summary>
+    Private Shared ReadOnly mCol As New Generic.Dictionary(Of Type, clsTypeInfo)
+    Public Property NazevObjektuProUrl As String
+    Public Property NazevTabulky As String
+    Public ReadOnly Property Typ As Type
+        Get
+            Return mTyp
+        End Get
+    End Property
+    Public Property NazevObjektu As String
+    Public Property NazevKolekce As String
+    Public Property DataTemplate As DataTemplate
+    Public Property Icon As Media.Geometry
+
+    ''' <summary>
+    ''' By default every URL may be shown.
+    ''' </summary>
+    Public Property OpravneniZobrazit As Func(Of clsISKAMURL, Boolean) = Function(x) True
+    Public Property DejUserControl As Func(Of Object, Controls.UserControl) ' funkce pro získání UserControl k dané instanci dané položky
+    Public Property DejURL As Func(Of Object, clsISKAMURL)
+    ' funkce pro získání objektu pro daný ID (např. ID uživatele)
+    Public Property DejItem As Func(Of String, Object)
+    ' funkce pro získání objektu pro vytvoření nového objektu
+    Public Property DejNewItem As Func(Of Object)
+    Private ReadOnly mTyp As Type
+    Private Sub New(Typ As Type)
+        mTyp = Typ
+        NazevObjektu = Typ.Name
+        NazevKolekce = Typ.Name & "s"
+        ' A leading "cls" is dropped, so clsUser gets NazevObjektu "clsUser", NazevKolekce
+        ' "clsUsers" and NazevObjektuProUrl "User".
+        NazevObjektuProUrl = IIf(NazevObjektu.StartsWith("cls"), NazevObjektu.Substring(3), NazevObjektu)
+    End Sub
+    ''' <summary>
+    ''' Overwrites the constructor defaults for the two names; NazevObjektuProUrl is left unchanged.
+    ''' </summary>
+    Public Sub NastavNazvy(NazevObjektuRoos As Integer, NazevKolekceRoos As Integer)
+        NazevObjektu = Roos.GRS(NazevObjektuRoos)
+        NazevKolekce = Roos.GRS(NazevKolekceRoos)
+    End Sub
+
+    ''' <summary>
+    ''' Always returns the same instance for a given type, creating it if needed.
+    ''' </summary>
+    Public Shared Function GetTypeInfo(Typ As Type) As clsTypeInfo
+        If Not mCol.ContainsKey(Typ) Then
+            SyncLock mCol
+                If Not mCol.ContainsKey(Typ) Then
+                    mCol.Add(Typ, New clsTypeInfo(Typ))
+                End If
+            End SyncLock
+        End If
+        Return mCol(Typ)
+    End Function
+    ''' <summary>
+    ''' Only reports registration; unlike GetTypeInfo it never creates an entry.
+    ''' </summary>
+    Public Shared Function Contains(Typ As Type) As Boolean
+        Return mCol.ContainsKey(Typ)
+    End Function
+
+    Public Shared ReadOnly Property GetAllInfos As IEnumerable
+        Get
+            SyncLock mCol
+                ' Returns a copy taken under the lock, so callers may enumerate it while other
+                ' threads register types.
+                Return mCol.Values.ToList()
+            End SyncLock
+        End Get
+    End Property
+End Class

@@ -1,0 +1,4 @@
+Partial Public Class clsMaid
+    Inherits DataRowBasedObject
+
+End Class

@@ -1,0 +1,4 @@
+Partial Public Class Zaloha_puvodni_reseni_menu
+
+
+End Class

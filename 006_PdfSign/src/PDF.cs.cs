@@ -1,0 +1,93 @@
+using System.Collections.Generic;
+using System.IO; 
+using System.Security.Cryptography;
+using System.Security.Cryptography.Pkcs;
+using System.Security.Cryptography.X509Certificates;
+using Org.BouncyCastle.X509;
+
+
+namespace PdfSign
+{
+    public static class PDF
+    {
+        public static void SignHashed(FileStream Source, string Target, X509Certificate2 Certificate, string Reason, string Location, bool AddVisibleSign)
+        {   
+            // Create the signature appearance
+            X509CertificateParser cp = new X509CertificateParser();
+            Org.BouncyCastle.X509.X509Certificate[] chain = new Org.BouncyCastle.X509.X509Certificate[] { cp.ReadCertificate(Certificate.RawData) };
+
+            iTextSharp.text.pdf.PdfReader r = new iTextSharp.text.pdf.PdfReader(Source);
+            iTextSharp.text.pdf.PdfStamper signer =
+                iTextSharp.text.pdf.PdfStamper.CreateSignature(r, new FileStream(Target, FileMode.Create), '\0');
+            iTextSharp.text.pdf.PdfSignatureAppearance appearance = signer.SignatureAppearance;
+            signer.SetEncryption(
+                null,
+                System.Guid.NewGuid().ToByteArray(),
+                iTextSharp.text.pdf.PdfWriter.ALLOW_PRINTING | iTextSharp.text.pdf.PdfWriter.ALLOW_COPY | iTextSharp.text.pdf.PdfWriter.ALLOW_SCREENREADERS,
+                iTextSharp.text.pdf.PdfWriter.ENCRYPTION_AES_256
+                );
+
+            if (AddVisibleSign)
+                appearance.SetVisibleSignature(
+                new iTextSharp.text.Rectangle(400, 20, 600, 80) // position
+                , 1, null);
+            appearance.SignDate = System.DateTime.Now;
+            appearance.Reason = Reason;
+            appearance.Location = Location;
+            appearance.Acro6Layers = true;
+
+            iTextSharp.text.pdf.PdfSignature dic =
+            new iTextSharp.text.pdf.PdfSignature(iTextSharp.text.pdf.PdfName.ADOBE_PPKMS, iTextSharp.text.pdf.PdfName.ADBE_PKCS7_SHA1);
+            dic.Date = new iTextSharp.text.pdf.PdfDate(appearance.SignDate);
+            dic.Name = Certificate.SubjectName.Name;
+            dic.Cert = Certificate.RawData;
+            if (appearance.Reason != null)
+                dic.Reason = appearance.Reason;
+            if (appearance.Location != null)
+                dic.Location = appearance.Location;
+            appearance.CryptoDictionary = dic;
+            int contentEstimated = 4000;
+            Dictionary<iTextSharp.text.pdf.PdfName, System.Int32> exc = new Dictionary<iTextSharp.text.pdf.PdfName, System.Int32>();
+            exc[iTextSharp.text.pdf.PdfName.CONTENTS] = (contentEstimated * 2) + 2;
+            appearance.PreClose(exc);
+
+            //
+            // Step 1 
+            // Calculate the hash and sign it 
+            //
+            HashAlgorithm sha = new SHA1CryptoServiceProvider();
+            Stream data = appearance.GetRangeStream();
+            int read = 0;
+            byte[] buff = new byte[8192];
+            while ((read = data.Read(buff, 0, 8192)) > 0)
+            {
+                sha.TransformBlock(buff, 0, read, buff, 0);
+
+            }
+            sha.TransformFinalBlock(buff, 0, 0);
+            byte[] pk = SignMsg(sha.Hash, Certificate, false);
+
+            //
+            //  Step 2 
+            //  Put the container into the prepared signature 
+            // 
+            byte[] outc = new byte[contentEstimated];
+            iTextSharp.text.pdf.PdfDictionary dic3 = new iTextSharp.text.pdf.PdfDictionary();
+            System.Array.Copy(pk, 0, outc, 0, pk.Length);
+            dic3.Put(iTextSharp.text.pdf.PdfName.CONTENTS, new iTextSharp.text.pdf.PdfString(outc).SetHexWriting(true));
+            appearance.Close(dic3);
+         }
+        private static byte[] SignMsg(byte[] Message, X509Certificate2 SignerCertificate, bool Detached)
+        {
+            ContentInfo contentInfo = new ContentInfo(Message);
+            SignedCms signedCms = new SignedCms(contentInfo, Detached);
+            CmsSigner cmsSigner = new CmsSigner(SignerCertificate);
+            cmsSigner.IncludeOption = X509IncludeOption.EndCertOnly;            
+            signedCms.ComputeSignature(cmsSigner, false); 
+
+            return signedCms.Encode();
+
+        }
+
+    }
+}

@@ -1,0 +1,10 @@
+''' <summary>
+''' The values are stored as Byte, so any new value must stay within 0 to 255.
+''' </summary>
+Public Enum Intervaly As Byte
+
+	Denne = 100
+	Mesicne = 109
+	Tydne = 119
+
+End Enum

@@ -1,0 +1,8 @@
+Partial Public Class GarmeNixDialog
+    
+    '''<summary>
+    '''grdMistoProObjekt name field
+    '''</summary>
+    Friend WithEvents grdMistoProObjekt As Global.System.Windows.Controls.Grid
+    
+End Class

@@ -1,0 +1,5 @@
+Partial Public Class GarmeNixDisconnected
+    Inherits System.Windows.Controls.UserControl
+
+
+End Class

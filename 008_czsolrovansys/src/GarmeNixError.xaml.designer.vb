@@ -1,0 +1,5 @@
+Partial Public Class GarmeNixError
+    Inherits System.Windows.Controls.UserControl
+
+
+End Class

@@ -1,0 +1,12 @@
+Imports cz.solrovan.common
+
+Public Class colDokladyProKoho
+    Inherits TableBasedCollection(Of clsDokladProKoho, Integer)
+
+    ''' <summary>
+    ''' Built from the rows of DT; all behavior comes from TableBasedCollection.
+    ''' </summary>
+    Public Sub New(ByVal DT As DataTable)
+        MyBase.New(DT)
+    End Sub
+End Class

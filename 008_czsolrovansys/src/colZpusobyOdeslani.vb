@@ -1,0 +1,51 @@
+Imports System.Collections.ObjectModel
+Imports cz.solrovan.common
+
+''' <summary>
+''' Kolekce popisů Způsoby odeslání. Nelze z něj vkládat nové položky, protože se jedná o součást databáze.
+''' </summary>
+Public Class colZpusobyOdeslani
+    ''' <summary>
+    ''' Loaded once on first read of DejKolekci, even if the table is empty, and never
+    ''' refreshed.
+    ''' </summary>
+    Private Shared mSeznam As ReadOnlyCollection(Of clsPopisEnumu(Of ZpusobyOdeslani))
+
+    Private Sub New()
+
+    End Sub
+
+    ''' <summary>
+    ''' Vrací kolekci hodnot Popisu Způsobu odeslání. Použije se pro naplnění comboboxů.
+    ''' </summary>
+    Public Shared ReadOnly Property DejKolekci() As ReadOnlyCollection(Of clsPopisEnumu(Of ZpusobyOdeslani))
+        Get
+            If mSeznam Is Nothing Then
+                Dim l As New List(Of clsPopisEnumu(Of ZpusobyOdeslani))
+                Dim sys_DT As DataTable = clsSQLDatabase.GetDatabase("System").SQL("SELECT ID,Popis FROM kZpusobyOdeslani ORDER BY Popis")
+
+                For Each r As DataRow In sys_DT.Rows
+                    ' The enum value is the character code of the first character of ID, e.g.
+                    ' "A" gives 65; an empty ID throws.
+                    l.Add(New clsPopisEnumu(Of ZpusobyOdeslani)(CType(Asc(r.Item("ID")), ZpusobyOdeslani), CStr(r.Item("Popis"))))
+                Next
+
+                mSeznam = l.AsReadOnly
+            End If
+            Return mSeznam
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Vrací popis k hodnotě enumerátoru.
+    ''' </summary>
+    Public Shared Function DejPopis(Hodnota As ZpusobyOdeslani) As String
+        ' Throws if two rows map to the same value; an unknown value returns an empty string.
+        Dim x As clsPopisEnumu(Of ZpusobyOdeslani) = (From r As clsPopisEnumu(Of ZpusobyOdeslani) In DejKolekci Where r.ID = Hodnota).SingleOrDefault
+        If Not x Is Nothing Then
+            Return x.Popis
+        Else
+            Return ""
+        End If
+    End Function
+End Class
