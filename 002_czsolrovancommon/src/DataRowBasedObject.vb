@@ -60,6 +60,12 @@ Public MustInherit Class DataRowBasedObject
         SmallStatic = 4
 
         LargeInitialLoadFirstThenNew = 5
+        ''' <summary> Velká kolekce: načte se inicialní dotaz s časovou značkou a pak se aktualizuje časovačem </summary>
+        LargeOnDemandUpdateIfPossible = 6
+        ''' <summary> Malá kolekce načtená celá bez časové značky; aktualizace jen po 5 minutách </summary>
+        SmallStaticNoUpdate = 7
+        ''' <summary> Prázdná tabulka s časovou značkou, položky se dotahují po jedné přes GetItem </summary>
+        SmallWithTimestampNoUpdates = 8
     End Enum
 
 

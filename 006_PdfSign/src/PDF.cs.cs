@@ -37,7 +37,7 @@ namespace PdfSign
             appearance.Acro6Layers = true;
 
             iTextSharp.text.pdf.PdfSignature dic =
-            new iTextSharp.text.pdf.PdfSignature(iTextSharp.text.pdf.PdfName.ADOBE_PPKMS, iTextSharp.text.pdf.PdfName.ADBE_PKCS7_SHA1);
+            new iTextSharp.text.pdf.PdfSignature(iTextSharp.text.pdf.PdfName.AdobePpkms, iTextSharp.text.pdf.PdfName.AdbePkcs7Sha1);
             dic.Date = new iTextSharp.text.pdf.PdfDate(appearance.SignDate);
             dic.Name = Certificate.SubjectName.Name;
             dic.Cert = Certificate.RawData;
@@ -47,8 +47,8 @@ namespace PdfSign
                 dic.Location = appearance.Location;
             appearance.CryptoDictionary = dic;
             int contentEstimated = 4000;
-            Dictionary<iTextSharp.text.pdf.PdfName, System.Int32> exc = new Dictionary<iTextSharp.text.pdf.PdfName, System.Int32>();
-            exc[iTextSharp.text.pdf.PdfName.CONTENTS] = (contentEstimated * 2) + 2;
+            System.util.NullValueDictionary<iTextSharp.text.pdf.PdfName, System.Int32> exc = new System.util.NullValueDictionary<iTextSharp.text.pdf.PdfName, System.Int32>();
+            exc[iTextSharp.text.pdf.PdfName.Contents] = (contentEstimated * 2) + 2;
             appearance.PreClose(exc);
 
             //
@@ -56,7 +56,7 @@ namespace PdfSign
             // Calculate the hash and sign it 
             //
             HashAlgorithm sha = new SHA1CryptoServiceProvider();
-            Stream data = appearance.GetRangeStream();
+            Stream data = appearance.RangeStream;
             int read = 0;
             byte[] buff = new byte[8192];
             while ((read = data.Read(buff, 0, 8192)) > 0)
@@ -74,7 +74,7 @@ namespace PdfSign
             byte[] outc = new byte[contentEstimated];
             iTextSharp.text.pdf.PdfDictionary dic3 = new iTextSharp.text.pdf.PdfDictionary();
             System.Array.Copy(pk, 0, outc, 0, pk.Length);
-            dic3.Put(iTextSharp.text.pdf.PdfName.CONTENTS, new iTextSharp.text.pdf.PdfString(outc).SetHexWriting(true));
+            dic3.Put(iTextSharp.text.pdf.PdfName.Contents, new iTextSharp.text.pdf.PdfString(outc).SetHexWriting(true));
             appearance.Close(dic3);
          }
         private static byte[] SignMsg(byte[] Message, X509Certificate2 SignerCertificate, bool Detached)
