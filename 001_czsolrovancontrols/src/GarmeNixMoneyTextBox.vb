@@ -12,7 +12,7 @@ Imports System.ComponentModel
 Public Class GarmeNixMoneyTextBox
     Inherits System.Windows.Controls.UserControl
 
-    Private Const PART_TypeTextBox As String = "PART_TypeTextBox"
+    Friend Const PART_TypeTextBox As String = "PART_TypeTextBox"
 
     Private mTextBox As TextBox
 
@@ -149,7 +149,7 @@ Public Class GarmeNixMoneyTextBox
         ' Leaving with a validation error: empty text clears Value. Any other text sends focus
         ' back to the box. BeginInvoke at Input priority defers the Focus call until the
         ' current focus change has finished.
-        If Controls.Validation.GetHasError(Me.mTextBox) Then
+        If System.Windows.Controls.Validation.GetHasError(Me.mTextBox) Then
             If mTextBox.Text = "" Then
                 Value = Nothing
             Else

@@ -12,7 +12,7 @@ Public Class GarmeNixNumericBox
     Inherits UserControl
     Implements INotifyPropertyChanged
 
-    Const ELEMENT_PART_TYPE_TEXTBOX As String = "PART_TypeTextBox"
+    Friend Const ELEMENT_PART_TYPE_TEXTBOX As String = "PART_TypeTextBox"
 
     Private mTextBox As TextBox
     ''' <summary>

@@ -53,7 +53,7 @@ Public Class GarmeNixPrintPreview
     ''' <remarks></remarks>
     Public Shared ReadOnly OrientaceStrankyProperty As DependencyProperty =
         DependencyProperty.Register("OrientaceStranky", GetType(clsZpracovaniDokumentu.OrientaceStranky), GetType(GarmeNixPrintPreview),
-        New FrameworkPropertyMetadata(clsZpracovaniDokumentu.OrientaceStranky.STANDARD)) 'lze nastavit a prepsat vjet na control
+        New FrameworkPropertyMetadata(clsZpracovaniDokumentu.OrientaceStranky.NaVysku)) 'lze nastavit a prepsat vjet na control
     Public Sub New()
         ' Closes the preview stream when the dispatcher shuts down. This covers the last stream,
         ' which no later document change would close.

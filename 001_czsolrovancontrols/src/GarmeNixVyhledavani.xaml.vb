@@ -394,6 +394,8 @@ Implements System.ComponentModel.INotifyPropertyChanged
         End If
         ' Exposes the template's TextBox through MyTextBox.
         Me.SetValue(MyTextBoxProperty, mTextBox)
+        ' ResultSet needs mSE, which exists only from here on, so the template's bindings read it again.
+        OnNeDPPropertyChanged("ResultSet")
     End Sub
 
     Shared Sub New()

@@ -203,7 +203,7 @@ Public Class GarmeNixZobrazeniPrehledu
             End If
 
             '+ Pokud se zobrazuje pocet zaznamu, pak to vynuluji
-            If app.ZobrazitPocetZaznamu AndAlso app.Prehled.Prehled IsNot Nothing AndAlso app.Prehled.Prehled.TypPrehledu = clsPrehled.TypyPrehledu.Prehled Then
+            If app.ZobrazitPocetZaznamu AndAlso app.Prehled.Prehled IsNot Nothing AndAlso app.Prehled.Prehled.TypPrehledu = clsPrehled.TypyPrehledu.AgregaceSQL Then
                 app.ZobrazitPocetZaznamu = False
             End If
 

@@ -10,7 +10,7 @@ Imports System.Windows.Input
 Imports System.Collections.Specialized
 
 
-<TemplatePart(Name:=PART_Date, Type:=GetType(TextBox))>
+<TemplatePart(Name:=LanmeRen.PART_Date, Type:=GetType(TextBox))>
 Public Class LanmeRen
     Inherits UserControl
 
@@ -28,7 +28,7 @@ Public Class LanmeRen
     End Structure
 
 
-    Private Const PART_Date As String = "PART_Date"
+    Friend Const PART_Date As String = "PART_Date"
     ''' <summary>
     ''' Defaults to today and binds two-way by default.
     ''' </summary>
@@ -532,7 +532,8 @@ Ingorovat:
         If (Not Con.mNemenitText) Then TextZValue(Con)
         Con.mPuvodniRok = Con.Rok
         Con.mNemenitText = False
-        If Con.SelectedDate <> Con.Datum Then
+        ' Without the template there is no text to read Datum from, so the value stays as bound.
+        If Con.mTextBox IsNot Nothing AndAlso Con.SelectedDate <> Con.Datum Then
             Con.SelectedDate = Con.Datum
         End If
     End Sub

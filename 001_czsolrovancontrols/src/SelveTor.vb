@@ -81,6 +81,42 @@ Public Class SelveTor
     End Property
 
     ''' <summary>
+    ''' Nastavení vnitřního editoru (PART_RTB), jak je zadává usrEditorSablon.xaml.
+    ''' </summary>
+    Public Shared ReadOnly VerticalScrollBarVisibilityProperty As DependencyProperty =
+        ScrollViewer.VerticalScrollBarVisibilityProperty.AddOwner(GetType(SelveTor))
+    Public Property VerticalScrollBarVisibility() As ScrollBarVisibility
+        Get
+            Return GetValue(VerticalScrollBarVisibilityProperty)
+        End Get
+        Set(ByVal value As ScrollBarVisibility)
+            SetValue(VerticalScrollBarVisibilityProperty, value)
+        End Set
+    End Property
+
+    Public Shared ReadOnly AcceptsTabProperty As DependencyProperty =
+        Primitives.TextBoxBase.AcceptsTabProperty.AddOwner(GetType(SelveTor))
+    Public Property AcceptsTab() As Boolean
+        Get
+            Return GetValue(AcceptsTabProperty)
+        End Get
+        Set(ByVal value As Boolean)
+            SetValue(AcceptsTabProperty, value)
+        End Set
+    End Property
+
+    Public Shared ReadOnly AcceptsReturnProperty As DependencyProperty =
+        KeyboardNavigation.AcceptsReturnProperty.AddOwner(GetType(SelveTor), New FrameworkPropertyMetadata(True))
+    Public Property AcceptsReturn() As Boolean
+        Get
+            Return GetValue(AcceptsReturnProperty)
+        End Get
+        Set(ByVal value As Boolean)
+            SetValue(AcceptsReturnProperty, value)
+        End Set
+    End Property
+
+    ''' <summary>
     ''' Gives the inner editor's document. It is Nothing until the template has been applied,
     ''' and it is separate from Document.
     ''' </summary>

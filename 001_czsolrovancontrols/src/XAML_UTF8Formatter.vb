@@ -30,8 +30,8 @@ Public Class XAML_UTF8Formatter
                     End While
                     While lDoc.Blocks.Count > 0
                         Dim lBlock = lDoc.Blocks.FirstBlock
-                        document.Blocks.Add(lBlock)
                         lDoc.Blocks.Remove(lBlock)
+                        document.Blocks.Add(lBlock)
                     End While
                 End Using
             End If

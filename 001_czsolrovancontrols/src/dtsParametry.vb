@@ -33,37 +33,37 @@ Public Class dtsParametry
         Dim cnt As clsParametrPrehleduViewModel = CType(item, clsParametrPrehleduViewModel)
         
         Select Case cnt.ParametrPrehledu.Typ
-            Case ParametrPrehledu.Typy.CelaCisla
+            Case ParametrPrehledu.Typy.CeleCislo
                 Return IntTemplate
-            Case ParametrPrehledu.Typy.DatumDen
+            Case ParametrPrehledu.Typy.DateJeden
                 Return DateTemplate
-            Case ParametrPrehledu.Typy.DatumMesic
+            Case ParametrPrehledu.Typy.DateMesic
                 Return DateMesicTemplate
-            Case ParametrPrehledu.Typy.DatumCasRozsah
+            Case ParametrPrehledu.Typy.DateRozsah
                 Return DateRozsahTemplate
-            Case ParametrPrehledu.Typy.DatumCasDen
+            Case ParametrPrehledu.Typy.DateTimeJeden
                 Return DateTimeTemplate
-            ' DatumCasRok is served by DateTimeRozsahTemplate. The mapping goes by these cases,
+            ' DateTimeRozsah is served by DateTimeRozsahTemplate. The mapping goes by these cases,
             ' not by the template names.
-            Case ParametrPrehledu.Typy.DatumCasRok
+            Case ParametrPrehledu.Typy.DateTimeRozsah
                 Return DateTimeRozsahTemplate
-            Case ParametrPrehledu.Typy.SeznamID
+            Case ParametrPrehledu.Typy.IDs
                 Return IDsTemplate
-            Case ParametrPrehledu.Typy.Cokoruna
+            Case ParametrPrehledu.Typy.Money
                 Return MoneyTemplate
-            Case ParametrPrehledu.Typy.Provoz
+            Case ParametrPrehledu.Typy.Provozy
                 Return ProvozyTemplate
-            Case ParametrPrehledu.Typy.Blok
+            Case ParametrPrehledu.Typy.Bloky
                 Return BlokyTemplate
             Case ParametrPrehledu.Typy.SQLEnum
                 Return SqlEnumTemplate
-            Case ParametrPrehledu.Typy.Terminal
+            Case ParametrPrehledu.Typy.Terminaly
                 Return TerminalyTemplate
             Case ParametrPrehledu.Typy.Logicke
                 Return LogickeTemplate
-            Case ParametrPrehledu.Typy.ProvozStravovaci
+            Case ParametrPrehledu.Typy.StavovaciProvozy
                 Return StravovaciProvozyTemplate
-            Case ParametrPrehledu.Typy.ProvozVydejkovyObjednavkovy
+            Case ParametrPrehledu.Typy.SkladoveProvozy
                 Return SkladoveProvozyTemplate
             ' Every type not listed, including any newly added one, gets the plain text template.
             Case Else

@@ -32,4 +32,11 @@ Partial Public Class usrProvozy : Inherits UserControl
 
     End Sub
 
+    ''' <summary>
+    ''' Každé zaškrtnutí ve stromu předá výběr do CheckedIDs.
+    ''' </summary>
+    Private Sub Provoz_Click(sender As Object, e As RoutedEventArgs)
+        CheckedIDs = CType(tvStruktura.DataContext, usrProvozyViewModel).CheckedID
+    End Sub
+
 End Class

@@ -153,7 +153,7 @@ Public Class ConvARGBInteger
         Try
             ' The integer is read as 0xAARRGGBB, alpha included. Input that fails to convert gives
             ' black.
-            Dim c = Drawing.Color.FromArgb(value)
+            Dim c = System.Drawing.Color.FromArgb(value)
             Dim Barva = New Media.SolidColorBrush(Media.Color.FromArgb(c.A, c.R, c.G, c.B))
             Return Barva
         Catch ex As Exception
@@ -164,7 +164,7 @@ Public Class ConvARGBInteger
     Private Shared Function PrevedZBarvy(ByVal Barva As Media.SolidColorBrush) As Integer
         Try
             ' The three-component overload makes the colour opaque, so alpha is not written back.
-            Dim c = Drawing.Color.FromArgb(Barva.Color.R, Barva.Color.G, Barva.Color.B)
+            Dim c = System.Drawing.Color.FromArgb(Barva.Color.R, Barva.Color.G, Barva.Color.B)
             Return c.ToArgb
         Catch
             Return 0

@@ -11,6 +11,10 @@ End Interface
 Public Interface IModul
     ReadOnly Property Nazev() As String
 
+    ReadOnly Property DLL() As String
+
+    Function MaUzivatelPravoKModulu() As Boolean
+
     Sub Inicializace()
 
     Sub Konec()

@@ -10,6 +10,12 @@ Public Enum SmerRazeni
     Sestupne
 End Enum
 
+Public Enum TypUbytovaniEnum
+    Bezny
+    Predpokladany
+    Chybejici
+End Enum
+
 Public Interface iZnakovaTiskarna
 
     Sub Print(ByVal Text As String)

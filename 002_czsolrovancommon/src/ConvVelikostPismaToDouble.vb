@@ -14,10 +14,10 @@ Public Class ConvVelikostPismaToDouble
         Dim velikost As clsZpracovaniDokumentu.VelikostPisma = Hodnota
 
         Select Case velikost
-            Case clsZpracovaniDokumentu.VelikostPisma.Mala
+            Case clsZpracovaniDokumentu.VelikostPisma.Male
                 Return 9
 
-            Case clsZpracovaniDokumentu.VelikostPisma.Velka
+            Case clsZpracovaniDokumentu.VelikostPisma.Velke
                 Return 13
 
             Case Else

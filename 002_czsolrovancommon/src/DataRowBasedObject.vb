@@ -100,6 +100,19 @@ Public MustInherit Class DataRowBasedObject
         Public CreateRowForUnknownItemMethod As System.Action(Of DataTable, Object)
 
         Public CollectionName As String
+
+        Public Sub New(LoadCommandForAllMembers As String, LoadCommandForInitialLoad As String, PrimaryKeyNameForQuery As String, SharedCollectionLoadType As SharedCollectionLoadTypes, ConnectionName As String, TableName As String, HasValue As Boolean, HasColumnZmenil As Boolean, HasColumnZmeneno As Boolean, CollectionName As String)
+            Me.LoadCommandForAllMembers = LoadCommandForAllMembers
+            Me.LoadCommandForInitialLoad = LoadCommandForInitialLoad
+            Me.PrimaryKeyNameForQuery = PrimaryKeyNameForQuery
+            Me.SharedCollectionLoadType = SharedCollectionLoadType
+            Me.ConnectionName = ConnectionName
+            Me.TableName = TableName
+            Me.HasValue = HasValue
+            Me.HasColumnZmenil = HasColumnZmenil
+            Me.HasColumnZmeneno = HasColumnZmeneno
+            Me.CollectionName = CollectionName
+        End Sub
     End Structure
 
     Private Shared _IntervalNacitaniKolekci As Integer = 10000
@@ -772,16 +785,15 @@ Public MustInherit Class DataRowBasedObject
     End Property
 
     ''' <summary>
-    ''' This is the class's default property, so obj("Name") returns whether the column exists,
-    ''' not its value. Read and write values through Item.
+    ''' Whether the row has the column; values are read and written through the default Item.
     ''' </summary>
-    Default Public ReadOnly Property HasItem(key As String) As Boolean
+    Public ReadOnly Property HasItem(key As String) As Boolean
         Get
             Return mRow.Table.Columns.Contains(key)
         End Get
     End Property
 
-    Public Property Item(key As String) As Object
+    Default Public Property Item(key As String) As Object
         Get
             ' DBNull is returned as Nothing, and Nothing is stored as DBNull. Setting a value
             ' raises RowChanged on the row's table.

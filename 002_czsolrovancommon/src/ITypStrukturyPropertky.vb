@@ -13,4 +13,8 @@ Public Interface ITypStrukturyPropertky
 
 	ReadOnly Property MyPropertyInfo() As PropertyInfo
 
+	ReadOnly Property Predchudce() As ITypStrukturyPropertky
+
+	ReadOnly Property Cesta() As String
+
 End Interface

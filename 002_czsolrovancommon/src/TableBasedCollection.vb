@@ -64,7 +64,7 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
                 vrat.Add(col.ColumnName)
             End If
         Next
-        Return Join(vrat.ToArray, ",")
+        Return Strings.Join(vrat.ToArray, ",")
     End Function
 
     Public Event CollectionChanged(ByVal sender As Object, ByVal e As System.Collections.Specialized.NotifyCollectionChangedEventArgs) Implements System.Collections.Specialized.INotifyCollectionChanged.CollectionChanged

@@ -32,7 +32,7 @@ Public MustInherit Class ViewBasedCollection(Of ItemType As {New, DataRowBasedOb
         Catch ex As Exception
             ' Logged and not rethrown, so a failing listener does not break the DataView's own
             ' notification.
-            LogError(ex)
+            clsLogError.LogError(ex)
 
         End Try
     End Sub
@@ -82,7 +82,7 @@ Public MustInherit Class ViewBasedCollection(Of ItemType As {New, DataRowBasedOb
 
 
         Catch ex As Exception
-            LogError(ex)
+            clsLogError.LogError(ex)
             Throw
         End Try
     End Sub
@@ -98,7 +98,7 @@ Public MustInherit Class ViewBasedCollection(Of ItemType As {New, DataRowBasedOb
         Try
             Return New ViewBasedEnumerator(Me)
         Catch ex As Exception
-            LogError(ex)
+            clsLogError.LogError(ex)
             Throw
         End Try
     End Function
@@ -107,7 +107,7 @@ Public MustInherit Class ViewBasedCollection(Of ItemType As {New, DataRowBasedOb
         Try
             Return New ViewBasedEnumerator(Me)
         Catch ex As Exception
-            LogError(ex)
+            clsLogError.LogError(ex)
             Throw
         End Try
     End Function
@@ -126,7 +126,7 @@ Public MustInherit Class ViewBasedCollection(Of ItemType As {New, DataRowBasedOb
             End While
             Return Nothing
         Catch ex As Exception
-            LogError(ex)
+            clsLogError.LogError(ex)
             Throw
         End Try
     End Function
@@ -143,7 +143,7 @@ Public MustInherit Class ViewBasedCollection(Of ItemType As {New, DataRowBasedOb
                 Return Nothing
             End If
         Catch ex As Exception
-            LogError(ex)
+            clsLogError.LogError(ex)
             Throw
         End Try
     End Function
@@ -169,7 +169,7 @@ Public MustInherit Class ViewBasedCollection(Of ItemType As {New, DataRowBasedOb
 
             Return -1
         Catch ex As Exception
-            LogError(ex)
+            clsLogError.LogError(ex)
             Throw
         End Try
     End Function
@@ -188,7 +188,7 @@ Public MustInherit Class ViewBasedCollection(Of ItemType As {New, DataRowBasedOb
             Try
                 mMyCol = MyCollection
             Catch ex As Exception
-                LogError(ex)
+                clsLogError.LogError(ex)
                 Throw
             End Try
         End Sub
@@ -200,7 +200,7 @@ Public MustInherit Class ViewBasedCollection(Of ItemType As {New, DataRowBasedOb
                 Try
                     Return mMyCol.ItemAt(mCurrentIndex)
                 Catch ex As Exception
-                    LogError(ex)
+                    clsLogError.LogError(ex)
                     Throw
                 End Try
             End Get
@@ -211,7 +211,7 @@ Public MustInherit Class ViewBasedCollection(Of ItemType As {New, DataRowBasedOb
                 Try
                     Return mMyCol.ItemAt(mCurrentIndex)
                 Catch ex As Exception
-                    LogError(ex)
+                    clsLogError.LogError(ex)
                     Throw
                 End Try
             End Get
@@ -226,7 +226,7 @@ Public MustInherit Class ViewBasedCollection(Of ItemType As {New, DataRowBasedOb
                     Return False
                 End If
             Catch ex As Exception
-                LogError(ex)
+                clsLogError.LogError(ex)
                 Throw
             End Try
         End Function

@@ -127,7 +127,7 @@ Public Class clsComputer
                     Select Case iface.NetworkInterfaceType
                         ' Only Ethernet-type interfaces are collected; wireless and other types
                         ' are skipped.
-                        Case NetworkInformation.NetworkInterfaceType.Ethernet
+                        Case Net.NetworkInformation.NetworkInterfaceType.Ethernet
                             Dim phyAdr As PhysicalAddress = iface.GetPhysicalAddress
                             If Not phyAdr Is Nothing Then
                                 Adresy(x) = phyAdr.ToString

@@ -2,6 +2,7 @@ Imports System.Windows.Interop
 Imports System.Timers
 Imports System.Windows.Input
 Imports System.Windows
+Imports Keys = System.Windows.Forms.Keys
 
 ''' <summary>
 ''' Turns reader input into NactenaKarta events. A serial reader is polled by a timer. A

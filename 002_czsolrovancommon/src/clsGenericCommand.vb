@@ -15,7 +15,7 @@ Public Class clsGenericCommand
     Sub New(ByVal Predicate As Predicate(Of Object), ByVal Action As Action(Of Object))
         MyClass.New(Predicate, Action, Nothing, Nothing)
     End Sub
-    Sub New(ByVal Predicate As Predicate(Of Object), ByVal Action As Action(Of Object), ByVal Model As INotifyPropertyChanged, ByVal BasedOnProperties() As String)
+    Sub New(ByVal Predicate As Predicate(Of Object), ByVal Action As Action(Of Object), ByVal Model As INotifyPropertyChanged, ByVal ParamArray BasedOnProperties() As String)
         mPredicate = Predicate
         mAction = Action
         ' The model is watched only when both a model and at least one property name are given.

@@ -73,5 +73,6 @@ Public Class clsPodmenu
         Stravovani
         Sklady
         Prehledy
+        Zadne
     End Enum
 End Class

@@ -54,7 +54,7 @@ Public Class clsPropertyChangedBase
     ''' forwarded under the same name. Both sides of "=&gt;" must be non-empty, and parts after a
     ''' second "=&gt;" are ignored.
     ''' </summary>
-    Protected Sub SledujPropertyChanged(ByVal sender As INotifyPropertyChanged, ByVal PropertyNames As String())
+    Protected Sub SledujPropertyChanged(ByVal sender As INotifyPropertyChanged, ByVal ParamArray PropertyNames As String())
         SyncLock mSledujPropertyChangedDict
             If Not mSledujPropertyChangedDict.ContainsKey(sender) Then
                 mSledujPropertyChangedDict.Add(sender, New Dictionary(Of String, System.Collections.Generic.List(Of String)))

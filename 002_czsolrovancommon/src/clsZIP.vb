@@ -131,7 +131,7 @@ Public Class clsZIP
             ' Only parts tagged application/zip, as written by Compress, are extracted. The
             ' package's own metadata parts are skipped.
             If part.ContentType.Equals(Net.Mime.MediaTypeNames.Application.Zip, StringComparison.OrdinalIgnoreCase) Then
-                Dim r As String = part.Uri.ToString.Replace("/", "\\").Substring(1)
+                Dim r As String = part.Uri.ToString.Replace("/", IO.Path.DirectorySeparatorChar).Substring(1)
                 ' Parts are checked one at a time, so parts handled before an offending one
                 ' are already on disk.
                 If Not JeUvnitrAdresare(DecompressPath, r) Then Throw New IO.IOException("Cesta polozky je mimo cilovy adresar: " & part.Uri.ToString)

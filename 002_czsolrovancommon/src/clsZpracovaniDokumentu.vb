@@ -7,8 +7,8 @@ Imports PdfSharp.Xps
 
 
 Partial Public Class clsZpracovaniDokumentu
-    Public Shared ReadOnly OkrajeStranky As System.Windows.Thickness
-    Public Shared ReadOnly VelikostA4 As Windows.Size
+    Public Shared ReadOnly OkrajeStranky As New System.Windows.Thickness(48)
+    Public Shared ReadOnly VelikostA4 As New Windows.Size(793.7, 1122.5)
 
     Public Enum VelikostPisma
         Male = 0
@@ -625,6 +625,30 @@ Partial Public Class clsZpracovaniDokumentu
     End Sub
     Private Shared Sub zpracujBloky(ByVal Bloky As BlockCollection, ByVal App As Microsoft.Office.Interop.Word.Application)
         zpracujBloky(Bloky, App, True)
+    End Sub
+    ''' <summary>
+    ''' Walks the blocks depth first: a paragraph starts a new Word paragraph (when NovyOdstavec),
+    ''' takes its alignment and types its inlines; lists, sections and table cells are walked the
+    ''' same way.
+    ''' </summary>
+    Private Shared Sub zpracujBloky(ByVal Bloky As BlockCollection, ByVal App As Microsoft.Office.Interop.Word.Application, ByVal NovyOdstavec As Boolean)
+        For Each Blok As Block In Bloky
+            If TypeOf Blok Is Paragraph Then
+                If NovyOdstavec Then vlozeniNovehoOdstavce(App)
+                App.Selection.ParagraphFormat.Alignment = Zarovnani(Blok.TextAlignment)
+                zpracujInliny(CType(Blok, Paragraph).Inlines, App)
+            ElseIf TypeOf Blok Is List Then
+                For Each Polozka As ListItem In CType(Blok, List).ListItems
+                    zpracujBloky(Polozka.Blocks, App, NovyOdstavec)
+                Next
+            ElseIf TypeOf Blok Is Section Then
+                zpracujBloky(CType(Blok, Section).Blocks, App, NovyOdstavec)
+            ElseIf TypeOf Blok Is Table Then
+                For Each Bunka As TableCell In CType(Blok, Table).RowGroups.SelectMany(Function(g) g.Rows).SelectMany(Function(r) r.Cells)
+                    zpracujBloky(Bunka.Blocks, App, NovyOdstavec)
+                Next
+            End If
+        Next
     End Sub
     Private Shared Sub vlozeniNovehoOdstavce(ByVal App As Microsoft.Office.Interop.Word.Application)
         ' A new Word document has one empty paragraph and ends at 1. In that case no paragraph

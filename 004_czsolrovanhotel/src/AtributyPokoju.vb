@@ -11,7 +11,7 @@ Public Class clsAtributPokoje
   ''' whole table instead of TOP 0.
   ''' </summary>
   Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.NeniPrimyNacist
+    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
     LoadParams.LoadCommandForInitialLoad = "SELECT * FROM AtributyPokoju"
   End Sub
 
@@ -31,7 +31,7 @@ Public Class clsAtributPokoje
         P.LoadCommandForAllMembers = "SELECT * FROM AtributyPokoju WHERE 1=1"
         P.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM AtributyPokoju"
         P.PrimaryKeyNameForQuery = "ID"
-        P.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.NacistNenactene
+        P.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         P.ConnectionName = "Hotel"
         P.TableName = "AtributyPokoju"
         P.HasValue = True

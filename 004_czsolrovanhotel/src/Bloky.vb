@@ -32,7 +32,7 @@ Public Class clsBlok
     Public ReadOnly Property PatraVzestupne() As List(Of clsPatro)
         Get
             If mPatraVzestupne Is Nothing Then
-                mPatraVzestupne = colPatra.DejPatra(Me, common.SmerRazeni.smzVzestupne)
+                mPatraVzestupne = colPatra.DejPatra(Me, common.SmerRazeni.Vzestupne)
             End If
             Return mPatraVzestupne
         End Get
@@ -179,15 +179,15 @@ Public Class colPatra
     End Function
 
     ''' <summary>Vrací všechna patra daného bloku</summary>
-    Public Shared Function DejPatra(ByVal Blok As clsBlok, Optional ByVal Razeni As common.SmerRazeni = common.SmerRazeni.smzSestupne) As List(Of clsPatro)
+    Public Shared Function DejPatra(ByVal Blok As clsBlok, Optional ByVal Razeni As common.SmerRazeni = common.SmerRazeni.Sestupne) As List(Of clsPatro)
         Dim Patra As List(Of Short)
 
         DejPatra = New List(Of clsPatro)
 
-        If Razeni = common.SmerRazeni.smzSestupne Then
+        If Razeni = common.SmerRazeni.Sestupne Then
             Patra = HotelDB.DejPatraBloku(Blok)
         Else
-            Patra = HotelDB.DejPatraBloku(Blok, common.SmerRazeni.smzVzestupne)
+            Patra = HotelDB.DejPatraBloku(Blok, common.SmerRazeni.Vzestupne)
         End If
 
         ' Nothing from the database is passed on, so the Patra properties stay unset and retry on

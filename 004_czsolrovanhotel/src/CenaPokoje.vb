@@ -12,7 +12,7 @@ Public Class clsCenaPokoje
     ''' the lookups below search only that table.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadThroughSharedDataTable
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM CenyPokoju WHERE Zruseno IS NULL"
     End Sub
 
@@ -37,7 +37,7 @@ Public Class clsCenaPokoje
         ' On its own, TOP 0 would load the columns and no rows; UpravLoadParams replaces it.
         Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM CenyPokoju"
         Params.PrimaryKeyNameForQuery = "ID"
-        Params.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadOnDemand
+        Params.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         Params.ConnectionName = "Hotel"
         Params.TableName = "CenyPokoju"
         Params.HasValue = True

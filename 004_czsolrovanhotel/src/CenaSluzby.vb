@@ -13,7 +13,7 @@ Public Class clsCenaSluzby
     ''' calling it. The shared table therefore starts with all service prices whose Zruseno is null.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadThroughSharedDataTable
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM CenySluzeb WHERE Zruseno IS NULL"
     End Sub
 
@@ -27,7 +27,7 @@ Public Class clsCenaSluzby
         Params.LoadCommandForAllMembers = "SELECT * FROM CenySluzeb WHERE 1=1"
         Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM CenySluzeb"
         Params.PrimaryKeyNameForQuery = "ID"
-        Params.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadOnDemand
+        Params.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         Params.ConnectionName = "Hotel"
         Params.TableName = "CenySluzeb"
         Params.HasValue = True

@@ -175,6 +175,14 @@ Partial Public Class HotelDB
         Return RemoteDB.SQL(sb.ToString)
     End Function
 
+    ''' <summary>
+    ''' A capacity as its ID literal for an IN list, or NULL for none.
+    ''' </summary>
+    Private Shared Function NumberOrNull(ByVal Kapacita As clsKapacita) As String
+        If Kapacita Is Nothing Then Return "NULL"
+        Return NotNull(Kapacita.ID)
+    End Function
+
     Friend Shared Function DejPokojeNaBlocichProFiltrKapacit(ByVal BlokyIDs As IEnumerable(Of Short), ByVal KapacityFiltr As List(Of clsKapacita), ByVal Zacatek As Date, ByVal Konec As Date) As DataTable
         Dim sb As New System.Text.StringBuilder
         ' For an empty list this is an empty string and is not used.

@@ -22,10 +22,10 @@ Partial Public Class HotelDB
         sb.AppendLine("SELECT Z.ID, ISNULL(D.Body,0)")
         sb.AppendLine("FROM Zadosti Z")
         sb.AppendLine("INNER JOIN Poradniky P ON P.ID=Z.IDPoradniky")
-        sb.AppendLine("LEFT JOIN ZentaTec.dbo.Klienti K ON K.ID=Z.IDKlienti")
-        sb.AppendLine("LEFT JOIN ZentaTec.dbo.Adresy A ON A.ID=K.IDAdresy")
-        sb.AppendLine("LEFT JOIN ZentaTec.dbo.CastiObce CO ON CO.ID=A.IDCastiObce")
-        sb.AppendLine("LEFT JOIN ZentaTec.dbo.Dojezdnosti D ON D.IDCastiObce = CO.ID AND D.IDDojezdnostiMista=P.IDDojezdnostiMista")
+        sb.AppendLine("LEFT JOIN [" & clsPripojeni.ActualSystemCatalog & "].dbo.Klienti K ON K.ID=Z.IDKlienti")
+        sb.AppendLine("LEFT JOIN [" & clsPripojeni.ActualSystemCatalog & "].dbo.Adresy A ON A.ID=K.IDAdresy")
+        sb.AppendLine("LEFT JOIN [" & clsPripojeni.ActualSystemCatalog & "].dbo.CastiObce CO ON CO.ID=A.IDCastiObce")
+        sb.AppendLine("LEFT JOIN [" & clsPripojeni.ActualSystemCatalog & "].dbo.Dojezdnosti D ON D.IDCastiObce = CO.ID AND D.IDDojezdnostiMista=P.IDDojezdnostiMista")
         ' Only applications in state 'N' are recalculated. The filter is joined with AND and
         ' may use the aliases Z, P, K, A, CO and D.
         sb.AppendLine("WHERE Z.IDkStavyZadosti='N' AND " & Where)

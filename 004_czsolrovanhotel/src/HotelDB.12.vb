@@ -106,12 +106,12 @@ Partial Public Class HotelDB
         sbSQL.AppendLine("")
 
         ' The load command must already end in a WHERE clause for the appended AND to attach.
-        sbSQL.AppendLine(clsUbytovani.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @ZmenenaUbyt)")
+        sbSQL.AppendLine(colUbytovani.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @ZmenenaUbyt)")
 
         ' Nothing is treated as failure, and the cache is left untouched.
         Dim dt As DataTable = RemoteDB.SQL(sbSQL.ToString)
         If (Not dt Is Nothing) Then
-            clsUbytovani.UpdateSharedTable(dt)
+            colUbytovani.UpdateSharedTable(dt)
             Return True
         End If
         Return False
@@ -186,11 +186,11 @@ Partial Public Class HotelDB
         sbSQL.AppendLine("					) U")
         sbSQL.AppendLine("			) PrepUbyt ON PrepUbyt.ID=Ubyt.ID")
         sbSQL.AppendLine("")
-        sbSQL.AppendLine(clsUbytovani.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @ZmenenaUbyt)")
+        sbSQL.AppendLine(colUbytovani.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @ZmenenaUbyt)")
 
         Dim dtUbyt As DataTable = RemoteDB.SQL(sbSQL.ToString)
         If (Not dtUbyt Is Nothing) Then
-            clsUbytovani.UpdateSharedTable(dtUbyt)
+            colUbytovani.UpdateSharedTable(dtUbyt)
             Return True
         End If
         Return False

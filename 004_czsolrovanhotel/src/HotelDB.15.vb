@@ -16,6 +16,7 @@ Partial Public Class HotelDB
     ''' batch.
     ''' </summary>
     Private Shared Function VyuctujUbytovaniDotaz(ByVal Where As String, ByVal Konec As String, ByVal Parametry As ParametryVyuctovani, ByVal PredponaPromennych As String) As String
+        If Parametry Is Nothing Then Parametry = New ParametryVyuctovani
         Dim FirstCat = RemoteDB.InitCatalog
         Dim SQL As New Text.StringBuilder
         ' Temp tables live in tempdb, so they stay visible after switching catalogs. Unqualified
@@ -46,11 +47,11 @@ Partial Public Class HotelDB
         ' A Mesic value not listed here leaves the shift at 0.
         Dim MesicPosun As Integer
         Select Case Mesic
-            Case clsVyuctovaniUbytovani.MesicVyuctovani.Nasledujici
-                MesicPosun = 0
-            Case clsVyuctovaniUbytovani.MesicVyuctovani.Dalsi
-                MesicPosun = 1
             Case clsVyuctovaniUbytovani.MesicVyuctovani.Aktualni
+                MesicPosun = 0
+            Case clsVyuctovaniUbytovani.MesicVyuctovani.Nasledujici
+                MesicPosun = 1
+            Case clsVyuctovaniUbytovani.MesicVyuctovani.Predchazejici
                 MesicPosun = -1
         End Select
 

@@ -15,13 +15,13 @@ Partial Public Class HotelDB
         sb.AppendLine("COMMIT TRAN")
         If Parametry.MergeResultsBack Then
             sb.AppendLine("USE [" & SourceCatalog & "] ")
-            sb.AppendLine(clsVyuctovaniUbytovani.LoadCommandForAllMembers & "AND ID IN (SELECT ID FROM @IDs)")
+            sb.AppendLine(colVyuctovaniUbytovani.LoadCommandForAllMembers & "AND ID IN (SELECT ID FROM @IDs)")
         End If
         ' XActAbort makes any runtime error roll back the whole transaction, so no partial billing
         ' stays.
         Dim tbl As DataTable = RemoteDB.SQL(sb.ToString, New clsSQLDatabase.QueryParams With {.XActAbort = True})
         If Parametry.MergeResultsBack Then
-            clsVyuctovaniUbytovani.UpdateSharedTable(tbl)
+            colVyuctovaniUbytovani.UpdateSharedTable(tbl)
         End If
     End Sub
     Friend Shared Sub VyuctujUbytovaniASluzby(ByVal Where As String, ByVal Konec As Date, ByVal Parametry As ParametryVyuctovani)
@@ -38,14 +38,14 @@ Partial Public Class HotelDB
         sb.AppendLine("COMMIT TRAN")
         If Parametry.MergeResultsBack Then
             sb.AppendLine("USE [" & SourceCatalog & "] ")
-            sb.AppendLine(clsVyuctovaniUbytovani.LoadCommandForAllMembers & "AND ID IN (SELECT ID FROM @IDs)")
-            sb.AppendLine(clsVyuctovaniSluzby.LoadCommandForAllMembers & "AND ID IN (SELECT ID FROM @VS_IDs)")
+            sb.AppendLine(colVyuctovaniUbytovani.LoadCommandForAllMembers & "AND ID IN (SELECT ID FROM @IDs)")
+            sb.AppendLine(colVyuctovaniSluzeb.LoadCommandForAllMembers & "AND ID IN (SELECT ID FROM @VS_IDs)")
         End If
         ' Tables(0) and Tables(1) depend on the reload SELECTs above coming in this order.
         Dim tbls As DataSet = RemoteDB.SQLDS(sb.ToString, New clsSQLDatabase.QueryParams With {.XActAbort = True})
         If Parametry.MergeResultsBack Then
-            clsVyuctovaniUbytovani.UpdateSharedTable(tbls.Tables(0))
-            clsVyuctovaniSluzby.UpdateSharedTable(tbls.Tables(1))
+            colVyuctovaniUbytovani.UpdateSharedTable(tbls.Tables(0))
+            colVyuctovaniSluzeb.UpdateSharedTable(tbls.Tables(1))
         End If
     End Sub
 #End Region
@@ -170,12 +170,12 @@ Partial Public Class HotelDB
         ' Runs as its own batch after checkout has committed, so it sees the shortened stay.
         ZkratSamotnaNeobsazenaLuzka(Ubytovani)
         ' The batch changed all these tables, so every cache is refreshed after commit.
-        clsUbytovani.UpdateSharedTable()
-        clsCelkovyDluhKlienta.UpdateSharedTable()
-        clsVyuctovaniUbytovani.UpdateSharedTable()
-        clsVyuctovaniSluzby.UpdateSharedTable()
-        clsKonto.UpdateSharedTable()
-        clsSluzba.UpdateSharedTable()
+        colUbytovani.UpdateSharedTable()
+        colCelkoveDluhyKlientu.UpdateSharedTable()
+        colVyuctovaniUbytovani.UpdateSharedTable()
+        colVyuctovaniSluzeb.UpdateSharedTable()
+        colKonta.UpdateSharedTable()
+        colSluzby.UpdateSharedTable()
     End Sub
 
     ''' <summary>
@@ -183,12 +183,12 @@ Partial Public Class HotelDB
     ''' </summary>
     Friend Shared Sub OdhlasUbytovani(ByVal Where As String, ByVal KDatu As Date, ByVal Parametry As ParametryVyuctovani)
         RemoteDB.SQL(OdhlasUbytovaniDotaz(Where, KDatu, Parametry), New clsSQLDatabase.QueryParams With {.Transaction = True})
-        clsUbytovani.UpdateSharedTable()
-        clsCelkovyDluhKlienta.UpdateSharedTable()
-        clsVyuctovaniUbytovani.UpdateSharedTable()
-        clsVyuctovaniSluzby.UpdateSharedTable()
-        clsKonto.UpdateSharedTable()
-        clsSluzba.UpdateSharedTable()
+        colUbytovani.UpdateSharedTable()
+        colCelkoveDluhyKlientu.UpdateSharedTable()
+        colVyuctovaniUbytovani.UpdateSharedTable()
+        colVyuctovaniSluzeb.UpdateSharedTable()
+        colKonta.UpdateSharedTable()
+        colSluzby.UpdateSharedTable()
     End Sub
 
     ''' <summary>
@@ -235,11 +235,11 @@ Partial Public Class HotelDB
         sb.AppendLine("   COMMIT TRAN")
         ' Rows repriced above are not added to #Ubyt, so the reload selects by change time since
         ' @StartTime instead.
-        sb.AppendLine(clsUbytovani.LoadCommandForAllMembers & " AND Zmeneno>=@StartTime ")
+        sb.AppendLine(colUbytovani.LoadCommandForAllMembers & " AND Zmeneno>=@StartTime ")
         Dim DTT As DataTable = RemoteDB.SQL(sb.ToString)
-        clsUbytovani.UpdateSharedTable(DTT)
-        clsSluzba.UpdateSharedTable()
-        clsSkupina.UpdateSharedTable()
+        colUbytovani.UpdateSharedTable(DTT)
+        colSluzby.UpdateSharedTable()
+        colSkupiny.UpdateSharedTable()
     End Sub
 
     Friend Shared Sub ZmenNaRezervaci(ByVal Ubytovani As clsUbytovani)
@@ -269,10 +269,10 @@ Partial Public Class HotelDB
         sb.AppendLine("FROM #NoveCeny T")
         sb.AppendLine("INNER JOIN Ubytovani U ON U.ID=T.ID AND U.Cena<>T.NovaCena")
         sb.AppendLine("   COMMIT TRAN")
-        sb.AppendLine(clsUbytovani.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM #Ubyt)")
+        sb.AppendLine(colUbytovani.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM #Ubyt)")
         Dim tbl As DataTable = RemoteDB.SQL(sb.ToString, New clsSQLDatabase.QueryParams)
-        clsUbytovani.UpdateSharedTable(tbl)
-        clsSkupina.UpdateSharedTable()
+        colUbytovani.UpdateSharedTable(tbl)
+        colSkupiny.UpdateSharedTable()
     End Sub
     ''' <summary>
     ''' Vrací dotaz na automatické doplnění chybějících neobsazených lůžek a korekce cen.
@@ -374,10 +374,10 @@ Partial Public Class HotelDB
             sb.AppendLine("WHERE IDSkupiny=@IDSkupiny AND PoradiPokojeSkupina=@PoradiPokoje AND Zruseno IS NULL AND Pristylka=0")
             sb.AppendLine(DotazProDoplneniNeobLuzek())
             sb.AppendLine("COMMIT TRAN")
-            sb.AppendLine(clsUbytovani.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM #Ubyt)")
+            sb.AppendLine(colUbytovani.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM #Ubyt)")
             Dim tbl As DataTable = RemoteDB.SQL(sb.ToString, New clsSQLDatabase.QueryParams)
-            clsUbytovani.UpdateSharedTable(tbl)
-            clsSkupina.UpdateSharedTable()
+            colUbytovani.UpdateSharedTable(tbl)
+            colSkupiny.UpdateSharedTable()
         End If
     End Sub
 #End Region

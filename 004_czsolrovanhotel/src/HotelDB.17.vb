@@ -47,8 +47,8 @@ Partial Public Class HotelDB
 
         Dim DT As DataTable = RemoteDB.SQL(Q.ToString, New clsSQLDatabase.QueryParams())
 
-        clsUbytovani.UpdateSharedTable(DT)
-        clsSkupina.UpdateSharedTable()
+        colUbytovani.UpdateSharedTable(DT)
+        colSkupiny.UpdateSharedTable()
 
     End Sub
 
@@ -86,9 +86,9 @@ Partial Public Class HotelDB
         Q.AppendLine("COMMIT TRAN")
         Q.AppendLine(TableBasedCollection(Of clsUbytovani, Integer).LoadCommandForAllMembers() & " AND ID IN (SELECT ID FROM #Ubyt)")
         Dim DT As DataTable = RemoteDB.SQL(Q.ToString, New clsSQLDatabase.QueryParams())
-        clsUbytovani.UpdateSharedTable(DT)
+        colUbytovani.UpdateSharedTable(DT)
 
-        clsSkupina.UpdateSharedTable()
+        colSkupiny.UpdateSharedTable()
 
     End Sub
 
@@ -136,9 +136,9 @@ Partial Public Class HotelDB
         Q.AppendLine(TableBasedCollection(Of clsUbytovani, Integer).LoadCommandForAllMembers() & " AND ID IN (SELECT ID FROM #Ubyt)")
 
         Dim DT As DataTable = RemoteDB.SQL(Q.ToString)
-        clsSkupina.UpdateSharedTable()
-        clsUbytovani.UpdateSharedTable(DT)
-        clsSluzba.UpdateSharedTable()
+        colSkupiny.UpdateSharedTable()
+        colUbytovani.UpdateSharedTable(DT)
+        colSluzby.UpdateSharedTable()
 
     End Sub
 
@@ -188,9 +188,9 @@ Partial Public Class HotelDB
         ' a condition are still skipped silently and the rest commit.
         RemoteDB.SQL(Q.ToString, New clsSQLDatabase.QueryParams With {.XActAbort = True, .Transaction = True})
 
-        clsSkupina.UpdateSharedTable()
-        clsUbytovani.UpdateSharedTable()
-        clsSluzba.UpdateSharedTable()
+        colSkupiny.UpdateSharedTable()
+        colUbytovani.UpdateSharedTable()
+        colSluzby.UpdateSharedTable()
 
     End Sub
 
@@ -228,9 +228,9 @@ Partial Public Class HotelDB
         Q.Append(ObnovCenyVeSkupineQuery("CENY_", Skupina))
 
         RemoteDB.SQL(Q.ToString)
-        clsUbytovani.UpdateSharedTable()
-        clsSluzba.UpdateSharedTable()
-        clsSkupina.UpdateSharedTable()
+        colUbytovani.UpdateSharedTable()
+        colSluzby.UpdateSharedTable()
+        colSkupiny.UpdateSharedTable()
     End Sub
 
     ''' <summary>
@@ -298,8 +298,8 @@ Partial Public Class HotelDB
         Q.AppendLine("")
 
         RemoteDB.SQL(Q.ToString)
-        clsUbytovani.UpdateSharedTable()
-        clsSkupina.UpdateSharedTable()
+        colUbytovani.UpdateSharedTable()
+        colSkupiny.UpdateSharedTable()
 
     End Sub
 
@@ -332,7 +332,7 @@ Partial Public Class HotelDB
         Q.AppendLine("")
 
         RemoteDB.SQL(Q.ToString)
-        clsUbytovani.UpdateSharedTable()
+        colUbytovani.UpdateSharedTable()
     End Sub
 
     Friend Shared Sub NastavUbytovanimVeSkupineRucniCenu(Skupina As clsSkupina, Cena As Decimal, UbytovaniIDs As List(Of Integer))
@@ -361,9 +361,9 @@ Partial Public Class HotelDB
         Q.Append(ObnovCenyVeSkupineQuery("CENY_", Skupina))
 
         RemoteDB.SQL(Q.ToString)
-        clsUbytovani.UpdateSharedTable()
-        clsSluzba.UpdateSharedTable()
-        clsSkupina.UpdateSharedTable()
+        colUbytovani.UpdateSharedTable()
+        colSluzby.UpdateSharedTable()
+        colSkupiny.UpdateSharedTable()
     End Sub
 
 
@@ -425,9 +425,9 @@ Partial Public Class HotelDB
         Q.Append(ObnovCenyVeSkupineQuery("CENY_", Skupina))
 
         RemoteDB.SQL(Q.ToString)
-        clsUbytovani.UpdateSharedTable()
-        clsSluzba.UpdateSharedTable()
-        clsSkupina.UpdateSharedTable()
+        colUbytovani.UpdateSharedTable()
+        colSluzby.UpdateSharedTable()
+        colSkupiny.UpdateSharedTable()
 
     End Sub
 

@@ -291,16 +291,16 @@ Partial Public Class HotelDB
 
         ' Result set 0 holds the touched services, including the cancelled ones. The appended AND
         ' requires each load command to end in a WHERE clause.
-        Sql.AppendLine(clsSluzba.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM #IDs)")
-        Sql.AppendLine(clsUbytovani.LoadCommandForAllMembers & " AND ID IN (SELECT S.IDUbytovani FROM Sluzby S INNER JOIN #IDs I ON I.ID=S.ID)")
-        Sql.AppendLine(clsSkupina.LoadCommandForAllMembers & " AND ID IN (SELECT U.IDSkupiny FROM Ubytovani U INNER JOIN Sluzby S ON S.IDUbytovani=U.ID INNER JOIN #IDs I ON I.ID=S.ID WHERE U.IDSkupiny IS NOT NULL)")
+        Sql.AppendLine(colSluzby.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM #IDs)")
+        Sql.AppendLine(colUbytovani.LoadCommandForAllMembers & " AND ID IN (SELECT S.IDUbytovani FROM Sluzby S INNER JOIN #IDs I ON I.ID=S.ID)")
+        Sql.AppendLine(colSkupiny.LoadCommandForAllMembers & " AND ID IN (SELECT U.IDSkupiny FROM Ubytovani U INNER JOIN Sluzby S ON S.IDUbytovani=U.ID INNER JOIN #IDs I ON I.ID=S.ID WHERE U.IDSkupiny IS NOT NULL)")
 
         Dim Out As DataSet = RemoteDB.SQLDS(Sql.ToString)
 
-        clsUbytovani.UpdateSharedTable(Out.Tables(1))
+        colUbytovani.UpdateSharedTable(Out.Tables(1))
         ' Table 1 holds the accommodations and table 2 their groups. The group table is applied
         ' only when it has rows.
-        If Out.Tables(2).Rows.Count > 0 Then clsSkupina.UpdateSharedTable(Out.Tables(2))
+        If Out.Tables(2).Rows.Count > 0 Then colSkupiny.UpdateSharedTable(Out.Tables(2))
 
         Return Out.Tables(0)
 

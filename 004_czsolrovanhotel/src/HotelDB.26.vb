@@ -111,14 +111,14 @@ Partial Public Class HotelDB
         SB.AppendLine("INNER JOIN #IDs I ON I.ID=S.ID ")
         ' The three result sets must stay in this order, because they are read as Tables(0),
         ' Tables(1) and Tables(2) below.
-        SB.AppendLine(clsSluzba.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM #IDs)")
-        SB.AppendLine(clsUbytovani.LoadCommandForAllMembers & " AND ID IN (SELECT S.IDUbytovani FROM Sluzby S INNER JOIN #IDs I ON I.ID=S.ID)")
-        SB.AppendLine(clsSkupina.LoadCommandForAllMembers & " AND ID IN (SELECT U.IDSkupiny FROM Ubytovani U INNER JOIN Sluzby S ON S.IDUbytovani=U.ID INNER JOIN #IDs I ON I.ID=S.ID WHERE U.IDSkupiny IS NOT NULL)")
+        SB.AppendLine(colSluzby.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM #IDs)")
+        SB.AppendLine(colUbytovani.LoadCommandForAllMembers & " AND ID IN (SELECT S.IDUbytovani FROM Sluzby S INNER JOIN #IDs I ON I.ID=S.ID)")
+        SB.AppendLine(colSkupiny.LoadCommandForAllMembers & " AND ID IN (SELECT U.IDSkupiny FROM Ubytovani U INNER JOIN Sluzby S ON S.IDUbytovani=U.ID INNER JOIN #IDs I ON I.ID=S.ID WHERE U.IDSkupiny IS NOT NULL)")
         Dim DS As DataSet = RemoteDB.SQLDS(SB.ToString)
-        clsSluzba.UpdateSharedTable(DS.Tables(0))
-        clsUbytovani.UpdateSharedTable(DS.Tables(1))
+        colSluzby.UpdateSharedTable(DS.Tables(0))
+        colUbytovani.UpdateSharedTable(DS.Tables(1))
         If DS.Tables(2).Rows.Count > 0 Then
-            clsSkupina.UpdateSharedTable(DS.Tables(2))
+            colSkupiny.UpdateSharedTable(DS.Tables(2))
         End If
     End Sub
 

@@ -42,13 +42,13 @@ Partial Public Class HotelDB
         Mesic = CType(clsSQLDatabase.NotNull(clsParametr.Hotel.VyuctovaniMesic.Hodnota), MesicVyuctovani)
         Posun = 0
 
-        ' Minuly, and any other value, keeps the due date in the month of the interval end. Tento
-        ' moves it one month later and Budouci one month earlier.
+        ' Aktualni, and any other value, keeps the due date in the month of the interval end.
+        ' Nasledujici moves it one month later and Predchazejici one month earlier.
         Select Case Mesic
-            Case MesicVyuctovani.Minuly
-            Case MesicVyuctovani.Tento
+            Case MesicVyuctovani.Aktualni
+            Case MesicVyuctovani.Nasledujici
                 Posun = 1
-            Case MesicVyuctovani.Budouci
+            Case MesicVyuctovani.Predchazejici
                 Posun = -1
         End Select
 

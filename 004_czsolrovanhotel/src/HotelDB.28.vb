@@ -53,11 +53,11 @@ Partial Public Class HotelDB
         ' The script above left the connection on the system catalog, so this switches back before
         ' the reload reads hotel tables. Only the billing rows cancelled above are reloaded.
         Text.AppendLine("USE [" & HotelCat & "] ")
-        Text.AppendLine(clsVyuctovaniSluzby.LoadCommandForAllMembers & "AND ID IN (SELECT ID FROM @ZVS_IDs)")
+        Text.AppendLine(colVyuctovaniSluzeb.LoadCommandForAllMembers & "AND ID IN (SELECT ID FROM @ZVS_IDs)")
 
         'data
         Dim tab As DataTable = RemoteDB.SQL(Text.ToString, New clsSQLDatabase.QueryParams With {.XActAbort = True})
-        clsVyuctovaniSluzby.UpdateSharedTable(tab)
+        colVyuctovaniSluzeb.UpdateSharedTable(tab)
     End Sub
 
     Friend Shared Function VypoctiCenuTypuSluzby(ByVal IDTypSluzby As Short, IDUbytovani As Integer, Zacatek As Date, Konec As Date) As Decimal
@@ -149,11 +149,11 @@ Partial Public Class HotelDB
         ' In every case the reload below still refreshes the row.
         Text.AppendLine("WHERE S.Zruseno IS NULL AND VS.ID IS NULL AND U.IDkTypyUbytovani<>'O'")
         Text.AppendLine("   AND S.ID=" & NotNull(Sluzba.ID))
-        Text.AppendLine(clsSluzba.LoadCommandForAllMembers & " AND ID=" & NotNull(Sluzba.ID))
+        Text.AppendLine(colSluzby.LoadCommandForAllMembers & " AND ID=" & NotNull(Sluzba.ID))
         'data
         Dim tab As DataTable = RemoteDB.SQL(Text.ToString)
         'změna
-        clsSluzba.UpdateSharedTable(tab)
+        colSluzby.UpdateSharedTable(tab)
     End Sub
 
     Friend Shared Function DejVypujcky(ByVal Ubytovani As clsUbytovani, ByVal TypVypujcky As clsTypVypujcky) As colVypujcky
@@ -206,9 +206,9 @@ Partial Public Class HotelDB
         Text.AppendLine("   AND Zruseno IS NULL")
         ' Reloads only the rows cancelled here. If no row matched the full key, nothing is
         ' refreshed.
-        Text.AppendLine(clsTypUbytovaciSluzbyZdroj.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
+        Text.AppendLine(colTypyUbytovacichSluzebZdroje.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
         Dim tab As DataTable = RemoteDB.SQL(Text.ToString)
-        clsTypUbytovaciSluzbyZdroj.UpdateSharedTable(tab)
+        colTypyUbytovacichSluzebZdroje.UpdateSharedTable(tab)
     End Sub
 
     Friend Shared Sub ZkopirovatZRadkuZdrojeSluzeb(ByVal Odkud As clsTypUbytovaciSluzby, ByVal Kam As clsTypUbytovaciSluzby)
@@ -264,9 +264,9 @@ Partial Public Class HotelDB
 
         Text.AppendLine("COMMIT TRAN")
 
-        Text.AppendLine(clsTypUbytovaciSluzbyZdroj.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
+        Text.AppendLine(colTypyUbytovacichSluzebZdroje.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
         Dim tab As DataTable = RemoteDB.SQL(Text.ToString)
-        clsTypUbytovaciSluzbyZdroj.UpdateSharedTable(tab)
+        colTypyUbytovacichSluzebZdroje.UpdateSharedTable(tab)
     End Sub
     Friend Shared Sub ZkopirovatZeSloupceZdrojeSluzeb(ByVal Odkud As clsTypOsoby, ByVal Kam As clsTypOsoby)
         Dim Text As New StringBuilder
@@ -317,8 +317,8 @@ Partial Public Class HotelDB
 
         Text.AppendLine("COMMIT TRAN")
 
-        Text.AppendLine(clsTypUbytovaciSluzbyZdroj.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
+        Text.AppendLine(colTypyUbytovacichSluzebZdroje.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
         Dim tab As DataTable = RemoteDB.SQL(Text.ToString)
-        clsTypUbytovaciSluzbyZdroj.UpdateSharedTable(tab)
+        colTypyUbytovacichSluzebZdroje.UpdateSharedTable(tab)
     End Sub
 End Class

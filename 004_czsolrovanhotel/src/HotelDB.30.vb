@@ -23,15 +23,15 @@ Partial Class HotelDB
         Dim povoleneStavyZadosti As String = ""
         If ZeStavu.HasValue Then
             Select Case ZeStavu
-                Case StavyZadosti.Nova
+                Case StavyZadosti.Nerozhodnuta
                     povoleneStavyZadosti = "N"
                 Case StavyZadosti.PredbezneUspokojena
                     povoleneStavyZadosti = "P"
                 Case StavyZadosti.Uspokojena
                     povoleneStavyZadosti = "U"
-                Case StavyZadosti.NeUspokojena
-                    povoleneStavyZadosti = "X"
                 Case StavyZadosti.Zrusena
+                    povoleneStavyZadosti = "X"
+                Case StavyZadosti.Zamitnuta
                     povoleneStavyZadosti = "Z"
             End Select
         End If

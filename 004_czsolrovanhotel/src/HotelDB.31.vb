@@ -24,11 +24,11 @@ Partial Public Class HotelDB
             Select Case ZeStavu
                 Case StavyZadosti.Nerozhodnuta
                     ZeStavuDB = "N"
-                Case StavyZadosti.Predbezne_uspokojena
+                Case StavyZadosti.PredbezneUspokojena
                     ZeStavuDB = "P"
                 Case StavyZadosti.Uspokojena
                     ZeStavuDB = "U"
-                Case StavyZadosti.Uzavrena
+                Case StavyZadosti.Zrusena
                     ZeStavuDB = "X"
                 Case StavyZadosti.Zamitnuta
                     ZeStavuDB = "Z"
@@ -144,11 +144,11 @@ Partial Public Class HotelDB
             Select Case ZeStavu
                 Case StavyZadosti.Nerozhodnuta
                     ZeStavuDB = "N"
-                Case StavyZadosti.Predbezne_uspokojena
+                Case StavyZadosti.PredbezneUspokojena
                     ZeStavuDB = "P"
                 Case StavyZadosti.Uspokojena
                     ZeStavuDB = "U"
-                Case StavyZadosti.Uzavrena
+                Case StavyZadosti.Zrusena
                     ZeStavuDB = "X"
                 Case StavyZadosti.Zamitnuta
                     ZeStavuDB = "Z"
@@ -286,11 +286,11 @@ Partial Public Class HotelDB
             Select Case ZeStavu
                 Case StavyZadosti.Nerozhodnuta
                     ZeStavuDB = "N"
-                Case StavyZadosti.Predbezne_uspokojena
+                Case StavyZadosti.PredbezneUspokojena
                     ZeStavuDB = "P"
                 Case StavyZadosti.Uspokojena
                     ZeStavuDB = "U"
-                Case StavyZadosti.Uzavrena
+                Case StavyZadosti.Zrusena
                     ZeStavuDB = "X"
                 Case StavyZadosti.Zamitnuta
                     ZeStavuDB = "Z"

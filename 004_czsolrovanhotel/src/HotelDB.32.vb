@@ -28,15 +28,15 @@ Partial Public Class HotelDB
         ' ZeStavu the state condition is not emitted at all.
         If ZeStavu.HasValue = True Then
             Select Case ZeStavu
-                Case StavyZadosti.Nerozhodnuty
+                Case StavyZadosti.Nerozhodnuta
                     State = "N"
-                Case StavyZadosti.PredbezneUspokojeny
+                Case StavyZadosti.PredbezneUspokojena
                     State = "P"
-                Case StavyZadosti.Uspokojeny
+                Case StavyZadosti.Uspokojena
                     State = "U"
-                Case StavyZadosti.Zrusen
+                Case StavyZadosti.Zrusena
                     State = "X"
-                Case StavyZadosti.Zamitnut
+                Case StavyZadosti.Zamitnuta
                     State = "Z"
             End Select
         End If

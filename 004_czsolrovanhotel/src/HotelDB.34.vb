@@ -296,7 +296,7 @@ Partial Public Class HotelDB
     Friend Shared Function DejPatraBloku(Blok As clsBlok,
                                          Optional Razeni As SmerRazeni = SmerRazeni.Sestupne) As List(Of Int16)
         Dim dt As DataTable
-        Dim sql As New String("SELECT DISTINCT Patro FROM Pokoje WHERE IDProvozyBlok=" & Blok.Provoz.ID & " ORDER BY Patro ")
+        Dim sql As String = "SELECT DISTINCT Patro FROM Pokoje WHERE IDProvozyBlok=" & Blok.Provoz.ID & " ORDER BY Patro "
         Dim patra As List(Of Int16)
 
         If Razeni = SmerRazeni.Sestupne Then

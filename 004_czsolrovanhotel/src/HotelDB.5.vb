@@ -53,9 +53,9 @@ Partial Public Class HotelDB
         sb.AppendLine("END")
         sb.AppendLine("CLOSE Kursor")
         sb.AppendLine("COMMIT TRAN")
-        sb.AppendLine(clsCenaSluzby.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
+        sb.AppendLine(colCenySluzeb.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
         Dim dt As DataTable = HotelDB.RemoteDB.SQL(sb.ToString)
-        clsCenaSluzby.UpdateSharedTable(dt)
+        colCenySluzeb.UpdateSharedTable(dt)
     End Sub
 
     ''' <summary>
@@ -105,9 +105,9 @@ Partial Public Class HotelDB
         sb.AppendLine("END")
         sb.AppendLine("CLOSE Kursor")
         sb.AppendLine("COMMIT TRAN")
-        sb.AppendLine(clsCenaSluzby.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
+        sb.AppendLine(colCenySluzeb.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
         Dim dt As DataTable = HotelDB.RemoteDB.SQL(sb.ToString)
-        clsCenaSluzby.UpdateSharedTable(dt)
+        colCenySluzeb.UpdateSharedTable(dt)
     End Sub
 
 #End Region
@@ -146,7 +146,7 @@ Partial Public Class HotelDB
         sb.AppendLine("WHERE ID IN (" & PokojeIDs & ")")
 
         HotelDB.RemoteDB.SQL(sb.ToString, New clsSQLDatabase.QueryParams)
-        clsPokoj.UpdateSharedTable()
+        colPokoje.UpdateSharedTable()
     End Sub
 
     Friend Shared Sub NastavElektromeryUPokojuHromadne(ByVal PokojeIDs As String)
@@ -181,8 +181,8 @@ Partial Public Class HotelDB
         sb.AppendLine("CLOSE pokoje_cursor")
 
         HotelDB.RemoteDB.SQL(sb.ToString, New clsSQLDatabase.QueryParams)
-        clsElektromer.UpdateSharedTable()
-        clsPokoj.UpdateSharedTable()
+        colElektromery.UpdateSharedTable()
+        colPokoje.UpdateSharedTable()
     End Sub
 
     Friend Shared Sub NastavElektromeryUBunekHromadne(ByVal PokojeIDs As String)
@@ -240,8 +240,8 @@ Partial Public Class HotelDB
         sb.AppendLine("CLOSE pokoje_cursor")
 
         HotelDB.RemoteDB.SQL(sb.ToString, New clsSQLDatabase.QueryParams)
-        clsElektromer.UpdateSharedTable()
-        clsPokoj.UpdateSharedTable()
+        colElektromery.UpdateSharedTable()
+        colPokoje.UpdateSharedTable()
     End Sub
 
 #End Region
@@ -311,7 +311,7 @@ Partial Public Class HotelDB
         sb.AppendLine("			 ORDER BY DatumOdectu DESC, Zadano DESC) as EO")
         sb.AppendLine("WHERE P.IDProvozyBlok = @IDProvoz AND EO.ID IS NOT NULL")
         sb.AppendLine("")
-        clsElektromerOdecet.UpdateSharedTable(HotelDB.RemoteDB.SQL(sb.ToString))
+        colElektromeryOdecty.UpdateSharedTable(HotelDB.RemoteDB.SQL(sb.ToString))
     End Sub
 
     Friend Shared Function DejOdectyElektromeruPodleUbytovani(ByVal IDUbytovani As Integer) As DataTable
@@ -460,7 +460,7 @@ Partial Public Class HotelDB
         sb.AppendLine("ORDER BY DatumOdectu DESC, Zadano DESC")
 
         Dim dt As DataTable = HotelDB.RemoteDB.SQL(sb.ToString)
-        clsElektromerOdecet.UpdateSharedTable(dt)
+        colElektromeryOdecty.UpdateSharedTable(dt)
         Return dt
     End Function
 

@@ -72,12 +72,12 @@ Partial Public Class HotelDB
         End If
         ' Two result sets come back: the new rooms and the target Provozy row, which is read from
         ' the system catalog database. The shared tables are updated only when both arrive.
-        sbSQL.AppendLine(clsPokoj.LoadCommandForAllMembers + " AND ID IN (SELECT ID FROM @Tmp)")
+        sbSQL.AppendLine(colPokoje.LoadCommandForAllMembers + " AND ID IN (SELECT ID FROM @Tmp)")
         sbSQL.AppendLine("SELECT * FROM [" & clsPripojeni.ActualSystemCatalog & "].dbo.Provozy WHERE ID=@IDProvoz")
         Dim ds As DataSet = RemoteDB.SQLDS(sbSQL.ToString, New clsSQLDatabase.QueryParams())
         If ds.Tables.Count = 2 Then
-            clsPokoj.UpdateSharedTable(ds.Tables(0))
-            clsProvoz.UpdateSharedTable(ds.Tables(1))
+            colPokoje.UpdateSharedTable(ds.Tables(0))
+            colProvozy.UpdateSharedTable(ds.Tables(1))
         End If
     End Sub
 
@@ -129,12 +129,12 @@ Partial Public Class HotelDB
 
             Next
         End If
-        sbSQL.AppendLine(clsPokoj.LoadCommandForAllMembers + " AND ID IN (SELECT ID FROM @Tmp)")
+        sbSQL.AppendLine(colPokoje.LoadCommandForAllMembers + " AND ID IN (SELECT ID FROM @Tmp)")
         sbSQL.AppendLine("SELECT * FROM [" & clsPripojeni.ActualSystemCatalog & "].dbo.Provozy WHERE ID=@IDProvoz")
         Dim ds As DataSet = RemoteDB.SQLDS(sbSQL.ToString, New clsSQLDatabase.QueryParams())
         If ds.Tables.Count = 2 Then
-            clsPokoj.UpdateSharedTable(ds.Tables(0))
-            clsProvoz.UpdateSharedTable(ds.Tables(1))
+            colPokoje.UpdateSharedTable(ds.Tables(0))
+            colProvozy.UpdateSharedTable(ds.Tables(1))
         End If
     End Sub
 
@@ -181,7 +181,7 @@ Partial Public Class HotelDB
             sbSQL.AppendLine("FROM Pokoje P ")
             sbSQL.AppendLine("INNER JOIN #Pokoje PT ON PT.ID=P.ID")
         End If
-        sbSQL.AppendLine(clsPokoj.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM #Pokoje)")
+        sbSQL.AppendLine(colPokoje.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM #Pokoje)")
         Return RemoteDB.SQL(sbSQL.ToString)
     End Function
 

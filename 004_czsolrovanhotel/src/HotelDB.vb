@@ -236,9 +236,9 @@ Partial Public Class HotelDB
 
     RemoteDB.SQL(S.ToString)
 
-    clsAutomatickaSluzbaTypOsoby.UpdateSharedTable()
-    clsAutomatickaSluzbaBlok.UpdateSharedTable()
-    clsAutomatickaSluzba.UpdateSharedTable()
+    colAutomatickeSluzbyTypyOsob.UpdateSharedTable()
+    colAutomatickeSluzbyBloky.UpdateSharedTable()
+    colAutomatickeSluzby.UpdateSharedTable()
   End Sub
 
   Friend Shared Sub UlozTypyOsobProAutomatickeSluzby(AutomatickaSluzba As clsAutomatickaSluzba, IDs As String)
@@ -265,7 +265,7 @@ Partial Public Class HotelDB
     End If
 
     HotelDB.RemoteDB.SQL(S.ToString)
-    clsAutomatickaSluzbaTypOsoby.UpdateSharedTable()
+    colAutomatickeSluzbyTypyOsob.UpdateSharedTable()
   End Sub
 
   Friend Shared Sub UlozBlokyProAutomatickeSluzby(AutomatickaSluzba As clsAutomatickaSluzba, IDs As String)
@@ -291,9 +291,10 @@ Partial Public Class HotelDB
     End If
 
     HotelDB.RemoteDB.SQL(S.ToString)
-    clsAutomatickaSluzbaBlok.UpdateSharedTable()
+    colAutomatickeSluzbyBloky.UpdateSharedTable()
   End Sub
 
+#If False Then ' HotelDB.5.vb holds the SeznamID that is built (it also takes quoted and empty items)
   ''' <summary>
   ''' Each comma-separated part must parse as a whole number. An empty part, as in "1,,2", or text
   ''' throws. " 1, 2" comes back as "1,2".
@@ -305,6 +306,7 @@ Partial Public Class HotelDB
     Next
     Return String.Join(",", Cisla)
   End Function
+#End If
 
   ''' <summary>
   ''' Vrací SQL dotaz pro vložení automatických služeb pro daný den do ubytování

@@ -410,7 +410,7 @@ Inherits DBBase
         query.AppendLine("CLOSE Poradi")
         query.AppendLine("DEALLOCATE Poradi")
         query.AppendLine("")
-        query.AppendLine(clsUbytovani.LoadCommandForAllMembers)
+        query.AppendLine(colUbytovani.LoadCommandForAllMembers)
         ' The appended AND needs the load command to end inside a WHERE clause.
         query.AppendLine("   AND ID IN (SELECT ID FROM #ZmenenaUbytovani)")
 

@@ -45,7 +45,7 @@ Public Class colUbytovaniSmlouvy
                     ' the catch below then drops the whole batch.
                     Dim IDUbytovaniSmlouvy As Integer = row("ID")
                     With Sablona
-                        Dim Dopis As sys.clsDopis = sys.clsDopis.GenerujDopis(Sablona, New sys.clsDataProSablonu(Sablona, Ub, sys.clsVlastnostiProSablony.DejVlastnostiSablony(Sablona.Jazyk)))
+                        Dim Dopis As sys.clsDopis = sys.clsDopis.GenerujDopis(Sablona, New sys.clsDataProSablonu(Sablona, New Object() {Ub, sys.clsVlastnostiProSablony.DejVlastnostiSablony(Sablona.Jazyk)}))
                         Dim PDF() As Byte = clsZpracovaniDokumentu.GenerujPDFNaWeb(Dopis.DejDopis)
                         ' A row with no letter or no PDF is left out of DSD, so it is never handed
                         ' to HotelDB.
@@ -95,11 +95,11 @@ Public Class clsUbytovaniSmlouva
 
     ''' <summary>
     ''' Sets an empty first load and loading on demand. GetLoadParams calls this last, so these
-    ''' settings override its TOP 0 query and LoadAll.
+    ''' settings override its TOP 0 query and LargeLoadInAdvance.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM UbytovaniSmlouvy WHERE 0=1"
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadOnDemand
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     End Sub
 
     Public Sub PodepsatSmlouvu(ByVal Zpusob As ZpusobyPodpisu)
@@ -113,7 +113,7 @@ Public Class clsUbytovaniSmlouva
         Params.LoadCommandForAllMembers = "SELECT * FROM UbytovaniSmlouvy WHERE 1=1"
         Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM UbytovaniSmlouvy"
         Params.PrimaryKeyNameForQuery = "ID"
-        Params.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadAll
+        Params.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
         Params.ConnectionName = "Hotel"
         Params.TableName = "UbytovaniSmlouvy"
         Params.HasValue = True

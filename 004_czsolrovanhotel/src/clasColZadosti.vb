@@ -43,13 +43,13 @@ Public Class colZadosti
 	End Sub
 
 	Public Shared Sub PredbezneUspokojeneNaNerozhodnute(Poradnik As clsPoradnik, ZadostiIDs As ObjectModel.ObservableCollection(Of Integer))
-		HotelDB.ZadostiNaNerozhodnute(Poradnik, ZadostiIDs, StavyZadosti.PredbezneUspokojeno)
+		HotelDB.ZadostiNaNerozhodnute(Poradnik, ZadostiIDs, StavyZadosti.PredbezneUspokojena)
 	End Sub
 	Public Shared Sub PredbezneUspokojeneNaUspokojene(Poradnik As clsPoradnik, ZadostiIDs As ObjectModel.ObservableCollection(Of Integer))
-		HotelDB.ZadostiNaUspokojene(Poradnik, ZadostiIDs, StavyZadosti.PredbezneUspokojeno)
+		HotelDB.ZadostiNaUspokojene(Poradnik, ZadostiIDs, StavyZadosti.PredbezneUspokojena)
 	End Sub
 	Public Shared Sub PredbezneUspokojeneNaZrusene(Poradnik As clsPoradnik, ZadostiIDs As ObjectModel.ObservableCollection(Of Integer), Poznamka As String)
-		HotelDB.ZadostiNaZrusene(Poradnik, ZadostiIDs, StavyZadosti.PredbezneUspokojeno, Poznamka)
+		HotelDB.ZadostiNaZrusene(Poradnik, ZadostiIDs, StavyZadosti.PredbezneUspokojena, Poznamka)
 	End Sub
 
 	Public Shared Sub UspokojeneNaNerozhodnute(Poradnik As clsPoradnik, ZadostiIDs As ObjectModel.ObservableCollection(Of Integer))
@@ -159,7 +159,7 @@ Public Class colZadosti
         Catch ex As Exception
             Log.Status += 1
             Log.VlozZaznam("Nastala výjimka v úloze: " & vbCrLf)
-            Log.VlozZaznam(ex.InnerException.StackTrace)
+            Log.VlozZaznam(If(ex.InnerException, ex).StackTrace)
         End Try
     End Sub
     Public Sub New(DT As DataTable)

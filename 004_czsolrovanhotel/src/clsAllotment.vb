@@ -11,7 +11,7 @@ Public Class clsAllotment
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As common.DataRowBasedObject.LoadParams)
         With LoadParams
-            .SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.Full_DelayTimer
+            .SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance
             .LoadCommandForInitialLoad = "SELECT * FROM Allotmenty WHERE Zruseno IS NULL"
         End With
     End Sub
@@ -89,7 +89,7 @@ Public Class clsAllotment
             ' UpravLoadParams replaces this with a load of the rows that are not cancelled.
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Allotmenty"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.FromView
+            .SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadWhenNeeded
             .ConnectionName = "Hotel"
             .TableName = "Allotmenty"
             .HasValue = True
@@ -123,7 +123,7 @@ Public Class clsAllotment
             If MyBase.Item("IDFirmy") Is Nothing Then
                 Return Nothing
             Else
-                Return colFirma.GetItem(MyBase.Item("IDFirmy"))
+                Return colFirmy.GetItem(MyBase.Item("IDFirmy"))
             End If
         End Get
         Set(value As sys.clsFirma)
@@ -141,7 +141,7 @@ Public Class clsAllotment
             If MyBase.Item("IDUzivateleZadal") Is Nothing Then
                 Return Nothing
             Else
-                Return colUzivatel.GetItem(MyBase.Item("IDUzivateleZadal"))
+                Return colUzivatele.GetItem(MyBase.Item("IDUzivateleZadal"))
             End If
         End Get
         Set(value As sys.clsUzivatel)
@@ -158,7 +158,7 @@ Public Class clsAllotment
             If MyBase.Item("IDUzivateleZrusil") Is Nothing Then
                 Return Nothing
             Else
-                Return colUzivatel.GetItem(MyBase.Item("IDUzivateleZrusil"))
+                Return colUzivatele.GetItem(MyBase.Item("IDUzivateleZrusil"))
             End If
         End Get
         Set(value As sys.clsUzivatel)
@@ -213,7 +213,7 @@ Public Class clsAllotment
 
     <common.PopisParametru(102)> Public ReadOnly Property Zmenil() As sys.clsUzivatel
         Get
-            Return colUzivatel.GetItem(MyBase.Item("Zmenil"))
+            Return colUzivatele.GetItem(MyBase.Item("Zmenil"))
         End Get
     End Property
 

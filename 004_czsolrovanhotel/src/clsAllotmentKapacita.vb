@@ -6,12 +6,12 @@ Public Class clsAllotmentKapacity
     Inherits cz.solrovan.common.DataRowBasedObject
 
     ''' <summary>
-    ''' Runs after GetLoadParams and replaces FromView and TOP 0. Every capacity row that is not
+    ''' Runs after GetLoadParams and replaces LargeLoadWhenNeeded and TOP 0. Every capacity row that is not
     ''' cancelled is loaded at start.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As common.DataRowBasedObject.LoadParams)
         With LoadParams
-            .SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.Full
+            .SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance
             .LoadCommandForInitialLoad = "SELECT * FROM AllotmentyKapacity WHERE Zruseno IS NULL"
         End With
     End Sub
@@ -72,7 +72,7 @@ Public Class clsAllotmentKapacity
             .LoadCommandForAllMembers = "SELECT * FROM AllotmentyKapacity WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM AllotmentyKapacity"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.FromView
+            .SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadWhenNeeded
             .ConnectionName = "Hotel"
             .TableName = "AllotmentyKapacity"
             .HasValue = True
@@ -116,7 +116,7 @@ Public Class clsAllotmentKapacity
             If MyBase.Item("IDKapacity") Is Nothing Then
                 Return Nothing
             Else
-                Return colKapacita.GetItem(MyBase.Item("IDKapacity"))
+                Return colKapacity.GetItem(MyBase.Item("IDKapacity"))
             End If
         End Get
         Set(value As clsKapacita)
@@ -150,7 +150,7 @@ Public Class clsAllotmentKapacity
             If MyBase.Item("IDUzivateleZadal") Is Nothing Then
                 Return Nothing
             Else
-                Return colUzivatel.GetItem(MyBase.Item("IDUzivateleZadal"))
+                Return colUzivatele.GetItem(MyBase.Item("IDUzivateleZadal"))
             End If
         End Get
         Set(value As sys.clsUzivatel)
@@ -167,7 +167,7 @@ Public Class clsAllotmentKapacity
             If MyBase.Item("IDUzivateleZrusil") Is Nothing Then
                 Return Nothing
             Else
-                Return colUzivatel.GetItem(MyBase.Item("IDUzivateleZrusil"))
+                Return colUzivatele.GetItem(MyBase.Item("IDUzivateleZrusil"))
             End If
         End Get
         Set(value As sys.clsUzivatel)
@@ -228,7 +228,7 @@ Public Class clsAllotmentKapacity
 
     <common.PopisParametru(102)> Public ReadOnly Property Zmenil() As sys.clsUzivatel
         Get
-            Return colUzivatel.GetItem(MyBase.Item("Zmenil"))
+            Return colUzivatele.GetItem(MyBase.Item("Zmenil"))
         End Get
     End Property
 
@@ -299,6 +299,10 @@ Public Class vcolAllotmentyKapacity
         MyBase.New(RowFilter, Sort)
     End Sub
 
+    Public Sub New(ByVal Allotment As clsAllotment)
+        MyBase.New("IDAllotmenty = " & Allotment.ID & " AND Zruseno IS NULL", "Zacatek, Konec DESC")
+    End Sub
+
     Public Sub New(ByVal Zacatek As Date, ByVal Konec As Date)
         ' Both bounds are inclusive. A window of days 1–10 keeps ranges 8–15 and 10–12 but not
         ' 11–15.
@@ -308,7 +312,7 @@ Public Class vcolAllotmentyKapacity
         ' Runs the range query on a logged background thread and discards its result. The
         ' constructor returns before the query finishes. The lambda reads the fields, not the
         ' parameters, so a later NastavData changes the range it uses.
-        common.clsLogError.RunAsLoggedBackgroundThread(Sub() Dim a = colAllotmentyKapacity.DejAllotmentyKapacityVRozmezi(mZacatek, mKonec))
+        common.clsLogError.RunAsLoggedBackgroundThread(Sub() colAllotmentyKapacity.DejAllotmentyKapacityVRozmezi(mZacatek, mKonec))
     End Sub
 
     Public Sub NastavData(ByVal Zacatek As Date, ByVal Konec As Date)
@@ -318,7 +322,7 @@ Public Class vcolAllotmentyKapacity
             mZacatek = Zacatek
             mKonec = Konec
             mView.RowFilter = "Konec>=" & clsSQLDatabase.NotNullFiltr(Zacatek) & " AND Zacatek<=" & clsSQLDatabase.NotNullFiltr(Konec) & " AND Zruseno IS NULL"
-            common.clsLogError.RunAsLoggedBackgroundThread(Sub() Dim a = colAllotmentyKapacity.DejAllotmentyKapacityVRozmezi(mZacatek, mKonec))
+            common.clsLogError.RunAsLoggedBackgroundThread(Sub() colAllotmentyKapacity.DejAllotmentyKapacityVRozmezi(mZacatek, mKonec))
         End If
     End Sub
 

@@ -11,10 +11,10 @@ Public Class clsAllotmentyKapacitaBlok
         Dim LoadParams As common.DataRowBasedObject.LoadParams = Nothing
         With LoadParams
             .LoadCommandForAllMembers = "SELECT * FROM AllotmentyKapacitaBlok WHERE 1=1"
-            ' No TOP 0 and no Zruseno filter, so every row is loaded at start, matching Full.
+            ' No TOP 0 and no Zruseno filter, so every row is loaded at start, matching LargeLoadInAdvance.
             .LoadCommandForInitialLoad = "SELECT  * FROM AllotmentyKapacitaBlok"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.Full
+            .SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance
             .ConnectionName = "Hotel"
             .TableName = "AllotmentyKapacitaBlok"
             .HasValue = True
@@ -57,7 +57,7 @@ Public Class clsAllotmentyKapacitaBlok
             If MyBase.Item("IDKapacity") Is Nothing Then
                 Return Nothing
             Else
-                Return colKapacita.GetItem(MyBase.Item("IDKapacity"))
+                Return colKapacity.GetItem(MyBase.Item("IDKapacity"))
             End If
         End Get
     End Property

@@ -43,7 +43,7 @@ Public Class clsAutomatickaSluzba : Inherits DataRowBasedObject
     ' services that are not cancelled are loaded up front.
     MyBase.UpravLoadParams(LoadParams)
 
-    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.NacistJenNezrusene
+    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     LoadParams.LoadCommandForInitialLoad = "SELECT * FROM AutomatickeSluzby WHERE Zruseno IS NULL"
   End Sub
 
@@ -176,7 +176,7 @@ Public Class clsAutomatickaSluzba : Inherits DataRowBasedObject
     P.LoadCommandForAllMembers = "SELECT * FROM AutomatickeSluzby WHERE 1=1"
     P.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM AutomatickeSluzby"
     P.PrimaryKeyNameForQuery = "ID"
-    P.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.NacistNenactene
+    P.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     P.ConnectionName = "Hotel"
     P.TableName = "AutomatickeSluzby"
     P.HasValue = True
@@ -185,7 +185,7 @@ Public Class clsAutomatickaSluzba : Inherits DataRowBasedObject
     P.HasColumnZmeneno = True
     P.CollectionName = "colAutomatickeSluzby"
 
-    ' Must stay last so that NacistJenNezrusene and the filtered initial load replace the defaults
+    ' Must stay last so that LargeOnDemandUpdateIfPossible and the filtered initial load replace the defaults
     ' above.
     UpravLoadParams(P)
 

@@ -8,13 +8,13 @@ Public Class clsAutomatickaSluzbaBlok
 
 
     ''' <summary>
-    ''' This runs at the end of GetLoadParams, so its values win. SharedOnly replaces
-    ''' LazySharedLoad, and the initial load reads every row instead of the TOP 0 query.
+    ''' This runs at the end of GetLoadParams, so its values win. SmallStatic replaces
+    ''' LargeLoadWhenNeeded, and the initial load reads every row instead of the TOP 0 query.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         MyBase.UpravLoadParams(LoadParams)
 
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SharedOnly
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM AutomatickeSluzbyBloky WHERE 1=1"
     End Sub
     Protected Overrides Function GetLoadParams() As LoadParams
@@ -23,7 +23,7 @@ Public Class clsAutomatickaSluzbaBlok
         GetLoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM AutomatickeSluzbyBloky"
         GetLoadParams.PrimaryKeyNameForQuery = "ID"
 
-        GetLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LazySharedLoad
+        GetLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadWhenNeeded
         GetLoadParams.ConnectionName = "Hotel"
         GetLoadParams.TableName = "AutomatickeSluzbyBloky"
         GetLoadParams.HasValue = True

@@ -6,12 +6,12 @@ Public Class clsAutomatickaSluzbaTypOsoby
 
     ''' <summary>
     ''' This runs last in GetLoadParams, so it overrides the values set there. The shared load type
-    ''' becomes SharedOnly, and the initial load fetches every row instead of none.
+    ''' becomes SmallStatic, and the initial load fetches every row instead of none.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         MyBase.UpravLoadParams(LoadParams)
 
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SharedOnly
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM AutomatickeSluzbyTypyOsob WHERE 1=1"
     End Sub
     Protected Overrides Function GetLoadParams() As LoadParams
@@ -20,7 +20,7 @@ Public Class clsAutomatickaSluzbaTypOsoby
         GetLoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM AutomatickeSluzbyTypyOsob"
         GetLoadParams.PrimaryKeyNameForQuery = "ID"
 
-        GetLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LazySharedLoad
+        GetLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadWhenNeeded
         GetLoadParams.ConnectionName = "Hotel"
         GetLoadParams.TableName = "AutomatickeSluzbyTypyOsob"
         GetLoadParams.HasValue = True

@@ -10,9 +10,9 @@ Public Class clsBonus
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         MyBase.UpravLoadParams(LoadParams)
 
-        ' This runs at the end of GetLoadParams, so SemiShared replaces LazySharedLoad. The
+        ' This runs at the end of GetLoadParams, so LargeOnDemandUpdateIfPossible replaces LargeLoadWhenNeeded. The
         ' initial load uses WHERE 0=1, which, like the TOP 0 query, returns no rows.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SemiShared
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Bonusy WHERE 0=1"
     End Sub
 
@@ -29,7 +29,7 @@ Public Class clsBonus
         GetLoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Bonusy"
         GetLoadParams.PrimaryKeyNameForQuery = "ID"
 
-        GetLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LazySharedLoad
+        GetLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadWhenNeeded
         GetLoadParams.ConnectionName = "Hotel"
         GetLoadParams.TableName = "Bonusy"
         GetLoadParams.HasValue = True

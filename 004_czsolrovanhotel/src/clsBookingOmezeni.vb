@@ -16,7 +16,7 @@ Public Class clsBookingOmezeni
     ''' commands fetch only rows whose Zruseno is still NULL.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.Vse
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM BookingOmezeni WHERE Zruseno IS NULL"
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM BookingOmezeni WHERE Zruseno IS NULL"
     End Sub
@@ -101,7 +101,7 @@ Public Class clsBookingOmezeni
         Params.LoadCommandForAllMembers = "SELECT * FROM BookingOmezeni WHERE 1=1"
         Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM BookingOmezeni"
         Params.PrimaryKeyNameForQuery = "ID"
-        Params.SharedCollectionLoadType = SharedCollectionLoadTypes.PodlePotreby
+        Params.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadWhenNeeded
         Params.ConnectionName = "Hotel"
         Params.TableName = "BookingOmezeni"
         Params.HasValue = True

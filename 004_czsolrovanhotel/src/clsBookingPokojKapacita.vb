@@ -14,7 +14,7 @@ Public Class clsBookingPokojKapacita
     ''' those with Zruseno set, are never loaded.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.NevejceSmazane
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM BookingPokojeKapacity WHERE Zruseno IS NULL"
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM BookingPokojeKapacity WHERE Zruseno IS NULL"
     End Sub
@@ -36,7 +36,7 @@ Public Class clsBookingPokojKapacita
         Params.LoadCommandForAllMembers = "SELECT * FROM BookingPokojeKapacity WHERE 1=1"
         Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM BookingPokojeKapacity"
         Params.PrimaryKeyNameForQuery = "ID"
-        Params.SharedCollectionLoadType = SharedCollectionLoadTypes.PodlePotreby
+        Params.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadWhenNeeded
         Params.ConnectionName = "Hotel"
         Params.TableName = "BookingPokojeKapacity"
         Params.HasValue = True

@@ -14,7 +14,7 @@ Public Class clsBookingRateTypOsoby
     ''' both loads.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.NevejceSmazane
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM BookingRatesTypyOsob WHERE Zruseno IS NULL"
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM BookingRatesTypyOsob WHERE Zruseno IS NULL"
     End Sub
@@ -36,7 +36,7 @@ Public Class clsBookingRateTypOsoby
         Params.LoadCommandForAllMembers = "SELECT * FROM BookingRatesTypyOsob WHERE 1=1"
         Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM BookingRatesTypyOsob"
         Params.PrimaryKeyNameForQuery = "ID"
-        Params.SharedCollectionLoadType = SharedCollectionLoadTypes.PodlePotreby
+        Params.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadWhenNeeded
         Params.ConnectionName = "Hotel"
         Params.TableName = "BookingRatesTypyOsob"
         Params.HasValue = True

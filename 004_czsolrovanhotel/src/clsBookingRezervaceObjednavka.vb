@@ -10,7 +10,7 @@ Public Class clsBookingRezervaceObjednavka
 #Region "Overridable metody"
 
   Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
-    LoadParams.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.KompletniKolekce
+    LoadParams.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
     ' The initial load fetches the whole table instead of TOP 0, so the shared collection holds
     ' every order. The all-members query stays as set in GetLoadParams.
     LoadParams.LoadCommandForInitialLoad = "SELECT * FROM BookingRezervaceObjednavky"
@@ -25,7 +25,7 @@ Public Class clsBookingRezervaceObjednavka
     LoadParams.LoadCommandForAllMembers = "SELECT * FROM BookingRezervaceObjednavky WHERE 1=1"
     LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM BookingRezervaceObjednavky"
     LoadParams.PrimaryKeyNameForQuery = "ID"
-    LoadParams.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.KompletniKolekce
+    LoadParams.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
     LoadParams.ConnectionName = "Hotel"
     LoadParams.TableName = "BookingRezervaceObjednavky"
     LoadParams.HasValue = True

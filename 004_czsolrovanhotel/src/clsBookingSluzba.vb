@@ -10,7 +10,7 @@ Public Class clsBookingSluzba
   Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
     ' Loaded as a complete catalog collection. Unlike special prices, there is no filter for
     ' cancelled rows.
-    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.KompletniKolekceKatalogova
+    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
     ' Důležité: katalogová tabulka nesmí mít záporné hodnoty primárního klíče
     LoadParams.LoadCommandForInitialLoad = "SELECT * FROM BookingSluzby"
     ' The trailing space after 1=1 keeps a condition appended directly to this text separated from
@@ -35,7 +35,7 @@ Public Class clsBookingSluzba
     LoadParams.LoadCommandForAllMembers = "SELECT * FROM BookingSluzby WHERE 1=1"
     LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM BookingSluzby"
     LoadParams.PrimaryKeyNameForQuery = "ID"
-    LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.KompletniKolekce
+    LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
     LoadParams.ConnectionName = "Hotel"
     LoadParams.TableName = "BookingSluzby"
     LoadParams.HasValue = True

@@ -15,7 +15,7 @@ Public Class clsBookingSpecialniCena
   ''' never loaded.
   ''' </summary>
   Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
-    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.NekompletniKolekce
+    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     LoadParams.LoadCommandForInitialLoad = "SELECT * FROM BookingSpecialniCeny WHERE Zruseno IS NULL"
     LoadParams.LoadCommandForAllMembers = "SELECT * FROM BookingSpecialniCeny WHERE Zruseno IS NULL"
   End Sub
@@ -93,7 +93,7 @@ Public Class clsBookingSpecialniCena
     LoadParams.LoadCommandForAllMembers = "SELECT * FROM BookingSpecialniCeny WHERE 1=1"
     LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM BookingSpecialniCeny"
     LoadParams.PrimaryKeyNameForQuery = "ID"
-    LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.KompletniKolekce
+    LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
     LoadParams.ConnectionName = "Hotel"
     LoadParams.TableName = "BookingSpecialniCeny"
     LoadParams.HasValue = True

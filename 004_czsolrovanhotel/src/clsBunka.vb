@@ -14,7 +14,7 @@ Public Class clsBunka
     ''' Loads all units up front, replacing the empty TOP 0 initial load set in GetLoadParams.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.IniciationHierarchical
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Bunky"
     End Sub
 #End Region
@@ -84,7 +84,7 @@ Public Class clsBunka
         cParams.LoadCommandForAllMembers = "SELECT * FROM Bunky WHERE 1=1"
         cParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Bunky"
         cParams.PrimaryKeyNameForQuery = "ID"
-        cParams.SharedCollectionLoadType = SharedCollectionLoadTypes.IniciationNonHierarchical
+        cParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         cParams.ConnectionName = "Hotel"
         cParams.TableName = "Bunky"
         cParams.HasValue = True

@@ -13,7 +13,7 @@ Public Class clsCenaAtributuPokoje
     ''' Loads all non-cancelled prices up front instead of the empty TOP 0 set in GetLoadParams.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.IniciationHierarchicalAll
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM CenyAtributuPokoju WHERE Zruseno IS NULL"
     End Sub
 
@@ -25,7 +25,7 @@ Public Class clsCenaAtributuPokoje
         cParams.LoadCommandForAllMembers = "SELECT * FROM CenyAtributuPokoju WHERE 1=1"
         cParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM CenyAtributuPokoju"
         cParams.PrimaryKeyNameForQuery = "ID"
-        cParams.SharedCollectionLoadType = SharedCollectionLoadTypes.IniciationNonHierarchical
+        cParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         cParams.ConnectionName = "Hotel"
         cParams.TableName = "CenyAtributuPokoju"
         cParams.HasValue = True

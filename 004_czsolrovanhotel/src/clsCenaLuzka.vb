@@ -13,7 +13,7 @@ Public Class clsCenaLuzka
     ''' Loads all bed prices up front, replacing the empty TOP 0 initial load set in GetLoadParams.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.IniciationHierarchicalAll
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM CenyLuzek WHERE 1=1 "
     End Sub
 #End Region
@@ -46,7 +46,7 @@ Public Class clsCenaLuzka
         cParams.LoadCommandForAllMembers = "SELECT * FROM CenyLuzek WHERE 1=1"
         cParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM CenyLuzek"
         cParams.PrimaryKeyNameForQuery = "ID"
-        cParams.SharedCollectionLoadType = SharedCollectionLoadTypes.IniciationNonHierarchical
+        cParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         cParams.ConnectionName = "Hotel"
         cParams.TableName = "CenyLuzek"
         cParams.HasValue = True

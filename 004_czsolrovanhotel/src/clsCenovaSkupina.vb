@@ -16,14 +16,14 @@ Public Class clsCenovaSkupina
 #Region " Konstruktor "
     ''' <summary>
     ''' The values set here are only defaults. UpravLoadParams runs last, so its settings
-    ''' replace the AllMembers load type and the TOP 0 initial query.
+    ''' replace the SmallStatic load type and the TOP 0 initial query.
     ''' </summary>
     Protected Overrides Function GetLoadParams() As DataRowBasedObject.LoadParams
         Dim LoadParams As New DataRowBasedObject.LoadParams
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM CenoveSkupiny WHERE 1=1"
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM CenoveSkupiny"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllMembers
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         LoadParams.ConnectionName = "Hotel"
         LoadParams.TableName = "CenoveSkupiny"
         LoadParams.HasValue = True
@@ -45,9 +45,9 @@ Public Class clsCenovaSkupina
 
 #Region " Virtuální procedury "
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
-        ' With InitialLoadOnly, the initial query below brings in every price group sorted by
+        ' With SmallStaticNoUpdate, the initial query below brings in every price group sorted by
         ' Nazev.
-        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.InitialLoadOnly
+        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.SmallStaticNoUpdate
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM CenoveSkupiny ORDER BY Nazev"
     End Sub
 

@@ -7,11 +7,11 @@ Public Class clsElektromer
 
 #Region " Virtuální procedury "
     ''' <summary>
-    ''' GetLoadParams calls this last, so NoMembers and this query replace the AllMembers and
+    ''' GetLoadParams calls this last, so LargeLoadInAdvance and this query replace the SmallStatic and
     ''' TOP 0 defaults.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.NoMembers
+        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Elektromery ORDER BY Nazev"
     End Sub
 
@@ -108,7 +108,7 @@ Public Class clsElektromer
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM Elektromery WHERE 1=1"
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Elektromery"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllMembers
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         LoadParams.ConnectionName = "Hotel"
         LoadParams.TableName = "Elektromery"
         LoadParams.HasValue = True

@@ -13,7 +13,7 @@ Public Class clsElektromerOdecet
     ''' same date are ordered by Zadano, newest first.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.ModelOtherObjects
+        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM ElektromeryOdecty WHERE DatumOdectu > DATEADD(m, -2, GETDATE()) ORDER BY DatumOdectu DESC, Zadano DESC"
     End Sub
 
@@ -29,7 +29,7 @@ Public Class clsElektromerOdecet
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM ElektromeryOdecty WHERE 1=1"
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM ElektromeryOdecty"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllMembers
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         LoadParams.ConnectionName = "Hotel"
         LoadParams.TableName = "ElektromeryOdecty"
         LoadParams.HasValue = True

@@ -6,9 +6,9 @@ Public Class clsKapacita
 #Region " Úprava načítacích parametrů "
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         MyBase.UpravLoadParams(LoadParams)
-        ' Runs after GetLoadParams has set OnInitialLoadAllMembers, so this value is the one that
+        ' Runs after GetLoadParams has set SmallStatic, so this value is the one that
         ' takes effect.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.OnInitialLoadNoMembers
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
     End Sub
 #End Region 'Úprava načítacích parametrů
 
@@ -95,7 +95,7 @@ Public Class clsKapacita
     Protected Overrides Sub AlterSaveQuery(SQL As System.Text.StringBuilder)
         ' Appended to the save batch, so the recalculation procedure runs on every save of a
         ' capacity, with the logged-in user's ID.
-        SQL.AppendLine("EXECUTE dbo." & NameOf(HotelDB.PrepocetPoradnikyVolnaLuzka) & " " & clsSQLDatabase.NotNull(clsJadroISKAM.GetJadro.PrihlasenyUzivatel.ID))
+        SQL.AppendLine("EXECUTE dbo.PrepocetPoradnikyVolnaLuzka " & clsSQLDatabase.NotNull(clsJadroISKAM.GetJadro.PrihlasenyUzivatel.ID))
     End Sub
 #End Region 'Prasarny
 
@@ -108,7 +108,7 @@ Public Class clsKapacita
         LP.LoadCommandForAllMembers = "SELECT * FROM Kapacity WHERE 1=1"
         LP.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Kapacity"
         LP.PrimaryKeyNameForQuery = "ID"
-        LP.SharedCollectionLoadType = SharedCollectionLoadTypes.OnInitialLoadAllMembers
+        LP.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         LP.ConnectionName = "Hotel"
         LP.TableName = "Kapacity"
         LP.HasValue = True
@@ -170,7 +170,7 @@ Public Class clsKapacita
             Return Me(NameOf(Nazev))
         End Get
         Set(value As String)
-            If Not MenimHodnotuPropertky(value) Then
+            If Not MenimHodnotuPropertky(NameOf(Nazev), value) Then
                 Exit Property
             End If
             If value IsNot Nothing Then

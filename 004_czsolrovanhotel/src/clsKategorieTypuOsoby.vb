@@ -7,7 +7,7 @@ Public Class clsKategorieTypuOsoby
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         ' Replaces the empty TOP 0 initial load from GetLoadParams, because this runs after it.
         ' Only categories without Zruseno are loaded, sorted by name.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.OnInitialLoadAllMembers
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM KategorieTypuOsob WHERE Zruseno IS NULL ORDER BY Nazev"
     End Sub
 #End Region 'Úprava načítacích parametrů
@@ -39,7 +39,7 @@ Public Class clsKategorieTypuOsoby
         LP.LoadCommandForAllMembers = "SELECT * FROM KategorieTypuOsob WHERE 1=1"
         LP.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM KategorieTypuOsob"
         LP.PrimaryKeyNameForQuery = "ID"
-        LP.SharedCollectionLoadType = SharedCollectionLoadTypes.OnInitialLoadAllMembers
+        LP.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         LP.ConnectionName = "Hotel"
         LP.TableName = "KategorieTypuOsob"
         LP.HasValue = True
@@ -87,7 +87,7 @@ Public Class clsKategorieTypuOsoby
             Return Me(NameOf(Nazev))
         End Get
         Set(value As String)
-            If Not MenimHodnotuPropertky(value) Then
+            If Not MenimHodnotuPropertky(NameOf(Nazev), value) Then
                 Exit Property
             End If
             If value IsNot Nothing Then
@@ -102,7 +102,7 @@ Public Class clsKategorieTypuOsoby
             Return Me(NameOf(Zkratka))
         End Get
         Set(value As String)
-            If Not MenimHodnotuPropertky(value) Then
+            If Not MenimHodnotuPropertky(NameOf(Zkratka), value) Then
                 Exit Property
             End If
             If value IsNot Nothing Then
@@ -132,7 +132,7 @@ Public Class clsKategorieTypuOsoby
             Return Me(NameOf(Zruseno))
         End Get
         Set(value As Date?)
-            If Not MenimHodnotuPropertky(value) Then
+            If Not MenimHodnotuPropertky(NameOf(Zruseno), value) Then
                 Exit Property
             End If
             Me(NameOf(Zruseno)) = value

@@ -6,8 +6,8 @@ Public Class clsKdoSmiKam
 #Region " Úprava načítacích parametrů "
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         MyBase.UpravLoadParams(LoadParams)
-        ' Overrides the OnInitialLoadAllMembers value that GetLoadParams sets before calling this.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.OnInitialLoadFilterZruseno
+        ' Overrides the SmallStatic value that GetLoadParams sets before calling this.
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         ' Both queries are built from LoadParams.TableName, so GetLoadParams must set TableName
         ' before calling this. The initial load takes only rules without Zruseno, while the
         ' all-members query also returns cancelled rules.
@@ -20,7 +20,7 @@ Public Class clsKdoSmiKam
     Protected Overrides Sub AlterSaveQuery(SQL As System.Text.StringBuilder)
         ' Appended to the save batch, so the same recalculation procedure as for capacities runs
         ' on every save of a rule, with the logged-in user's ID.
-        SQL.AppendLine("EXECUTE dbo." & NameOf(HotelDB.PrepocetPoradnikyVolnaLuzka) & " " & clsSQLDatabase.NotNull(clsJadroISKAM.GetJadro.PrihlasenyUzivatel.ID))
+        SQL.AppendLine("EXECUTE dbo.PrepocetPoradnikyVolnaLuzka " & clsSQLDatabase.NotNull(clsJadroISKAM.GetJadro.PrihlasenyUzivatel.ID))
     End Sub
 #End Region 'Prasarny
 
@@ -30,7 +30,7 @@ Public Class clsKdoSmiKam
         LP.LoadCommandForAllMembers = "SELECT * FROM KdoSmiKam WHERE 1=1"
         LP.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM KdoSmiKam"
         LP.PrimaryKeyNameForQuery = "ID"
-        LP.SharedCollectionLoadType = SharedCollectionLoadTypes.OnInitialLoadAllMembers
+        LP.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         LP.ConnectionName = "Hotel"
         LP.TableName = "KdoSmiKam"
         LP.HasValue = True
@@ -48,7 +48,7 @@ Public Class clsKdoSmiKam
             Return Me(NameOf(Hodnota))
         End Get
         Set(value As Boolean)
-            If Not MenimHodnotuPropertky(value) Then
+            If Not MenimHodnotuPropertky(NameOf(Hodnota), value) Then
                 Exit Property
             End If
             Me(NameOf(Hodnota)) = value
@@ -64,14 +64,14 @@ Public Class clsKdoSmiKam
     End Property
     ''' <summary>
     ''' The setter stores DBNull.Value for Nothing and the ID otherwise. The getter resolves the ID
-    ''' through colTypuOsob.
+    ''' through colTypyOsob.
     ''' </summary>
     Public Overloads Property TypOsoby As clsTypOsoby
         Get
             If Me("IDTypyOsob") Is Nothing Then
                 Return Nothing
             Else
-                Return colTypuOsob.GetItem(Me("IDTypyOsob"))
+                Return colTypyOsob.GetItem(Me("IDTypyOsob"))
             End If
         End Get
         Set(value As clsTypOsoby)
@@ -119,7 +119,7 @@ Public Class clsKdoSmiKam
             Return Me(NameOf(Zacatek))
         End Get
         Set(value As Date)
-            If Not MenimHodnotuPropertky(value) Then
+            If Not MenimHodnotuPropertky(NameOf(Zacatek), value) Then
                 Exit Property
             End If
             Me(NameOf(Zacatek)) = value
@@ -144,7 +144,7 @@ Public Class clsKdoSmiKam
             Return Me(NameOf(Zruseno))
         End Get
         Set(value As Date?)
-            If Not MenimHodnotuPropertky(value) Then
+            If Not MenimHodnotuPropertky(NameOf(Zruseno), value) Then
                 Exit Property
             End If
             Me(NameOf(Zruseno)) = value

@@ -193,7 +193,8 @@ Partial Public Class clsNastaveniHromadnehoVyuctovani
     End Property
 
     ''' <summary>
-    ''' Changes to VyuctovatDo or VcetneDriveKoncicich reload the preview on a background thread.
+    ''' Changes to VyuctovatDo or VcetneDriveKoncicich reload the preview on a background thread;
+    ''' VcetneDriveKoncicich and the saved settings are also checked against the parameters.
     ''' HasChanged is not listed, so raising it from ZkontrolujZmeny does not recurse.
     ''' </summary>
     Protected Overrides Sub OnPropertyChanged(ByVal PropertyName As String)
@@ -202,8 +203,9 @@ Partial Public Class clsNastaveniHromadnehoVyuctovani
             Case "VyuctovatDo", "VcetneDriveKoncicich"
                 'nalejeme obnovu provedem s vyuctovanim pro prehled
                 clsLogError.RunAsLoggedBackgroundThread(AddressOf ObnovUbytovaniKVyuctovani)
-            Case "ModVyuctovatDo", "DelkaUbytovani", "VcetneDriveKoncicich", "VracetUbytovaciKauci",
-                 "PredepsatZalohyNaDalsiMesic"
+                If PropertyName = "VcetneDriveKoncicich" Then ZkontrolujZmeny()
+            Case "ModVyuctovatDo", "DelkaUbytovani", "VracetUbytovaciKauci",
+                 "PredepsatZalohyNaDalsiMesic", "NevracetPriNenavazujiciRezervaciVBudoucnu"
                 'zkontrolujeme
                 ZkontrolujZmeny()
         End Select
@@ -221,6 +223,7 @@ Partial Public Class clsNastaveniHromadnehoVyuctovani
         If VcetneDriveKoncicich <> clsParametr.Hotel.HromVyuctVcetneDriveKoncicich.Hodnota Then KontrolaNaZmenu = True
         If VracetUbytovaciKauci <> clsParametr.Hotel.HromVyuctVracetUbytovaciKauci.Hodnota Then KontrolaNaZmenu = True
         If PredepsatZalohyNaDalsiMesic <> clsParametr.Hotel.HromVyuctZalohyNaDalsi.Hodnota Then KontrolaNaZmenu = True
+        If NevracetPriNenavazujiciRezervaciVBudoucnu <> clsParametr.Hotel.HromVyuctNevracetPriNenavazujiciRezervaciVBudoucnu.Hodnota Then KontrolaNaZmenu = True
 
         If HasChanged <> KontrolaNaZmenu Then 'je zde rozdil vuci databazi , nastavi se nova hodnota property
 

@@ -7,7 +7,7 @@ Public Class clsObdobiMimoProvozPokoje
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
         ' Overrides the empty initial load set in GetLoadParams, so the shared table starts with
         ' the non-cancelled periods whose Zacatek is after the DATEADD cutoff.
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.Pouze_platne
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM ObdobiMimoProvozPokoju WHERE Zruseno IS NULL AND Zacatek > DATEADD(y, -1, GETDATE())"
     End Sub
 
@@ -18,8 +18,8 @@ Public Class clsObdobiMimoProvozPokoje
             ' UpravLoadParams.
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM ObdobiMimoProvozPokoju"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.Pouze_platne
-            .ConnectionName = Hotel.connName
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
+            .ConnectionName = "Hotel"
 
             .TableName = "ObdobiMimoProvozPokoju"
             .HasValue = True

@@ -298,7 +298,7 @@ Partial Public Class clsObjednavkaHotel
     End Property
 
     ' <potrebne_pro_sablony_tisku>
-    Public ReadOnly Property SkupinyProSablony() As Integer Implements sys.IObjektProSablonu.SkupinyProSablony
+    Public ReadOnly Property SkupinyProSablony() As Integer
         Get
             ' Each template property returns only this record's ID. The printed content is built
             ' in ZpracujCestu under the path with the same property name.
@@ -306,25 +306,25 @@ Partial Public Class clsObjednavkaHotel
         End Get
     End Property
 
-    Public ReadOnly Property SkupinyProSablony2() As Integer Implements sys.IObjektProSablonu.SkupinyProSablony2
+    Public ReadOnly Property SkupinyProSablony2() As Integer
         Get
             Return ID
         End Get
     End Property
 
-    Public ReadOnly Property SkupinyProSablony3() As Integer Implements sys.IObjektProSablonu.SkupinyProSablony3
+    Public ReadOnly Property SkupinyProSablony3() As Integer
         Get
             Return ID
         End Get
     End Property
 
-    Public ReadOnly Property SluzbyProSablony() As Integer Implements sys.IObjektProSablonu.SluzbyProSablony
+    Public ReadOnly Property SluzbyProSablony() As Integer
         Get
             Return ID
         End Get
     End Property
 
-    Public ReadOnly Property StravovaciSluzbyProSablony() As Integer Implements sys.IObjektProSablonu.StravovaciSluzbyProSablony
+    Public ReadOnly Property StravovaciSluzbyProSablony() As Integer
         Get
             Return ID
         End Get
@@ -373,12 +373,12 @@ Partial Public Class clsObjednavkaHotel
         End Get
     End Property
 
-    Public ReadOnly Property UbytovaniProSablony() As String Implements sys.IObjektProSablonu.UbytovaniProSablony
+    Public ReadOnly Property UbytovaniProSablony() As String
         Get
             Return CStr(ID)
         End Get
     End Property
-    Public ReadOnly Property UbytovaniProSablonySNeobsazenymiLuzky() As String Implements sys.IObjektProSablonu.UbytovaniProSablonySNeobsazenymiLuzky
+    Public ReadOnly Property UbytovaniProSablonySNeobsazenymiLuzky() As String
         Get
             Return CStr(ID)
         End Get
@@ -469,6 +469,39 @@ Partial Public Class clsObjednavkaHotel
             ' Callers get only this message; the caught exception is not attached.
             Throw New Exception("Chyba při vytváření stromu SkupinyObjednavky")
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Group lines of the order as DejPolozkySkupiny gives them: stay dates, or with WherePohledavky
+    ''' the billing rows of the matching receivables. SCenouZaNoc adds the price per night.
+    ''' </summary>
+    Private Function ZpracujSkupinyObjednavky2(ByRef Uzel As clsUzelDatProSablonu, ByVal WherePohledavky As String, Optional ByVal SCenouZaNoc As Boolean = False) As Boolean
+        Try
+            Dim UzelObjektu As clsUzelDatProSablonu = (From U As clsUzelDatProSablonu In Uzel.Potomci Where U.NazevParametru = "clsObjednavkaHotel").SingleOrDefault
+            If UzelObjektu Is Nothing Then
+                UzelObjektu = New clsUzelDatProSablonu("clsObjednavkaHotel", Nothing)
+                Uzel.Potomci.Add(UzelObjektu)
+            End If
+            For Each P As PolozkaSkupiny In PolozkySkupiny(WherePohledavky, SCenouZaNoc)
+                Dim UzelSkupina As New clsUzelDatProSablonu(XFSkupinaYY, Nothing)
+                UzelObjektu.Potomci.Add(UzelSkupina)
+                UzelSkupina.Potomci.Add(New clsUzelDatProSablonu("PocetOsob", CStr(P.PocetOsob)))
+                UzelSkupina.Potomci.Add(New clsUzelDatProSablonu("PocetPokoju", CStr(P.PocetPokoju)))
+                UzelSkupina.Potomci.Add(New clsUzelDatProSablonu("Zacatek", If(P.Zacatek.HasValue, P.Zacatek.Value.ToShortDateString, "")))
+                UzelSkupina.Potomci.Add(New clsUzelDatProSablonu("Konec", If(P.Konec.HasValue, P.Konec.Value.ToShortDateString, "")))
+                UzelSkupina.Potomci.Add(New clsUzelDatProSablonu("TypOsoby", If(P.TypOsoby, "")))
+                UzelSkupina.Potomci.Add(New clsUzelDatProSablonu("TypPokoje", If(P.TypPokoje, "")))
+                UzelSkupina.Potomci.Add(New clsUzelDatProSablonu("PocetNoci", CStr(P.PocetNoci)))
+                If SCenouZaNoc Then UzelSkupina.Potomci.Add(New clsUzelDatProSablonu("CenaZaNoc", If(P.CenaZaNoc, "")))
+            Next
+            Return True
+        Catch ex As Exception
+            Throw New Exception("Chyba při vytváření stromu SkupinyObjednavky:" & vbCrLf & ex.Message)
+        End Try
+    End Function
+
+    Private Function ZpracujSkupinyObjednavky3(ByRef Uzel As clsUzelDatProSablonu, ByVal WherePohledavky As String) As Boolean
+        Return ZpracujSkupinyObjednavky2(Uzel, WherePohledavky, True)
     End Function
 
 
@@ -858,7 +891,7 @@ Partial Public Class clsObjednavkaHotel
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM ObjednavkyHotel"
         LoadParams.PrimaryKeyNameForQuery = "ID"
 
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.ByPK
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         LoadParams.ConnectionName = "Hotel"
         LoadParams.TableName = "ObjednavkyHotel"
         LoadParams.HasValue = True
@@ -882,7 +915,7 @@ Partial Public Class clsObjednavkaHotel
         ' they set for the same fields.
         MyBase.UpravLoadParams(LoadParams)
 
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.All
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
 
         ' Returns the table schema with no rows.
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM ObjednavkyHotel WHERE 0=1"

@@ -14,7 +14,7 @@ Public Class clsPokoj
 	Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
 		' This replaces the on-demand default with a full load of every room up front. It also
 		' swaps the TOP 0 initial query for one that returns all rows.
-		LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.FullLoadAtTheBeginning
+		LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
 		LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Pokoje"
 	End Sub
 
@@ -267,13 +267,20 @@ Public Class clsPokoj
 	''' <summary>
 	''' Zavolá OnPropertyChanged pro property Obsazenost pokud se Obsazenost změnila
 	''' </summary>
-	Friend Sub OnObsazenostChanged()
+	Friend Sub OnObsazenostChanged(ByVal Statistika As clsStatistikaObsazenostiPokoju)
+		mStatistikaObsazenosti = Statistika
 		OnPropertyChanged(NameOf(Obsazenost))
 	End Sub
 
+	Private mStatistikaObsazenosti As clsStatistikaObsazenostiPokoju
+
+	''' <summary>
+	''' The room's occupancy from the statistic that last updated it, or Nothing before any has.
+	''' </summary>
 	Public ReadOnly Property Obsazenost As Object
 		Get
-			Return Nothing
+			If mStatistikaObsazenosti Is Nothing Then Return Nothing
+			Return mStatistikaObsazenosti.DejInformaceOObsazenosti(Me)
 		End Get
 	End Property
 
@@ -327,7 +334,7 @@ Public Class clsPokoj
 		' Only the schema is loaded by default; UpravLoadParams replaces this.
 		Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Pokoje"
 		Params.PrimaryKeyNameForQuery = "ID"
-		Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadOnDemand
+		Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 		Params.ConnectionName = "Hotel"
 		Params.TableName = "Pokoje"
 		Params.HasValue = True

@@ -9,7 +9,7 @@ Public Class clsPoradnikyVolneLuzko
     Inherits DataRowBasedObject
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SharedView
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadWhenNeeded
         ' WHERE 0=1 loads no rows, only the schema. Rows come later through the shared view.
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM PoradnikyVolnaLuzka WHERE 0=1"
     End Sub
@@ -21,14 +21,14 @@ Public Class clsPoradnikyVolneLuzko
         Params.LoadCommandForAllMembers = "SELECT * FROM PoradnikyVolnaLuzka WHERE 1=1"
         Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM PoradnikyVolnaLuzka"
         Params.PrimaryKeyNameForQuery = "ID"
-        Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.OnDemand
+        Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         Params.ConnectionName = "Hotel"
         Params.TableName = "PoradnikyVolnaLuzka"
         Params.HasValue = True
         Params.HasColumnZmenil = True
         Params.HasColumnZmeneno = True
         Params.CollectionName = "colPoradnikyVolnaLuzka"
-        ' Runs last, so SharedView and the empty initial load replace the values set above.
+        ' Runs last, so LargeLoadWhenNeeded and the empty initial load replace the values set above.
         UpravLoadParams(Params)
         Return Params
     End Function
@@ -206,6 +206,16 @@ Partial Public Class vcolPoradnikyVolnaLuzka
     ''' Planner whose item changes trigger a refresh of the totals.
     ''' </summary>
     Private ReadOnly mPoradnik As clsPoradnik
+
+    ''' <summary>
+    ''' The queue's free-bed rows; the totals are raised again when a row of this queue changes.
+    ''' </summary>
+    Friend Sub New(ByVal Poradnik As clsPoradnik)
+        MyBase.New("IDPoradniky=" & clsSQLDatabase.NotNullFiltr(Poradnik.ID), "ID")
+        mPoradnik = Poradnik
+        AddHandler CollectionChanged, AddressOf vcolPoradnikyVolnaLuzka_CollectionChanged
+        AddHandler colPoradnikyVolnaLuzka.ItemChanged, AddressOf kolekce_ItemChanged
+    End Sub
 
     Private Sub vcolPoradnikyVolnaLuzka_CollectionChanged(ByVal sender As Object, ByVal e As System.Collections.Specialized.NotifyCollectionChangedEventArgs)
         ' Any add or remove can change every sum, so all of them are refreshed.

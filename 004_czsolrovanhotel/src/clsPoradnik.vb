@@ -22,7 +22,7 @@ Public Class clsPoradnik
   LP.LoadCommandForAllMembers = "SELECT * FROM Poradniky WHERE 1=1"
   LP.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Poradniky"
   LP.PrimaryKeyNameForQuery = "ID"
-  LP.SharedCollectionLoadType = SharedCollectionLoadTypes.AllSharedFromMemory
+  LP.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
   LP.ConnectionName = "Hotel"
   LP.TableName = "Poradniky"
   LP.HasValue = True
@@ -58,9 +58,9 @@ Public Class clsPoradnik
 
  Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
   MyBase.UpravLoadParams(LoadParams)
-  LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllSharedFromMemory
+  LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
   ' This replaces the TOP 0 initial-load query set in GetLoadParams, which calls this method
-  ' last. The first load therefore reads every row of Poradniky, which the AllSharedFromMemory
+  ' last. The first load therefore reads every row of Poradniky, which the SmallStatic
   ' mode serves from memory.
   LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Poradniky WHERE 1=1"
  End Sub

@@ -9,7 +9,7 @@ Public Class clsPoradnikRezerva
     Inherits DataRowBasedObject
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AutomaticAtStart
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM PoradnikyRezervy WHERE 1=1"
     End Sub
 
@@ -38,14 +38,14 @@ Public Class clsPoradnikRezerva
         Params.LoadCommandForAllMembers = "SELECT * FROM PoradnikyRezervy WHERE 1=1"
         Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM PoradnikyRezervy"
         Params.PrimaryKeyNameForQuery = "ID"
-        Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.OnDemand
+        Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         Params.ConnectionName = "Hotel"
         Params.TableName = "PoradnikyRezervy"
         Params.HasValue = True
         Params.HasColumnZmenil = True
         Params.HasColumnZmeneno = True
         Params.CollectionName = "colPoradnikyRezervy"
-        ' Must run last: it replaces OnDemand with AutomaticAtStart and the empty TOP 0 load with
+        ' Must run last: it replaces LargeOnDemandUpdateIfPossible with SmallStatic and the empty TOP 0 load with
         ' a full select, so all reservations load at start. Called earlier, the defaults above
         ' would win.
         UpravLoadParams(Params)

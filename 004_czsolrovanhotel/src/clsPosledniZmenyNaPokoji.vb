@@ -6,9 +6,9 @@ Public Class clsPosledniZmenaNaPokoji
     Inherits DataRowBasedObject
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        ' Base settings are applied first, then replaced by SharedView and an empty initial load.
+        ' Base settings are applied first, then replaced by LargeLoadWhenNeeded and an empty initial load.
         MyBase.UpravLoadParams(LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SharedView
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadWhenNeeded
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM PosledniZmenyNaPokoji WHERE 0=1"
     End Sub
 
@@ -17,7 +17,7 @@ Public Class clsPosledniZmenaNaPokoji
         Params.LoadCommandForAllMembers = "SELECT * FROM PosledniZmenyNaPokoji WHERE 1=1"
         Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM PosledniZmenyNaPokoji"
         Params.PrimaryKeyNameForQuery = "ID"
-        Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.OnDemand
+        Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         Params.ConnectionName = "Hotel"
         Params.TableName = "PosledniZmenyNaPokoji"
         Params.HasValue = True

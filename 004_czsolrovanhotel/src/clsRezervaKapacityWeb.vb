@@ -9,7 +9,7 @@ Public Class clsRezervaKapacityWeb : Inherits DataRowBasedObject
 	''' Applied on top of GetLoadParams, so anything set here wins over the base values there.
 	''' </summary>
 	Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.specific
+    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     LoadParams.LoadCommandForInitialLoad = "SELECT * FROM RezervyKapacityWeb WHERE Zruseno IS NULL"
   End Sub
 
@@ -37,7 +37,7 @@ Public Class clsRezervaKapacityWeb : Inherits DataRowBasedObject
     ret.LoadCommandForAllMembers = "SELECT * FROM RezervyKapacityWeb WHERE 1=1"
     ret.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM RezervyKapacityWeb" ' nic nenačti Pro vstup nových záznamů
   ret.PrimaryKeyNameForQuery = "ID"
-    ret.SharedCollectionLoadType = SharedCollectionLoadTypes.CompleteTable
+    ret.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
     ret.ConnectionName = "Hotel"
     ret.TableName = "RezervyKapacityWeb"
     ret.HasValue = True
@@ -45,8 +45,8 @@ Public Class clsRezervaKapacityWeb : Inherits DataRowBasedObject
     ret.HasColumnZmeneno = True
     ret.CollectionName = "colRezervyKapacityWeb"
 	    ' Runs last so its values replace the ones set above: initial load becomes the uncancelled
-	    ' reservations instead of TOP 0, and the load type becomes specific instead of
-	    ' CompleteTable.
+	    ' reservations instead of TOP 0, and the load type becomes LargeOnDemandUpdateIfPossible instead of
+	    ' SmallStatic.
 	    UpravLoadParams(ret)
     Return ret
   End Function

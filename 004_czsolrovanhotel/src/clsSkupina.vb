@@ -38,7 +38,7 @@ Public Class clsSkupina
     End Function
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         MyBase.UpravLoadParams(LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.Load_Views
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     End Sub
 
     ''' <summary>
@@ -59,7 +59,7 @@ Public Class clsSkupina
             ' stays view once, on first access.
             Static U As vcolUbytovani = Nothing
             If U Is Nothing Then
-                U = New vcolUbytovani(Me)
+                U = New vcolUbytovani(Me, False)
             End If
             Return U
         End Get
@@ -252,7 +252,7 @@ Public Class clsSkupina
     End Sub
     Public Sub VyuctujDo(Datum As Date)
         ' Bills every stay in the group up to Datum; the filter adds no billing-state condition.
-        HotelDB.VyuctujUbytovani("U.IDSkupiny=" & MyID, Datum, Nothing)
+        HotelDB.VyuctujUbytovani("U.IDSkupiny=" & ID, Datum, Nothing)
     End Sub
     Public Sub ZadejKlientyKUbytovanimProBooking(SQL As String)
         HotelDB.ZadajKlientyKUbytovanimProBooking(Me, SQL)
@@ -453,7 +453,7 @@ Public Class clsSkupina
             ' TOP 0 loads the table schema without any rows.
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Skupiny"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.Load_All
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
             .ConnectionName = "Hotel"
             .TableName = "Skupiny"
             .HasValue = True
@@ -461,7 +461,7 @@ Public Class clsSkupina
             .HasColumnZmeneno = True
             .CollectionName = "colSkupiny"
         End With
-        ' UpravLoadParams replaces Load_All with Load_Views, so the shared collection actually
+        ' UpravLoadParams replaces LargeLoadInAdvance with LargeOnDemandUpdateIfPossible, so the shared collection actually
         ' loads as views.
         Me.UpravLoadParams(X)
         Return X

@@ -45,7 +45,7 @@ Partial Public Class clsSluzba
         GetLoadParams.LoadCommandForAllMembers = "SELECT * FROM Sluzby WHERE 1=1"
         GetLoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Sluzby"
         GetLoadParams.PrimaryKeyNameForQuery = "ID"
-        GetLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.AllMembers
+        GetLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         GetLoadParams.ConnectionName = "Hotel"
         GetLoadParams.TableName = "Sluzby"
         GetLoadParams.HasValue = True
@@ -61,7 +61,7 @@ Partial Public Class clsSluzba
     ''' </summary>
     Protected Overloads Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
         MyBase.UpravLoadParams(LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.None
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Sluzby WHERE 0=1"
     End Sub
 
@@ -137,6 +137,16 @@ Partial Public Class clsSluzba
             If Konec <> Zacatek Then
                 Return Konec
             End If
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' End of the latest billing of this service that is not cancelled; Nothing when none is.
+    ''' </summary>
+    Public ReadOnly Property VyuctovanaDo() As Date?
+        Get
+            If IsNew OrElse VyuctovaniSluzeb.Count = 0 Then Return Nothing
+            Return VyuctovaniSluzeb.Max(Function(V) V.Konec)
         End Get
     End Property
 

@@ -93,6 +93,6 @@ Public Class clsStatistikaObsazenostiPokoju
 
         ' Called in both branches, so the room is notified after removal as well as after an
         ' update.
-        Pokoj.OnObsazenostChanged()
+        Pokoj.OnObsazenostChanged(Me)
     End Sub
 End Class

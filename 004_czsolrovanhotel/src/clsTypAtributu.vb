@@ -10,9 +10,9 @@ Public Class clsTypAtributu
     Inherits cz.solrovan.common.DataRowBasedObject
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
-        ' Replaces the AddOnDemand value set in GetLoadParams, so the shared table is handled as
+        ' Replaces the LargeOnDemandUpdateIfPossible value set in GetLoadParams, so the shared table is handled as
         ' static data.
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.StaticData
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
 
         ' Loads every row at start. It replaces the TOP 0 command from GetLoadParams, which
         ' returns only the column layout.
@@ -58,7 +58,7 @@ Public Class clsTypAtributu
         "FROM TypyAtributu"
 
         LoadParams.PrimaryKeyNameForQuery = "ID" ' Nebo jiny nazev sloupce
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AddOnDemand
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 
         LoadParams.ConnectionName = "Hotel"
         LoadParams.TableName = "TypyAtributu"

@@ -19,7 +19,7 @@ Public Class clsTypBonusu
 	Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
 		' Same override as for attribute types: static data, with all rows loaded at start instead
 		' of the TOP 0 layout query.
-		LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.StaticData
+		LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
 		LoadParams.LoadCommandForInitialLoad = "SELECT * " & _
 		 "FROM TypyBonusu"
 	End Sub
@@ -63,7 +63,7 @@ Public Class clsTypBonusu
 		 "FROM TypyBonusu"
 
 		LoadParams.PrimaryKeyNameForQuery = "ID" ' Nebo jiny nazev sloupce
-		LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AddOnDemand
+		LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 
 		LoadParams.ConnectionName = "Hotel"
 		LoadParams.TableName = "TypyBonusu"

@@ -15,7 +15,7 @@ Public Class clsTypOsoby
     ' UpravLoadParams. Funguje to ale i bez "Overrides".
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.StaticData
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         ' The initial load returns all rows ordered by Nazev. colTypyOsob later sorts the shared
         ' DefaultView by Zkratka.
         LoadParams.LoadCommandForInitialLoad = "SELECT * " & _
@@ -62,7 +62,7 @@ Public Class clsTypOsoby
          "FROM TypyOsob"
 
         LoadParams.PrimaryKeyNameForQuery = "ID" ' Nebo jiny nazev sloupce
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AddOnDemand
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 
         LoadParams.ConnectionName = "Hotel"
         LoadParams.TableName = "TypyOsob"

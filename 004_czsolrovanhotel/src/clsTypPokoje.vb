@@ -14,13 +14,13 @@ Public Class clsTypPokoje
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
         'Tuto proceduru je třeba obvykle modifikovat v těchto třech případech
-        '   1. Jedná-li se o jedináčka, pak je třeba u něho nastavit hodnotu SharedCollectionLoadType=ASingleton
+        '   1. Jedná-li se o jedináčka, pak je třeba u něho nastavit hodnotu SharedCollectionLoadType=SmallStatic
         '   2. Tabulku potomky je třeba nahradit selectem
         '   3. Je li na 'Slave straně one-to-many vztahu', pak se nastaví LoadCommandForInitialLoad, tak aby 
         '      zde byl select, který načte 0 záznamů, do kterých se budou importovat předefinovaným importem.
         '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.ASingleton
-        ' GetLoadParams calls this last, so these values replace its ASharedProperty type and its
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
+        ' GetLoadParams calls this last, so these values replace its SmallStatic type and its
         ' TOP 0 initial load. The initial load therefore reads every row.
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM TypyPokoju"
     End Sub
@@ -74,7 +74,7 @@ Public Class clsTypPokoje
             .LoadCommandForAllMembers = "SELECT * FROM TypyPokoju" & " WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM TypyPokoju"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.ASharedProperty
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
             .ConnectionName = "Hotel"
             .TableName = "TypyPokoju"
             .HasValue = True

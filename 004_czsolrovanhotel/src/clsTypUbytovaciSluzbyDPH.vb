@@ -10,7 +10,7 @@ Public Class clsTypUbytovaciSluzbyDPH
     ''' 1 becomes 3.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = CType(3, cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes)
+        LoadParams.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         ' TOP 0 returns only the column layout, so the initial load brings no rows.
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM TypyUbytovacichSluzebDPH"
     End Sub

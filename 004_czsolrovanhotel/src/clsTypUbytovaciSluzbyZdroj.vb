@@ -8,10 +8,10 @@ Public Class clsTypUbytovaciSluzbyZdroj
     Inherits cz.solrovan.common.DataRowBasedObject
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
-        ' Runs last in GetLoadParams and wins. Load type 1 becomes 5, and the initial load fetches
+        ' Runs last in GetLoadParams and wins. Load type 1 becomes LargeOnDemandUpdateIfPossible, and the initial load fetches
         ' every non-cancelled row instead of none. DejZdrojSluzby searches that shared table, so
         ' it only sees rows loaded into it.
-        LoadParams.SharedCollectionLoadType = CType(5, cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes)
+        LoadParams.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM TypyUbytovacichSluzebZdroje WHERE Zruseno IS NULL"
     End Sub
 

@@ -14,7 +14,7 @@ Public Class clsTypUklidu
   ''' loads lazily, and the initial load reads every row instead of TOP 0.
   ''' </summary>
   Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-    LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.OnLazyInit
+    LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
     LoadParams.LoadCommandForInitialLoad = "SELECT * FROM TypyUklidu"
   End Sub
 
@@ -76,7 +76,7 @@ Public Class clsTypUklidu
       .LoadCommandForAllMembers = "SELECT * FROM TypyUklidu WHERE 1=1"
       .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM TypyUklidu"
       .PrimaryKeyNameForQuery = "ID"
-      .SharedCollectionLoadType = SharedCollectionLoadTypes.LoadWholeTable
+      .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
       .ConnectionName = "Hotel"
       .TableName = "TypyUklidu"
       .HasValue = True

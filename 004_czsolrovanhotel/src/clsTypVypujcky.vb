@@ -14,7 +14,7 @@ Public Class clsTypVypujcky
   ''' set there.
   ''' </summary>
   Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-    LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.OnLazyInit
+    LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
     LoadParams.LoadCommandForInitialLoad = "SELECT * FROM TypyVypujcek"
   End Sub
 
@@ -104,7 +104,7 @@ Public Class clsTypVypujcky
       .LoadCommandForAllMembers = "SELECT * FROM TypyVypujcek WHERE 1=1"
       .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM TypyVypujcek"
       .PrimaryKeyNameForQuery = "ID"
-      .SharedCollectionLoadType = SharedCollectionLoadTypes.LoadWholeTable
+      .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
       .ConnectionName = "Hotel"
       .TableName = "TypyVypujcek"
       .HasValue = True

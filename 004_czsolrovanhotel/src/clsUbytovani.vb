@@ -79,7 +79,7 @@ Partial Public Class clsUbytovani
             ' filter guarantees Konec is set here.
             Return F.OrderBy(Function(U)
                                  Select Case U.IDkTypyUbytovani
-                                     Case TypyUbytovani.Ubytovan
+                                     Case TypyUbytovani.Ubytovani
                                          Return "1 " & U.Konec.Value.ToString("yyyyMMdd")
                                      Case TypyUbytovani.Rezervace
                                          Return "2 " & U.Konec.Value.ToString("yyyyMMdd")
@@ -485,7 +485,7 @@ Partial Public Class clsUbytovani
         PV.SplatneIhned = SplatneIhned
         PV.ZesplatnitVse = ZesplatniVse
 
-        HotelDB.VyuctujUbytovaniASluzby("U.ID=" & MyID, Datum, PV)
+        HotelDB.VyuctujUbytovaniASluzby("U.ID=" & ID, Datum, PV)
     End Sub
 
     ''' <summary>
@@ -561,7 +561,7 @@ Partial Public Class clsUbytovani
         MyBase.UpravLoadParams(LoadParams)
         ' Initially only stays that are not cancelled and ended no more than five days ago, or end
         ' later, are loaded. Older ones come on demand.
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadInitialThenOnDemand
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Ubytovani WHERE Konec>=dateadd(d,-5,GetDate()) AND Zruseno IS NULL"
     End Sub
 
@@ -912,6 +912,23 @@ Partial Public Class clsUbytovani
     Public Sub PridejSluzbu(TypUbytovaciSluzby As clsTypUbytovaciSluzby, Datum As Date, Optional CenaRucne As Decimal? = Nothing)
         HotelDB.PridejSluzbu("U.ID=" & NotNull(ID), TypUbytovaciSluzby, Datum, CenaRucne)
     End Sub
+
+    ''' <summary>
+    ''' End of the latest billing of this stay that is not cancelled; Nothing when none is.
+    ''' </summary>
+    Public ReadOnly Property VyuctovanoDo As Date?
+        Get
+            If IsNew OrElse VyuctovaniUbytovani.Count = 0 Then Return Nothing
+            Return VyuctovaniUbytovani.Max(Function(V) V.Konec)
+        End Get
+    End Property
+
+    Public ReadOnly Property VyuctovanoOd As Date?
+        Get
+            If IsNew OrElse VyuctovaniUbytovani.Count = 0 Then Return Nothing
+            Return VyuctovaniUbytovani.Min(Function(V) V.Zacatek)
+        End Get
+    End Property
 
     Public ReadOnly Property JeAlesponNecoVyuctovano As Boolean
         Get
@@ -1355,7 +1372,7 @@ Partial Public Class clsUbytovani
         ' TOP 0 loads only the schema. UpravLoadParams replaces it with the load of recent stays.
         P.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Ubytovani"
         P.PrimaryKeyNameForQuery = "ID"
-        P.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadOnDemand
+        P.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         P.ConnectionName = "Hotel"
         P.TableName = "Ubytovani"
         P.HasValue = True

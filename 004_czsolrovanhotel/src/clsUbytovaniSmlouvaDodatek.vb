@@ -8,11 +8,11 @@ Public Class clsUbytovaniSmlouvaDodatek
 
     ''' <summary>
     ''' Sets an empty first load and loading on demand. GetLoadParams calls this last, so these
-    ''' settings override its TOP 0 query and LoadAll.
+    ''' settings override its TOP 0 query and LargeLoadInAdvance.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM UbytovaniSmlouvyDodatky WHERE 0=1"
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadOnDemand
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     End Sub
 
     Public Sub PodepsatDodatek(ByVal Zpusob As ZpusobyPodpisu)
@@ -26,7 +26,7 @@ Public Class clsUbytovaniSmlouvaDodatek
         Params.LoadCommandForAllMembers = "SELECT * FROM UbytovaniSmlouvyDodatky WHERE 1=1"
         Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM UbytovaniSmlouvyDodatky"
         Params.PrimaryKeyNameForQuery = "ID"
-        Params.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadAll
+        Params.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
         Params.ConnectionName = "Hotel"
         Params.TableName = "UbytovaniSmlouvyDodatky"
         Params.HasValue = True

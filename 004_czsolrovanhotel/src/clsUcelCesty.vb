@@ -9,11 +9,11 @@ Public Class clsUcelCesty
 
     ''' <summary>
     ''' GetLoadParams calls this last, so it replaces the TOP 0 initial load and the
-    ''' AllForConnection mode set there. The whole table is read on first load.
+    ''' SmallStatic mode set there. The whole table is read on first load.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         With LoadParams
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.AllOnInitialLoad
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
             .LoadCommandForInitialLoad = "SELECT * FROM Ucelycesty"
         End With
     End Sub
@@ -58,7 +58,7 @@ Public Class clsUcelCesty
             .LoadCommandForAllMembers = "SELECT * FROM UcelyCesty WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM UcelyCesty"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllForConnection
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
             .ConnectionName = "Hotel"
             .TableName = "UcelyCesty"
             .HasValue = True
@@ -89,7 +89,7 @@ Public Class clsUcelCesty
         Get
             ' An empty column gives Nothing. Otherwise the user is looked up by a Short ID.
             If Me.Item("IDUzivateleZrusil") Is Nothing Then Return Nothing
-            Return sys.clsUzivatel.GetItem(CType(Me.Item("IDUzivateleZrusil"), Short))
+            Return sys.colUzivatele.GetItem(CType(Me.Item("IDUzivateleZrusil"), Short))
         End Get
         Set(value As sys.clsUzivatel)
             If value Is Nothing Then
@@ -120,7 +120,7 @@ Public Class clsUcelCesty
     <PopisParametru(102)>
     Public ReadOnly Property Zmenil As sys.clsUzivatel
         Get
-            Return sys.clsUzivatel.GetItem(CType(Me.Item("Zmenil"), Short))
+            Return sys.colUzivatele.GetItem(CType(Me.Item("Zmenil"), Short))
         End Get
     End Property
     Public Property Zruseno As Date?

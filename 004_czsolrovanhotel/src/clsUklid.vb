@@ -14,7 +14,7 @@ Public Class clsUklid
         ' without reading any cleanings.
         Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Uklidy"
         Params.PrimaryKeyNameForQuery = "ID"
-        Params.SharedCollectionLoadType = SharedCollectionLoadTypes.AllAtOnce
+        Params.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         Params.ConnectionName = "Hotel"
         Params.TableName = "Uklidy"
         Params.HasValue = True

@@ -13,7 +13,7 @@ Public Class clsVypujcka
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         MyBase.UpravLoadParams(LoadParams)
         With LoadParams
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.ActualPeriod
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
             .LoadCommandForInitialLoad = "SELECT * FROM Vypujcky WHERE Prijato IS NULL"
         End With
     End Sub
@@ -62,7 +62,7 @@ Public Class clsVypujcka
             .LoadCommandForAllMembers = "SELECT * FROM Vypujcky WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Vypujcky"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllForConnection
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
             .ConnectionName = "Hotel"
             .TableName = "Vypujcky"
             .HasValue = True
@@ -93,7 +93,7 @@ Public Class clsVypujcka
         Get
             ' An empty column gives Nothing. Otherwise the type is looked up by an Int16 ID.
             If Me.Item("IDTypyVypujcek") Is Nothing Then Return Nothing
-            Return clsTypVypujcky.GetItem(CType(Me.Item("IDTypyVypujcek"), Int16))
+            Return colTypyVypujcek.GetItem(CType(Me.Item("IDTypyVypujcek"), Int16))
         End Get
         Set(value As clsTypVypujcky)
             If value Is Nothing Then
@@ -106,7 +106,7 @@ Public Class clsVypujcka
     Public Property Ubytovani As clsUbytovani
         Get
             If Me.Item("IDUbytovani") Is Nothing Then Return Nothing
-            Return clsUbytovani.GetItem(CType(Me.Item("IDUbytovani"), Integer))
+            Return colUbytovani.GetItem(CType(Me.Item("IDUbytovani"), Integer))
         End Get
         Set(value As clsUbytovani)
             If value Is Nothing Then
@@ -120,7 +120,7 @@ Public Class clsVypujcka
     Public Property UzivatelPrijal As sys.clsUzivatel
         Get
             If Me.Item("IDUzivatelePrijal") Is Nothing Then Return Nothing
-            Return sys.clsUzivatel.GetItem(CType(Me.Item("IDUzivatelePrijal"), Short))
+            Return sys.colUzivatele.GetItem(CType(Me.Item("IDUzivatelePrijal"), Short))
         End Get
         Set(value As sys.clsUzivatel)
             If value Is Nothing Then
@@ -134,7 +134,7 @@ Public Class clsVypujcka
     Public Property UzivatelVydal As sys.clsUzivatel
         Get
             If Me.Item("IDUzivateleVydal") Is Nothing Then Return Nothing
-            Return sys.clsUzivatel.GetItem(CType(Me.Item("IDUzivateleVydal"), Short))
+            Return sys.colUzivatele.GetItem(CType(Me.Item("IDUzivateleVydal"), Short))
         End Get
         Set(value As sys.clsUzivatel)
             If value Is Nothing Then

@@ -11,7 +11,7 @@ Public Class clsVyuctovaniSluzby
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         MyBase.UpravLoadParams(LoadParams)
         With LoadParams
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.ActualPeriod
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
             ' The 0=1 condition makes the initial load return no rows.
             .LoadCommandForInitialLoad = "SELECT * FROM VyuctovaniSluzeb WHERE 0=1"
         End With
@@ -81,7 +81,7 @@ Public Class clsVyuctovaniSluzby
             .LoadCommandForAllMembers = "SELECT * FROM VyuctovaniSluzeb WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM VyuctovaniSluzeb"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllForConnection
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
             .ConnectionName = "Hotel"
             .TableName = "VyuctovaniSluzeb"
             .HasValue = True
@@ -109,20 +109,20 @@ Public Class clsVyuctovaniSluzby
     Public ReadOnly Property Pohledavka As sys.clsPohledavka
         Get
             If Me.Item("IDPohledavky") Is Nothing Then Return Nothing
-            Return sys.clsPohledavka.GetItem(CType(Me.Item("IDPohledavky"), Guid))
+            Return sys.colPohledavky.GetItem(CType(Me.Item("IDPohledavky"), Guid))
         End Get
     End Property
     Public ReadOnly Property Sluzba As clsSluzba
         Get
             If Me.Item("IDSluzby") Is Nothing Then Return Nothing
-            Return clsSluzba.GetItem(CType(Me.Item("IDSluzby"), Integer))
+            Return colSluzby.GetItem(CType(Me.Item("IDSluzby"), Integer))
         End Get
     End Property
     <PopisParametru(1430)>
     Public ReadOnly Property UzivatelZrusil As sys.clsUzivatel
         Get
             If Me.Item("IDUzivateleZrusil") Is Nothing Then Return Nothing
-            Return sys.clsUzivatel.GetItem(CType(Me.Item("IDUzivateleZrusil"), Short))
+            Return sys.colUzivatele.GetItem(CType(Me.Item("IDUzivateleZrusil"), Short))
         End Get
     End Property
     Public ReadOnly Property Konec As Date
@@ -143,7 +143,7 @@ Public Class clsVyuctovaniSluzby
     <PopisParametru(102)>
     Public ReadOnly Property Zmenil As sys.clsUzivatel
         Get
-            Return sys.clsUzivatel.GetItem(CType(Me.Item("Zmenil"), Short))
+            Return sys.colUzivatele.GetItem(CType(Me.Item("Zmenil"), Short))
         End Get
     End Property
     Public ReadOnly Property Zruseno As Date?

@@ -12,7 +12,7 @@ Public Class clsVyuctovaniUbytovani
         MyBase.UpravLoadParams(LoadParams)
         ' These values overwrite the ones GetLoadParams sets, because GetLoadParams calls this
         ' method after filling them in.
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.ReadOnly
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM VyuctovaniUbytovani WHERE 0=1"
     End Sub
 
@@ -110,14 +110,14 @@ Public Class clsVyuctovaniUbytovani
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM VyuctovaniUbytovani WHERE 1=1"
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM VyuctovaniUbytovani"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SharedCache
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.ConnectionName = "Hotel"
         LoadParams.TableName = "VyuctovaniUbytovani"
         LoadParams.HasValue = True
         LoadParams.HasColumnZmenil = True
         LoadParams.HasColumnZmeneno = True
         LoadParams.CollectionName = "colVyuctovaniUbytovani"
-        ' This runs last, so the override wins: SharedCache and TOP 0 set above end up as ReadOnly
+        ' This runs last, so the override wins: LargeOnDemandUpdateIfPossible and TOP 0 set above end up as SmallWithTimestampNoUpdates
         ' and WHERE 0=1.
         UpravLoadParams(LoadParams)
         Return LoadParams
@@ -231,6 +231,14 @@ End Class
 
 Public Class vcolVyuctovaniUbytovani
     Inherits ViewBasedCollection(Of clsVyuctovaniUbytovani, Integer)
+
+    ''' <summary>
+    ''' The stay's billings that are not cancelled, loaded from the database first.
+    ''' </summary>
+    Friend Sub New(ByVal Ubytovani As clsUbytovani)
+        MyBase.New("IDUbytovani=" & clsSQLDatabase.NotNullFiltr(Ubytovani.ID) & " AND Zruseno IS NULL", "Zacatek")
+        colVyuctovaniUbytovani.UpdateSharedTable("IDUbytovani=" & clsSQLDatabase.NotNull(Ubytovani.ID))
+    End Sub
 
     Public Sub ZrusVsechnyVyuctovani()
         ' Each ZrusMe call must make the entry leave this view, because the loop ends only when

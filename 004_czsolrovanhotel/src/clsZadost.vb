@@ -11,7 +11,7 @@ Public Class clsZadost
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         MyBase.UpravLoadParams(LoadParams)
 
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.InitialLoadAndItemsOnChange
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         ' The initial load takes only applications filed in the last 365 days. This replaces
         ' the empty TOP 0 query set in GetLoadParams.
         LoadParams.LoadCommandForInitialLoad = _
@@ -312,7 +312,7 @@ Public Class clsZadost
         'SELECT načítající PK po Save raw (do datové struktury staci načíst pouze ID)
         mLoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Zadosti"
         mLoadParams.PrimaryKeyNameForQuery = "ID"
-        mLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.AllItemsOnChange
+        mLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
 
         mLoadParams.ConnectionName = "Hotel"
         mLoadParams.TableName = "Zadosti"

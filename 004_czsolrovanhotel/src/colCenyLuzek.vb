@@ -32,6 +32,22 @@ Public Class colCenyLuzek
         End If
     End Function
 
+    ''' <summary>
+    ''' The bed prices of one room price, kept per room price after the first call.
+    ''' </summary>
+    Public Shared Function DejCenyLuzekNaPokoji(ByVal CenaPokoje As clsCenaPokoje) As colCenyLuzek
+        SyncLock mCenyLuzekNaPokoji
+            If Not mCenyLuzekNaPokoji.ContainsKey(CenaPokoje) Then
+                Dim DT As DataTable = SharedDataTable.Clone
+                For Each Radek As DataRow In SharedDataTable.Select("IDCenyPokoju=" & clsSQLDatabase.NotNullFiltr(CenaPokoje.ID))
+                    DT.ImportRow(Radek)
+                Next
+                mCenyLuzekNaPokoji.Add(CenaPokoje, New colCenyLuzek(DT))
+            End If
+            Return mCenyLuzekNaPokoji(CenaPokoje)
+        End SyncLock
+    End Function
+
     Public Shared Function DejTabulkuAktualnichCenLuzekKDatu(ByVal Datum As Date) As DataTable
         Return HotelDB.DejTabulkuAktualnichCenLuzekData(Datum)
     End Function

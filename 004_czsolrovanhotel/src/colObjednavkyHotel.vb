@@ -23,7 +23,7 @@ Public Class colObjednavkyHotel
 		Catch ex As Exception
 			Log.Status += 1
 			Log.VlozZaznam("Nastala výjimka v úloze: " & vbCrLf)
-			Log.VlozZaznam(ex.InnerException.StackTrace)
+			Log.VlozZaznam(If(ex.InnerException, ex).StackTrace)
 		End Try
 	End Sub
 

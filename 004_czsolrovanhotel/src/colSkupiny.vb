@@ -39,7 +39,7 @@ Public Class colSkupiny
         Return Nothing
     End Function
     Friend Shared Function DejSkupinyObjednavky(Objednavka As clsObjednavka) As colSkupiny
-        Dim Where As String = HotelDB.DejSkupinyObjednavky(Objednavka)
+        Dim Where As DataTable = HotelDB.DejSkupinyObjednavky(Objednavka)
         Return New colSkupiny(Where)
     End Function
     Public Sub New(DT As DataTable)

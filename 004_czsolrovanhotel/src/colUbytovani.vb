@@ -290,7 +290,7 @@ Public Class colUbytovani
       ' of them.
       Log.Status += 1
       Log.VlozZaznam("Nastala výjimka v úloze: " & vbCrLf)
-      Log.VlozZaznam(ex.InnerException.StackTrace)
+      Log.VlozZaznam(If(ex.InnerException, ex).StackTrace)
     End Try
   End Sub
   ''' <summary>
@@ -304,7 +304,7 @@ Public Class colUbytovani
     Catch ex As Exception
       Log.Status += 1
       Log.VlozZaznam("Nastala výjimka v úloze: " & vbCrLf)
-      Log.VlozZaznam(ex.InnerException.StackTrace)
+      Log.VlozZaznam(If(ex.InnerException, ex).StackTrace)
     End Try
   End Sub
   ''' <summary>

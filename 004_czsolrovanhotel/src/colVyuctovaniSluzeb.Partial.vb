@@ -10,4 +10,11 @@ Imports System.Collections.Concurrent
 Public Class vcolVyuctovaniSluzeb
     Inherits CO.ViewBasedCollection(Of clsVyuctovaniSluzby, Integer)
 
+    ''' <summary>
+    ''' The service's billings that are not cancelled (clsSluzba loads them first).
+    ''' </summary>
+    Friend Sub New(ByVal Sluzba As clsSluzba)
+        MyBase.New("IDSluzby=" & CO.clsSQLDatabase.NotNullFiltr(Sluzba.ID) & " AND Zruseno IS NULL", "Zacatek")
+    End Sub
+
 End Class

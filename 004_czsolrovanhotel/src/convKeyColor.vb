@@ -17,13 +17,13 @@ Public Class convKeyColor
         Dim TypUbytovani As TypyUbytovani = value
 
         Select Case TypUbytovani
-            Case TypyUbytovani.Prespani
+            Case TypyUbytovani.Ubytovani
                 Return New SolidColorBrush(Color.FromRgb(93, 97, 239))
-            Case TypyUbytovani.Trifazova
+            Case TypyUbytovani.Rezervace
                 Return New SolidColorBrush(Color.FromRgb(64, 153, 24))
-            Case TypyUbytovani.VIPUbytovani
+            Case TypyUbytovani.Odhlasen
                 Return New SolidColorBrush(Color.FromRgb(206, 41, 194))
-            Case TypyUbytovani.BlokovaniPokoje
+            Case TypyUbytovani.NeobsazeneLuzko
                 Return New SolidColorBrush(Color.FromRgb(150, 150, 150))
             Case Else
                 Return Brushes.White

@@ -4,6 +4,10 @@ Imports cz.solrovan.common.clsSQLDatabase
 Public Class vcolKdoSmiKam
     Inherits ViewBasedCollection(Of clsKdoSmiKam, Short)
 
+    Public Sub New(ByVal RowFilter As String, ByVal Sort As String)
+        MyBase.New(RowFilter, Sort)
+    End Sub
+
     Public Sub ZmenFiltr(ByVal TypOsoby As clsTypOsoby, ByVal TypPokoje As clsTypPokoje)
         Dim Old = mView.RowFilter
         ' A missing person or room type becomes -1 in the filter. Cancelled rows are always

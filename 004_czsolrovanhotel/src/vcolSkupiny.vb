@@ -4,6 +4,14 @@ Public Class vcolSkupiny
     Inherits ViewBasedCollection(Of clsSkupina, Integer)
     Private mZacatek As Date
     Private mKonec As Date
+
+    ''' <summary>
+    ''' The order's groups that are not cancelled, loaded from the database first.
+    ''' </summary>
+    Public Sub New(Objednavka As cz.solrovan.sys.clsObjednavka)
+        MyBase.New("IDObjednavky=" & clsSQLDatabase.NotNullFiltr(Objednavka.ID) & " AND Zruseno IS NULL", "Zacatek, Konec DESC")
+        Dim Nacteni As New colSkupiny("IDObjednavky=" & clsSQLDatabase.NotNull(Objednavka.ID) & " AND Zruseno IS NULL")
+    End Sub
     ''' <summary>
     ''' Selects groups that overlap the range, boundaries included. For a range from day 10 to day
     ''' 20, a group from day 5 to day 10 is included. Cancelled groups are excluded, and the sort is

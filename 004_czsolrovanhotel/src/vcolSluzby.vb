@@ -2,6 +2,22 @@ Imports cz.solrovan.common
 
 Public Class vcolSluzby
     Inherits ViewBasedCollection(Of clsSluzba, Integer)
+
+    ''' <summary>
+    ''' The stay's services that are not cancelled, loaded from the database first.
+    ''' </summary>
+    Friend Sub New(ByVal Ubytovani As clsUbytovani)
+        MyBase.New("IDUbytovani=" & clsSQLDatabase.NotNullFiltr(Ubytovani.ID) & " AND Zruseno IS NULL", "Zacatek")
+        colSluzby.UpdateSharedTable("IDUbytovani=" & clsSQLDatabase.NotNull(Ubytovani.ID))
+    End Sub
+
+    ''' <summary>
+    ''' The stay's services that are not cancelled and start on Od or later.
+    ''' </summary>
+    Friend Sub New(ByVal Ubytovani As clsUbytovani, ByVal Od As Date)
+        MyBase.New("IDUbytovani=" & clsSQLDatabase.NotNullFiltr(Ubytovani.ID) & " AND Zruseno IS NULL AND Zacatek>=" & clsSQLDatabase.NotNullFiltr(Od), "Zacatek")
+        colSluzby.UpdateSharedTable("IDUbytovani=" & clsSQLDatabase.NotNull(Ubytovani.ID))
+    End Sub
     ''' <summary>
     ''' Exposes the protected collection-change notification within the assembly.
     ''' </summary>

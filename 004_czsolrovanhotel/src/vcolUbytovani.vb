@@ -33,6 +33,13 @@ Public Class vcolUbytovani
         MyBase.New("Zruseno IS NULL AND Zacatek<" & clsSQLDatabase.NotNullFiltr(DatumDo) & " AND Konec>" & clsSQLDatabase.NotNullFiltr(DatumOd), "Zacatek")
     End Sub
 
+    ''' <summary>
+    ''' Stays overlapping the period in the given blocks. ZmenObdobi later drops the block condition.
+    ''' </summary>
+    Friend Sub New(ByVal DatumOd As Date, ByVal DatumDo As Date, ByVal Bloky As System.Collections.ObjectModel.ObservableCollection(Of Short))
+        MyBase.New("Zruseno IS NULL AND Zacatek<" & clsSQLDatabase.NotNullFiltr(DatumDo) & " AND Konec>" & clsSQLDatabase.NotNullFiltr(DatumOd) & " AND IDProvozyBlok IN (" & String.Join(",", Bloky.DefaultIfEmpty(-1)) & ")", "Zacatek")
+    End Sub
+
     Public Sub New(ByVal Where As String, ByVal OrderBy As String)
         MyBase.New(Where, OrderBy)
     End Sub

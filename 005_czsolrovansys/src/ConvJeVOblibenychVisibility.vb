@@ -4,6 +4,12 @@ Imports System.Windows
 Public Class ConvJeVOblibenychVisibility
     Inherits cz.solrovan.common.ConvFunction
 
+    Public Sub New()
+        MyBase.New(Nothing)
+        Dim Lookup As New FavoriteLookup
+        Funct = AddressOf Lookup.ConvertObject
+    End Sub
+
     Friend Class FavoriteLookup
 
         Public Function ConvertObject(ByVal value As Object) As Object

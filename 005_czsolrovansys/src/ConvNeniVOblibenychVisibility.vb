@@ -4,6 +4,12 @@ Imports System.Windows
 Public Class ConvNeniVOblibenychVisibility
     Inherits cz.solrovan.common.ConvFunction
 
+    Public Sub New()
+        MyBase.New(Nothing)
+        Dim Lookup As New NonFavoriteLookup
+        Funct = AddressOf Lookup.ConvertObject
+    End Sub
+
     Friend Class NonFavoriteLookup
 
         Public Function ConvertObject(ByVal value As Object) As Object

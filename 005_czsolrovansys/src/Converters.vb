@@ -46,7 +46,7 @@ Public Class PripojeniIkonaConverter
 
     If PripojeniIkonaConverter.mRD Is Nothing Then
       PripojeniIkonaConverter.mRD = New System.Windows.ResourceDictionary
-      PripojeniIkonaConverter.mRD.Source = New Uri("/EvnoVo;Component/ResourceDictionaries/rdHodinyBar.xaml", UriKind.Relative)
+      PripojeniIkonaConverter.mRD.Source = New Uri("/iskam;Component/ResourceDictionaries/rdHodinyBar.xaml", UriKind.Relative)
     End If
     Select Case jeOnline
       Case clsSQLDatabase.States.Connected

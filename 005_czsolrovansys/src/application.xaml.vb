@@ -20,7 +20,7 @@ Partial Public Class Application
         FrameworkElement.LanguageProperty.OverrideMetadata(GetType(FrameworkElement), _
          New FrameworkPropertyMetadata(XmlLanguage.GetLanguage(CultureInfo.CurrentCulture.IetfLanguageTag)))
         ' Ošetření neodchycených chyb
-        AddHandler Windows.Application.Current.DispatcherUnhandledException, AddressOf Me.neodchycenaVyjimkaUI
+        AddHandler System.Windows.Application.Current.DispatcherUnhandledException, AddressOf Me.neodchycenaVyjimkaUI
         AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf Me.neodchycenaVyjimka
 
         ' Stored before MyBase.OnStartup raises the Startup event, so its handlers can read them.

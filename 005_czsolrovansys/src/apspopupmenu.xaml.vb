@@ -15,7 +15,7 @@ Partial Public Class GarmeNixPopupMenu
             Dim menicko As common.clsMenicko 'sender je Grid, jehož DataContext je navázána na našeho Menicko
             ' Sender is the template Grid, whose DataContext must be a clsMenicko; otherwise the
             ' cast throws, the empty Catch swallows it and nothing opens.
-            menicko = DirectCast(DirectCast(sender, Controls.Grid).DataContext, common.clsMenicko)
+            menicko = DirectCast(DirectCast(sender, System.Windows.Controls.Grid).DataContext, common.clsMenicko)
             menicko.URL.ZobrazCommand.Execute(Nothing)
         Catch ex As System.Exception
         End Try

@@ -3,6 +3,7 @@
 ''' </summary>
 Public Enum Intervaly As Byte
 
+	undefined = 0
 	Denne = 100
 	Mesicne = 109
 	Tydne = 119

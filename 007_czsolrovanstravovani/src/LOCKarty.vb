@@ -11,7 +11,7 @@ Public Class clsLOCKarta
     ''' load type set there.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As common.DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.UseLoadIfNotAlreadyLoaded
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM LOCKarty"
     End Sub
 
@@ -52,7 +52,7 @@ Public Class clsLOCKarta
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCKarty"
             .PrimaryKeyNameForQuery = "ID"
 
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.UseLoadIfNotAlreadyLoaded
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 
             'pokud je objekt ve sdílené kolekci s hodnotou null, testuje se před vyvoláním metody .Load
             .ConnectionName = "Local"

@@ -5,7 +5,7 @@ Public Class clsLOCKatalogObjednavky
     Inherits DataRowBasedObject
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As common.DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.AlwaysLoad
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM LOCKatalogObjednavek WHERE 1=1"
     End Sub
 
@@ -46,7 +46,7 @@ Public Class clsLOCKatalogObjednavky
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCKatalogObjednavek"
             .PrimaryKeyNameForQuery = "ID"
 
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.UseLoadIfNotAlreadyLoaded
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 
             'pokud je objekt ve sdílené kolekci s hodnotou null, testuje se před vyvoláním metody .Load
             .ConnectionName = "Local"
@@ -56,7 +56,7 @@ Public Class clsLOCKatalogObjednavky
             .HasColumnZmeneno = False
             .CollectionName = "colLOCKatalogObjednavek"
             ' Must stay last. It replaces the initial load command with a full read of the
-            ' catalogue and the load type with AlwaysLoad.
+            ' catalogue and the load type with SmallStatic.
             UpravLoadParams(GetLoadParams)
         End With
     End Function

@@ -5,8 +5,8 @@ Public Class clsLOCNastaveniVydeje
     Inherits DataRowBasedObject
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadOnceAndLoadAgainOnRowNotFound
-        LoadParams.LoadCommandForInitialLoad = "SELECT * FROM LOCNastaveniVydeje"
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStaticNoUpdate
+        LoadParams.LoadCommandForInitialLoad = "SELECT * FROM LOCNastaveniVydeju"
     End Sub
 
     Protected Overrides Function GetLoadParams() As common.DataRowBasedObject.LoadParams
@@ -15,7 +15,7 @@ Public Class clsLOCNastaveniVydeje
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCNastaveniVydeju"
             .PrimaryKeyNameForQuery = "ID"
 
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.UseLoadIfNotAlreadyLoaded
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
             .ConnectionName = "Local"
             .TableName = "LOCNastaveniVydeju"
             .HasValue = True
@@ -24,7 +24,7 @@ Public Class clsLOCNastaveniVydeje
             .HasColumnZmenil = True
             .HasColumnZmeneno = True
             .CollectionName = "colLOCNastaveniVydeju"
-            ' Runs last: the load type becomes LoadOnceAndLoadAgainOnRowNotFound and the initial
+            ' Runs last: the load type becomes SmallStaticNoUpdate and the initial
             ' load command is replaced.
             UpravLoadParams(GetLoadParams)
         End With

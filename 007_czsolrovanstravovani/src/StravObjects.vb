@@ -11,7 +11,7 @@ Public Class clsSlozenyVydej
             .LoadCommandForAllMembers = "SELECT * FROM SlozeneVydeje WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM SlozeneVydeje"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.LoadOnInitializeAsSharedMemberCollection
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
             .ConnectionName = "Stravovani"
             .TableName = "SlozeneVydeje"
             .HasValue = True
@@ -116,7 +116,7 @@ Public Class clsStornovanyOdber
             ' TOP 0 returns no rows, only the column layout of StornovaneOdbery.
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM StornovaneOdbery"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.LoadOnInitializeAsSharedMemberCollection
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
             .ConnectionName = "Stravovani"
             .TableName = "StornovaneOdbery"
             .HasValue = True
@@ -153,7 +153,7 @@ Public Class clsStornovanyOdber
         Get
             If MyBase.Item("IDPolozkyUzaverkyOdberu") Is Nothing Then Return Nothing
             ' Closing items are looked up by an Integer key.
-            Return colPolozkyUzavrekOdberu.GetItem(CType(MyBase.Item("IDPolozkyUzaverkyOdberu"), Integer))
+            Return colPolozkyUzaverkyOdberu.GetItem(CType(MyBase.Item("IDPolozkyUzaverkyOdberu"), Integer))
         End Get
         Set(ByVal value As clsPolozkaUzaverkyOdberu)
             If value Is Nothing Then

@@ -31,7 +31,7 @@ Public Class clsLOCObjednavkaStravovani
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
         With LoadParams
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.SharedCollectionContainsAllInstances
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
             .LoadCommandForInitialLoad = "SELECT * FROM LOCObjednavkyStravovani"
         End With
     End Sub
@@ -70,7 +70,7 @@ Public Class clsLOCObjednavkaStravovani
             .LoadCommandForAllMembers = "SELECT * FROM LOCObjednavkyStravovani WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCObjednavkyStravovani"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.OnlyMembers
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
             .ConnectionName = "Local"
             .TableName = "LOCObjednavkyStravovani"
             .HasValue = True
@@ -80,7 +80,7 @@ Public Class clsLOCObjednavkaStravovani
         End With
         ' This runs last, so whatever the class's UpravLoadParams sets replaces the defaults
         ' above. Here the initial load becomes the full table instead of the empty TOP 0 result,
-        ' and the load type becomes SharedCollectionContainsAllInstances instead of OnlyMembers.
+        ' and the load type becomes SmallStatic instead of SmallWithTimestampNoUpdates.
         UpravLoadParams(lp)
         Return lp
     End Function
@@ -222,7 +222,7 @@ Public Class clsLOCOmezeniOdberu
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
         With LoadParams
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.AllMembersWhenFirstMemberLoaded
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
             .LoadCommandForInitialLoad = "SELECT * FROM LOCOmezeniOdberu WHERE 1=1"
         End With
     End Sub
@@ -234,7 +234,7 @@ Public Class clsLOCOmezeniOdberu
             .LoadCommandForAllMembers = "SELECT * FROM LOCOmezeniOdberu WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCOmezeniOdberu"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.AllMembersWhenFirstMemberLoaded
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
             .ConnectionName = "Local"
             .TableName = "LOCOmezeniOdberu"
             .HasValue = True
@@ -304,7 +304,7 @@ Public Class clsLOCOmezeniOdberu
     Public ReadOnly Property Zmenil() As clsUzivatel
         Get
             ' The user collection is keyed by Short, so the stored value is narrowed with CShort.
-            Return clsUzivateleLOC.GetItem(CShort(Me("Zmenil")))
+            Return colUzivatele.GetItem(CShort(Me("Zmenil")))
         End Get
     End Property
 
@@ -417,7 +417,7 @@ Public Class clsLOCProdukt
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
         With LoadParams
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.SharedCollectionContainsAllInstances
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
             .LoadCommandForInitialLoad = "SELECT * FROM LOCProdukty WHERE 1=1"
         End With
     End Sub
@@ -452,7 +452,7 @@ Public Class clsLOCProdukt
             .LoadCommandForAllMembers = "SELECT * FROM LOCProdukty WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCProdukty"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.OnlyMembers
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
             .ConnectionName = "Local"
             .TableName = "LOCProdukty"
             .HasValue = True
@@ -461,7 +461,7 @@ Public Class clsLOCProdukt
             .CollectionName = "colLOCProdukty"
         End With
         ' The override switches the initial load to every product and the load type to
-        ' SharedCollectionContainsAllInstances.
+        ' SmallStatic.
         UpravLoadParams(lp)
         Return lp
     End Function
@@ -593,7 +593,7 @@ Public Class clsLOCPruchod
             .LoadCommandForAllMembers = "SELECT * FROM LOCPruchody WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCPruchody"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.OnlyMembers
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
             .ConnectionName = "Local"
             .TableName = "LOCPruchody"
             .HasValue = True
@@ -677,7 +677,7 @@ Public Class clsLOCRucniPohledavka
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
         With LoadParams
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.SharedCollectionLoadedForFirstMemberLoadOnly
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStaticNoUpdate
             .LoadCommandForInitialLoad = "SELECT * FROM LOCRucniPohledavky WHERE 1=1"
         End With
     End Sub
@@ -745,7 +745,7 @@ Public Class clsLOCRucniPohledavka
             .LoadCommandForAllMembers = "SELECT * FROM LOCRucniPohledavky WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCRucniPohledavky"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.OnlyMembers
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
             .ConnectionName = "Local"
             .TableName = "LOCRucniPohledavky"
             .HasValue = True
@@ -754,7 +754,7 @@ Public Class clsLOCRucniPohledavka
             .CollectionName = "colLOCRucniPohledavky"
         End With
         ' The override switches the initial load from the empty TOP 0 result to every row, and the
-        ' load type to SharedCollectionLoadedForFirstMemberLoadOnly.
+        ' load type to SmallStaticNoUpdate.
         UpravLoadParams(lp)
         Return lp
     End Function

@@ -115,7 +115,7 @@ Partial Public Class StravovaniDB
                 ' The deducted payment equals the cash price of the order and is marked paid on
                 ' the issue date (@Datum), not on the day of entry.
                 .AppendLine($"DECLARE @Castka1 AS MONEY = {clsSQLDatabase.NotNull(pKatalogObjednavek.VypoctenaCena.CastkaHotove)}")
-                .AppendLine($"DECLARE @ZpusobPlatby as CHAR(1) = {clsSQLDatabase.NotNull(ZpusobyPlatby.HotovostStravnikem)}")
+                .AppendLine($"DECLARE @ZpusobPlatby as CHAR(1) = {clsSQLDatabase.NotNull(ZpusobyPlatby.ZeMzdy)}")
                 .AppendLine("")
                 .AppendLine("INSERT INTO @DP1 (ID, IDKlienti, IDKarty, TypSluzby, Zkratka, Popis, Castka, IDkZpusobyPlatby, KartaRucne, Vlozeno, Uhrazeno)")
                 .AppendLine("VALUES (@IDPlatby, @IDKlient, @IDKarty, @TypSluzby1, @Zkratka1, @Popis1, @Castka1, @ZpusobPlatby, 0, GETDATE(), @Datum)")
@@ -208,7 +208,7 @@ Partial Public Class StravovaniDB
             ' The amount is negated to return what was deducted from pay. CastkaHotove 85 becomes
             ' a payment of -85.
             .AppendLine($"DECLARE @Castka AS MONEY = {clsSQLDatabase.NotNull(-Pohledavka.CastkaHotove)}")
-            .AppendLine($"DECLARE @ZpusobPlatby as CHAR(1) = {clsSQLDatabase.NotNull(ZpusobyPlatby.HotovostStravnikem)}")
+            .AppendLine($"DECLARE @ZpusobPlatby as CHAR(1) = {clsSQLDatabase.NotNull(ZpusobyPlatby.ZeMzdy)}")
             .AppendLine("")
 
             .AppendLine("INSERT INTO @DP (ID, IDKlienti, IDKarty, TypSluzby, Zkratka, Popis, Castka, IDkZpusobyPlatby, KartaRucne, Vlozeno, Uhrazeno)")
@@ -304,7 +304,7 @@ Partial Public Class StravovaniDB
                 ' The amount is negated to reverse the deduction. A receivable with CastkaHotove
                 ' 85 produces a payment of -85.
                 .AppendLine($"DECLARE @Castka AS MONEY = {clsSQLDatabase.NotNull(-ObjednavkaJednorazova.Pohledavka.CastkaHotove)}")
-                .AppendLine($"DECLARE @ZpusobPlatby as CHAR(1) = {clsSQLDatabase.NotNull(ZpusobyPlatby.HotovostStravnikem)}")
+                .AppendLine($"DECLARE @ZpusobPlatby as CHAR(1) = {clsSQLDatabase.NotNull(ZpusobyPlatby.ZeMzdy)}")
                 .AppendLine("")
                 .AppendLine("INSERT INTO @DP1 (ID, IDKlienti, IDKarty, TypSluzby, Zkratka, Popis, Castka, IDkZpusobyPlatby, KartaRucne, Vlozeno, Uhrazeno)")
                 .AppendLine("VALUES (@IDPlatby, @IDKlient, @IDKarty, @TypSluzby, @Zkratka, @Popis, @Castka, @ZpusobPlatby, 0, GETDATE(), @Datum)")

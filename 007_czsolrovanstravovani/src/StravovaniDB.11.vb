@@ -48,7 +48,7 @@ Partial Public Class StravovaniDB
             ' The refund is the negated cash amount, so a receivable of 85.00 posts a payment
             ' of -85.00.
             SQL.AppendLine("DECLARE @Castka AS MONEY = " & NotNull(-Pohledavka.CastkaHotove))
-            SQL.AppendLine("DECLARE @ZpusobPlatby as CHAR(1) = " & NotNull(sys.ZpusobyPlatby.Bezhotovostne))
+            SQL.AppendLine("DECLARE @ZpusobPlatby as CHAR(1) = " & NotNull(sys.ZpusobyPlatby.ZeMzdy))
             SQL.AppendLine("")
             SQL.AppendLine("INSERT INTO @DP1 (ID, IDKlienti, IDKarty, TypSluzby, Zkratka, Popis, Castka, IDkZpusobyPlatby, KartaRucne, Vlozeno, Uhrazeno)")
             SQL.AppendLine("VALUES (@IDPlatby, @IDKlient, @IDKarty, @TypSluzby, @Zkratka, @Popis, @Castka, @ZpusobPlatby, 0, GETDATE(), GETDATE())")
@@ -114,7 +114,7 @@ Partial Public Class StravovaniDB
             ' The refund is the negated sum of the cash amounts of all receivables in the
             ' table. A total of 120.50 posts -120.50.
             SQL.AppendLine("DECLARE @Castka AS MONEY = " & NotNull(-CastkaHotovePohledavek))
-            SQL.AppendLine("DECLARE @ZpusobPlatby as CHAR(1) = " & NotNull(sys.ZpusobyPlatby.Bezhotovostne))
+            SQL.AppendLine("DECLARE @ZpusobPlatby as CHAR(1) = " & NotNull(sys.ZpusobyPlatby.ZeMzdy))
             SQL.AppendLine("")
             SQL.AppendLine("INSERT INTO @DP1 (ID, IDKlienti, IDKarty, TypSluzby, Zkratka, Popis, Castka, IDkZpusobyPlatby, KartaRucne, Vlozeno, Uhrazeno)")
             SQL.AppendLine("VALUES (@IDPlatby, @IDKlient, @IDKarty, @TypSluzby, @Zkratka, @Popis, @Castka, @ZpusobPlatby, 0, GETDATE(), GETDATE())")

@@ -96,7 +96,7 @@ Partial Public Class StravovaniDB
         aTable = LocalDB.SQL(aSQL.ToString)
 
         ' The first column is passed to GetItem. If no row comes back, Nothing is returned.
-        If aTable.Rows.Count > 0 Then Return clsLOCPruchod.GetItem(aTable.Rows(0)(0))
+        If aTable.Rows.Count > 0 Then Return colLOCPruchody.GetItem(aTable.Rows(0)(0))
         Return Nothing
 
     End Function
@@ -159,11 +159,11 @@ Partial Public Class StravovaniDB
 
         ' Reloads only the cancelled rows so UpdateSharedTable can refresh them in the shared
         ' table.
-        aSQL.AppendLine(clsTypProduktuDPH.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
+        aSQL.AppendLine(colTypyProduktuDPH.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
 
         aTable = RemoteDB.SQL(aSQL.ToString)
 
-        clsTypProduktuDPH.UpdateSharedTable(aTable)
+        colTypyProduktuDPH.UpdateSharedTable(aTable)
 
     End Sub
 
@@ -220,11 +220,11 @@ Partial Public Class StravovaniDB
 
         ' A table variable is not affected by the transaction and stays in scope for the whole
         ' batch, so @Zmeny can still be read after COMMIT.
-        aSQL.AppendLine(clsTypProduktuDPH.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
+        aSQL.AppendLine(colTypyProduktuDPH.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
 
         aTable = RemoteDB.SQL(aSQL.ToString)
 
-        clsTypProduktuDPH.UpdateSharedTable(aTable)
+        colTypyProduktuDPH.UpdateSharedTable(aTable)
 
     End Sub
 
@@ -274,11 +274,11 @@ Partial Public Class StravovaniDB
         aSQL.AppendLine("CLOSE Kursor")
         aSQL.AppendLine("COMMIT TRAN")
 
-        aSQL.AppendLine(clsTypProduktuDPH.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
+        aSQL.AppendLine(colTypyProduktuDPH.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
 
         aTable = RemoteDB.SQL(aSQL.ToString)
 
-        clsTypProduktuDPH.UpdateSharedTable(aTable)
+        colTypyProduktuDPH.UpdateSharedTable(aTable)
 
     End Sub
 
@@ -412,11 +412,11 @@ Partial Public Class StravovaniDB
         aSQL.AppendLine("   AND Zacatek =" & clsSQLDatabase.NotNull(SkladovaCena.Zacatek))
         aSQL.AppendLine("   AND Zruseno IS NULL")
 
-        aSQL.AppendLine(clsSkladovaCena.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
+        aSQL.AppendLine(colSkladoveCeny.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
 
         aTable = RemoteDB.SQL(aSQL.ToString)
 
-        clsSkladovaCena.UpdateSharedTable(aTable)
+        colSkladoveCeny.UpdateSharedTable(aTable)
 
     End Sub
 
@@ -439,11 +439,11 @@ Partial Public Class StravovaniDB
         aSQL.AppendLine("   AND PlatiOd =" & clsSQLDatabase.NotNull(VypoctenaCena.PlatiOd))
         aSQL.AppendLine("   AND Zruseno IS NULL")
 
-        aSQL.AppendLine(clsVypoctenaCena.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
+        aSQL.AppendLine(colVypocteneCeny.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
 
         aTable = RemoteDB.SQL(aSQL.ToString)
 
-        clsVypoctenaCena.UpdateSharedTable(aTable)
+        colVypocteneCeny.UpdateSharedTable(aTable)
 
     End Sub
 End Class

@@ -80,7 +80,7 @@ Partial Public Class StravovaniDB
         ' tables and returns no rows, so the result is this load.
         SQLtext.AppendLine(TableBasedCollection(Of clsSkladovaCena, Integer).LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
         Dim result As DataTable = RemoteDB.SQL(SQLtext.ToString)
-        clsSkladovaCena.UpdateSharedTable(result)
+        colSkladoveCeny.UpdateSharedTable(result)
     End Sub
 
     ''' <summary>
@@ -122,7 +122,7 @@ Partial Public Class StravovaniDB
 
         SQLtext.AppendLine(TableBasedCollection(Of clsSkladovaCena, Integer).LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM #Zmeny)")
         Dim result As DataTable = RemoteDB.SQL(SQLtext.ToString)
-        clsSkladovaCena.UpdateSharedTable(result)
+        colSkladoveCeny.UpdateSharedTable(result)
     End Sub
 
     Friend Shared Sub ZkopirovatZeSloupceFiltr(Odkud As clsProvoz, Kam As clsProvoz, TabulkaProduktuFiltr As String)
@@ -166,7 +166,7 @@ Partial Public Class StravovaniDB
         'Načtení změněných záznamů
         SQLtext.AppendLine(TableBasedCollection(Of clsSkladovaCena, Integer).LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM #Zmeny)")
         Dim result As DataTable = RemoteDB.SQL(SQLtext.ToString)
-        clsSkladovaCena.UpdateSharedTable(result)
+        colSkladoveCeny.UpdateSharedTable(result)
     End Sub
     Friend Shared Sub NactiSkladoveCenyZPohledu()
         Try

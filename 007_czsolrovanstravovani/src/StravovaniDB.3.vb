@@ -114,7 +114,7 @@ Partial Public Class StravovaniDB
             ' 3 stock rows with Mnozstvi > 0 and 2 serving times insert 6 menu entries.
             sql.AppendLine("   FROM [" & Replace(nazevPrehledu, "]", "]]") & "] S, DobyVydeje D")
             sql.AppendLine("   WHERE Mnozstvi > 0")
-            If Provoz IsNot Nothing Then sql.AppendLine("   AND S.IDgProvozu = " & clsSQLDatabase.NotNull(Provoz.ID))
+            If Provoz IsNot Nothing Then sql.AppendLine("   AND S.IDProvozy = " & clsSQLDatabase.NotNull(Provoz.ID))
             ' Skips a product already on today's menu for that site and serving time, so running
             ' this again inserts nothing new. Cancelled entries do not block it.
             sql.AppendLine("   AND NOT EXISTS(SELECT * FROM Jidelnicky J WHERE J.IDProdukty=S.IDProdukty")

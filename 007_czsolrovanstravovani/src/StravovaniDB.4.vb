@@ -775,7 +775,7 @@ Partial Public Class StravovaniDB
             sql.AppendLine("GO")
             sql.AppendLine("")
             'OBJEDNAVKY JEDNORAZOVE
-            DejSkriptObjednavkyJednorazove()
+            sql.Append(DejSkriptObjednavkyJednorazove())
 
             'RUCNI POHLEDAVKY
             sql.AppendLine("print('RucniPohledavky')")

@@ -182,7 +182,7 @@ Partial Public Class StravovaniDB
 
         Dim DT As DataTable = RemoteDB.SQL(SQL.ToString)
 
-        clsKartaObjednavky.UpdateSharedTable(DT)
+        colKartyObjednavek.UpdateSharedTable(DT)
     End Sub
 
     Friend Shared Sub ZrusPrirazeniKaret(ByVal Objednavka As clsObjednavkaStravovani)
@@ -196,7 +196,7 @@ Partial Public Class StravovaniDB
 
         RemoteDB.SQL(SQL.ToString)
 
-        clsKartaObjednavky.UpdateSharedTable()
+        colKartyObjednavek.UpdateSharedTable()
     End Sub
 
     ''' <summary>

@@ -65,11 +65,11 @@ Partial Public Class StravovaniDB
         ' transaction. It returns both the cancelled and the new rows, so the shared table sees
         ' both changes. LoadCommandForAllMembers must end in a WHERE condition for the appended
         ' AND to fit.
-        Command.AppendLine(clsVzorecCeny.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
+        Command.AppendLine(colVzorceCen.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
 
         Dim Data As DataTable = RemoteDB.SQL(Command.ToString)
 
-        clsVzorecCeny.UpdateSharedTable(Data)
+        colVzorceCen.UpdateSharedTable(Data)
 
     End Sub
 
@@ -121,11 +121,11 @@ Partial Public Class StravovaniDB
         Command.AppendLine("END")
         Command.AppendLine("CLOSE Kursor")
         Command.AppendLine("COMMIT TRAN")
-        Command.AppendLine(clsVzorecCeny.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
+        Command.AppendLine(colVzorceCen.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
 
         Dim Data As DataTable = RemoteDB.SQL(Command.ToString)
 
-        clsVzorecCeny.UpdateSharedTable(Data)
+        colVzorceCen.UpdateSharedTable(Data)
     End Sub
 
 #End Region
@@ -204,7 +204,7 @@ Partial Public Class StravovaniDB
 
         Dim Data As DataTable = RemoteDB.SQL(Command.ToString)
 
-        clsVzorecCeny.UpdateSharedTable(Data)
+        colVzorce.UpdateSharedTable(Data)
     End Sub
 
     ''' <summary>
@@ -237,11 +237,11 @@ Partial Public Class StravovaniDB
         Command.AppendLine("SET IDUzivateleZrusil = @Uzivatel, Zruseno = GETDATE(), Zmenil = @Uzivatel, Zmeneno = GETDATE() ")
         Command.AppendLine("OUTPUT inserted.ID INTO @Zmeny ")
         Command.AppendLine("WHERE ID = @ID")
-        Command.AppendLine(clsZamestnanecNaProvozu.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
+        Command.AppendLine(colZamestnanciNaProvozech.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny)")
 
         Dim Data As DataTable = RemoteDB.SQL(Command.ToString)
 
-        clsZamestnanecNaProvozu.UpdateSharedTable(Data)
+        colZamestnanciNaProvozech.UpdateSharedTable(Data)
 
     End Sub
 
@@ -257,11 +257,11 @@ Partial Public Class StravovaniDB
         Command.AppendLine("INSERT INTO ZamestnanciNaProvozech(IDKlienti, IDProvozy, IDUzivateleZadal, Zadano, Zmenil, Zmeneno) ")
         Command.AppendLine("OUTPUT inserted.ID INTO @Zmeny ")
         Command.AppendLine("VALUES(@IDKlienti, @IDProvozy, @Uzivatel, GETDATE(), @Uzivatel, GETDATE()) ")
-        Command.AppendLine(clsZamestnanecNaProvozu.LoadCommandForAllMembers() & " AND ID IN (SELECT ID FROM @Zmeny)")
+        Command.AppendLine(colZamestnanciNaProvozech.LoadCommandForAllMembers() & " AND ID IN (SELECT ID FROM @Zmeny)")
 
         Dim Data As DataTable = RemoteDB.SQL(Command.ToString)
 
-        clsZamestnanecNaProvozu.UpdateSharedTable(Data)
+        colZamestnanciNaProvozech.UpdateSharedTable(Data)
     End Sub
 
 #End Region
@@ -335,11 +335,11 @@ Partial Public Class StravovaniDB
         Command.AppendLine("")
         Command.AppendLine("DEALLOCATE ProduktyKursor")
         Command.AppendLine("COMMIT TRAN")
-        Command.AppendLine(clsZalozkaTSProduktu.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @ZmenyZalozkyTSProduktu)")
+        Command.AppendLine(colZalozkyTSProduktu.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @ZmenyZalozkyTSProduktu)")
 
         Dim Data As DataTable = RemoteDB.SQL(Command.ToString)
 
-        clsZalozkaTSProduktu.UpdateSharedTable(Data)
+        colZalozkyTSProduktu.UpdateSharedTable(Data)
     End Sub
 
     ''' <summary>
@@ -374,11 +374,11 @@ Partial Public Class StravovaniDB
         Command.AppendLine("")
         Command.AppendLine("DEALLOCATE ProduktyKurzor")
         Command.AppendLine("COMMIT TRAN")
-        Command.AppendLine(clsZalozkaTSProduktu.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @ZmenyZalozkyTSProduktu)")
+        Command.AppendLine(colZalozkyTSProduktu.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @ZmenyZalozkyTSProduktu)")
 
         Dim Data As DataTable = RemoteDB.SQL(Command.ToString)
 
-        clsZalozkaTSProduktu.UpdateSharedTable(Data)
+        colZalozkyTSProduktu.UpdateSharedTable(Data)
     End Sub
 
     ''' <summary>

@@ -385,7 +385,7 @@ Public Class StravovaniDB
             sc.AppendLine("ELSE")
             sc.AppendLine("	COMMIT TRAN	")
             RemoteDB.SQL(sc.ToString)
-            clsVypoctenaCena.UpdateSharedTable()
+            colVypocteneCeny.UpdateSharedTable()
         Catch ex As Exception
             'Stejně se nikdy nikam nepřihlašuje, když procedura selže....
         Finally

@@ -16,7 +16,7 @@ Public Class clsTypProduktuDPH
     ''' instead of an empty table.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.NacitatVyhradne
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM TypyProduktuDPH WHERE Zruseno IS NULL"
     End Sub
 
@@ -30,7 +30,7 @@ Public Class clsTypProduktuDPH
             ' non-cancelled rows.
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM TypyProduktuDPH"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.NacitatVUdalosti
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadWhenNeeded
             'nazev connection
             .ConnectionName = "Stravovani"
             .TableName = "TypyProduktuDPH"

@@ -12,7 +12,7 @@ Public Class clsTypProduktuZdroj
     ''' non-cancelled rows instead of the empty TOP 0 result.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.NacitatVyhradne
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM TypyProduktuZdroje WHERE Zruseno IS NULL"
     End Sub
 
@@ -23,7 +23,7 @@ Public Class clsTypProduktuZdroj
             ' Gives only the column layout; UpravLoadParams replaces it.
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM TypyProduktuZdroje"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.NacitatVUdalosti
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadWhenNeeded
             'nazev connection
             .ConnectionName = "Stravovani"
             .TableName = "TypyProduktuZdroje"

@@ -12,7 +12,7 @@ Public Class clsCenik
     ''' null), ordered by name.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.ReadOnly
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStaticNoUpdate
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Ceniky WHERE Zruseno IS NULL ORDER BY Nazev"
     End Sub
 
@@ -60,7 +60,7 @@ Public Class clsCenik
 
         LoadParams.PrimaryKeyNameForQuery = "ID"
 
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.CollectionOnly
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         LoadParams.ConnectionName = "Stravovani"
         LoadParams.TableName = "Ceniky"
         LoadParams.HasValue = True

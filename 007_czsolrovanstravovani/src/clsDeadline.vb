@@ -10,7 +10,7 @@ Public Class clsDeadline
         ' The base settings are applied first, then replaced by the values below.
         MyBase.UpravLoadParams(LoadParams)
 
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.ReadOnly
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStaticNoUpdate
 
         ' Only deadlines no older than seven days before the database's current time are loaded at
         ' start. A deadline eight days old is left out.
@@ -25,14 +25,14 @@ Public Class clsDeadline
 
         LoadParams.PrimaryKeyNameForQuery = "ID"
 
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.CollectionOnly
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         LoadParams.ConnectionName = "Stravovani"
         LoadParams.TableName = "Deadline"
         LoadParams.HasValue = True
         LoadParams.HasColumnZmenil = True
         LoadParams.HasColumnZmeneno = True
         LoadParams.CollectionName = "colDeadline"
-        ' Called last, so ReadOnly and the seven-day query replace CollectionOnly and TOP 0.
+        ' Called last, so SmallStaticNoUpdate and the seven-day query replace SmallWithTimestampNoUpdates and TOP 0.
         UpravLoadParams(LoadParams)
         Return LoadParams
     End Function

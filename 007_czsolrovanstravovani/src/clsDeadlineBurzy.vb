@@ -11,7 +11,7 @@ Public Class clsDeadlineBurzy
         MyBase.UpravLoadParams(LoadParams)
 
         ' Private, read-only collection of every row. The base settings are applied first.
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.PrivateReadOnly
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStaticNoUpdate
 
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM DeadlinyBurzy "
     End Sub
@@ -51,7 +51,7 @@ Public Class clsDeadlineBurzy
 
         LoadParams.PrimaryKeyNameForQuery = "ID"
 
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.CollectionOnly
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         LoadParams.ConnectionName = "Stravovani"
         LoadParams.TableName = "DeadlinyBurzy"
         LoadParams.HasValue = True

@@ -9,7 +9,7 @@ Public Class clsDefiniceMenu
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
 	    MyBase.UpravLoadParams(LoadParams)
-	    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.FillWholeCollectionInInitialLoad
+	    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 	    LoadParams.LoadCommandForInitialLoad="SELECT * FROM DefiniceMenu"
     End Sub
 
@@ -18,7 +18,7 @@ Public Class clsDefiniceMenu
         lp.LoadCommandForAllMembers="SELECT * FROM DefiniceMenu WHERE 1=1"
         lp.LoadCommandForInitialLoad="SELECT TOP 0 * FROM DefiniceMenu"
         lp.PrimaryKeyNameForQuery="ID"
-        lp.SharedCollectionLoadType = SharedCollectionLoadTypes.PredictateInitialLoadAndAppendAdditionalLoad
+        lp.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         lp.ConnectionName = "Stravovani"
         lp.TableName = "DefiniceMenu"
         lp.HasValue = False

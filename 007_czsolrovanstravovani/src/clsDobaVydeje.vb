@@ -9,7 +9,7 @@ Public Class clsDobaVydeje
     ''' the shared collection.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.Fill_SelectParams
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM DobyVydeje WHERE Zruseno IS NULL"
     End Sub
 
@@ -62,7 +62,7 @@ Public Class clsDobaVydeje
         lp.LoadCommandForAllMembers = "SELECT * FROM DobyVydeje WHERE 1=1"
         lp.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM DobyVydeje"
         lp.PrimaryKeyNameForQuery = "ID"
-        lp.SharedCollectionLoadType = SharedCollectionLoadTypes.PredictateInitialLoadAndAppendAdditionalLoad
+        lp.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         lp.ConnectionName = "Stravovani"
         lp.TableName = "DobyVydeje"
         lp.HasValue = True

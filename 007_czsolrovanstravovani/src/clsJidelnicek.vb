@@ -11,7 +11,7 @@ Public Class clsJidelnicek
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         MyBase.UpravLoadParams(LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.FillWholeCollectionInInitialLoad
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         ' GetDate() carries the time of day, so the cutoff is not midnight. Run at 10:00 on the
         ' 15th, the cutoff is 10:00 on the 8th, and a row dated the 8th at 00:00 is left out.
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Jidelnicky WHERE DatumVydeje>=dateadd(d,-7,GetDate()) AND Zruseno IS NULL"
@@ -43,7 +43,7 @@ Public Class clsJidelnicek
         lp.LoadCommandForAllMembers="SELECT * FROM Jidelnicky WHERE 1=1"
         lp.LoadCommandForInitialLoad="SELECT TOP 0 * FROM Jidelnicky"
         lp.PrimaryKeyNameForQuery="ID"
-        lp.SharedCollectionLoadType = SharedCollectionLoadTypes.PredictateInitialLoadAndAppendAdditionalLoad
+        lp.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         lp.ConnectionName = "Stravovani"
         lp.TableName = "Jidelnicky"
         lp.HasValue = True

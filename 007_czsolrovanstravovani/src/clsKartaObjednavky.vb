@@ -9,7 +9,7 @@ Public Class clsKartaObjednavky
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         ' Replaces the generated defaults, so the whole table is loaded at start instead of the
         ' empty TOP 0 schema query.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadAllMembersOnInitialization
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM KartyObjednavek"
     End Sub
 
@@ -28,7 +28,7 @@ Public Class clsKartaObjednavky
             .LoadCommandForAllMembers = "SELECT * FROM KartyObjednavek WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM KartyObjednavek"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.LoadAllMembersOnInitialization
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
             .ConnectionName = "Stravovani"
             .TableName = "KartyObjednavek"
             .HasValue = True
@@ -47,7 +47,7 @@ Public Class clsKartaObjednavky
 
     Public ReadOnly Property ID() As Integer
         Get
-            Return CInt(Me.Item(ColumnNameID))
+            Return CInt(Me.Item("ID"))
         End Get
     End Property
 
@@ -82,13 +82,13 @@ Public Class clsKartaObjednavky
 
     Public ReadOnly Property Zmeneno() As Date
         Get
-            Return CDate(Me.Item(ColumnNameZmeneno))
+            Return CDate(Me.Item("Zmeneno"))
         End Get
     End Property
 
     <PopisParametru(102)> Public ReadOnly Property Zmenil() As sys.clsUzivatel
         Get
-            Return TableBasedCollection(Of sys.clsUzivatel, Short).GetItem(CShort(Me.Item(ColumnNameZmenil)))
+            Return TableBasedCollection(Of sys.clsUzivatel, Short).GetItem(CShort(Me.Item("Zmenil")))
         End Get
     End Property
 

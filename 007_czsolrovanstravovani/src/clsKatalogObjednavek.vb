@@ -20,7 +20,7 @@ Public Class clsKatalogObjednavek
                                                     "Jidelnicky as J " &
                                                     "ON KO.IDJidelnicky = J.ID) AS A " &
                                               "WHERE 1=1 "
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadAllMembersOnInitialization
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
         ' At start, only items of menus issued from 31 days before now onward are loaded.
         LoadParams.LoadCommandForInitialLoad = "SELECT KO.*, J.IDDobyVydeje, J.IDProvozy, J.DatumVydeje " &
                                                "FROM KatalogObjednavek AS KO " &
@@ -92,7 +92,7 @@ Public Class clsKatalogObjednavek
 
     Public ReadOnly Property ID() As Integer
         Get
-            Return CInt(Me.Item(ColumnNameID))
+            Return CInt(Me.Item("ID"))
         End Get
     End Property
 
@@ -121,13 +121,13 @@ Public Class clsKatalogObjednavek
 
     Public ReadOnly Property Zmeneno() As Date
         Get
-            Return CDate(Me.Item(ColumnNameZmeneno))
+            Return CDate(Me.Item("Zmeneno"))
         End Get
     End Property
 
     <PopisParametru(102)> Public ReadOnly Property Zmenil() As sys.clsUzivatel
         Get
-            Return TableBasedCollection(Of sys.clsUzivatel, Short).GetItem(CShort(Me.Item(ColumnNameZmenil)))
+            Return TableBasedCollection(Of sys.clsUzivatel, Short).GetItem(CShort(Me.Item("Zmenil")))
         End Get
     End Property
 
@@ -292,7 +292,7 @@ Public Class clsKatalogObjednavek
             .LoadCommandForAllMembers = "SELECT * FROM KatalogObjednavek WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM KatalogObjednavek"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.LoadAllMembersOnInitialization
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
             .ConnectionName = "Stravovani"
             .TableName = "KatalogObjednavek"
             .HasValue = True

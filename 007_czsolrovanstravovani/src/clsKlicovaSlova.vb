@@ -14,7 +14,7 @@ Public Class clsKlicoveSlovo
             .LoadCommandForAllMembers = "SELECT * FROM KlicovaSlova WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM KlicovaSlova"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadWhenAccessed
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
             .ConnectionName = "Stravovani"
             .TableName = "KlicovaSlova"
             .HasValue = True

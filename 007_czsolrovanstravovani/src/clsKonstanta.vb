@@ -10,7 +10,7 @@ Public Class clsKonstanta
         MyBase.UpravLoadParams(LoadParams)
         ' Replaces the generated load type with its WithoutThread variant and loads only constants
         ' that are not cancelled.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadAllMembersOnInitializationWithoutThread
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Konstanty WHERE Zruseno IS NULL"
     End Sub
 
@@ -33,7 +33,7 @@ Public Class clsKonstanta
             .LoadCommandForAllMembers = "SELECT * FROM Konstanty WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Konstanty"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.LoadAllMembersOnInitialization
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
             .ConnectionName = "Stravovani"
             .TableName = "Konstanty"
             .HasValue = True
@@ -81,7 +81,7 @@ Public Class clsKonstanta
 
     Public ReadOnly Property ID() As Short
         Get
-            Return CShort(Me.Item(ColumnNameID))
+            Return CShort(Me.Item("ID"))
         End Get
     End Property
 
@@ -118,13 +118,13 @@ Public Class clsKonstanta
 
     Public ReadOnly Property Zmeneno() As Date
         Get
-            Return CDate(Me.Item(ColumnNameZmeneno))
+            Return CDate(Me.Item("Zmeneno"))
         End Get
     End Property
 
     <PopisParametru(102)> Public ReadOnly Property Zmenil() As sys.clsUzivatel
         Get
-            Return TableBasedCollection(Of sys.clsUzivatel, Short).GetItem(CShort(Me.Item(ColumnNameZmenil)))
+            Return TableBasedCollection(Of sys.clsUzivatel, Short).GetItem(CShort(Me.Item("Zmenil")))
         End Get
     End Property
 

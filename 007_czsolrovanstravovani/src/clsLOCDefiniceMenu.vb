@@ -11,7 +11,7 @@ Public Class clsLOCDefiniceMenu
     ''' at once, and the initial load reads the whole table instead of the empty TOP 0 result.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.JeAllAtOnce
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM LOCDefiniceMenu WHERE 1=1"
     End Sub
 
@@ -22,7 +22,7 @@ Public Class clsLOCDefiniceMenu
         ReturnValue.LoadCommandForAllMembers = "SELECT * FROM LOCDefiniceMenu WHERE 1=1"
         ReturnValue.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCDefiniceMenu"
         ReturnValue.PrimaryKeyNameForQuery = "ID"
-        ReturnValue.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.JeOnePerPrimaryKey
+        ReturnValue.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         ReturnValue.ConnectionName = "Local"
         ReturnValue.TableName = "LOCDefiniceMenu"
         ReturnValue.HasValue = True

@@ -6,7 +6,7 @@ Public Class clsLOCDobaVydeje
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
         ' Overrides GetLoadParams: the whole table is loaded at once, not one row per key.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.JeAllAtOnce
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM LOCDobyVydeje WHERE 1=1"
     End Sub
 
@@ -65,7 +65,7 @@ Public Class clsLOCDobaVydeje
         ReturnValue.LoadCommandForAllMembers = "SELECT * FROM LOCDobyVydeje WHERE 1=1"
         ReturnValue.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCDobyVydeje"
         ReturnValue.PrimaryKeyNameForQuery = "ID"
-        ReturnValue.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.JeOnePerPrimaryKey
+        ReturnValue.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         ReturnValue.ConnectionName = "Local"
         ReturnValue.TableName = "LOCDobyVydeje"
         ReturnValue.HasValue = True

@@ -6,7 +6,7 @@ Public Class clsLOCJidelnicek
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
         ' Keeps loading one row per key, but the initial load reads the whole table instead of the
         ' empty TOP 0 result.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.JeOnePerPrimaryKey
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM LOCJidelnicky WHERE 1=1"
     End Sub
 
@@ -15,7 +15,7 @@ Public Class clsLOCJidelnicek
         ReturnValue.LoadCommandForAllMembers = "SELECT * FROM LOCJidelnicky WHERE 1=1"
         ReturnValue.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCJidelnicky"
         ReturnValue.PrimaryKeyNameForQuery = "ID"
-        ReturnValue.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.JeOnePerPrimaryKey
+        ReturnValue.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         ReturnValue.ConnectionName = "Local"
         ReturnValue.TableName = "LOCJidelnicky"
         ReturnValue.HasValue = True

@@ -5,7 +5,7 @@ Public Class clsLOCKlient
     Inherits DataRowBasedObject
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As common.DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.AlwaysLoad
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM LOCKlienti WHERE 1=1"
     End Sub
 
@@ -58,7 +58,7 @@ Public Class clsLOCKlient
             .LoadCommandForAllMembers = "SELECT * FROM LOCKlienti WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCKlienti"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.UseLoadIfNotAlreadyLoaded
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 
 
             .ConnectionName = "Local"
@@ -67,7 +67,7 @@ Public Class clsLOCKlient
             .HasColumnZmenil = False
             .HasColumnZmeneno = False
             .CollectionName = "colLOCKlienti"
-            ' Runs last, so AlwaysLoad and the full initial read replace the values set above.
+            ' Runs last, so SmallStatic and the full initial read replace the values set above.
             UpravLoadParams(GetLoadParams)
         End With
     End Function

@@ -8,7 +8,7 @@ Public Class clsLOCObjednavkaJednorazova
         ' The base settings are applied first and then overridden here, so both lines below take
         ' precedence.
         MyBase.UpravLoadParams(LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.UseLoadIfNotAlreadyLoaded
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         ' Only the 200 newest orders by Objednano are read at start; older ones are not part of
         ' the initial load.
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 200 * FROM LOCObjednavkyJednorazove  ORDER BY Objednano DESC"
@@ -39,7 +39,7 @@ Public Class clsLOCObjednavkaJednorazova
             .LoadCommandForAllMembers = "SELECT * FROM LOCObjednavkyJednorazove WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCObjednavkyJednorazove"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.UseLoadIfNotAlreadyLoaded
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 
             .ConnectionName = "Local"
             .TableName = "LOCObjednavkyJednorazove"

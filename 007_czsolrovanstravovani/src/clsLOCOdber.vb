@@ -335,7 +335,7 @@ Public Class clsLOCOdber
 
     Public Sub PridejAutomatickuPolozku()
         If mAutomatickaPolozka.HasValue = True Then
-            Dim lProdukt As clsLOCProdukt = colLOCProdukty.DejProdukt(mAutomatickaPolozka)
+            Dim lProdukt As clsLOCProdukt = colLOCProdukty.GetItem(mAutomatickaPolozka)
             ' Goes through PridejPolozku, so the automatic product is priced and limit-checked
             ' like any other product.
             PridejPolozku(lProdukt)
@@ -590,9 +590,12 @@ Public Class clsLOCOdber
         If Not mPreplatekCeninCena = 0 Then
             UlozPreplatekCenin()
         End If
-        ' Only one payment record is made. Payroll comes first, then a top-up, then a payout. A
-        ' payout is a voucher refund when one was set, and a withdrawal otherwise.
-        If ZeMzdy = True Then
+        ' Only one payment record is made. A storno pays out or takes in through UlozPlatbaStorno.
+        ' Otherwise payroll comes first, then a top-up, then a payout. A payout is a voucher
+        ' refund when one was set, and a withdrawal otherwise.
+        If mStorno = True Then
+            If Nabito <> 0 Then UlozPlatbaStorno()
+        ElseIf ZeMzdy = True Then
             UlozPlatbuZeMzdy()
         ElseIf Nabito > 0 Then
             UlozPlatbuNabiti()
@@ -669,6 +672,11 @@ Public Class clsLOCOdber
 
     Private Sub UlozPolozkyDoDatabaze()
         For Each polozka In PolozkyOdberu
+            ' A loaded storno item keeps its claim; a cancelled one has its claim cancelled.
+            If mStorno = True Then
+                If polozka.Storno = True Then polozka.Odber.StrornujPohledavku()
+                Continue For
+            End If
             ' True when the count is Nothing or not above 1. Such an item is saved once. Larger
             ' counts are saved once per unit below.
             If Not (polozka.PocetPolozek IsNot Nothing) OrElse Not (polozka.PocetPolozek > 1) Then
@@ -829,6 +837,11 @@ Public Class clsLOCOdber
 #Region "Načtení starého odběru za účelem storna"
     Private Sub NactiOdber(Optional ByVal Pruchod As clsPruchod = Nothing)
         Dim lDt As DataTable
+        ' The storno is a purchase of its own, so it gets its own passage record.
+        mPruchod = TableBasedCollection(Of clsLOCPruchod, Guid).GetNewItem
+        mPruchod.LOCKlient = mKlient
+        mPruchod.DatumPruchodu = Date.Now
+        mPruchod.JePreneseno = False
         If Pruchod Is Nothing = False Then
             lDt = StravovaniDB.DejOdberPruchodu(Pruchod, mKlient)
         Else
@@ -1054,7 +1067,7 @@ Public Class clsLOCOdber
             .Zkratka = "DOB"
             .Popis = common.Roos.GRS(669)
             .Castka = mNabito
-            .IDkZpusobyPlatby = sys.ZpusobyPlatby.Hotove
+            .IDkZpusobyPlatby = sys.ZpusobyPlatby.Hotovost
             .KartaRucne = mKartaRucne
             .JePreneseno = False
         End With
@@ -1072,7 +1085,7 @@ Public Class clsLOCOdber
             .Zkratka = "VYB"
             .Popis = common.Roos.GRS(697)
             .Castka = mNabito
-            .IDkZpusobyPlatby = sys.ZpusobyPlatby.Hotove
+            .IDkZpusobyPlatby = sys.ZpusobyPlatby.Hotovost
             .KartaRucne = mKartaRucne
             .JePreneseno = False
         End With
@@ -1093,7 +1106,7 @@ Public Class clsLOCOdber
                 .Popis = common.Roos.GRS(697)
             End If
             .Castka = mNabito
-            .IDkZpusobyPlatby = sys.ZpusobyPlatby.Hotove
+            .IDkZpusobyPlatby = sys.ZpusobyPlatby.Hotovost
             .KartaRucne = mKartaRucne
             .JePreneseno = False
         End With
@@ -1111,7 +1124,7 @@ Public Class clsLOCOdber
             .Popis = common.Roos.GRS(1977)
             ' Payroll is charged the rounded total.
             .Castka = CelkovyOdber
-            .IDkZpusobyPlatby = sys.ZpusobyPlatby.Zmezd
+            .IDkZpusobyPlatby = sys.ZpusobyPlatby.ZeMzdy
             .KartaRucne = mKartaRucne
             .JePreneseno = False
         End With
@@ -1128,7 +1141,7 @@ Public Class clsLOCOdber
             .Popis = common.Roos.GRS(697)
             ' The refund is stored as a negative amount.
             .Castka = -mVraceniZaStravenku
-            .IDkZpusobyPlatby = sys.ZpusobyPlatby.Hotove
+            .IDkZpusobyPlatby = sys.ZpusobyPlatby.Hotovost
             .KartaRucne = mKartaRucne
             .JePreneseno = False
         End With

@@ -13,7 +13,7 @@ Public Class clsLOCOdberAPohledavka
 
         ' ID is read as a Guid, so the collection below is keyed by Guid as well.
         lp.PrimaryKeyNameForQuery = "ID"
-        lp.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.AutoByProperties
+        lp.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
 
         lp.ConnectionName = "Local"
         lp.TableName = "LOCOdberyAPohledavky"

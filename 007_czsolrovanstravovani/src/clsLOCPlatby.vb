@@ -17,7 +17,7 @@ Public Class clsLOCPlatba
             ' TOP 0 returns no rows, only the column layout of the table.
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCPlatby"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadWhenAccessed
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
             .ConnectionName = "Local"
             .TableName = "LOCPlatby"
             .HasValue = True

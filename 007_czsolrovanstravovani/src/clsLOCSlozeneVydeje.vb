@@ -11,7 +11,7 @@ Public Class clsLOCSlozenyVydej
             .LoadCommandForAllMembers = "SELECT * FROM LOCSlozeneVydeje WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCSlozeneVydeje"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadWhenAccessed
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
             .ConnectionName = "Local"
             .TableName = "LOCSlozeneVydeje"
             .HasValue = True

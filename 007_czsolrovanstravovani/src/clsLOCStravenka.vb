@@ -9,10 +9,10 @@ Public Class clsLOCStravenka
 
     ''' <summary>
     ''' GetLoadParams calls this last, so these values win. The shared load type becomes
-    ''' AllSharedAndLocal, and the initial load reads every row instead of the empty TOP 0 schema.
+    ''' SmallStatic, and the initial load reads every row instead of the empty TOP 0 schema.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllSharedAndLocal
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
 
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM LOCStravenky WHERE 1=1"
     End Sub
@@ -73,7 +73,7 @@ Public Class clsLOCStravenka
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM LOCStravenky WHERE 1=1"
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCStravenky"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.OnlyAllMembersAndInitialDT
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance
         LoadParams.ConnectionName = "Local"
         LoadParams.TableName = "LOCStravenky"
         LoadParams.HasValue = True

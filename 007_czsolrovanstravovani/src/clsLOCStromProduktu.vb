@@ -12,7 +12,7 @@ Public Class clsLOCStromProduktu
             .LoadCommandForAllMembers = "SELECT * FROM LOCStromProduktu WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCStromProduktu"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadWhenAccessed
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
             .ConnectionName = "Local"
             .TableName = "LOCStromProduktu"
             .HasValue = True

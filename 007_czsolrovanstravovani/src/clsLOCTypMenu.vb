@@ -12,7 +12,7 @@ Public Class clsLOCTypMenu
     ''' initial load into a full read of LOCTypyMenu.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllSharedAndLocal
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
 
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM LOCTypyMenu WHERE 1=1"
     End Sub
@@ -43,7 +43,7 @@ Public Class clsLOCTypMenu
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM LOCTypyMenu WHERE 1=1"
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCTypyMenu"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.OnlyAllMembersAndInitialDT
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance
         LoadParams.ConnectionName = "Local"
         LoadParams.TableName = "LOCTypyMenu"
         LoadParams.HasValue = True

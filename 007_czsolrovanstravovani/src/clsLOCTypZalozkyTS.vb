@@ -7,11 +7,11 @@ Public Class clsLOCTypZalozkyTS
     Inherits DataRowBasedObject
 
     ''' <summary>
-    ''' Applied last in GetLoadParams. It switches to AllSharedAndLocal and replaces the TOP 0
+    ''' Applied last in GetLoadParams. It switches to SmallStatic and replaces the TOP 0
     ''' initial load with a full read.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllSharedAndLocal
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
 
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM LOCTypyZalozekTS WHERE 1=1"
     End Sub
@@ -43,7 +43,7 @@ Public Class clsLOCTypZalozkyTS
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM LOCTypyZalozekTS WHERE 1=1"
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCTypyZalozekTS"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.OnlyAllMembersAndInitialDT
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance
         LoadParams.ConnectionName = "Local"
         LoadParams.TableName = "LOCTypyZalozekTS"
         LoadParams.HasValue = True

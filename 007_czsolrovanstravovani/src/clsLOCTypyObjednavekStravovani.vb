@@ -12,7 +12,7 @@ Public Class clsLOCTypObjednavkyStravovani
             .LoadCommandForAllMembers = "SELECT * FROM LOCTypyObjednavekStravovani WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCTypyObjednavekStravovani"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadWhenAccessed
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
             .ConnectionName = "Local"
             .TableName = "LOCTypyObjednavekStravovani"
             .HasValue = True

@@ -9,11 +9,11 @@ Public Class clsLOCVypoctenaCena
     Inherits DataRowBasedObject
 
     ''' <summary>
-    ''' Runs last in GetLoadParams, so NotUsed replaces OnlyAllMembersAndInitialDT. The initial load
+    ''' Runs last in GetLoadParams, so SmallWithTimestampNoUpdates replaces LargeLoadInAdvance. The initial load
     ''' also becomes a full read instead of TOP 0.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.NotUsed
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
 
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM LOCVypocteneCeny WHERE 1=1"
     End Sub
@@ -50,7 +50,7 @@ Public Class clsLOCVypoctenaCena
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM LOCVypocteneCeny WHERE 1=1"
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCVypocteneCeny"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.OnlyAllMembersAndInitialDT
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance
         LoadParams.ConnectionName = "Local"
         LoadParams.TableName = "LOCVypocteneCeny"
         LoadParams.HasValue = True

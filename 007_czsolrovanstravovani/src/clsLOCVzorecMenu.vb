@@ -13,9 +13,9 @@ Public Class clsLOCVzorecMenu
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
         MyBase.UpravLoadParams(LoadParams)
 
-        ' UsesMastersCommonCollection replaces the OnlyAllMembersAndInitialDT set in
+        ' SmallStatic replaces the LargeLoadInAdvance set in
         ' GetLoadParams.
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.UsesMastersCommonCollection
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
 
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM LOCVzorceMenu WHERE 1=1"
     End Sub
@@ -26,7 +26,7 @@ Public Class clsLOCVzorecMenu
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM LOCVzorceMenu WHERE 1=1"
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCVzorceMenu"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.OnlyAllMembersAndInitialDT
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance
         LoadParams.ConnectionName = "Local"
         LoadParams.TableName = "LOCVzorceMenu"
         LoadParams.HasValue = True

@@ -7,11 +7,11 @@ Public Class clsLOCZalozkaTSProduktu
     Inherits DataRowBasedObject
 
     ''' <summary>
-    ''' Applied last in GetLoadParams. It makes the collection AllSharedAndLocal and fully loads
+    ''' Applied last in GetLoadParams. It makes the collection SmallStatic and fully loads
     ''' LOCZalozkyTSProduktu on the initial load.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllSharedAndLocal
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
 
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM LOCZalozkyTSProduktu WHERE 1=1"
     End Sub
@@ -21,7 +21,7 @@ Public Class clsLOCZalozkaTSProduktu
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM LOCZalozkyTSProduktu WHERE 1=1"
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LOCZalozkyTSProduktu"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.OnlyAllMembersAndInitialDT
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance
         LoadParams.ConnectionName = "Local"
         LoadParams.TableName = "LOCZalozkyTSProduktu"
         LoadParams.HasValue = True

@@ -7,11 +7,11 @@ Imports cz.solrovan.common
 Public Class clsLOCZamestnanecNaProvoze
     Inherits DataRowBasedObject
     ''' <summary>
-    ''' Runs last in GetLoadParams, so these values replace the CollectionOnly type and the TOP 0
+    ''' Runs last in GetLoadParams, so these values replace the SmallWithTimestampNoUpdates type and the TOP 0
     ''' query set there. Unlike the other objects, the base version is not called.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.Private
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         ' The initial load takes every row, where the default query takes none.
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM LOCZamestnanciNaProvozech WHERE 1=1"
     End Sub
@@ -47,7 +47,7 @@ Public Class clsLOCZamestnanecNaProvoze
 
         MyLoadParams.PrimaryKeyNameForQuery = "ID"
 
-        MyLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.CollectionOnly
+        MyLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         MyLoadParams.ConnectionName = "Local"
         MyLoadParams.TableName = "LOCZamestnanciNaProvozech"
         MyLoadParams.HasValue = True

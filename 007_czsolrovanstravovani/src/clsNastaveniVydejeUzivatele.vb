@@ -12,7 +12,7 @@ Public Class clsNastaveniVydejeUzivatele
         ' TOP 0 returns no rows, only the column layout of the table.
         p.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM NastaveniVydejeUzivatelu"
         p.PrimaryKeyNameForQuery = "ID"
-        p.SharedCollectionLoadType = SharedCollectionLoadTypes.WHOLE_TABLE
+        p.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         p.ConnectionName = "Stravovani"
         p.TableName = "NastaveniVydejeUzivatelu"
         p.HasValue = True

@@ -12,7 +12,7 @@ Public Class clsNastaveniVydeje
             .LoadCommandForAllMembers = "SELECT * FROM NastaveniVydeje WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM NastaveniVydeje"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadWhenAccessed
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
             .ConnectionName = "Stravovani"
             .TableName = "NastaveniVydeje"
             .HasValue = True

@@ -10,7 +10,7 @@ Public Class clsObjednavkaJednorazova
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As common.DataRowBasedObject.LoadParams)
         MyBase.UpravLoadParams(LoadParams)
-        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.Manualy
+        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM ObjednavkyJednorazove WHERE Odebrano IS NULL"
     End Sub
     ''' <summary>
@@ -30,7 +30,7 @@ Public Class clsObjednavkaJednorazova
         Call StravovaniDB.ZrusObjednavkuAPohledavku(Me, ZrusZBurzy)
     End Sub
     ''' <summary>
-    ''' AllAtOnce and the TOP 0 initial query are only defaults. UpravLoadParams runs just before
+    ''' SmallStatic and the TOP 0 initial query are only defaults. UpravLoadParams runs just before
     ''' the return and overrides both.
     ''' </summary>
     Protected Overrides Function GetLoadParams() As common.DataRowBasedObject.LoadParams
@@ -38,7 +38,7 @@ Public Class clsObjednavkaJednorazova
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM ObjednavkyJednorazove WHERE 1=1"
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM ObjednavkyJednorazove"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.AllAtOnce
+        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         LoadParams.ConnectionName = "Stravovani"
         LoadParams.TableName = "ObjednavkyJednorazove"
         LoadParams.HasValue = True

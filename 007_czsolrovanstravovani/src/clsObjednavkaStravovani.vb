@@ -25,7 +25,7 @@ Public Class clsObjednavkaStravovani
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As common.DataRowBasedObject.LoadParams)
         MyBase.UpravLoadParams(LoadParams)
-        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.Manualy
+        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM ObjednavkyStravovani WHERE 0=1"
     End Sub
 
@@ -124,7 +124,7 @@ Public Class clsObjednavkaStravovani
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM ObjednavkyStravovani WHERE 1=1"
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM ObjednavkyStravovani"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.AllAtOnce
+        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         LoadParams.ConnectionName = "Stravovani"
         LoadParams.TableName = "ObjednavkyStravovani"
         LoadParams.HasValue = True

@@ -12,7 +12,7 @@ Public Class clsOdber
 	''' last two days. Older or cancelled pickups are not in the initial set.
 	''' </summary>
 	Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-		LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadWithQuery
+		LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 		' GETDATE() is the database server clock. At 10:00, the set starts at 10:00 two days
 		' earlier.
 		LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Odbery WHERE Zruseno IS NULL AND DatumOdberu > DATEADD(d,-2, GETDATE())"
@@ -44,7 +44,7 @@ Public Class clsOdber
 		GetLoadParams.LoadCommandForAllMembers = "SELECT * FROM Odbery WHERE 1=1"
 		GetLoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Odbery"
 		GetLoadParams.PrimaryKeyNameForQuery = "ID"
-		GetLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadWithQuery
+		GetLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 
 		GetLoadParams.ConnectionName = "Stravovani"
 		GetLoadParams.TableName = "Odbery"

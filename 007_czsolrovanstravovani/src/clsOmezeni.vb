@@ -10,11 +10,11 @@ Public Class clsOmezeni
 
 
 	''' <summary>
-	''' Restrictions are loaded whole with LoadTotal, and the query has no filter. Rows with Zruseno
+	''' Restrictions are loaded whole with SmallStatic, and the query has no filter. Rows with Zruseno
 	''' set are included.
 	''' </summary>
 	Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-		LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadTotal
+		LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
 		LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Omezeni WHERE 1=1"
 
 	End Sub
@@ -88,7 +88,7 @@ Public Class clsOmezeni
     End Property
 
     ''' <summary>
-    ''' UpravLoadParams at the end switches the load type to LoadTotal and the initial load to all
+    ''' UpravLoadParams at the end switches the load type to SmallStatic and the initial load to all
     ''' rows.
     ''' </summary>
     Protected Overrides Function GetLoadParams() As DataRowBasedObject.LoadParams
@@ -96,7 +96,7 @@ Public Class clsOmezeni
         GetLoadParams.LoadCommandForAllMembers = "SELECT * FROM Omezeni WHERE 1=1"
         GetLoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Omezeni"
         GetLoadParams.PrimaryKeyNameForQuery = "ID"
-        GetLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadWithQuery
+        GetLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 
         GetLoadParams.ConnectionName = "Stravovani"
         GetLoadParams.TableName = "Omezeni"

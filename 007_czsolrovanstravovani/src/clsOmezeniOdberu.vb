@@ -18,7 +18,7 @@ Public Class clsOmezeniOdberu
         ' TOP 0 fetches the table's columns without any rows.
         ret.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM OmezeniOdberu"
         ret.PrimaryKeyNameForQuery = "ID"
-        ret.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.ByQuery
+        ret.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         ret.ConnectionName = "Stravovani"
         ret.TableName = "OmezeniOdberu"
         ret.HasValue = True

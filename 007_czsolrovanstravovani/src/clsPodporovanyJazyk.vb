@@ -9,7 +9,7 @@ Public Class clsPodporovanyJazyk
         p.LoadCommandForAllMembers = "SELECT * FROM PodporovaneJazyky WHERE 1=1"
         p.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM PodporovaneJazyky"
         p.PrimaryKeyNameForQuery = "ID"
-        p.SharedCollectionLoadType = SharedCollectionLoadTypes.WHOLE_TABLE
+        p.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         p.ConnectionName = "Stravovani"
         p.TableName = "PodporovaneJazyky"
         p.HasValue = True

@@ -14,7 +14,7 @@ Public Class clsPolozkaUzaverkyOdberu
     ''' query.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SelectAll
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM PolozkyUzaverkyOdberu"
 
     End Sub
@@ -34,8 +34,8 @@ Public Class clsPolozkaUzaverkyOdberu
     Private Shared ReadOnly mDelky As New DelkyRetezcu
 
     ''' <summary>
-    ''' UpravLoadParams runs after these defaults. Its SelectAll load type and full SELECT therefore
-    ''' replace the ByQuery type and the TOP 0 command set here.
+    ''' UpravLoadParams runs after these defaults. Its SmallStatic load type and full SELECT therefore
+    ''' replace the SmallWithTimestampNoUpdates type and the TOP 0 command set here.
     ''' </summary>
     Protected Overrides Function GetLoadParams() As cz.solrovan.common.DataRowBasedObject.LoadParams
         Dim ret As cz.solrovan.common.DataRowBasedObject.LoadParams
@@ -43,7 +43,7 @@ Public Class clsPolozkaUzaverkyOdberu
         ret.LoadCommandForAllMembers = "SELECT * FROM PolozkyUzaverkyOdberu WHERE 1=1"
         ret.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM PolozkyUzaverkyOdberu"
         ret.PrimaryKeyNameForQuery = "ID"
-        ret.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.ByQuery
+        ret.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         ret.ConnectionName = "Stravovani"
         ret.TableName = "PolozkyUzaverkyOdberu"
         ret.HasValue = True

@@ -9,7 +9,7 @@ Public Class clsPrekladProduktu
         p.LoadCommandForAllMembers = "SELECT * FROM PrekladProduktu WHERE 1=1"
         p.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM PrekladProduktu"
         p.PrimaryKeyNameForQuery = "ID"
-        p.SharedCollectionLoadType = SharedCollectionLoadTypes.WHOLE_TABLE
+        p.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         p.ConnectionName = "Stravovani"
         p.TableName = "PrekladProduktu"
         p.HasValue = True

@@ -235,7 +235,7 @@ Public MustInherit Class clsPrilohyObjednavekBase
         ' paginace dokumentu jako samostatne komponenty a ne jako soucast komplexniho tisku
 
         Dim mZdrojovyDokument As FlowDocument = DokumentProTisk()
-        Dim mDefinice As New cz.solrovan.common.SylaZa.definition
+        Dim mDefinice As New cz.solrovan.common.GarmeNixPaginator.definition
         mDefinice.PageSize = New Size(clsZpracovaniDokumentu.VelikostA4.Width, clsZpracovaniDokumentu.VelikostA4.Height)
         mDefinice.RepeatTableHeaders = OpakovatHlavickuTabulky ' zaruci jen jeden radek nechani nezlomeny, pak je na poslednim radku
         mDefinice.Header = AddressOf tiskHlavicky
@@ -244,8 +244,8 @@ Public MustInherit Class clsPrilohyObjednavekBase
         mDefinice.HeaderHeight = 20
         mDefinice.FooterHeight = 20
         mDefinice.Footer = AddressOf tiskPaticky
-        mDefinice.TypZahlavi = cz.solrovan.common.SylaZa.definition.TypZahlaviEnum.ZahlaviVKazdeStrance
-        Dim mPaginator As New cz.solrovan.common.SylaZa(mZdrojovyDokument, mDefinice)
+        mDefinice.TypZahlavi = cz.solrovan.common.GarmeNixPaginator.definition.TypZahlaviEnum.ZahlaviVKazdeStrance
+        Dim mPaginator As New cz.solrovan.common.GarmeNixPaginator(mZdrojovyDokument, mDefinice)
         Dim mMS As New System.IO.MemoryStream
 
         Dim mFXdoc As FixedDocument

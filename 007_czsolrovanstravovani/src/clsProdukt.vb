@@ -20,7 +20,7 @@ Public Class clsProdukt
     ''' the shared collection.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.ActiveRecords
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Produkty WHERE Zruseno IS NULL"
 
     End Sub
@@ -193,7 +193,7 @@ Public Class clsProdukt
         ret.LoadCommandForAllMembers = "SELECT * FROM Produkty WHERE 1=1"
         ret.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Produkty"
         ret.PrimaryKeyNameForQuery = "ID"
-        ret.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.ByQuery
+        ret.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         ret.ConnectionName = "Stravovani"
         ret.TableName = "Produkty"
         ret.HasValue = True

@@ -9,7 +9,7 @@ Public Class clsPruchod
   ''' Runs at the end of GetLoadParams, so the values set here override the ones set there.
   ''' </summary>
   Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-    LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.PreLoadedSharedCollectionWithPreLoadedMembers
+    LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     ' Replaces the TOP 0 initial load with passages from the last 31 days. The date is taken from
     ' the database server clock, and the comparison is strict.
     LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Pruchody" &
@@ -22,7 +22,7 @@ Public Class clsPruchod
       .LoadCommandForAllMembers = "SELECT * FROM Pruchody WHERE 1=1"
       .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Pruchody"
       .PrimaryKeyNameForQuery = "ID"
-      .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.PreLoadedSharedCollectionWithPreLoadedMembers
+      .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
       .ConnectionName = "Stravovani"
       .TableName = "Pruchody"
       .HasValue = True

@@ -10,7 +10,7 @@ Public Class clsSkladovaCena
   ''' initial load returns only the schema with no rows.
   ''' </summary>
   Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-    LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SharedCollectionIsSource
+    LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance
     LoadParams.LoadCommandForInitialLoad = "SELECT * FROM SkladoveCeny WHERE 0=1"
   End Sub
 
@@ -20,7 +20,7 @@ Public Class clsSkladovaCena
       .LoadCommandForAllMembers = "SELECT * FROM SkladoveCeny WHERE 1=1"
       .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM SkladoveCeny"
       .PrimaryKeyNameForQuery = "ID"
-      .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.PreLoadedSharedCollectionWithPreLoadedMembers
+      .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
       .ConnectionName = "Stravovani"
       .TableName = "SkladoveCeny"
       .HasValue = True

@@ -9,7 +9,7 @@ Public Class clsSlozenaPolozkaUzaverky
         p.LoadCommandForAllMembers = "SELECT * FROM SlozenePolozkyUzaverky WHERE 1=1"
         p.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM SlozenePolozkyUzaverky"
         p.PrimaryKeyNameForQuery = "ID"
-        p.SharedCollectionLoadType = SharedCollectionLoadTypes.WHOLE_TABLE
+        p.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         p.ConnectionName = "Stravovani"
         p.TableName = "SlozenePolozkyUzaverky"
         p.HasValue = True

@@ -47,7 +47,7 @@ Public Class clsStravenka
   ''' with the whole Stravenky table on the first load.
   ''' </summary>
   Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-    LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SharedCollectionIsMaster
+    LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
     LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Stravenky"
   End Sub
 
@@ -72,7 +72,7 @@ Public Class clsStravenka
       .LoadCommandForAllMembers = "SELECT * FROM Stravenky WHERE 1=1"
       .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Stravenky"
       .PrimaryKeyNameForQuery = "ID"
-      .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.PreLoadedSharedCollectionWithPreLoadedMembers
+      .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
       .ConnectionName = "Stravovani"
       .TableName = "Stravenky"
       .HasValue = True

@@ -18,7 +18,7 @@ Public Class clsStromProduktu
 	''' </summary>
 	Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
 
-		LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.ZadneNacitaniKolekce
+		LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 		LoadParams.LoadCommandForInitialLoad = "SELECT * FROM StromProduktu"
 
 	End Sub
@@ -512,7 +512,7 @@ Public Class clsStromProduktu
 		lLoadParams.LoadCommandForAllMembers = "SELECT * FROM StromProduktu WHERE 1=1"
 		lLoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM StromProduktu"
 		lLoadParams.PrimaryKeyNameForQuery = "ID"
-		lLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.NacitatCelouKolekci
+		lLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
 		lLoadParams.ConnectionName = "Stravovani"
 		lLoadParams.TableName = "StromProduktu"
 		lLoadParams.HasValue = True

@@ -30,7 +30,7 @@ Public Class clsTypMenu
    ''' set there.
    ''' </summary>
    Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-       LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadOnlyNewOnly
+       LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
        LoadParams.LoadCommandForInitialLoad = "SELECT * FROM TypyMenu"
    End Sub
 
@@ -95,7 +95,7 @@ Public Class clsTypMenu
        GetLoadParams.LoadCommandForAllMembers = "SELECT * FROM TypyMenu WHERE 1=1"
        GetLoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM TypyMenu"
        GetLoadParams.PrimaryKeyNameForQuery = "ID"
-       GetLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllDataAfterApplicationStart 'bez tohoto nelze provádět Deploy
+       GetLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance 'bez tohoto nelze provádět Deploy
        GetLoadParams.ConnectionName = "Stravovani"
        GetLoadParams.TableName = "TypyMenu"
        GetLoadParams.HasValue = True

@@ -6,10 +6,10 @@ Public Class clsTypObjednavekStravovani
 
    ''' <summary>
    ''' Called last in GetLoadParams, so these two values win. The final load type is
-   ''' LoadOnlyNewOnly, and the initial load reads every row rather than TOP 0.
+   ''' SmallStatic, and the initial load reads every row rather than TOP 0.
    ''' </summary>
    Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-       LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadOnlyNewOnly
+       LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
        LoadParams.LoadCommandForInitialLoad = "SELECT * FROM TypyObjednavekStravovani"
    End Sub
 
@@ -47,7 +47,7 @@ Public Class clsTypObjednavekStravovani
        GetLoadParams.LoadCommandForAllMembers = "SELECT * FROM TypyObjednavekStravovani WHERE 1=1"
        GetLoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM TypyObjednavekStravovani"
        GetLoadParams.PrimaryKeyNameForQuery = "ID"
-       GetLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllDataAfterApplicationStart 'bez tohoto nelze provádět Deploy
+       GetLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance 'bez tohoto nelze provádět Deploy
        GetLoadParams.ConnectionName = "Stravovani"
        GetLoadParams.TableName = "TypyObjednavekStravovani"
        GetLoadParams.HasValue = True

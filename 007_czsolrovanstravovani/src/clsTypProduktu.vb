@@ -9,7 +9,7 @@ Public Class clsTypProduktu
    ''' set there.
    ''' </summary>
    Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-       LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadOnlyNewOnly
+       LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
        LoadParams.LoadCommandForInitialLoad = "SELECT * FROM TypyProduktu "
    End Sub
 
@@ -39,7 +39,7 @@ Public Class clsTypProduktu
        GetLoadParams.LoadCommandForAllMembers = "SELECT * FROM TypyProduktu WHERE 1=1"
        GetLoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM TypyProduktu"
        GetLoadParams.PrimaryKeyNameForQuery = "ID"
-       GetLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllDataAfterApplicationStart 'bez tohoto nelze provádět Deploy
+       GetLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance 'bez tohoto nelze provádět Deploy
        GetLoadParams.ConnectionName = "Stravovani"
        GetLoadParams.TableName = "TypyProduktu"
        GetLoadParams.HasValue = True

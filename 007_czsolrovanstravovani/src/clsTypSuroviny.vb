@@ -17,7 +17,7 @@ Public Class clsTypSuroviny
     ''' initial load then reads the whole table instead of TOP 0.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.FullList
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM TypySurovin"
 
     End Sub
@@ -67,7 +67,7 @@ Public Class clsTypSuroviny
             .LoadCommandForAllMembers = "SELECT * FROM TypySurovin WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM TypySurovin"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllWholeTable
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
             .ConnectionName = "Stravovani"
             .TableName = "TypySurovin"
             .HasValue = True

@@ -19,7 +19,7 @@ Public Class clsTypZalozkyTS
     ''' Runs at the end of GetLoadParams and replaces its load type and initial-load command.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.WholeFullList
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM TypyZalozekTS"
 
     End Sub
@@ -204,7 +204,7 @@ Public Class clsTypZalozkyTS
             .LoadCommandForAllMembers = "SELECT * FROM TypyZalozekTS WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM TypyZalozekTS"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllWholeTable
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
             .ConnectionName = "Stravovani"
             .TableName = "TypyZalozekTS"
             .HasValue = True

@@ -14,7 +14,7 @@ Partial Public Class clsUzaverkaOdberu
   ''' shared, and the initial load reads the whole table instead of the empty TOP 0 result.
   ''' </summary>
   Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-    LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllMembers
+    LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance
     LoadParams.LoadCommandForInitialLoad = "SELECT * FROM UzaverkyOdberu"
   End Sub
 
@@ -32,7 +32,7 @@ Partial Public Class clsUzaverkaOdberu
 		c.LoadCommandForAllMembers = "SELECT * FROM UzaverkyOdberu WHERE 1=1"
 		c.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM UzaverkyOdberu"
 		c.PrimaryKeyNameForQuery = "ID"
-		c.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SharedDataTable
+		c.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
 		c.ConnectionName = "Stravovani"
 		c.TableName = "UzaverkyOdberu"
 		c.HasValue = True
@@ -65,7 +65,7 @@ Public Sub New()        'Tohle je tu proto, aby šla třída použít pro TableB
   <PopisParametru(23)> Public Property Provoz() As sys.clsProvoz
     Get
       If Me("IDProvozy") Is Nothing Then Return Nothing   'pro double init
-      Return colProvozy.GetItem(CType(Me("IDProvozy"), Int16))
+      Return sys.colProvozy.GetItem(CType(Me("IDProvozy"), Int16))
     End Get
     Set(ByVal value As sys.clsProvoz)
       ' Nothing is stored as DBNull, so the getter above returns Nothing again instead of looking

@@ -580,7 +580,7 @@ Public Class clsVydej
             StravovaniDB.SynchronizujJidelnicek()
             'pripojeno
         Catch ex As Exception
-            mOffline = False
+            mOffline = True
             RaiseEvent PripojeniRemote()
         End Try
 

@@ -21,7 +21,7 @@ Partial Public Class clsVypoctenaCena
 
 	Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
 
-		LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllMembers
+		LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance
 		' Runs last in GetLoadParams, so the initial load skips cancelled prices (Zruseno set) and
 		' shares all members instead of starting from TOP 0.
 		LoadParams.LoadCommandForInitialLoad = "SELECT * FROM VypocteneCeny WHERE Zruseno IS NULL"
@@ -65,7 +65,7 @@ Partial Public Class clsVypoctenaCena
 		c.LoadCommandForAllMembers = "SELECT * FROM VypocteneCeny WHERE 1=1"
 		c.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM VypocteneCeny"
 		c.PrimaryKeyNameForQuery = "ID"
-		c.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SharedDataTable
+		c.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
 		c.ConnectionName = "Stravovani"
 		c.TableName = "VypocteneCeny"
 		c.HasValue = True
@@ -180,7 +180,7 @@ Public Sub New()        'Tohle je tu proto, aby šla třída použít pro TableB
   <PopisParametru(23)> Public Property Provoz() As sys.clsProvoz
     Get
       If Me("IDProvozy") Is Nothing Then Return Nothing   'pro double init
-      Return colProvozy.GetItem(CType(Me("IDProvozy"), Int16))
+      Return sys.colProvozy.GetItem(CType(Me("IDProvozy"), Int16))
     End Get
     Set(ByVal value As sys.clsProvoz)
       If value Is Nothing Then Me("IDProvozy") = DBNull.Value Else Me("IDProvozy") = value.ID

@@ -4,11 +4,11 @@ Public Class clsVzorecCeny
     Inherits DataRowBasedObject
 
     ''' <summary>
-    ''' GetLoadParams calls this last, so NeverLoad replaces the load type set there.
+    ''' GetLoadParams calls this last, so LargeLoadInAdvance replaces the load type set there.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         MyBase.UpravLoadParams(LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.NeverLoad
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
     End Sub
 
     Protected Overrides Function GetLoadParams() As LoadParams
@@ -16,7 +16,7 @@ Public Class clsVzorecCeny
             .LoadCommandForAllMembers = "SELECT * FROM VzorceCen WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM VzorceCen"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.LoadAllAndEveryOneRecord
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
             .ConnectionName = "Stravovani"
             .TableName = "VzorceCen"
             .HasValue = True

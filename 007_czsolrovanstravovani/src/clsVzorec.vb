@@ -52,7 +52,7 @@ Public Class clsVzorec
     ''' Nazev, and not the empty "TOP 0" result.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadInitialAndEveryOneRecord
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Vzorce WHERE Zruseno IS NULL ORDER BY Nazev"
     End Sub
 
@@ -130,7 +130,7 @@ Public Class clsVzorec
             ' "TOP 0" returns the column structure with no rows.
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Vzorce"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.LoadAllAndEveryOneRecord
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
             .ConnectionName = "Stravovani"
             .TableName = "Vzorce"
             .HasValue = True

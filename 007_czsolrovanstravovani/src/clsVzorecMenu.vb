@@ -12,11 +12,11 @@ Public Class clsVzorecMenu
 #Region "Konfigurace objektu"
 	''' <summary>
 	''' The base adjustment runs first, so the load type set here replaces both its value and the
-	''' lObsolete passed in GetLoadParams.
+	''' LargeLoadInAdvance passed in GetLoadParams.
 	''' </summary>
 	Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
 		MyBase.UpravLoadParams(LoadParams)
-		LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.lNie
+		LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.SmallStaticNoUpdate
 
 
 	End Sub
@@ -71,7 +71,7 @@ Public Class clsVzorecMenu
 		Dim hasZmenil As Boolean = True
 		Dim hasZmeneno As Boolean = True
 
-		Dim moLoadParams As New common.DataRowBasedObject.LoadParams(cmdTemplate, cmdTemplateForInitialLoad, PKName, common.DataRowBasedObject.SharedCollectionLoadTypes.lObsolete, connectionName, dataTableName, hasValue, hasZmenil, hasZmeneno, CollectionName)
+		Dim moLoadParams As New common.DataRowBasedObject.LoadParams(cmdTemplate, cmdTemplateForInitialLoad, PKName, common.DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance, connectionName, dataTableName, hasValue, hasZmenil, hasZmeneno, CollectionName)
 		' This runs after the constructor, so the class-specific adjustments override the
 		' constructor arguments.
 		UpravLoadParams(moLoadParams)

@@ -18,7 +18,7 @@ Public Class clsZalozkaTSProduktu
 		' Replaces the TOP 0 initial command from GetLoadParams with a full read. The whole table
 		' is therefore cached on first use, including rows that have Zruseno set.
 		MyBase.UpravLoadParams(LoadParams)
-		LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.lNie
+		LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.SmallStaticNoUpdate
 		LoadParams.LoadCommandForInitialLoad = "SELECT * FROM ZalozkyTSProduktu"
 	End Sub
 #End Region
@@ -43,7 +43,7 @@ Public Class clsZalozkaTSProduktu
 		Dim hasZmenil As Boolean = True
 		Dim hasZmeneno As Boolean = True
 
-		Dim moLoadParams As New common.DataRowBasedObject.LoadParams(cmdTemplate, cmdTemplateForInitialLoad, PKName, common.DataRowBasedObject.SharedCollectionLoadTypes.lObsolete, connectionName, dataTableName, hasValue, hasZmenil, hasZmeneno, CollectionName)
+		Dim moLoadParams As New common.DataRowBasedObject.LoadParams(cmdTemplate, cmdTemplateForInitialLoad, PKName, common.DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance, connectionName, dataTableName, hasValue, hasZmenil, hasZmeneno, CollectionName)
 		UpravLoadParams(moLoadParams)
 		Return moLoadParams
 	End Function

@@ -16,7 +16,7 @@ Public Class clsZamestnanecNaProvozu
 	Protected Overrides Sub UpravLoadParams(ByRef LoadParams As common.DataRowBasedObject.LoadParams)
 		' The base adjustment is not called here, so the only changes to the GetLoadParams
 		' defaults are the load type and the initial command.
-		LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.lZavislaDataTable
+		LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 		' The initial load reads only rows with no Zruseno, so cancelled assignments are not
 		' cached at start.
 		LoadParams.LoadCommandForInitialLoad = "SELECT * FROM ZamestnanciNaProvozech WHERE Zruseno IS NULL"
@@ -44,7 +44,7 @@ Public Class clsZamestnanecNaProvozu
 		Dim hasZmenil As Boolean = True
 		Dim hasZmeneno As Boolean = True
 
-		Dim moLoadParams As New common.DataRowBasedObject.LoadParams(cmdTemplate, cmdTemplateForInitialLoad, PKName, common.DataRowBasedObject.SharedCollectionLoadTypes.lObsolete, connectionName, dataTableName, hasValue, hasZmenil, hasZmeneno, CollectionName)
+		Dim moLoadParams As New common.DataRowBasedObject.LoadParams(cmdTemplate, cmdTemplateForInitialLoad, PKName, common.DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance, connectionName, dataTableName, hasValue, hasZmenil, hasZmeneno, CollectionName)
 		UpravLoadParams(moLoadParams)
 		Return moLoadParams
 	End Function

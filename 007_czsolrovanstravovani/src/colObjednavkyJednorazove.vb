@@ -37,12 +37,13 @@ Public Class colObjednavkyJednorazove
     End Function
 
     Private Shared DejViewObjednavkyKataloguView As vcolObjednavkyJednorazove
+    Private Shared DejViewObjednavkyKataloguID As Integer
     ''' <summary>
-    ''' The view is built only on the first call and kept in a shared field. Its filter uses the ID
-    ''' of the catalogue passed in that call.
+    ''' The view is kept in a shared field and built again when another catalogue is passed.
     ''' </summary>
     Public Shared Function DejViewObjednavkyKatalogu(ByVal pKatalog As clsLOCKatalogObjednavky) As vcolObjednavkyJednorazove
-        If DejViewObjednavkyKataloguView Is Nothing Then
+        If DejViewObjednavkyKataloguView Is Nothing OrElse DejViewObjednavkyKataloguID <> pKatalog.ID Then
+            DejViewObjednavkyKataloguID = pKatalog.ID
             DejViewObjednavkyKataloguView = New vcolObjednavkyJednorazove("Zruseno IS NULL AND IDKatalogObjednavek=" & common.clsSQLDatabase.NotNull(pKatalog.ID), "Objednano")
             ' The result is discarded, because the load runs only for its side effects. The view
             ' is returned without waiting for it.
@@ -53,8 +54,10 @@ Public Class colObjednavkyJednorazove
         Return DejViewObjednavkyKataloguView
     End Function
     Private Shared DejViewObjednavkyKataloguOdebraneView As vcolObjednavkyJednorazove
+    Private Shared DejViewObjednavkyKataloguOdebraneID As Integer
     Public Shared Function DejViewObjednavkyKataloguOdebrane(ByVal pKatalog As clsLOCKatalogObjednavky) As vcolObjednavkyJednorazove
-        If DejViewObjednavkyKataloguOdebraneView Is Nothing Then
+        If DejViewObjednavkyKataloguOdebraneView Is Nothing OrElse DejViewObjednavkyKataloguOdebraneID <> pKatalog.ID Then
+            DejViewObjednavkyKataloguOdebraneID = pKatalog.ID
             ' Same as the view above, but limited to orders already collected.
             DejViewObjednavkyKataloguOdebraneView = New vcolObjednavkyJednorazove("Zruseno IS NULL AND Odebrano IS NOT NULL AND IDKatalogObjednavek=" & common.clsSQLDatabase.NotNull(pKatalog.ID), "Objednano")
             common.clsLogError.RunAsLoggedBackgroundThread(Sub()
@@ -69,11 +72,12 @@ Public Class colObjednavkyJednorazove
         Return New colObjednavkyJednorazove(DT)
     End Function
     Private Shared VsechnyObjednavkyView As vcolObjednavkyJednorazove
+    Private Shared VsechnyObjednavkyKatalogID As Integer
     ''' <summary>
     ''' This overload has its own shared cache and starts no background load.
     ''' </summary>
     Public Shared Function DejViewObjednavkyKatalogu(ByVal pKatalog As clsKatalogObjednavek) As vcolObjednavkyJednorazove
-        If VsechnyObjednavkyView Is Nothing Then VsechnyObjednavkyView = New vcolObjednavkyJednorazove("Zruseno IS NULL AND IDKatalogObjednavek=" & common.clsSQLDatabase.NotNull(pKatalog.ID), "Objednano")
+        If VsechnyObjednavkyView Is Nothing OrElse VsechnyObjednavkyKatalogID <> pKatalog.ID Then VsechnyObjednavkyKatalogID = pKatalog.ID : VsechnyObjednavkyView = New vcolObjednavkyJednorazove("Zruseno IS NULL AND IDKatalogObjednavek=" & common.clsSQLDatabase.NotNull(pKatalog.ID), "Objednano")
         Return VsechnyObjednavkyView
     End Function
 

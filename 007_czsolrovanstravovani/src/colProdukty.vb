@@ -136,7 +136,7 @@ Public Class vcolProdukty
     Public Function IDs() As String
         ' Comma-separated IDs in view order, for example "3,7,12"; an empty view gives an empty
         ' string.
-        Return String.Join(",", (From p As clsProdukt In Me Select p.ID.ToString))
+        Return String.Join(",", (From p As clsProdukt In Me Select IDText = p.ID.ToString))
     End Function
 
     Public Sub New(ByVal RowFilter As String, ByVal Sort As String)

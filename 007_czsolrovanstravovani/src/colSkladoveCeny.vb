@@ -93,6 +93,10 @@ End Class
 Partial Public Class vcolSkladoveCeny
     Inherits ViewBasedCollection(Of clsSkladovaCena, Integer)
 
+    Public Sub New(ByVal IDProdukty As Integer, ByVal IDProvozy As Integer)
+        MyBase.New("IDProdukty=" & IDProdukty & " AND IDProvozy=" & IDProvozy & " AND Zruseno IS NULL", "Zacatek")
+    End Sub
+
 
     Friend Sub New()
         ' The filter "0=1" makes the view start empty; its rows are sorted by start date.

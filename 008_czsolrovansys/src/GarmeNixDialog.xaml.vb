@@ -1,7 +1,6 @@
 Imports System.Windows
 Imports System.Windows.Input
 Imports cz.solrovan.common
-Imports cz.solrovan.common.IGarmeNixDialog
 
 ''' <summary>
 ''' Interaction logic for GarmeNixDialog.xaml
@@ -9,7 +8,7 @@ Imports cz.solrovan.common.IGarmeNixDialog
 Partial Public Class GarmeNixDialog
     Inherits Window
 
-    Dim mIGarmeNixDialogResult As ZavriOknoEventArgs
+    Dim mIGarmeNixDialogResult As IGarmeNixDialog.ZavriOknoEventArgs
 
     Private Sub New()
         'pro spravny zbehnuti DesignTime kontroly
@@ -61,11 +60,11 @@ Partial Public Class GarmeNixDialog
         End Try
     End Sub
 
-    Public Property IGarmeNixDialogResult() As ZavriOknoEventArgs
+    Public Property IGarmeNixDialogResult() As IGarmeNixDialog.ZavriOknoEventArgs
         Get
             Return Me.mIGarmeNixDialogResult
         End Get
-        Set(ByVal value As ZavriOknoEventArgs)
+        Set(ByVal value As IGarmeNixDialog.ZavriOknoEventArgs)
             Me.mIGarmeNixDialogResult = value
         End Set
     End Property

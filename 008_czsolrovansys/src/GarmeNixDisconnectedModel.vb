@@ -1,6 +1,5 @@
 Imports System.Windows
 Imports cz.solrovan.common
-Imports cz.solrovan.common.IGarmeNixDialog
 
 Public Class GarmeNixDisconnectedModel
     Inherits clsViewModelBase
@@ -56,20 +55,20 @@ Public Class GarmeNixDisconnectedModel
     'událost pro zavření sebe jaoko okno
     Public Event ZavriOkno(ByVal sender As Object, ByVal e As IGarmeNixDialog.ZavriOknoEventArgs) Implements IGarmeNixDialog.ZavriOkno
 
-    Public ReadOnly Property ReloadCommand As Windows.Input.ICommand Implements cz.solrovan.common.IGarmeNixDialog.ReloadCommand
+    Public Overrides ReadOnly Property ReloadCommand As Windows.Input.ICommand Implements cz.solrovan.common.IGarmeNixDialog.ReloadCommand
         Get
             ' Reload closes with a null DialogResult and Uloz closes with True.
             Return New clsGenericCommand(AddressOf MeStorno)
         End Get
     End Property
 
-    Public ReadOnly Property UlozCommand As Windows.Input.ICommand Implements cz.solrovan.common.IGarmeNixDialog.UlozCommand
+    Public Overrides ReadOnly Property UlozCommand As Windows.Input.ICommand Implements cz.solrovan.common.IGarmeNixDialog.UlozCommand
         Get
             Return New clsGenericCommand(AddressOf MeOk)
         End Get
     End Property
 
-    Public Property ReturnParams As ZavriOknoEventArgs Implements IGarmeNixDialog.ReturnParams
+    Public Property ReturnParams As IGarmeNixDialog.ZavriOknoEventArgs Implements IGarmeNixDialog.ReturnParams
 
     Public Sub ZavriDialog()
         If Me IsNot Nothing Then
@@ -78,7 +77,7 @@ Public Class GarmeNixDisconnectedModel
             ' BeginInvoke raises ZavriOkno on the application dispatcher, so the window is closed
             ' on the UI thread whichever thread sent the online signal. It also closes with a null
             ' DialogResult.
-            Application.Current.Dispatcher.BeginInvoke(Sub() RaiseEvent ZavriOkno(Me, New ZavriOknoEventArgs With {.DialogResult = Nothing}))
+            Application.Current.Dispatcher.BeginInvoke(Sub() RaiseEvent ZavriOkno(Me, New IGarmeNixDialog.ZavriOknoEventArgs With {.DialogResult = Nothing}))
         End If
     End Sub
 
@@ -91,7 +90,7 @@ Public Class GarmeNixDisconnectedModel
     End Sub
 
     Private Sub ZaviraciUdalost(Optional ByVal Param As Boolean? = Nothing)
-        RaiseEvent ZavriOkno(Me, New ZavriOknoEventArgs With {.DialogResult = Param})
+        RaiseEvent ZavriOkno(Me, New IGarmeNixDialog.ZavriOknoEventArgs With {.DialogResult = Param})
     End Sub
 #End Region
 

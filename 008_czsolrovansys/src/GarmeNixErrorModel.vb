@@ -54,7 +54,7 @@ Public Class GarmeNixErrorModel
 
 #Region "Modal Dialog"
 
-    Public Overrides ReadOnly Property ReloadCommand As System.Windows.Input.ICommand
+    Public Overrides ReadOnly Property ReloadCommand As System.Windows.Input.ICommand Implements IGarmeNixDialog.ReloadCommand
         Get
             Return New clsGenericCommand(Sub() RaiseEvent ZavriOkno(Me, New IGarmeNixDialog.ZavriOknoEventArgs With {.DialogResult = False}))
         End Get
@@ -64,7 +64,7 @@ Public Class GarmeNixErrorModel
     ''' <summary>
     ''' The error dialog has no confirm action.
     ''' </summary>
-    Public Overrides ReadOnly Property UlozCommand As System.Windows.Input.ICommand
+    Public Overrides ReadOnly Property UlozCommand As System.Windows.Input.ICommand Implements IGarmeNixDialog.UlozCommand
         Get
             Return Nothing
         End Get

@@ -37,7 +37,7 @@ Public Class GarmeNixYesNoModel
     ''' Closing with DialogResult False is the "No" answer. Each read of the property returns a new
     ''' command.
     ''' </summary>
-    Public Overrides ReadOnly Property ReloadCommand As System.Windows.Input.ICommand
+    Public Overrides ReadOnly Property ReloadCommand As System.Windows.Input.ICommand Implements IGarmeNixDialog.ReloadCommand
         Get
             Return New clsGenericCommand(Sub() RaiseEvent ZavriOkno(Me, New IGarmeNixDialog.ZavriOknoEventArgs With {.DialogResult = False}))
         End Get
@@ -46,7 +46,7 @@ Public Class GarmeNixYesNoModel
     ''' <summary>
     ''' Closing with DialogResult True is the "Yes" answer.
     ''' </summary>
-    Public Overrides ReadOnly Property UlozCommand As System.Windows.Input.ICommand
+    Public Overrides ReadOnly Property UlozCommand As System.Windows.Input.ICommand Implements IGarmeNixDialog.UlozCommand
         Get
             Return New clsGenericCommand(Sub() RaiseEvent ZavriOkno(Me, New IGarmeNixDialog.ZavriOknoEventArgs With {.DialogResult = True}))
         End Get

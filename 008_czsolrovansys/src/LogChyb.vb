@@ -9,7 +9,7 @@ Public Class clsLogChyb
 
 	Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
 		MyBase.UpravLoadParams(LoadParams)
-		LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SharedDataTable
+		LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 		' UpravLoadParams runs after GetLoadParams has filled its defaults, so this replaces the
 		' empty TOP 0 load with the newest 200 entries by Zmeneno.
 		LoadParams.LoadCommandForInitialLoad = "SELECT TOP 200 * FROM LogChyb  ORDER BY Zmeneno DESC"
@@ -41,7 +41,7 @@ Public Class clsLogChyb
 		Params.LoadCommandForAllMembers = "SELECT * FROM LogChyb WHERE 1=1"
 		Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LogChyb"
 		Params.PrimaryKeyNameForQuery = "ID"
-		Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.ColemVsechno
+		Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 		Params.ConnectionName = "System"
 		Params.TableName = "LogChyb"
 		Params.HasValue = True
@@ -206,11 +206,11 @@ Public Class colLogChyb
 		mProbihaSynchronizace = True
 		Try
 			mSynchroTimer.Stop()
-			If Not clsCommonSignaler.GetSignaler.Offline And MamPripojeniKLokalniDB() Then
+			If Not clsCommonSignaler.GetSignaler.Offline And SystemDB.MamPripojeniKLokalniDB() Then
 				Dim Prenesno As Integer
 				' Terminals without LocalDB count as 0 transferred, which stops polling.
 				If clsJadroISKAM.GetJadro.Terminal.LocalDB Then
-					Prenesno = SynchronizujLogChyb()
+					Prenesno = SystemDB.SynchronizujLogChyb()
 				Else
 					Prenesno = 0
 				End If

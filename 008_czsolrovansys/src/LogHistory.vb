@@ -25,7 +25,7 @@ Public Class clsLogHistory
 	''' Saves first, then clears the cache. The next URL read then deserializes the stored text,
 	''' which may have been cut to 1000 chars.
 	''' </summary>
-	Public Sub ChangeURL(ByVal URL As clsISKAMURL)
+	Public Sub ChangeURL(ByVal URL As clsISKAMURL) Implements IntLogHistory.ChangeURL
 		URLOkna = clsISKAMURL.XML(URL)
 		SaveMe()
 		mURL = Nothing
@@ -37,7 +37,7 @@ Public Class clsLogHistory
 	''' Full fences on both sides keep the close time and save from being reordered with memory
 	''' accesses around this call.
 	''' </summary>
-	Public Sub NastavZavreno()
+	Public Sub NastavZavreno() Implements IntLogHistory.NastavZavreno
 		System.Threading.Thread.MemoryBarrier()
 		Zavreno = Now
 		SaveMe()
@@ -67,7 +67,7 @@ Public Class clsLogHistory
 		Params.LoadCommandForAllMembers = "SELECT * FROM LogHistory WHERE 1=1"
 		Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LogHistory"
 		Params.PrimaryKeyNameForQuery = "ID"
-		Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.ColemVsechno
+		Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
 		Params.ConnectionName = "System"
 		Params.TableName = "LogHistory"
 		Params.HasValue = True

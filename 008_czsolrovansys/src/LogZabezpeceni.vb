@@ -43,7 +43,7 @@ Public Class clsLogZabezpeceni
 
 	Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
 		MyBase.UpravLoadParams(LoadParams)
-		LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.ColemVsechno
+		LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
 		' UpravLoadParams runs last, so WHERE 0=1 replaces TOP 0. Either way the initial load
 		' holds no rows.
 		LoadParams.LoadCommandForInitialLoad = "SELECT * FROM LogZabezpeceni WHERE 0=1"
@@ -75,7 +75,7 @@ Public Class clsLogZabezpeceni
 		Params.LoadCommandForAllMembers = "SELECT * FROM LogZabezpeceni WHERE 1=1"
 		Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LogZabezpeceni"
 		Params.PrimaryKeyNameForQuery = "ID"
-		Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.ColemVsechno
+		Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
 		Params.ConnectionName = "System"
 		Params.TableName = "LogZabezpeceni"
 		Params.HasValue = True

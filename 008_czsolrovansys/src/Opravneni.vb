@@ -11,7 +11,7 @@ Public Class clsPravo
         Try
             GetLoadParams = New LoadParams()
             GetLoadParams.PrimaryKeyNameForQuery = "ID"
-            GetLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadInConstructor
+            GetLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStaticNoUpdate
             GetLoadParams.HasValue = True
             ' The embedded data has no Zmenil or Zmeneno columns, so these stay False.
             GetLoadParams.HasColumnZmenil = False
@@ -131,7 +131,7 @@ Public Class clsSkupinaPrav
         Try
             GetLoadParams = New LoadParams()
             GetLoadParams.PrimaryKeyNameForQuery = "ID"
-            GetLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadInConstructor
+            GetLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStaticNoUpdate
             GetLoadParams.HasValue = True
             GetLoadParams.HasColumnZmenil = False
             GetLoadParams.HasColumnZmeneno = False

@@ -9,7 +9,7 @@ Partial Public Class clsPreference
     ''' instead of primary key.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllByFK
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Preference WHERE IDUzivatele=" & clsSQLDatabase.NotNull(clsJadroISKAM.GetJadro.PrihlasenyUzivatel.ID)
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM Preference WHERE IDUzivatele=" & clsSQLDatabase.NotNull(clsJadroISKAM.GetJadro.PrihlasenyUzivatel.ID)
     End Sub
@@ -24,7 +24,7 @@ Partial Public Class clsPreference
         ' TOP 0 returns only the table schema; UpravLoadParams replaces this command below.
         Vysledek.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Preference"
         Vysledek.PrimaryKeyNameForQuery = "ID"
-        Vysledek.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllByPk
+        Vysledek.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         Vysledek.ConnectionName = "System"
         Vysledek.TableName = "Preference"
         Vysledek.HasValue = True
@@ -187,7 +187,7 @@ Partial Public Class clsPreference
                         aRozsahDat = Preference.Data
                         AddHandler aRozsahDat.PropertyChanged, AddressOf Data_PropertyChanged
                     End If
-                    Return aRozsahDat
+                    Return CType(CObj(aRozsahDat), T)
                 ElseIf GetType(T) Is GetType(clsParametr.RozsahyDat) Then
                     ' Built once under the lock; later reads reload it from the current Data so it
                     ' follows the row.
@@ -199,7 +199,7 @@ Partial Public Class clsPreference
                     Else
                         mRozsahyDat.nastavData(Preference.Data)
                     End If
-                    Return mRozsahyDat
+                    Return CType(CObj(mRozsahyDat), T)
                 ElseIf GetType(T).FullName.StartsWith("cz.solrovan.") Then
                     Dim aClsTypeInfo As clsTypeInfo = clsTypeInfo.GetTypeInfo(GetType(T))
                     If Not aClsTypeInfo Is Nothing Then
@@ -211,7 +211,7 @@ Partial Public Class clsPreference
                 If String.IsNullOrEmpty(Preference.Data) Then
                     Return mVychoziHodnota
                 Else
-                    Return Preference.Data
+                    Return CType(Microsoft.VisualBasic.CompilerServices.Conversions.ChangeType(Preference.Data, GetType(T)), T)
                 End If
             End Get
             Set(ByVal value As T)

@@ -74,10 +74,10 @@ Partial Class SystemDB
         ' reload select. No rows come back and the shared clsOpravneni table is left untouched.
         sPrikaz.AppendLine("   RETURN")
         ' Only the one inserted or updated row is reloaded and merged into the shared table.
-        sPrikaz.AppendLine(clsOpravneni.LoadCommandForAllMembers & " AND ID=@ID")
+        sPrikaz.AppendLine(colOpravneni.LoadCommandForAllMembers & " AND ID=@ID")
         Dim DT As DataTable = mRemoteDB.SQL(sPrikaz.ToString)
         If DT?.Rows.Count > 0 Then
-            clsOpravneni.UpdateSharedTable(DT)
+            colOpravneni.UpdateSharedTable(DT)
         End If
     End Sub
 
@@ -107,10 +107,10 @@ Partial Class SystemDB
         sPrikaz.AppendLine("   UPDATE Opravneni SET Hodnota=@Hodnota, Zmenil=" & Logged & ", Zmeneno=GetDate() WHERE ID=@ID")
         sPrikaz.AppendLine("ELSE")
         sPrikaz.AppendLine("   RETURN")
-        sPrikaz.AppendLine(clsOpravneni.LoadCommandForAllMembers & " AND ID=@ID")
+        sPrikaz.AppendLine(colOpravneni.LoadCommandForAllMembers & " AND ID=@ID")
         Dim DT As DataTable = mRemoteDB.SQL(sPrikaz.ToString)
         If DT?.Rows.Count > 0 Then
-            clsOpravneni.UpdateSharedTable(DT)
+            colOpravneni.UpdateSharedTable(DT)
         End If
     End Sub
 
@@ -205,10 +205,10 @@ Partial Class SystemDB
         sPrikaz.AppendLine("")
         ' Only rows changed or inserted by this batch are reloaded. When nothing changed, the
         ' select returns no rows and the shared table is not touched.
-        sPrikaz.AppendLine(clsOpravneniProvozy.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @ZmenenaOpravneni)")
+        sPrikaz.AppendLine(colOpravneniProvozy.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @ZmenenaOpravneni)")
         Dim DT As DataTable = mRemoteDB.SQL(sPrikaz.ToString)
         If DT?.Rows.Count > 0 Then
-            clsOpravneniProvozy.UpdateSharedTable(DT)
+            colOpravneniProvozy.UpdateSharedTable(DT)
         End If
     End Sub
 
@@ -251,10 +251,10 @@ Partial Class SystemDB
         ' user, and none for cancelled sites.
         sPrikaz.AppendLine("WHERE ID IN (" & sIDProvozu & ") AND ID NOT IN (SELECT IDProvozy FROM @ExistujiciOpravneni) AND Zruseno IS NULL")
         sPrikaz.AppendLine("")
-        sPrikaz.AppendLine(clsOpravneniProvozy.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @ZmenenaOpravneni)")
+        sPrikaz.AppendLine(colOpravneniProvozy.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @ZmenenaOpravneni)")
         Dim DT As DataTable = mRemoteDB.SQL(sPrikaz.ToString)
         If DT?.Rows.Count > 0 Then
-            clsOpravneniProvozy.UpdateSharedTable(DT)
+            colOpravneniProvozy.UpdateSharedTable(DT)
         End If
     End Sub
 
@@ -292,10 +292,10 @@ Partial Class SystemDB
         ' row has IDProvozy NULL, NOT IN matches nothing and no row is inserted.
         sPrikaz.AppendLine("WHERE ID NOT IN (SELECT IDProvozy FROM @ExistujiciOpravneni) AND Zruseno IS NULL")
         sPrikaz.AppendLine("")
-        sPrikaz.AppendLine(clsOpravneniProvozy.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @ZmenenaOpravneni)")
+        sPrikaz.AppendLine(colOpravneniProvozy.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @ZmenenaOpravneni)")
         Dim DT As DataTable = mRemoteDB.SQL(sPrikaz.ToString)
         If DT?.Rows.Count > 0 Then
-            clsOpravneniProvozy.UpdateSharedTable(DT)
+            colOpravneniProvozy.UpdateSharedTable(DT)
         End If
     End Sub
 
@@ -330,10 +330,10 @@ Partial Class SystemDB
         ' As for the group, every non-cancelled site without a row for this user gets one.
         sPrikaz.AppendLine("WHERE ID NOT IN (SELECT IDProvozy FROM @ExistujiciOpravneni) AND Zruseno IS NULL")
         sPrikaz.AppendLine("")
-        sPrikaz.AppendLine(clsOpravneniProvozy.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @ZmenenaOpravneni)")
+        sPrikaz.AppendLine(colOpravneniProvozy.LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @ZmenenaOpravneni)")
         Dim DT As DataTable = mRemoteDB.SQL(sPrikaz.ToString)
         If DT?.Rows.Count > 0 Then
-            clsOpravneniProvozy.UpdateSharedTable(DT)
+            colOpravneniProvozy.UpdateSharedTable(DT)
         End If
     End Sub
 

@@ -126,7 +126,7 @@ Partial Class SystemDB
         Select Case Opravneni
             Case TypyOpravneni.Cteni
                 Return "R"
-            Case TypyOpravneni.Zapis
+            Case TypyOpravneni.CteniAZapis
                 Return "W"
             Case Else
                 Return "N"
@@ -147,7 +147,7 @@ Partial Class SystemDB
                         ",GetDate())")
 
         RemoteDB.SQL(lcmd.ToString)
-        Return colParametr.GetItem(ID)
+        Return colParametry.GetItem(ID)
     End Function
 
 #End Region

@@ -64,7 +64,7 @@ Partial Friend Class SystemDB
     End Sub
 
     Public Shared Function MenyDleZkratky(ByVal Zkratka As String) As DataTable
-        Return RemoteDB.SQL(clsMena.LoadCommandForAllMembers() & " AND Zkratka=" & clsSQLDatabase.NotNull(Zkratka))
+        Return RemoteDB.SQL(colMeny.LoadCommandForAllMembers() & " AND Zkratka=" & clsSQLDatabase.NotNull(Zkratka))
     End Function
 
     Public Shared Sub AktualizujKLDleObjektu(ByVal Kurzy As Dictionary(Of String, clsKurzMeny))
@@ -199,7 +199,7 @@ Partial Friend Class SystemDB
 
             Dim dt As DataTable = RemoteDB.SQL(strSQL.ToString, New clsSQLDatabase.QueryParams() With {.XActAbort = True})
             If dt IsNot Nothing AndAlso dt.Rows.Count > 0 AndAlso Not IsDBNull(dt.Rows(0)("ID")) Then
-                Return clsSmena.GetItem(dt.Rows(0)("ID"))
+                Return colSmeny.GetItem(dt.Rows(0)("ID"))
             Else
                 Return Nothing
             End If
@@ -226,9 +226,9 @@ Partial Friend Class SystemDB
         Dim Radky As DataTable = RemoteDB.SQL(strSQL.ToString)
         If Radky.Rows.Count = 0 Then Return Nothing
 
-        clsSmena.UpdateSharedTable(Radky)
+        colSmeny.UpdateSharedTable(Radky)
 
-        Return clsSmena.GetItem(Radky.Rows(0)("ID"))
+        Return colSmeny.GetItem(Radky.Rows(0)("ID"))
 
     End Function
 
@@ -299,9 +299,9 @@ Partial Friend Class SystemDB
         strSQL.AppendLine("VALUES " & Join(sqlLines.ToArray, ", "))
 
         Dim DS As DataSet = RemoteDB.SQLDS(strSQL.ToString, New clsSQLDatabase.QueryParams() With {.Transaction = True})
-        clsSmenarnaHotovostPokladny.UpdateSharedTable(DS.Tables(0))
-        clsSmenarnaHotovostPokladnyCastka.UpdateSharedTable(DS.Tables(1))
-        Return clsSmenarnaHotovostPokladny.GetItem(DS.Tables(0).Rows(0)(0))
+        colSmenarnaHotovostPokladny.UpdateSharedTable(DS.Tables(0))
+        colSmenarnaHotovostPokladnyCastky.UpdateSharedTable(DS.Tables(1))
+        Return colSmenarnaHotovostPokladny.GetItem(DS.Tables(0).Rows(0)(0))
 
     End Function
 End Class

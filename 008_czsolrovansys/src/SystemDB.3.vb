@@ -260,7 +260,7 @@ Partial Friend Class SystemDB
             SB.AppendLine("SELECT COUNT(*) FROM LogChyb WHERE JePreneseno=0")
 
             Dim DT As DataTable = LocalDB.SQL(SB.ToString)
-            clsLogChyb.UpdateSharedTable()
+            colLogChyb.UpdateSharedTable()
             ' The count covers rows logged after the cutoff.
             Return CInt(DT.Rows(0)(0))
 
@@ -473,9 +473,9 @@ Partial Friend Class SystemDB
         ' Any result other than exactly one row gives Nothing.
         If DT IsNot Nothing AndAlso DT.Rows.Count = 1 Then
             With DT.Rows(0)
-                Dim M As clsObec = clsObec.GetItem(CInt(.Item(0)))
-                Dim O As clsCastObce = clsCastObce.GetItem(CInt(.Item(1)))
-                Return clsPSC.GetItem(CInt(.Item(2)))
+                Dim M As clsObec = colObce.GetItem(CInt(.Item(0)))
+                Dim O As clsCastObce = colCastiObce.GetItem(CInt(.Item(1)))
+                Return colPSC.GetItem(CInt(.Item(2)))
 
             End With
         Else
@@ -487,7 +487,7 @@ Partial Friend Class SystemDB
     Friend Shared Function DejStatDleZkratky(ByVal Zkratka As String) As clsStat
         ' The first state with that Kod is returned, or Nothing when none matches.
         Dim DT As DataTable = RemoteDB.SQL("SELECT * FROM Staty WHERE Kod = " & RemoteDB.NotNull(Zkratka))
-        If DT.Rows.Count > 0 Then Return clsStat.GetItem(CShort(DT.Rows(0)("ID")))
+        If DT.Rows.Count > 0 Then Return colStaty.GetItem(CShort(DT.Rows(0)("ID")))
         Return Nothing
     End Function
 

@@ -14,7 +14,7 @@ Partial Friend Class SystemDB
         Dim sb As New System.Text.StringBuilder
         sb.AppendLine("DECLARE @Doklad as INT = " & clsSQLDatabase.NotNull(Doklad.ID))
         Select Case Doklad.IDkTypyDokladu
-            Case TypyDokladu.FakturaVystavena, TypyDokladu.ObjednavkaPrijata
+            Case TypyDokladu.Faktura, TypyDokladu.DokladOPouziti
                 sb.AppendLine("SELECT P.Sazba as SazbaDPH,SUM(dbo.DejZakladDPH(P.Castka, P.Sazba)) as ZakladDPH, SUM(P.Castka) as Celkem")
                 sb.AppendLine("FROM")
                 ' Each visible claim is merged with the hidden claims pointing at it through
@@ -31,7 +31,7 @@ Partial Friend Class SystemDB
                 sb.AppendLine("GROUP BY P.ID) P")
                 sb.AppendLine("GROUP BY P.Sazba")
                 sb.AppendLine("ORDER BY P.Sazba ")
-            Case TypyDokladu.ZalohovaFaktura, TypyDokladu.PotvrzeniPlatbyPrijate, TypyDokladu.CenovaNabidkaVystavena
+            Case TypyDokladu.ZalohovaFaktura, TypyDokladu.DokladNaPrijatouPlatbu, TypyDokladu.Vnitrofaktura
                 sb.AppendLine("SELECT P.Sazba as SazbaDPH,SUM(dbo.DejZakladDPH(P.Castka, P.Sazba)) as ZakladDPH, SUM(P.Castka) as Celkem")
                 sb.AppendLine("FROM")
                 sb.AppendLine("(SELECT P.ID,MIN(P.CastkaFaktura)+ISNULL(SUM(SP.CastkaFaktura),0) as Castka,MIN(P.SazbaDPH) as Sazba")

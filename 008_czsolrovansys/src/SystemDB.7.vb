@@ -410,8 +410,8 @@ Partial Friend Class SystemDB
         SQL.AppendLine("SELECT * FROM Klienti WHERE ID=@ID")
 
         Dim Table As DataTable = RemoteDB.SQL(SQL.ToString)
-        clsKlient.UpdateSharedTable(Table)
-        Return clsKlient.GetItem(CInt(Table.Rows(0)("ID")))
+        colKlienti.UpdateSharedTable(Table)
+        Return colKlienti.GetItem(CInt(Table.Rows(0)("ID")))
     End Function
 
     'Zvyšuje počet varování u úlohy s ID předaným v parametru

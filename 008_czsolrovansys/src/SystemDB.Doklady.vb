@@ -356,7 +356,7 @@ Partial Friend Class SystemDB
         Select Case Doklad.IDkTypyDokladu
             ' Proforma, advance and card documents read the CastkaHotove/IDDokladyHotove pair.
             ' Invoices, refunds and PpFaktura read the CastkaFaktura/IDDokladyFaktura pair.
-            Case TypyDokladu.ProformaFaktura, TypyDokladu.ZalohovaFaktura, TypyDokladu.PotvrzeniKPlatbeKartou
+            Case TypyDokladu.PrijmovyPokladniDoklad, TypyDokladu.ZalohovaFaktura, TypyDokladu.PotvrzeniKPlatbeKartou
                 SQL.AppendLine("SELECT P.IDPopisyPohledavek, P.SazbaDPH, PS.Castka as JednSDPH, COUNT(*) as Pocet, dbo.DejZakladDPH(PS.Castka, P.SazbaDPH) as JednBezDPH")
                 SQL.AppendLine("FROM")
                 ' Hidden receivables are folded into the one they are hidden in. MIN only
@@ -374,7 +374,7 @@ Partial Friend Class SystemDB
                 ' Identical items (same description, rate and unit price) collapse into one line,
                 ' and Pocet holds their count.
                 SQL.AppendLine("GROUP BY P.IDPopisyPohledavek,P.SazbaDPH,PS.Castka")
-            Case TypyDokladu.Faktura, TypyDokladu.Vratka, TypyDokladu.PpFaktura
+            Case TypyDokladu.Faktura, TypyDokladu.Vratka, TypyDokladu.Dobropis
                 SQL.AppendLine("SELECT P.IDPopisyPohledavek, P.SazbaDPH, PS.Castka as JednSDPH, COUNT(*) as Pocet, dbo.DejZakladDPH(PS.Castka, P.SazbaDPH) as JednBezDPH")
                 SQL.AppendLine("FROM")
                 SQL.AppendLine("(SELECT P.ID ID,MIN(P.CastkaFaktura)+ISNULL(SUM(SV.CastkaFaktura),0) AS Castka")

@@ -32,12 +32,12 @@ Partial Friend Class SystemDB
             If RemoteDB Is Nothing Then
                 Return False
             End If
-            If RemoteDB.State = cz.solrovan.common.clsSQLDatabase.States.stClosed Then 'pokud neexistuje spojení nebo je uzaviřené
+            If RemoteDB.State = cz.solrovan.common.clsSQLDatabase.States.Closed Then 'pokud neexistuje spojení nebo je uzaviřené
                 Dim qp As New cz.solrovan.common.clsSQLDatabase.QueryParams
                 qp.SkipLogErrors = True
                 RemoteDB.SQL("SELECT 1", qp)
             End If
-            Return RemoteDB.State = cz.solrovan.common.clsSQLDatabase.States.stOpen
+            Return RemoteDB.State = cz.solrovan.common.clsSQLDatabase.States.Connected
         Catch ex As Exception
             Return False
         End Try

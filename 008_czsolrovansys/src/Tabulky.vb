@@ -19,7 +19,7 @@ Public Class clsTabulka
         parametry.LoadCommandForAllMembers = "SELECT * FROM Tabulky WHERE 1=1"
         parametry.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Tabulky"
         parametry.PrimaryKeyNameForQuery = "ID"
-        parametry.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadAll
+        parametry.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         parametry.ConnectionName = "System"
         parametry.TableName = "Tabulky"
         parametry.HasValue = True

@@ -19,7 +19,7 @@ Public Class clsLogLokalni
             ' gets the shape of LogLokalni without its data.
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LogLokalni"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.CompletelyShared
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
             .ConnectionName = "System"
             .TableName = "LogLokalni"
             .HasValue = True
@@ -163,7 +163,7 @@ Public Class clsLogSystemovy
             .LoadCommandForAllMembers = "SELECT * FROM LogSystemovy WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LogSystemovy"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.CompletelyShared
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
             .ConnectionName = "System"
             .TableName = "LogSystemovy"
             .HasValue = True
@@ -265,7 +265,7 @@ Public Class clsLogWebu
             .LoadCommandForAllMembers = "SELECT * FROM LogWebu WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM LogWebu"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.CompletelyShared
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
             .ConnectionName = "System"
             .TableName = "LogWebu"
             .HasValue = True
@@ -382,7 +382,7 @@ Public Class clsPopisPohledavky
             .LoadCommandForAllMembers = "SELECT * FROM PopisyPohledavek WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM PopisyPohledavek"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.CompletelyShared
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
             .ConnectionName = "System"
             .TableName = "PopisyPohledavek"
             .HasValue = True
@@ -475,7 +475,7 @@ Public Class clsPrehledPouziti
             .LoadCommandForAllMembers = "SELECT * FROM PrehledyPouziti WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM PrehledyPouziti"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.CompletelyShared
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
             .ConnectionName = "System"
             .TableName = "PrehledyPouziti"
             .HasValue = True
@@ -577,7 +577,7 @@ Public Class clsSloupec
             .LoadCommandForAllMembers = "SELECT * FROM Sloupce WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Sloupce"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.CompletelyShared
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
             .ConnectionName = "System"
             .TableName = "Sloupce"
             .HasValue = True
@@ -737,7 +737,7 @@ Public Class clsSmenarnaHotovostPokladnyCastka
             .LoadCommandForAllMembers = "SELECT * FROM SmenarnaHotovostPokladnyCastky WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM SmenarnaHotovostPokladnyCastky"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.CompletelyShared
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
             .ConnectionName = "System"
             .TableName = "SmenarnaHotovostPokladnyCastky"
             .HasValue = True

@@ -24,7 +24,7 @@ Public Class clsUlohaProvedena
         ' Runs after the generated defaults and overrides them. The shared collection starts
         ' with only the runs of the last 7 days. The join adds IDUlohy, and LEFT JOIN keeps
         ' runs whose plan row is missing, with IDUlohy then null.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadShared_LastXHours
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT T.*, UP.IDUlohy FROM UlohyProvedene T LEFT JOIN UlohyPlan UP ON UP.ID=T.IDUlohyPlan WHERE Zacatek>dateadd(d,-7,getdate())"
         LoadParams.LoadCommandForAllMembers = "SELECT T.*, UP.IDUlohy FROM UlohyProvedene T LEFT JOIN UlohyPlan UP ON UP.ID=T.IDUlohyPlan WHERE 1=1"
         ' Qualified with T because both joined tables have an ID column, so a bare ID would be
@@ -61,7 +61,7 @@ Public Class clsUlohaProvedena
             .LoadCommandForAllMembers = "SELECT * FROM UlohyProvedene WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM UlohyProvedene"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadSharedAll
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
             .ConnectionName = "System"
             .TableName = "UlohyProvedene"
             .HasValue = True
@@ -289,6 +289,14 @@ Public Class vcolUlohyProvedene
                 ' constructor returns before this finishes.
                 Dim CCC As New colUlohyProvedene("Zacatek>" & clsSQLDatabase.NotNull(Today.AddDays(-30)))
             End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' Běhy jedné úlohy (přes všechny její plány), nejnovější první.
+    ''' </summary>
+    Friend Sub New(ByVal Uloha As clsUloha)
+        MyBase.New("IDUlohy=" & Uloha.ID, "Zacatek DESC")
+        Dim lProvedene As New colUlohyProvedene("IDUlohyPlan IN (SELECT ID FROM UlohyPlan WHERE IDUlohy=" & clsSQLDatabase.NotNull(Uloha.ID) & ")")
     End Sub
 
 End Class

@@ -7,7 +7,7 @@ Public Class clsUpdaterDotaz
         parametry.LoadCommandForAllMembers = "SELECT * FROM UpdaterDotazy WHERE 1=1"
         parametry.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM UpdaterDotazy"
         parametry.PrimaryKeyNameForQuery = "ID"
-        parametry.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadAll
+        parametry.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         parametry.ConnectionName = "System"
         parametry.TableName = "UpdaterDotazy"
         parametry.HasValue = True

@@ -11,7 +11,7 @@ Public Class clsUzaverka
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         ' Nothing is loaded up front. The initial query returns only the table schema.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadShared_Nothing
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Uzaverky WHERE 0=1"
     End Sub
 
@@ -105,7 +105,7 @@ Public Class clsUzaverka
             .LoadCommandForAllMembers = "SELECT * FROM Uzaverky WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Uzaverky"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadSharedAll
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
             .ConnectionName = "System"
             .TableName = "Uzaverky"
             .HasValue = True

@@ -8,7 +8,7 @@ Public Class clsUzivatelOmezeniProvozu
         parametry.LoadCommandForAllMembers = "SELECT * FROM UzivateleOmezeniProvozu WHERE 1=1"
         parametry.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM UzivateleOmezeniProvozu"
         parametry.PrimaryKeyNameForQuery = "ID"
-        parametry.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadAll
+        parametry.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         parametry.ConnectionName = "System"
         parametry.TableName = "UzivateleOmezeniProvozu"
         parametry.HasValue = True

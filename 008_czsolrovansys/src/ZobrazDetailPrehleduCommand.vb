@@ -37,8 +37,10 @@ Public Class ZobrazDetailPrehleduCommand
             Dim pr As clsPrehled = o.Prehled
             If pr.IDPrehledyDetail = 0 Then Exit Sub
             Dim url As clsISKAMURL = clsISKAMURL.AddURL("Prehledy", "Prehled").AddValue("ID", pr.IDPrehledyDetail)
+            Dim IndexParametru As Integer = 0
             For Each p As clsParametrPrehleduViewModel In o.Parametry
-                url.AddValue(p.ParametrPrehledu.Nazev, p.Hodnota)
+                url.AddValue(If(String.IsNullOrEmpty(p.ParametrPrehledu.Nazev), "Param" & IndexParametru, p.ParametrPrehledu.Nazev), p.Hodnota)
+                IndexParametru += 1
             Next
             Dim l As New List(Of String)
             For Each a As AgregacniSloupec In pr.SloupcoveAgregace

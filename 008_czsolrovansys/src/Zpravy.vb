@@ -7,7 +7,7 @@ Public Class clsZprava
         parametry.LoadCommandForAllMembers = "SELECT * FROM Zpravy WHERE 1=1"
         parametry.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Zpravy"
         parametry.PrimaryKeyNameForQuery = "ID"
-        parametry.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadAll
+        parametry.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         parametry.ConnectionName = "System"
         parametry.TableName = "Zpravy"
         parametry.HasValue = True

@@ -6,7 +6,7 @@ Public Class clsAdresa
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As common.DataRowBasedObject.LoadParams)
         ' Runs last in GetLoadParams, so these values override the ones set there.
-        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.DataRow 'protože client potřebuje znát colAdresy, aby si z toho napnul adresy Zaměstanců i Pracujících (i Aktivit, ale pokud tam zarovnám jiné trvalé a přechodné, tak to sem taky vhodím, jinak se to k tomu postupně nabalí)
+        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates 'protože client potřebuje znát colAdresy, aby si z toho napnul adresy Zaměstanců i Pracujících (i Aktivit, ale pokud tam zarovnám jiné trvalé a přechodné, tak to sem taky vhodím, jinak se to k tomu postupně nabalí)
         ' 0=1 returns no rows, so the initial load brings only the table schema.
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Adresy WHERE 0=1"
     End Sub
@@ -85,7 +85,7 @@ Public Class clsAdresa
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM Adresy WHERE 1=1"
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Adresy"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.DataRow
+        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         LoadParams.ConnectionName = "System"
         LoadParams.TableName = "Adresy"
         LoadParams.HasValue = True
@@ -127,7 +127,7 @@ Public Class clsAdresa
 
     Public Overloads Property PSC() As clsPSC
         Get
-            If Me("IDPSC") Is Nothing Then Return Nothing Else Return colPSCs.GetItem(Me("IDPSC"))
+            If Me("IDPSC") Is Nothing Then Return Nothing Else Return colPSC.GetItem(Me("IDPSC"))
         End Get
         Set(ByVal Value As clsPSC)
             If Value Is Nothing Then Me("IDPSC") = DBNull.Value Else Me("IDPSC") = Value.ID

@@ -3,7 +3,7 @@ Public Class clsAmbasada
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As common.DataRowBasedObject.LoadParams)
         ' Runs last in GetLoadParams, so None replaces the DataRow set there.
-        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.None
+        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.SmallStaticNoUpdate
         ' 1=1 loads all embassies at first load, replacing the schema-only TOP 0 command.
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Ambasady WHERE 1=1"
     End Sub
@@ -40,7 +40,7 @@ Public Class clsAmbasada
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM Ambasady WHERE 1=1"
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Ambasady"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.DataRow
+        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.SmallStaticNoUpdate
         LoadParams.ConnectionName = "System"
         LoadParams.TableName = "Ambasady"
         LoadParams.HasValue = True

@@ -13,7 +13,7 @@ Public Class clsAvizo
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         With LoadParams
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.bHMOTNOSTNI
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         End With
     End Sub
 
@@ -47,7 +47,7 @@ Public Class clsAvizo
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Aviza"
             .PrimaryKeyNameForQuery = "ID"
 
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.ZIVOTNOSTNI
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
             .ConnectionName = "System"
             .TableName = "Aviza"
 

@@ -12,7 +12,7 @@ Public Class clsCastObce
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         With LoadParams
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.ZIVOTNOSTNI
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStaticNoUpdate
             .LoadCommandForInitialLoad = "SELECT * FROM CastiObce"
         End With
     End Sub
@@ -63,7 +63,7 @@ Public Class clsCastObce
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM CastiObce"
             .PrimaryKeyNameForQuery = "ID"
 
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.ZIVOTNOSTNI
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStaticNoUpdate
             .ConnectionName = "System"
             .TableName = "CastiObce"
 

@@ -12,7 +12,7 @@ Public Class clsCelkovyDluhKlienta
             .LoadCommandForInitialLoad = "SELECT * FROM CelkoveDluhyKlientu WHERE 1=1"
             .PrimaryKeyNameForQuery = "ID"
 
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.nikdy
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStaticNoUpdate
             .ConnectionName = "System"
             .TableName = "CelkoveDluhyKlientu"
 

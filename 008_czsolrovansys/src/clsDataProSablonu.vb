@@ -56,7 +56,7 @@ Public Class clsDataProSablonu
         setXML(Data)
     End Sub
 
-    Public Sub New(ByVal Sablona As clsDopisSablona, ByVal Objekty As Object())
+    Public Sub New(ByVal Sablona As clsDopisSablona, ByVal ParamArray Objekty As Object())
         Me.New(Sablona, Objekty, Nothing)
     End Sub
 

@@ -12,7 +12,7 @@ Public Class clsDojezdnost
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         With LoadParams
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.nikdy
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
             .LoadCommandForInitialLoad = "SELECT * FROM Dojezdnosti WHERE 0=1"
         End With
     End Sub
@@ -37,7 +37,7 @@ Public Class clsDojezdnost
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Dojezdnosti"
             .PrimaryKeyNameForQuery = "ID"
 
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.ZIVOTNOSTNI
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
             .ConnectionName = "System"
             .TableName = "Dojezdnosti"
 

@@ -27,7 +27,7 @@ Public Class clsDojezdnostiMisto
     'Při načítání se upraví parametry (nad ten z objektu, pokud existuje)
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
         'Vlastní objekt to má celé uložené v Lookupech, není tedy třeba i žádný shared
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.NoSharedCollectionLoad
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStaticNoUpdate
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM DojezdnostiMista"
     End Sub
 
@@ -318,7 +318,7 @@ Public Class clsDojezdnostiMisto
         Vratit.LoadCommandForAllMembers = "SELECT * FROM DojezdnostiMista WHERE 1=1"
         Vratit.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM DojezdnostiMista"
         Vratit.PrimaryKeyNameForQuery = "ID"
-        Vratit.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.AllValuesWhenCollectionNeeded
+        Vratit.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.SmallStaticNoUpdate
         Vratit.ConnectionName = "System"
         Vratit.TableName = "DojezdnostiMista"
         Vratit.HasValue = True

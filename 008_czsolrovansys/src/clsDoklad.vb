@@ -35,7 +35,7 @@ Partial Public Class clsDoklad
         Params.LoadCommandForAllMembers = "SELECT * FROM Doklady WHERE 1=1"
         Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Doklady"
         Params.PrimaryKeyNameForQuery = "ID"
-        Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SharedBuffer
+        Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         Params.ConnectionName = "System"
         Params.TableName = "Doklady"
         Params.HasValue = True
@@ -43,8 +43,8 @@ Partial Public Class clsDoklad
         Params.HasColumnZmeneno = True
         Params.CollectionName = "colDoklady"
 
-        ' GetLoadParams already sets SharedBuffer. The override sets it again after the base
-        ' adjustment, so this class always ends with SharedBuffer.
+        ' GetLoadParams already sets LargeOnDemandUpdateIfPossible. The override sets it again after the base
+        ' adjustment, so this class always ends with LargeOnDemandUpdateIfPossible.
         Me.UpravLoadParams(Params)
 
         Return Params
@@ -52,7 +52,7 @@ Partial Public Class clsDoklad
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
         MyBase.UpravLoadParams(LoadParams)
         'Závislé potomstvo to může upravit
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SharedBuffer
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     End Sub
 
     <Obsolete("Tento konstruktor tu musí být pro potřeby kolekce, ale nikdy ho nevolej! Použij metodu GetItem z kolekce.")> _
@@ -616,6 +616,56 @@ Partial Public Class clsDoklad
     End Function
 
 
+    Private Function ZpracujUbytovaniSeznam(ByRef Uzel As clsUzelDatProSablonu) As Boolean
+        Try
+            Dim RodicKolekce As clsUzelDatProSablonu = Uzel.Potomci.SingleOrDefault(Function(T) T.NazevParametru = "clsDoklad")
+            If RodicKolekce Is Nothing Then
+                RodicKolekce = New clsUzelDatProSablonu("clsDoklad")
+                Uzel.Potomci.Add(RodicKolekce)
+            End If
+            RodicKolekce.Potomci.Add(New clsUzelDatProSablonu("UbytovaniSeznam", "True"))
+
+            Dim CM As New ConvMoney("# ### ##0.00")
+            For Each Polozka In Me.PolozkyUbytovani
+                Dim KRodic As New clsUzelDatProSablonu("PolozkaUbytovani")
+                RodicKolekce.Potomci.Add(KRodic)
+                KRodic.Potomci.Add(New clsUzelDatProSablonu("TypPokoje", Polozka.TypPokoje))
+                KRodic.Potomci.Add(New clsUzelDatProSablonu("TypOsoby", Polozka.TypOsoby))
+                KRodic.Potomci.Add(New clsUzelDatProSablonu("PocetPokoju", CStr(Polozka.PocetPokoju)))
+                KRodic.Potomci.Add(New clsUzelDatProSablonu("PocetOsob", CStr(Polozka.PocetOsob)))
+                KRodic.Potomci.Add(New clsUzelDatProSablonu("Zacatek", If(Polozka.Zacatek.HasValue, Polozka.Zacatek.Value.ToString("dd.MM.yyyy"), "")))
+                KRodic.Potomci.Add(New clsUzelDatProSablonu("Konec", If(Polozka.Konec.HasValue, Polozka.Konec.Value.ToString("dd.MM.yyyy"), "")))
+                KRodic.Potomci.Add(New clsUzelDatProSablonu("Cena", If(Polozka.Cena.HasValue, CM.Convert(Polozka.Cena.Value), "")))
+            Next
+            Return True
+        Catch ex As Exception
+            Throw New Exception("Chyba při vytváření stromu UbytovaniSeznam")
+        End Try
+    End Function
+
+    Private Function ZpracujSluzbySeznam(ByRef Uzel As clsUzelDatProSablonu) As Boolean
+        Try
+            Dim RodicKolekce As clsUzelDatProSablonu = Uzel.Potomci.SingleOrDefault(Function(T) T.NazevParametru = "clsDoklad")
+            If RodicKolekce Is Nothing Then
+                RodicKolekce = New clsUzelDatProSablonu("clsDoklad")
+                Uzel.Potomci.Add(RodicKolekce)
+            End If
+            RodicKolekce.Potomci.Add(New clsUzelDatProSablonu("SluzbySeznam", "True"))
+
+            Dim CM As New ConvMoney("# ### ##0.00")
+            For Each Sluzba In Me.SluzbyUbytovani
+                Dim KRodic As New clsUzelDatProSablonu("SluzbaUbytovani")
+                RodicKolekce.Potomci.Add(KRodic)
+                KRodic.Potomci.Add(New clsUzelDatProSablonu("Nazev", Sluzba.Nazev))
+                KRodic.Potomci.Add(New clsUzelDatProSablonu("Pocet", CStr(Sluzba.Pocet)))
+                KRodic.Potomci.Add(New clsUzelDatProSablonu("Cena", CM.Convert(Sluzba.Cena)))
+            Next
+            Return True
+        Catch ex As Exception
+            Throw New Exception("Chyba při vytváření stromu SluzbySeznam")
+        End Try
+    End Function
+
     Public Function ZpracujCestu(Cesta As String, ByRef Uzel As clsUzelDatProSablonu, DalsiParametry As Object) As Boolean Implements IObjektProSablonu.ZpracujCestu
         Select Case Cesta
 
@@ -769,7 +819,7 @@ Partial Public Class clsDoklad
     End Function
 
     Public Shared Function VytvorDokladNaPrijatouPlatbu(Avizo As clsAvizo) As clsDoklad
-        Return SystemDB.VystavDokladNaPrijatouPlatbu(Avizo, SazbyDPH.Z25) '   <---------------------------------------------- Pozor na vnitrní pevně danou hodnotu
+        Return SystemDB.VystavDokladNaPrijatouPlatbu(Avizo, SazbyDPH.Zakladni) '   <---------------------------------------------- Pozor na vnitrní pevně danou hodnotu
     End Function
 
     Public Shared Function VytvorDokladNaPrijatouPlatbu(Avizo As clsAvizo, SazbaDPH As SazbyDPH) As clsDoklad
@@ -779,7 +829,7 @@ Partial Public Class clsDoklad
     Public Shared Function VytvorZalohovouFakturu(Objednavka As clsObjednavka, Castka As Decimal) As clsDoklad
         Dim Doklad As clsDoklad
         ' The VAT rate for advance invoices is fixed here. The caller cannot choose it.
-        Doklad = SystemDB.VystavDokladNaZalohovuFakturu(Objednavka, Castka, SazbyDPH.Z23)
+        Doklad = SystemDB.VystavDokladNaZalohovuFakturu(Objednavka, Castka, SazbyDPH.Snizena)
         Doklad.VlozDopis()
         Return Doklad
     End Function

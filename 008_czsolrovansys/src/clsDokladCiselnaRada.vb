@@ -11,7 +11,7 @@ Public Class clsDokladCiselnaRada
   ''' reads the whole table instead of TOP 0.
   ''' </summary>
   Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.AllItemsOnInitialLoad
+    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
     LoadParams.LoadCommandForInitialLoad = "SELECT * FROM DokladyCiselneRady WHERE 1=1"
   End Sub
 
@@ -45,7 +45,7 @@ Public Class clsDokladCiselnaRada
     l.LoadCommandForAllMembers = "SELECT * FROM DokladyCiselneRady WHERE 1=1"
     l.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM DokladyCiselneRady"
     l.PrimaryKeyNameForQuery = "ID"
-    l.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllItemsInTable
+    l.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
     l.ConnectionName = "System"
     l.TableName = "DokladyCiselneRady"
     l.HasValue = True

@@ -11,7 +11,7 @@ Public Class clsDokladProKoho
         ' TOP 0 returns no rows, only the table's columns.
         lp.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM DokladyProKoho"
         lp.PrimaryKeyNameForQuery = "ID"
-        lp.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadOnce
+        lp.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStaticNoUpdate
         lp.ConnectionName = "System"
         lp.TableName = "DokladyProKoho"
         lp.HasValue = True

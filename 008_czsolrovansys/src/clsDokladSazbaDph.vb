@@ -12,7 +12,7 @@ Public Class clsDokladSazbaDph
     l.LoadCommandForAllMembers = "SELECT * FROM DokladySazbyDph WHERE 1=1"
     l.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM DokladySazbyDph"
     l.PrimaryKeyNameForQuery = "ID"
-    l.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllItemsInTable
+    l.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     l.ConnectionName = "System"
     l.TableName = "DokladySazbyDph"
     l.HasValue = True

@@ -11,7 +11,7 @@ Public Class clsDopisSablona
 
         ' Both settings overwrite values GetLoadParams has already filled in, because this method
         ' is called after them. Rows with a Zruseno date are left out of the initial load.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadWithEveryInstance
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM DopisySablony WHERE Zruseno IS NULL"
 
     End Sub
@@ -63,7 +63,7 @@ Public Class clsDopisSablona
                 End If
             Case "IDkTypySablony"
                 ' A template must have a type, and Prazdne counts as none.
-                If IDkTypySablony = TypySablony.Prazdne Then
+                If IDkTypySablony = TypySablony.Klientovi Then
 
                     Return GRS(4113)
 
@@ -651,7 +651,7 @@ Public Class clsDopisSablona
         ' returned.
         params.LoadCommandForInitialLoad = ("SELECT TOP 0 * FROM DopisySablony")
         params.PrimaryKeyNameForQuery = ("ID")
-        params.SharedCollectionLoadType = (SharedCollectionLoadTypes.LoadOnDemand)
+        params.SharedCollectionLoadType = (SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible)
         params.ConnectionName = ("System")
         params.TableName = ("DopisySablony")
         params.HasValue = (True)

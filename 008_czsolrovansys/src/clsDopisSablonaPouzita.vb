@@ -12,7 +12,7 @@ Public Class clsDopisSablonaPouzita
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
         MyBase.UpravLoadParams(LoadParams)
         ' Not loaded into a shared collection up front, so rows are loaded on demand.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.NotLoaded
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     End Sub
 
 #End Region
@@ -71,7 +71,7 @@ Public Class clsDopisSablonaPouzita
         ' TOP 0 loads only the table schema, without rows.
         LP.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM DopisySablonyPouzite"
         LP.PrimaryKeyNameForQuery = "ID"
-        LP.SharedCollectionLoadType = SharedCollectionLoadTypes.NotLoaded
+        LP.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LP.ConnectionName = "System"
         LP.TableName = "DopisySablonyPouzite"
         LP.HasValue = True
@@ -143,7 +143,7 @@ Public Class clsDopisSablonaPouzita
     <PopisParametru(102)>
     Public ReadOnly Property Zmenil As clsUzivatel
         Get
-            Return colUzivatelu.GetItem(CType(Me("Zmenil"), Short))
+            Return colUzivatele.GetItem(CType(Me("Zmenil"), Short))
         End Get
     End Property
 #End Region

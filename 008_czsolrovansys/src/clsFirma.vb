@@ -10,10 +10,10 @@ Public Class clsFirma
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
         ' The base method is not called here. Because GetLoadParams calls this last, the TOP 0
-        ' initial load and NotLoaded set there are replaced by loading all of Firmy with keys only
+        ' initial load and LargeOnDemandUpdateIfPossible set there are replaced by loading all of Firmy with keys only
         ' in the shared collection.
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Firmy"
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.PrimaryKeysOnly
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     End Sub
 
 
@@ -78,7 +78,7 @@ Public Class clsFirma
         LP.LoadCommandForAllMembers = "SELECT * FROM Firmy WHERE 1=1"
         LP.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Firmy"
         LP.PrimaryKeyNameForQuery = "ID"
-        LP.SharedCollectionLoadType = SharedCollectionLoadTypes.NotLoaded
+        LP.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LP.ConnectionName = "System"
         LP.TableName = "Firmy"
         LP.HasValue = True
@@ -278,7 +278,7 @@ Public Class clsFirma
             If IsNothing(Me("IDAdresyFaktur")) Then
                 Return Nothing
             Else
-                Return colAdres.GetItem(CType(Me("IDAdresyFaktur"), Integer))
+                Return colAdresy.GetItem(CType(Me("IDAdresyFaktur"), Integer))
             End If
         End Get
         Set(value As clsAdresa)
@@ -302,7 +302,7 @@ Public Class clsFirma
             If IsNothing(Me("IDAdresySidlo")) Then
                 Return Nothing
             Else
-                Return colAdres.GetItem(CType(Me("IDAdresySidlo"), Integer))
+                Return colAdresy.GetItem(CType(Me("IDAdresySidlo"), Integer))
             End If
         End Get
         Set(value As clsAdresa)
@@ -484,7 +484,7 @@ Public Class clsFirma
     Public ReadOnly Property Zmenil As clsUzivatel
         Get
             ' Zmenil is read as a Short key, so the column must not be NULL.
-            Return colUzivatelu.GetItem(CType(Me("Zmenil"), Short))
+            Return colUzivatele.GetItem(CType(Me("Zmenil"), Short))
         End Get
     End Property
 

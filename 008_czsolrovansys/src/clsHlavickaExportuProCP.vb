@@ -11,7 +11,7 @@ Public Class clsHlavickaExportuProCP
 	''' there. The shared collection loads the whole table instead of an empty TOP 0 result.
 	''' </summary>
 	Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
-		LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.AsWholeTable
+		LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
 		LoadParams.LoadCommandForInitialLoad = "SELECT * FROM HlavickyExportuProCP"
 	End Sub
 
@@ -43,7 +43,7 @@ Public Class clsHlavickaExportuProCP
 		LoadParams.LoadCommandForAllMembers = "SELECT * FROM HlavickyExportuProCP WHERE 1=1"
 		LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM HlavickyExportuProCP"
 		LoadParams.PrimaryKeyNameForQuery = "ID"
-		LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SharedSkipDeleteFromCollectionIfFldIsNotNull
+		LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
 		LoadParams.ConnectionName = "System"
 		LoadParams.TableName = "HlavickyExportuProCP"
 		LoadParams.HasValue = True

@@ -14,7 +14,7 @@ Public Class clsHodnotaSazbyDPH
 	''' loads only rows that are not cancelled and replaces the TOP 0 command set there.
 	''' </summary>
 	Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
-		LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SharedStaticQuery
+		LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 		LoadParams.LoadCommandForInitialLoad = "SELECT * FROM HodnotySazbyDPH WHERE Zruseno IS NULL"
 	End Sub
 
@@ -25,7 +25,7 @@ Public Class clsHodnotaSazbyDPH
 		LoadParams.LoadCommandForAllMembers = "SELECT * FROM HodnotySazbyDPH WHERE 1=1"
 		LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM HodnotySazbyDPH"
 		LoadParams.PrimaryKeyNameForQuery = "ID"
-		LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SharedSkipDeleteFromCollectionIfFldIsNotNull
+		LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 		LoadParams.ConnectionName = "System"
 		LoadParams.TableName = "HodnotySazbyDPH"
 		LoadParams.HasValue = True

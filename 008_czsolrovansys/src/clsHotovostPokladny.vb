@@ -8,7 +8,7 @@ Public Class clsHotovostPokladny
 
 	Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
 		MyBase.UpravLoadParams(LoadParams)
-		LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SpojFiltrY
+		LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 		' Only the ten newest records of the current terminal are loaded at first, newest
 		' first.
 		LoadParams.LoadCommandForInitialLoad = "SELECT TOP 10 * FROM HotovostPokladny WHERE IDTerminaly=" & clsSQLDatabase.NotNull(clsJadroISKAM.GetJadro.Terminal.ID) & " ORDER BY Zadano DESC"
@@ -207,7 +207,7 @@ Public Class clsHotovostPokladny
 		Dim Convertor As New ConvMoney
 
 		Select Case IDkZaznamyPokladny
-			Case ZaznamyPokladny.NabitiPokladny
+			Case ZaznamyPokladny.DotacePokladny
 				txt.AppendLine("")
 				txt.AppendLine("")
 				txt.AppendLine("#27#|cA#27#|bC== DOTACE POKLADNY ==#27#|N")
@@ -370,7 +370,7 @@ Public Class clsHotovostPokladny
 				If Not TempHotovostPokladny Is Nothing Then
 					PocatecniPosledniDatum = TempHotovostPokladny.Zadano
 				End If
-				pPrehledHotovostnichNabijeniAVybijeni = New clsPrehledVysledek(colPrehled.GetItem(-47), Me.Terminal.ID, PocatecniPosledniDatum, Me.Zadano)
+				pPrehledHotovostnichNabijeniAVybijeni = New clsPrehledVysledek(colPrehledy.GetItem(-47), Me.Terminal.ID, PocatecniPosledniDatum, Me.Zadano)
 			End If
 			Return pPrehledHotovostnichNabijeniAVybijeni
 		End Get
@@ -391,7 +391,7 @@ Public Class clsHotovostPokladny
 				If Not TempHotovostPokladny Is Nothing Then
 					PocatecniPosledniDatum = TempHotovostPokladny.Zadano
 				End If
-				pPrehledOdvoduTrzeb = New clsPrehledVysledek(colPrehled.GetItem(-46), Me.Terminal.ID, PocatecniPosledniDatum, Me.Zadano)
+				pPrehledOdvoduTrzeb = New clsPrehledVysledek(colPrehledy.GetItem(-46), Me.Terminal.ID, PocatecniPosledniDatum, Me.Zadano)
 			End If
 			Return pPrehledOdvoduTrzeb
 		End Get
@@ -463,7 +463,7 @@ Public Class clsHotovostPokladny
 		' terminal's latest ten records.
 		LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM HotovostPokladny"
 		LoadParams.PrimaryKeyNameForQuery = "ID"
-		LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.Nacitej
+		LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 		LoadParams.ConnectionName = "System"
 		LoadParams.TableName = "HotovostPokladny"
 		LoadParams.HasValue = True

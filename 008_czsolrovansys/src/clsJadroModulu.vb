@@ -97,9 +97,9 @@ Public MustInherit Class clsJadroModulu
         Dim _Where As String = ""
         If Not _Dr.IsNew Then
             If _Ti.NazevTabulky <> "" And _Dr IsNot Nothing Then
-                ' For example, table name Osoba with MyID 5 gives the filter IDOsoba=5. New
+                ' For example, table name Osoba with ID 5 gives the filter IDOsoba=5. New
                 ' records keep an empty filter.
-                _Where = "ID" & _Ti.NazevTabulky & "=" & _Dr.MyID.ToString
+                _Where = "ID" & _Ti.NazevTabulky & "=" & _Dr.ID.ToString
             End If
         End If
         Dim _ChildWindow As New clsChildWindow(DirectCast(_Ti.DejUserControl(Item), FrameworkElement), _Where)
@@ -203,13 +203,13 @@ Public MustInherit Class clsJadroModulu
                     ' submenu style.
                     Select Case e.Co.ModulName.ToLower
                         Case "hotel"
-                            e.ModulISKAMu = clsPodmenu.StylyPodmenu.Hotel
+                            e.ModulISKAMu = clsPodmenu.StylyPodmenu.Ubytovani
                         Case "stravovani"
-                            e.ModulISKAMu = clsPodmenu.StylyPodmenu.Stravování
+                            e.ModulISKAMu = clsPodmenu.StylyPodmenu.Stravovani
                         Case "sklady"
                             e.ModulISKAMu = clsPodmenu.StylyPodmenu.Sklady
                         Case Else
-                            e.ModulISKAMu = clsPodmenu.StylyPodmenu.SystemoveUdaje
+                            e.ModulISKAMu = clsPodmenu.StylyPodmenu.Sprava
                     End Select
                 End If
                 If e.NastavitPopis Or e.NastavitChildWindow Then

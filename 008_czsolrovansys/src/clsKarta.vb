@@ -15,7 +15,7 @@ Public Class clsKarta
     ''' compared as a date only, so a card ending today is still loaded.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.NoItemsExceptCommandForInitialLoad
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Karty WHERE Blokovano=0 AND Zrus=0 AND Zacatek<GetDate() AND CAST(ISNULL(Konec,GetDate()) as DATE)>=CAST(GetDate() as DATE) AND Zruseno IS NULL"
     End Sub
     Protected Overrides Function Validace(ByVal PropertyName As String) As String
@@ -91,7 +91,7 @@ Public Class clsKarta
         ' TOP 0 loads the table's columns with no rows.
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Karty"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.NoItemsExceptCommandForInitialLoad
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.ConnectionName = "System"
         LoadParams.TableName = "Karty"
         LoadParams.HasValue = True

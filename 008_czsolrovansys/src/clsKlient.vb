@@ -707,22 +707,22 @@ Public Class clsKlient
                 NabitKartou(Castka, Parametry)
                 Exit Sub
 
-            Case ZpusobyPlatby.Ostatni
+            Case ZpusobyPlatby.OdepsaniDluhu
                 If clsJadroISKAM.GetJadro.YesNoDialog(GRS(4598, Castka.ToString("# ##0.00"))) = False Then
                     Exit Sub
                 End If
 
-            Case ZpusobyPlatby.Slozenka
+            Case ZpusobyPlatby.PostovniPoukazka
                 If clsJadroISKAM.GetJadro.YesNoDialog(GRS(4599, Castka.ToString("# ##0.00"))) = False Then
                     Exit Sub
                 End If
 
-            Case ZpusobyPlatby.Listek
+            Case ZpusobyPlatby.Stravenka
                 If clsJadroISKAM.GetJadro.YesNoDialog(GRS(4600, Castka.ToString("# ##0.00"))) = False Then
                     Exit Sub
                 End If
 
-            Case ZpusobyPlatby.Mzda
+            Case ZpusobyPlatby.ZeMzdy
                 If clsJadroISKAM.GetJadro.YesNoDialog(GRS(4601, Castka.ToString("# ##0.00"))) = False Then
                     Exit Sub
                 End If
@@ -835,7 +835,7 @@ Public Class clsKlient
         Params.LoadCommandForAllMembers = "SELECT * FROM Klienti WHERE 1=1"
         Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Klienti"
         Params.PrimaryKeyNameForQuery = "ID"
-        Params.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.ClusterWrite
+        Params.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         Params.ConnectionName = "System"
         Params.TableName = "Klienti"
         Params.HasValue = True
@@ -860,7 +860,7 @@ Public Class clsKlient
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Klienti WHERE DATEDIFF(d,LastUsed,GetDate())<100 AND Zruseno IS NULL"
         ' This also replaces the load type set in GetLoadParams, so change it here rather than
         ' there.
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.ClusterWrite + DataRowBasedObject.SharedCollectionLoadTypes.ClusterRead
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     End Sub
 
     ''' <summary>

@@ -13,7 +13,7 @@ Public Class clsKlientPoznamka
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
         'Tady se nastavují asi nejčastější modifikované parmetry natěnou kolekci, aby si subclassy mohly jednoduše změnit co potřebují
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.PreLoadVychoziHodnoty
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         ' WHERE 0=1 returns the columns with no rows, giving the table schema without data.
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM KlientiPoznamky WHERE 0=1"
     End Sub
@@ -27,7 +27,7 @@ Public Class clsKlientPoznamka
         LP.LoadCommandForAllMembers = "SELECT * FROM KlientiPoznamky WHERE 1=1"                 'Tohle je pro konkrétní načtení vypadá to takhle spustí se to a vyfiltruje to na konkrétní libovolný klíč
         LP.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM KlientiPoznamky" ' JOINY nejsou nutné
         LP.PrimaryKeyNameForQuery = "ID"
-        LP.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.PreLoadPrazdnaTabulka
+        LP.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         LP.ConnectionName = "System"
         LP.TableName = "KlientiPoznamky"                                                        'tady nemusíš uvádět ze se to tyká rodičovský tablky, nebo complete name
 

@@ -167,7 +167,7 @@ Public Class clsTerminalAktivni
         ' TOP 0 returns the column layout with no rows.
         GetLoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM TerminalyAktivni"
         GetLoadParams.PrimaryKeyNameForQuery = "ID"
-        GetLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.KonkretniSQLPrikaz
+        GetLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         GetLoadParams.ConnectionName = "System"
         GetLoadParams.TableName = "TerminalyAktivni"
         GetLoadParams.HasValue = True
@@ -175,7 +175,7 @@ Public Class clsTerminalAktivni
         GetLoadParams.HasColumnZmeneno = True
         GetLoadParams.CollectionName = "colTerminalyAktivni"
         ' Called last so the override can replace anything set above. Here it changes the load
-        ' type to StejneJakoLokalni, so the KonkretniSQLPrikaz set earlier does not survive.
+        ' type to LargeOnDemandUpdateIfPossible, so the value set earlier does not survive.
         UpravLoadParams(GetLoadParams)
     End Function 'GetLoadParams
 
@@ -183,7 +183,7 @@ Public Class clsTerminalAktivni
         ' The base runs first, so the load type set on the next line wins over whatever the base
         ' chose.
         MyBase.UpravLoadParams(LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.StejneJakoLokalni
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     End Sub
 
     ''' <summary>
@@ -273,7 +273,7 @@ Public Class clsTypKarty
         GetLoadParams.LoadCommandForAllMembers = "SELECT * FROM TypyKaret WHERE 1=1"
         GetLoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM TypyKaret"
         GetLoadParams.PrimaryKeyNameForQuery = "ID"
-        GetLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.KonkretniSQLPrikaz
+        GetLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         GetLoadParams.ConnectionName = "System"
         GetLoadParams.TableName = "TypyKaret"
         GetLoadParams.HasValue = True
@@ -288,7 +288,7 @@ Public Class clsTypKarty
     ''' type.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.VseCele
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         ' Replaces the TOP 0 query, so every card type is loaded at start instead of only the
         ' column layout.
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM TypyKaret"
@@ -434,7 +434,7 @@ Public Class clsTypKonta
         GetLoadParams.LoadCommandForAllMembers = "SELECT * FROM TypyKont WHERE 1=1"
         GetLoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM TypyKont"
         GetLoadParams.PrimaryKeyNameForQuery = "ID"
-        GetLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.KonkretniSQLPrikaz
+        GetLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         GetLoadParams.ConnectionName = "System"
         GetLoadParams.TableName = "TypyKont"
         GetLoadParams.HasValue = True
@@ -446,7 +446,7 @@ Public Class clsTypKonta
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
         MyBase.UpravLoadParams(LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.StejneJakoLokalni
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
     End Sub 'UpravLoadParams
 
 #Region "Popisky"

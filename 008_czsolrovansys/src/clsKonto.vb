@@ -14,7 +14,7 @@ Public Class clsKonto
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
         'Tady se nastavují asi nejčastější modifikované parmetry natěnou kolekci, aby si subclassy mohly jednoduše změnit co potřebují
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.NoSharedCollection
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Konta"
     End Sub
 
@@ -70,7 +70,7 @@ Public Class clsKonto
         LP.LoadCommandForAllMembers = "SELECT * FROM Konta WHERE 1=1"                 'Tohle je pro konkrétní načtení vypadá to takhle spustí se to a vyfiltruje to na konkrétní libovolný klíč
         LP.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Konta" ' JOINY nejsou nutné
         LP.PrimaryKeyNameForQuery = "ID"
-        LP.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.PreLoadPrazdnaTabulka
+        LP.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LP.ConnectionName = "System"
         LP.TableName = "Konta"                                                        'tady nemusíš uvádět ze se to tyká rodičovský tablky, nebo complete name
         LP.HasValue = True

@@ -47,7 +47,7 @@ Public Class clsKurzMeny
   ''' </summary>
   ''' <param name="LoadParams">Stringove pripravene potrebne pro praci s db.</param>
   Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.WholeInstance
+    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     ' The initial load takes only the 100 most recently changed rates that have not been
     ' cancelled (Zruseno is NULL).
     LoadParams.LoadCommandForInitialLoad = "SELECT TOP 100 * FROM KurzyMen WHERE Zruseno IS NULL ORDER BY Zmeneno DESC"
@@ -64,7 +64,7 @@ Public Class clsKurzMeny
       ' it with the TOP 100 query.
       .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM KurzyMen"
       .PrimaryKeyNameForQuery = "ID"
-      .SharedCollectionLoadType = SharedCollectionLoadTypes.OnDemand
+      .SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
       .ConnectionName = "System"
       .TableName = "KurzyMen"
       .HasValue = True

@@ -9,7 +9,7 @@ Public Class clsMena
 
 #Region "Németanes"
   Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
-    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadAllWhenInitialLoad
+    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     ' UpravLoadParams runs last in GetLoadParams, so this replaces the empty TOP 0 initial load
     ' there. Only currencies that have not been cancelled are loaded, in Poradi order.
     LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Meny WHERE Zruseno IS NULL ORDER BY Poradi, Zkratka"
@@ -89,7 +89,7 @@ Public Class clsMena
     L.LoadCommandForAllMembers = "SELECT * FROM Meny WHERE 1=1"
     L.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Meny"
     L.PrimaryKeyNameForQuery = "ID"
-    L.SharedCollectionLoadType = SharedCollectionLoadTypes.NoSharedCollection
+    L.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     L.ConnectionName = "System"
     L.TableName = "Meny"
     L.HasValue = True

@@ -16,7 +16,7 @@ Public Class clsModul
 
 #Region "Németanes"
   Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadAllWhenInitialLoad
+    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
   End Sub
   Protected Overrides Sub OnPropertyChanged(ByVal PropertyName As String)
     MyBase.OnPropertyChanged(PropertyName)
@@ -48,11 +48,11 @@ Public Class clsModul
     Get
       ' The match is case-sensitive. Any other DLL name gives the default submenu style.
       Select Case DLL
-        Case "Hotel" : Return clsPodmenu.StylyPodmenu.Hotel
-        Case "Stravovani" : Return clsPodmenu.StylyPodmenu.Strava
+        Case "Hotel" : Return clsPodmenu.StylyPodmenu.Ubytovani
+        Case "Stravovani" : Return clsPodmenu.StylyPodmenu.Stravovani
         Case "Sklady" : Return clsPodmenu.StylyPodmenu.Sklady
         Case "Prehledy" : Return clsPodmenu.StylyPodmenu.Prehledy
-        Case Else : Return clsPodmenu.StylyPodmenu.Defaultni
+        Case Else : Return clsPodmenu.StylyPodmenu.Zadne
       End Select
     End Get
   End Property
@@ -110,7 +110,7 @@ Public Class clsModul
     L.LoadCommandForAllMembers = "SELECT * FROM Moduly WHERE 1=1"
     L.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Moduly"
     L.PrimaryKeyNameForQuery = "ID"
-    L.SharedCollectionLoadType = SharedCollectionLoadTypes.NoSharedCollection
+    L.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
     L.ConnectionName = "System"
     L.TableName = "Moduly"
     L.HasValue = True

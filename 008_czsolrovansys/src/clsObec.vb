@@ -9,7 +9,7 @@ Public Class clsObec
 #Region "Németanes"
   Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
     ' Loaded on first need because the table is large. The initial load is empty.
-    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.Load1stTimeWhenNeeded 'Kvůli velkému objemu
+    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible 'Kvůli velkému objemu
     LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Obce"
   End Sub
 
@@ -63,7 +63,7 @@ Public Class clsObec
     L.LoadCommandForAllMembers = "SELECT * FROM Obce WHERE 1=1"
     L.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Obce"
     L.PrimaryKeyNameForQuery = "ID"
-    L.SharedCollectionLoadType = SharedCollectionLoadTypes.NoSharedCollection
+    L.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     L.ConnectionName = "System"
     L.TableName = "Obce"
     L.HasValue = True

@@ -15,7 +15,7 @@ Public Class clsObjednavka
     ''' <remarks></remarks>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
         MyBase.UpravLoadParams(LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.List
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         ' The initial load uses a condition that is never true, so it fetches the columns of
         ' Objednavky but no rows. The list load type replaces the FullReload set in GetLoadParams.
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Objednavky WHERE 0=1"
@@ -469,7 +469,7 @@ Public Class clsObjednavka
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Objednavky"
             .PrimaryKeyNameForQuery = "ID"
             ' FullReload is only the default. UpravLoadParams below replaces it with List.
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.FullReload
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
             .ConnectionName = "System"
             .TableName = "Objednavky"
             .HasValue = True

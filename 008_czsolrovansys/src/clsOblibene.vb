@@ -10,7 +10,7 @@ Public Class clsOblibene
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
 		MyBase.UpravLoadParams(LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.MojeVstupy
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 		LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Oblibene WHERE Zmenil=" & clsSQLDatabase.NotNull(clsJadroISKAM.GetJadro.PrihlasenyUzivatel.ID)
     End Sub
     Public Overrides ReadOnly Property URL As clsISKAMURL
@@ -51,7 +51,7 @@ Public Class clsOblibene
             ' TOP 0 returns the table's columns without any rows.
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Oblibene"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.AllRows
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 
             .ConnectionName = "System"
             .TableName = "Oblibene"

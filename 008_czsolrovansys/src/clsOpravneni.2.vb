@@ -103,10 +103,10 @@ Public Class clsOpravneniProvozy
     Private Shared ReadOnly mDelky As New DelkyRetezcu
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
-        ' This runs at the end of GetLoadParams, so it overwrites the ze_sdilene_tabulky load type
+        ' This runs at the end of GetLoadParams, so it overwrites the load type
         ' set there. The load type that takes effect is always
-        ' nacist_nastavit_a_discarduj_ostatni.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.nacist_nastavit_a_discarduj_ostatni
+        ' SmallWithTimestampNoUpdates.
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
     End Sub
 
     Protected Overrides Function GetLoadParams() As cz.solrovan.common.DataRowBasedObject.LoadParams
@@ -121,7 +121,7 @@ Public Class clsOpravneniProvozy
 
         uParams.PrimaryKeyNameForQuery = "ID"
 
-        uParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.ze_sdilene_tabulky
+        uParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         uParams.ConnectionName = "System"
         uParams.TableName = "OpravneniProvozy"
         uParams.HasValue = True

@@ -6,7 +6,7 @@ Public Class clsOpravneni
     Private Shared mPravaPrihlasenehoUzivatele As DataTable = Nothing
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.NoLoad
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
     End Sub
 
     Private Shared Sub InitPravaPrihlasenehoUzivatele()
@@ -154,7 +154,7 @@ Public Class clsOpravneni
             If Me("IDUzivatele") Is Nothing Then
                 Return Nothing
             Else
-                Return clsUzivatel.GetItem(Me("IDUzivatele"))
+                Return colUzivatele.GetItem(Me("IDUzivatele"))
             End If
         End Get
         Set(ByVal Value As clsUzivatel)
@@ -170,7 +170,7 @@ Public Class clsOpravneni
             If Me("IDUzivateleSkupiny") Is Nothing Then
                 Return Nothing
             Else
-                Return clsUzivateleSkupina.GetItem(Me("IDUzivateleSkupiny"))
+                Return colUzivateleSkupiny.GetItem(Me("IDUzivateleSkupiny"))
             End If
         End Get
         Set(ByVal Value As clsUzivateleSkupina)
@@ -189,7 +189,7 @@ Public Class clsOpravneni
     <PopisParametru(102)>
     ReadOnly Property Zmenil() As clsUzivatel
         Get
-            Return clsUzivatel.GetItem(Me("Zmenil"))
+            Return colUzivatele.GetItem(Me("Zmenil"))
         End Get
     End Property
 
@@ -208,7 +208,7 @@ Public Class clsOpravneni
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM Opravneni WHERE 1=1"
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Opravneni"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadFirstTime
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         LoadParams.ConnectionName = "System"
         LoadParams.TableName = "Opravneni"
         LoadParams.HasValue = True

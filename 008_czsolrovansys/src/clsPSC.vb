@@ -98,7 +98,7 @@ Public Class clsPSC
       ' TOP 0 returns only the column schema, with no rows.
       .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM PSC"
       .PrimaryKeyNameForQuery = "ID"
-      .SharedCollectionLoadType = SharedCollectionLoadTypes.LoadAllMembers
+      .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
       .ConnectionName = "System"
       .TableName = "PSC"
       .HasValue = True
@@ -139,7 +139,7 @@ Public Class clsPSC
       If Me("IDCastiObce") Is Nothing Then
         Return Nothing
       End If
-      Return colCastObce.GetItem(Me("IDCastiObce"))
+      Return colCastiObce.GetItem(Me("IDCastiObce"))
     End Get
     Set(value As clsCastObce)
       If value Is Nothing Then

@@ -9,7 +9,7 @@ Partial Public Class clsParametr
     ''' rather than nothing.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As Common.DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = Common.DataRowBasedObject.SharedCollectionLoadTypes.LoadWhenNeeded
+        LoadParams.SharedCollectionLoadType = Common.DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         LoadParams.CreateRowForUnknownItemMethod = AddressOf VytvorZaznamPokudNeexistuje
     End Sub
 
@@ -142,7 +142,7 @@ Partial Public Class clsParametr
                     .LoadCommandForAllMembers = "SELECT * FROM Parametry WHERE 1=1",
                     .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Parametry",
                     .PrimaryKeyNameForQuery = "ID",
-                    .SharedCollectionLoadType = Common.DataRowBasedObject.SharedCollectionLoadTypes.LoadAtStartAppli,
+                    .SharedCollectionLoadType = Common.DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic,
                     .ConnectionName = "System",
                     .TableName = "Parametry",
                     .HasValue = True,

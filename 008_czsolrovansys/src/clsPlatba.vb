@@ -11,7 +11,7 @@ Public Class clsPlatba
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As common.DataRowBasedObject.LoadParams)
         MyBase.UpravLoadParams(LoadParams)
-        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.NoReload
+        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Platby WHERE 0=1"
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM Platby WHERE 1=1"
     End Sub
@@ -60,7 +60,7 @@ Public Class clsPlatba
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM Platby WHERE 1=1"
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Platby"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.NoReload
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         LoadParams.ConnectionName = "System"
         LoadParams.TableName = "Platby"
         LoadParams.HasValue = True

@@ -24,7 +24,7 @@ Public Class clsPodKontaPrevod
         LoadParams.PrimaryKeyNameForQuery = "ID"
         ' NoReload matches clsPlatba. Rows already held in the shared collection are not reloaded
         ' by default.
-        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.NoReload
+        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         LoadParams.ConnectionName = "System"
         LoadParams.TableName = "PodKontaPrevody"
         LoadParams.HasValue = True

@@ -246,7 +246,7 @@ Public Class clsPohledavka
         ' TOP 0 reads the table's columns without any rows.
         parametry.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Pohledavky"
         parametry.PrimaryKeyNameForQuery = "ID"
-        parametry.SharedCollectionLoadType = SharedCollectionLoadTypes.ClientChacheExpired
+        parametry.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         parametry.ConnectionName = "System"
         parametry.TableName = "Pohledavky"
         parametry.HasValue = True

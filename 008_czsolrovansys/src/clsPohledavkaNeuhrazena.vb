@@ -87,7 +87,7 @@ Public Class clsPohledavkaNeuhrazena
         parametry.LoadCommandForAllMembers = "SELECT * FROM PohledavkyNeuhrazene WHERE 1=1"
         parametry.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM PohledavkyNeuhrazene"
         parametry.PrimaryKeyNameForQuery = "ID"
-        parametry.SharedCollectionLoadType = SharedCollectionLoadTypes.ClientChacheExpired
+        parametry.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         parametry.ConnectionName = "System"
         parametry.TableName = "PohledavkyNeuhrazene"
         parametry.HasValue = True

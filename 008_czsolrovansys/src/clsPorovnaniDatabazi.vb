@@ -114,7 +114,7 @@ Public Class clsPorovnaniDatabazi
                     'nedělá nic
                 Case Else
                     Dim VaseDB As clsSQLDatabase = clsSQLDatabase.GetDatabase(P.Key.ToString)
-                    If VaseDB.State <> clsSQLDatabase.States.Valid Then Continue For
+                    If VaseDB.State <> clsSQLDatabase.States.Connected Then Continue For
                     ' The transaction wraps only the read. Nothing is applied before the query.
                     Dim KontrolniData As DataTable = RIN.SQL("BEGIN TRAN" & vbCrLf &
                                                                           "USE [" & VaseDB.InitCatalog & "]" & vbCrLf &
@@ -151,7 +151,7 @@ Public Class clsPorovnaniDatabazi
                     'nedělá nic
                 Case Else
                     Dim VaseDB As clsSQLDatabase = clsSQLDatabase.GetDatabase(P.Key.ToString)
-                    If VaseDB.State <> clsSQLDatabase.States.Valid Then Continue For
+                    If VaseDB.State <> clsSQLDatabase.States.Connected Then Continue For
                     Dim VaseData As DataTable = VaseDB.SQL(DotazProRychlePorovnaniTabulek)
                     ' Repeats until RIN, with the accumulated script applied, matches the local
                     ' checksums. Each pass appends fixes for whatever still differs.
@@ -582,7 +582,7 @@ Public Class clsPorovnaniDatabazi
                     If Not SeznamDBPripojeni.ContainsKey(P.Key) Then Continue For
 
                     Dim VasDB As clsSQLDatabase = clsSQLDatabase.GetDatabase(P.Key.ToString)
-                    If VasDB.State <> clsSQLDatabase.States.Valid Then Continue For
+                    If VasDB.State <> clsSQLDatabase.States.Connected Then Continue For
                     Dim VasData As DataTable = VasDB.SQL(DotazProRychlePorovnaniTabulek)
                     While True
                         Dim KontrolniData As DataTable = MyDB.SQL("BEGIN TRAN" & vbCrLf &
@@ -671,7 +671,7 @@ Public Class clsPorovnaniDatabazi
                     If Not SeznamDBPripojeni.ContainsKey(P.Key) Then Continue For
 
                     Dim VasDB As clsSQLDatabase = clsSQLDatabase.GetDatabase(P.Key.ToString)
-                    If VasDB.State <> clsSQLDatabase.States.Valid Then Continue For
+                    If VasDB.State <> clsSQLDatabase.States.Connected Then Continue For
                     Dim VasData As DataTable = VasDB.SQL(DotazProRychlePorovnaniTabulek)
                     Dim KontrolniData As DataTable = MyDB.SQL("BEGIN TRAN" & vbCrLf &
                                                                       "USE [" & SeznamDBPripojeni(P.Key) & "]" & vbCrLf &

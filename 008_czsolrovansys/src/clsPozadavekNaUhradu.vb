@@ -17,7 +17,7 @@ Public Class clsPozadavekNaUhradu
         MyBase.UpravLoadParams(LoadParams)
 
         With LoadParams
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SharedLoadWithFilter
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
             ' The shared collection starts with open requests only, meaning neither processed nor
             ' cancelled.
             .LoadCommandForInitialLoad = "SELECT * FROM PozadavkyNaUhrady WHERE Zpracovano IS NULL AND Zruseno IS NULL"
@@ -42,7 +42,7 @@ Public Class clsPozadavekNaUhradu
             ' A Static local in an instance member is kept per object. The converter is created
             ' once per request and reused on later reads.
             Static Konverter As New ConvMoney
-            Return Konverter.Convert(Castka, Nothing, Nothing, Nothing).ToString()
+            Return Konverter.Convert(Castka)
         End Get
     End Property
 
@@ -96,7 +96,7 @@ Public Class clsPozadavekNaUhradu
         LP.LoadCommandForAllMembers = "SELECT * FROM PozadavkyNaUhrady WHERE 1=1"
         LP.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM PozadavkyNaUhrady"
         LP.PrimaryKeyNameForQuery = "ID"
-        LP.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SharedLoadAll
+        LP.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LP.ConnectionName = "System"
         LP.TableName = "PozadavkyNaUhrady"
         LP.HasValue = True

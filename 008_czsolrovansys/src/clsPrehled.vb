@@ -15,7 +15,7 @@ Public Class clsPrehled
         ' TOP 0 returns the column layout with no rows.
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Prehledy"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.EntireTable
+        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
 
         LoadParams.ConnectionName = "System"
         LoadParams.TableName = "Prehledy"
@@ -500,26 +500,26 @@ Public Class clsPrehled
                 If Me.TypPrehledu = TypyPrehledu.SQLTabulka Or Me.TypPrehledu = TypyPrehledu.AgregaceSQL Then
                     Select Case Me.DataBase
                         Case "System"
-                            Return common.clsPodmenu.StylyPodmenu.Sys
+                            Return common.clsPodmenu.StylyPodmenu.Sprava
                         Case "Hotel"
-                            Return common.clsPodmenu.StylyPodmenu.Hot
+                            Return common.clsPodmenu.StylyPodmenu.Ubytovani
                         Case "Stravovani"
-                            Return common.clsPodmenu.StylyPodmenu.Str
+                            Return common.clsPodmenu.StylyPodmenu.Stravovani
                         Case "Sklady"
-                            Return common.clsPodmenu.StylyPodmenu.Skl
+                            Return common.clsPodmenu.StylyPodmenu.Sklady
                     End Select
                 End If
-                Return common.clsPodmenu.StylyPodmenu.Sys
+                Return common.clsPodmenu.StylyPodmenu.Sprava
             End If
 
             ' Checked before the assembly prefixes, so colPrehledy maps to Jadro whatever its
             ' assembly.
-            If DatovyTyp.Equals(GetType(colPrehledy)) Then Return common.clsPodmenu.StylyPodmenu.Jadro
-            If DatovyTyp.Assembly.FullName.StartsWith("SystemObjects") Then Return common.clsPodmenu.StylyPodmenu.Sys
-            If DatovyTyp.Assembly.FullName.StartsWith("HotelObjects") Then Return common.clsPodmenu.StylyPodmenu.Hot
-            If DatovyTyp.Assembly.FullName.StartsWith("StravObjects") Then Return common.clsPodmenu.StylyPodmenu.Str
-            If DatovyTyp.Assembly.FullName.StartsWith("SkladyObjects") Then Return common.clsPodmenu.StylyPodmenu.Skl
-            Return common.clsPodmenu.StylyPodmenu.Jadro
+            If DatovyTyp.Equals(GetType(colPrehledy)) Then Return common.clsPodmenu.StylyPodmenu.Sprava
+            If DatovyTyp.Assembly.FullName.StartsWith("SystemObjects") Then Return common.clsPodmenu.StylyPodmenu.Sprava
+            If DatovyTyp.Assembly.FullName.StartsWith("Hotel,") Then Return common.clsPodmenu.StylyPodmenu.Ubytovani
+            If DatovyTyp.Assembly.FullName.StartsWith("Stravovani,") Then Return common.clsPodmenu.StylyPodmenu.Stravovani
+            If DatovyTyp.Assembly.FullName.StartsWith("SkladyObjects") Then Return common.clsPodmenu.StylyPodmenu.Sklady
+            Return common.clsPodmenu.StylyPodmenu.Sprava
         End Get
     End Property
 
@@ -1112,7 +1112,7 @@ Public Class clsPrehled
         '   pokud jeho hlavička je ve vlastním Resource pak ho tam můžeme vytvořit. 
         '   A pak jistě nebude existovat ani na serveru, protože mezi servery to nepřechází, ani nepřecházejí ID detailů, 
         '   jenom header. Takže to vytvoří bez dalšího na první pokus. ;-)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.EntireTable
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
 
         ' Unknown IDs go through VytvorZaznamPokudNeexistuje, which supplies built-in reports from
         ' resources.

@@ -148,7 +148,7 @@ Partial Public Class clsPrehledVysledek
 
     Private Sub NotifikaceOZmeneSouctu()
         If Not mSouctySloupcu Is Nothing Then
-            For Each item In mSouctySloupcu
+            For Each item As NastaveniSouctuSloupce In mSouctySloupcu
                 item.OnSoucetChanged()
             Next
         End If
@@ -199,27 +199,27 @@ Partial Public Class clsPrehledVysledek
                     sb.Append(plp.ParametrPrehledu.Prompt & ": ")
 
                     Select Case plp.ParametrPrehledu.Typ
-                        Case ParametrPrehledu.Typy.DatumCas, ParametrPrehledu.Typy.DatumRok
+                        Case ParametrPrehledu.Typy.DateTimeJeden, ParametrPrehledu.Typy.DateJeden
                             sb.AppendLine(plp.HodnotaDatumZacatek)
-                        Case ParametrPrehledu.Typy.Mesic
+                        Case ParametrPrehledu.Typy.DateMesic
 
                             sb.AppendLine(plp.HodnotaDatumZacatek.ToString("MMMM yyyy"))
 
-                        Case ParametrPrehledu.Typy.RozmezíCas, ParametrPrehledu.Typy.RozmezíDatum
+                        Case ParametrPrehledu.Typy.DateTimeRozsah, ParametrPrehledu.Typy.DateRozsah
                             sb.AppendLine(plp.HodnotaDatumZacatek & " - " & plp.HodnotaDatumKonec)
 
-                        Case ParametrPrehledu.Typy.VíceTerminalů
+                        Case ParametrPrehledu.Typy.Terminaly
                             Dim Lomitko As String = ""
-                            For Each item In plp.Hodnota.Split(",")
+                            For Each item As String In plp.Hodnota.Split(",")
                                 Dim IItem = CType(item, Short)
                                 sb.Append(Lomitko & TableBasedCollection(Of clsTerminal, Short).GetItem(IItem).Nazev)
                                 Lomitko = ", "
                             Next
                             sb.AppendLine()
 
-                        Case ParametrPrehledu.Typy.Provoz, ParametrPrehledu.Typy.VíceProvozů, ParametrPrehledu.Typy.ProvozSeSubProvozy
+                        Case ParametrPrehledu.Typy.Provozy, ParametrPrehledu.Typy.Provozy, ParametrPrehledu.Typy.Provozy
                             Dim Lomitko As String = ""
-                            For Each item In plp.Hodnota.Split(",")
+                            For Each item As String In plp.Hodnota.Split(",")
                                 Dim IItem = CType(item, Short)
                                 sb.Append(Lomitko & TableBasedCollection(Of clsProvoz, Short).GetItem(IItem).Nazev)
                                 Lomitko = ", "
@@ -228,14 +228,14 @@ Partial Public Class clsPrehledVysledek
 
                         Case ParametrPrehledu.Typy.SQLEnum
                             Dim Lomitko As String = ""
-                            For Each item In plp.Hodnota.Split(",")
+                            For Each item As String In plp.Hodnota.Split(",")
                                 Dim IItem = CType(item, Short)
                                 sb.Append(Lomitko & TableBasedCollection(Of clsProvoz, Short).GetItem(IItem).Nazev)
                                 Lomitko = ", "
                             Next
                             sb.AppendLine()
 
-                        Case ParametrPrehledu.Typy.VícePopupEdit
+                        Case ParametrPrehledu.Typy.SQLEnum
                             If Not String.IsNullOrEmpty(plp.Hodnota) Then
                                 Dim Lomitko As String = ""
                                 For Each radka In plp.Hodnota.Split(",")
@@ -252,14 +252,14 @@ Partial Public Class clsPrehledVysledek
                                 Next
                                 sb.AppendLine()
                             End If
-                        Case ParametrPrehledu.Typy.CheckBox
+                        Case ParametrPrehledu.Typy.Logicke
                             If plp.HodnotaLogicke Then
                                 sb.AppendLine(cz.solrovan.common.Roos.GRS(473))
                             Else
                                 sb.AppendLine(cz.solrovan.common.Roos.GRS(474))
                             End If
 
-                        Case ParametrPrehledu.Typy.Celé_číslo
+                        Case ParametrPrehledu.Typy.CeleCislo
                             Debug.Print(plp.ParametrPrehledu.Nazev)
                             Dim n = plp.ParametrPrehledu.Nazev
                             Dim Val As String = ""
@@ -323,7 +323,7 @@ Partial Public Class clsPrehledVysledek
         Using SR As New StringReader( _
                                 "<UserControl" _
                             & " xmlns=""http://schemas.microsoft.com/winfx/2006/xaml/presentation""" _
-                            & " xmlns:con=""clr-namespace:cz.solrovan.controls;assembly=IxdeLix""" _
+                            & " xmlns:con=""clr-namespace:cz.solrovan.controls;assembly=GarmeNixControls""" _
                             & " xmlns:c=""clr-namespace:cz.solrovan.common;assembly=CommonObjects""" _
                             & " xmlns:sys=""clr-namespace:cz.solrovan.sys;assembly=SystemObjects""" _
                             & " xmlns:x=""http://schemas.microsoft.com/winfx/2006/xaml""" _
@@ -401,9 +401,9 @@ Partial Public Class clsPrehledVysledek
         Try
             Mouse.OverrideCursor = Cursors.Wait
             Select Case Prehled.TypPrehledu
-                Case clsPrehled.TypyPrehledu.KolekceSQLDataTable
+                Case clsPrehled.TypyPrehledu.KolekceObjektuSQL
                     ZpracujVysledekPrehleduKolekceSQL()
-                Case clsPrehled.TypyPrehledu.KolekceMetoda
+                Case clsPrehled.TypyPrehledu.KolekceObjektuMetoda
                     ZpracujVysledekPrehleduKolekceMetoda()
                 Case clsPrehled.TypyPrehledu.AgregaceSQL
                     ZpracujVysledekPrehleduAgregaceSQL()
@@ -445,11 +445,11 @@ Partial Public Class clsPrehledVysledek
                 Dim parType = minfo.GetParameters()(i).ParameterType
 
                 Select Case par.ParametrPrehledu.Typ
-                    Case ParametrPrehledu.Typy.String, ParametrPrehledu.Typy.VícePopupEdit
+                    Case ParametrPrehledu.Typy.Text, ParametrPrehledu.Typy.SQLEnum
                         params(i) = parametry(i).Hodnota
-                    Case ParametrPrehledu.Typy.DatumCas, ParametrPrehledu.Typy.DatumRok, ParametrPrehledu.Typy.Mesic
+                    Case ParametrPrehledu.Typy.DateTimeJeden, ParametrPrehledu.Typy.DateJeden, ParametrPrehledu.Typy.DateMesic
                         params(i) = parametry(i).HodnotaDatumZacatek
-                    Case ParametrPrehledu.Typy.Celé_číslo
+                    Case ParametrPrehledu.Typy.CeleCislo
                         params(i) = parametry(i).HodnotaInt
                         If parType.Equals(GetType(Short)) Then
                             params(i) = CShort(params(i))

@@ -15,18 +15,12 @@ Partial Public Class clsPrehledVysledek
         ' refer to it. An empty value leaves the variable NULL, or the table variable empty.
         For Each Parametr In Parametry
             Select Case Parametr.ParametrPrehledu.Typ
-                Case ParametrPrehledu.Typy.Provoz
-                    'jedináček, pokud není zadaný Zpříjemníme mu to
-                    SB.AppendLine("DECLARE @" + Parametr.ParametrPrehledu.Nazev + " AS INTEGER")
-                    If Parametr.Hodnota <> "" Then
-                        SB.AppendLine("SET @" + Parametr.ParametrPrehledu.Nazev + "=" + clsSQLDatabase.NotNull(Parametr.HodnotaInt))
-                    End If
-                Case ParametrPrehledu.Typy.DatumACasOd, ParametrPrehledu.Typy.DatumACasDo, ParametrPrehledu.Typy.Datum
+                Case ParametrPrehledu.Typy.DateTimeJeden, ParametrPrehledu.Typy.DateTimeJeden, ParametrPrehledu.Typy.DateJeden
                     SB.AppendLine("DECLARE @" + Parametr.ParametrPrehledu.Nazev + " AS DATETIME")
                     If Parametr.Hodnota <> "" Then
                         SB.AppendLine("SET @" + Parametr.ParametrPrehledu.Nazev + "=" + clsSQLDatabase.NotNull(Parametr.HodnotaDatumZacatek))
                     End If
-                Case ParametrPrehledu.Typy.RozsahDnu, ParametrPrehledu.Typy.RozsahCasu
+                Case ParametrPrehledu.Typy.DateRozsah, ParametrPrehledu.Typy.DateTimeRozsah
                     SB.AppendLine("DECLARE @" + Parametr.ParametrPrehledu.Nazev + "Zacatek AS DATETIME")
                     SB.AppendLine("DECLARE @" + Parametr.ParametrPrehledu.Nazev + "Konec AS DATETIME")
                     If Parametr.Hodnota <> "" Then
@@ -42,20 +36,20 @@ Partial Public Class clsPrehledVysledek
                         SB.AppendLine("SET @" + Parametr.ParametrPrehledu.Nazev + "Konec=" + clsSQLDatabase.NotNull(pKon))
                     End If
 
-                Case ParametrPrehledu.Typy.CisloDesetinneNeboMoney
+                Case ParametrPrehledu.Typy.Money
                     SB.AppendLine("DECLARE @" + Parametr.ParametrPrehledu.Nazev + " AS DECIMAL(12,4)")
                     If Parametr.Hodnota <> "" Then
                         SB.AppendLine("SET @" + Parametr.ParametrPrehledu.Nazev + "=" + clsSQLDatabase.NotNull(Parametr.HodnotaMoney))
                     End If
-                Case ParametrPrehledu.Typy.CheckBox
+                Case ParametrPrehledu.Typy.Logicke
                     SB.AppendLine("DECLARE @" + Parametr.ParametrPrehledu.Nazev + " AS BIT")
                     If Parametr.Hodnota <> "" Then
                         SB.AppendLine("SET @" + Parametr.ParametrPrehledu.Nazev + "=" + If(Parametr.HodnotaLogicke, "1", "0"))
                     End If
 
-                Case ParametrPrehledu.Typy.ListBoxAll,
-                     ParametrPrehledu.Typy.ListBoxSingleSelectProvoz,
-                     ParametrPrehledu.Typy.ComboBoxAll
+                Case ParametrPrehledu.Typy.StavovaciProvozy,
+                     ParametrPrehledu.Typy.Provozy,
+                     ParametrPrehledu.Typy.SkladoveProvozy
                     SB.AppendLine("DECLARE @" + Parametr.ParametrPrehledu.Nazev + " TABLE(ID SMALLINT,Nazev VARCHAR(40))")
                     If Parametr.Hodnota <> "" Then
                         SB.AppendLine("INSERT INTO @" + Parametr.ParametrPrehledu.Nazev + "(ID,Nazev) ")
@@ -63,7 +57,7 @@ Partial Public Class clsPrehledVysledek
                         SB.AppendLine("FROM SyvaZa4.dbo.Provozy T")
                         SB.AppendLine("WHERE T.ID IN (" + JenCisla(Parametr.Hodnota) + ")")
                     End If
-                Case ParametrPrehledu.Typy.ListBoxProvoz
+                Case ParametrPrehledu.Typy.Provozy
                     SB.AppendLine("DECLARE @" + Parametr.ParametrPrehledu.Nazev + " TABLE(ID SMALLINT,Nazev VARCHAR(40))")
                     If Parametr.Hodnota <> "" Then
                         SB.AppendLine("INSERT INTO @" + Parametr.ParametrPrehledu.Nazev + "(ID,Nazev) ")
@@ -71,7 +65,7 @@ Partial Public Class clsPrehledVysledek
                         SB.AppendLine("FROM SyvaZa4.dbo.Provozy T")
                         SB.AppendLine("WHERE T.ID IN (" + JenCisla(Parametr.Hodnota) + ")")
                     End If
-                Case ParametrPrehledu.Typy.ListBoxTerminaly
+                Case ParametrPrehledu.Typy.Terminaly
                     SB.AppendLine("DECLARE @" + Parametr.ParametrPrehledu.Nazev + " TABLE(ID SMALLINT,Nazev VARCHAR(20))")
                     If Parametr.Hodnota <> "" Then
                         SB.AppendLine("INSERT INTO @" + Parametr.ParametrPrehledu.Nazev + "(ID,Nazev) ")
@@ -81,19 +75,19 @@ Partial Public Class clsPrehledVysledek
                     End If
 
 
-                Case ParametrPrehledu.Typy.Comment
+                Case ParametrPrehledu.Typy.Text
                     SB.AppendLine("DECLARE @" + Parametr.ParametrPrehledu.Nazev + " AS VARCHAR(1000)")
                     If Parametr.Hodnota <> "" Then
                         SB.AppendLine("SET @" + Parametr.ParametrPrehledu.Nazev + "=" + clsSQLDatabase.NotNull(Parametr.Hodnota))
                     End If
                     '12.04.2013
-                Case ParametrPrehledu.Typy.ListSQLVariant
+                Case ParametrPrehledu.Typy.SQLEnum
                     SB.AppendLine("DECLARE @" + Parametr.ParametrPrehledu.Nazev + " TABLE(ID SQL_VARIANT)")
                     If Not String.IsNullOrEmpty(Parametr.Hodnota) Then
                         SB.AppendLine("INSERT INTO @" + Parametr.ParametrPrehledu.Nazev + " (ID)")
                         SB.AppendLine("SELECT ID FROM " + VlozNazvyJoinovanychDatabazi(Parametr.ParametrPrehledu.Tabulka) + " WHERE ID IN(" + JenLiteraly(Parametr.Hodnota) + ")")
                     End If
-                Case ParametrPrehledu.Typy.Cisla
+                Case ParametrPrehledu.Typy.IDs
                     SB.AppendLine("DECLARE @" + Parametr.ParametrPrehledu.Nazev + " TABLE(ID SQL_VARIANT)")
                     If Not String.IsNullOrEmpty(Parametr.Hodnota) Then
                         SB.AppendLine("INSERT INTO @" + Parametr.ParametrPrehledu.Nazev + " (ID)")
@@ -203,5 +197,51 @@ Partial Public Class clsPrehledVysledek
     Private Function DejCommand() As Action(Of DataRow)
         Return New Action(Of DataRow)(AddressOf OtevriRadek)
     End Function
+
+    ''' <summary>
+    ''' Otevře okno objektu řádku výsledku: položka se najde podle sloupce ID přes clsTypeInfo typu
+    ''' položek kolekce DatovyTyp.
+    ''' </summary>
+    Private Sub OtevriRadek(ByVal Radek As DataRow)
+        If Radek Is Nothing OrElse Prehled.DatovyTyp Is Nothing OrElse Not Radek.Table.Columns.Contains("ID") Then Exit Sub
+        Dim Typ As Type = Prehled.DatovyTyp
+        While Typ IsNot Nothing AndAlso Not (Typ.IsGenericType AndAlso Typ.GetGenericArguments.Length = 2)
+            Typ = Typ.BaseType
+        End While
+        If Typ Is Nothing Then Exit Sub
+        Dim Info As clsTypeInfo = clsTypeInfo.GetTypeInfo(Typ.GetGenericArguments(0))
+        If Info.DejItem Is Nothing OrElse Info.DejURL Is Nothing Then Exit Sub
+        Dim Polozka As Object = Info.DejItem(CStr(Radek("ID")))
+        If Polozka IsNot Nothing Then clsJadroISKAM.GetJadro.ZobrazOkno(Info.DejURL(Polozka), False)
+    End Sub
+
+    ''' <summary>Detail vybraného řádku (DataRowView, DataRow nebo objekt s clsTypeInfo).</summary>
+    Private Sub ZobrazDetailProved(ByVal Parametr As Object)
+        If TypeOf Parametr Is DataRowView Then
+            OtevriRadek(CType(Parametr, DataRowView).Row)
+        ElseIf TypeOf Parametr Is DataRow Then
+            OtevriRadek(CType(Parametr, DataRow))
+        ElseIf Parametr IsNot Nothing Then
+            Dim Info As clsTypeInfo = clsTypeInfo.GetTypeInfo(Parametr.GetType)
+            If Info.DejURL IsNot Nothing Then clsJadroISKAM.GetJadro.ZobrazOkno(Info.DejURL(Parametr), False)
+        End If
+    End Sub
+
+    Private Sub SmazFiltryProved(ByVal Parametr As Object)
+        If mNastaveniFiltruSloupcu Is Nothing Then Exit Sub
+        For Each Filtr As NastaveniFiltruSloupce In mNastaveniFiltruSloupcu
+            Filtr.SmazFiltr()
+        Next
+        ObnovFiltr()
+    End Sub
+
+    ''' <summary>Hledá položku SQL výčtu podle hodnoty z parametru (ID porovnané jako text).</summary>
+    Friend Class PorovnaniHodnoty
+        Public Hodnota As String
+
+        Public Function Porovnej(ByVal Polozka As ParametrPrehledu.clsSQLEnum) As Boolean
+            Return Polozka IsNot Nothing AndAlso Polozka.ID IsNot Nothing AndAlso CStr(Polozka.ID).Trim = Hodnota.Trim
+        End Function
+    End Class
 
 End Class

@@ -176,12 +176,12 @@ Partial Public Class clsPrehledVysledek
         lSQLDotaz.Append("ORDER BY ")
         lOddelovac = ""
         For inx = 1 To Prehled.SloupcoveAgregace.Count
-            lSQLDotaz.Append(lOddelovac & "[SL" & inx & "GR], [SL" & inx & "]" & If(Prehled.SloupcoveAgregace(inx - 1).Razeni = SmerRazeni.Desc, " DESC", ""))
+            lSQLDotaz.Append(lOddelovac & "[SL" & inx & "GR], [SL" & inx & "]" & If(Prehled.SloupcoveAgregace(inx - 1).Razeni = SmerRazeni.Sestupne, " DESC", ""))
             lOddelovac = ", "
         Next
 
         For inx = 1 To Prehled.RadkoveAgregace.Count
-            lSQLDotaz.Append(lOddelovac & "[RA" & inx & "GR],[RA" & inx & "]" & If(Prehled.RadkoveAgregace(inx - 1).Razeni = SmerRazeni.Desc, " DESC", ""))
+            lSQLDotaz.Append(lOddelovac & "[RA" & inx & "GR],[RA" & inx & "]" & If(Prehled.RadkoveAgregace(inx - 1).Razeni = SmerRazeni.Sestupne, " DESC", ""))
             lOddelovac = ", "
         Next
 

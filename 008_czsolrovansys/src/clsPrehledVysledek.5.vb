@@ -50,7 +50,7 @@ Inherits cz.solrovan.common.clsViewModelBase
   Private Shared Function DejNazevDatabaze(ByVal Pripojeni As clsPripojeni.DatabazeEnum, ByVal TestMode As Boolean) As String
     ' SingleOrDefault returns Nothing when no catalog has this code, and throws when more than one
     ' has it.
-    Dim Catalog As clsPripojeni = colPripojeni.Catalogs(TestMode).SingleOrDefault(Function(c) c.Code = Pripojeni)
+    Dim Catalog As clsPripojeni = colPripojeni.Catalogs(TestMode).SingleOrDefault(Function(c) c.Databaze = Pripojeni)
     If Catalog Is Nothing Then
       Return Nothing
     Else

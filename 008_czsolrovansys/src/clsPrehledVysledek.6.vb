@@ -301,9 +301,9 @@ Partial Public Class clsPrehledVysledek
                         End If
                         Dim Bunka = New Windows.Documents.TableCell(New Windows.Documents.Paragraph(New Windows.Documents.Run(VysledekMrizkaAgregace)))
                         Select Case PomocnePole.Align
-                            Case clsPrehled.astZarovnat.Vlevo : Bunka.TextAlignment = TextAlignment.Left
-                            Case clsPrehled.astZarovnat.Vstred : Bunka.TextAlignment = TextAlignment.Center
-                            Case clsPrehled.astZarovnat.Vpravo : Bunka.TextAlignment = TextAlignment.Right
+                            Case HorizontalAlignment.Left : Bunka.TextAlignment = TextAlignment.Left
+                            Case HorizontalAlignment.Center : Bunka.TextAlignment = TextAlignment.Center
+                            Case HorizontalAlignment.Right : Bunka.TextAlignment = TextAlignment.Right
                         End Select
                         If RadekZahlavi.Cells.Count = 0 Then
                             Bunka.BorderThickness = New Thickness(1, 0, 1, 1)  'Změna podbarvení, obtahy buňky a obrys
@@ -342,9 +342,9 @@ Partial Public Class clsPrehledVysledek
                     End If
                     Bunka.BorderBrush = Brushes.Black
                     Select Case PomocnePole.Align
-                        Case clsPrehled.astZarovnat.Vlevo : Bunka.TextAlignment = TextAlignment.Left
-                        Case clsPrehled.astZarovnat.Vstred : Bunka.TextAlignment = TextAlignment.Center
-                        Case clsPrehled.astZarovnat.Vpravo : Bunka.TextAlignment = TextAlignment.Right
+                        Case HorizontalAlignment.Left : Bunka.TextAlignment = TextAlignment.Left
+                        Case HorizontalAlignment.Center : Bunka.TextAlignment = TextAlignment.Center
+                        Case HorizontalAlignment.Right : Bunka.TextAlignment = TextAlignment.Right
                     End Select
 
                     RadekZahlavi.Cells.Add(Bunka)

@@ -174,7 +174,7 @@ Partial Public Class clsPrehledVysledek
                         If Vlastnosti.PrimoZTabulky Then
                             Vlastnosti = dict.ElementAt(n).Value
                             If Vlastnosti.Converter Is Nothing Then
-                                HodnotaBunky = StringDoPrehledu(clsGlobalTools.IsNull(RadaDat.Item(dict.ElementAt(n).Key), ""), dict.ElementAt(n).Value.StringFormat)
+                                HodnotaBunky = clsGlobalTools.StringDoPrehledu(clsGlobalTools.IsNull(RadaDat.Item(dict.ElementAt(n).Key), ""), dict.ElementAt(n).Value.StringFormat)
                             Else
                                 Dim Konvertor As IValueConverter = dict.ElementAt(n).Value.Converter
                                 ' Converters get no parameter and no culture.
@@ -215,7 +215,7 @@ Partial Public Class clsPrehledVysledek
                             Hodnota = RadaZdroje(dict.ElementAt(n).Key)
 
                             If Vlastnosti.Converter Is Nothing Then
-                                HodnotaBunky = StringDoPrehledu(Hodnota, dict.ElementAt(n).Value.StringFormat)
+                                HodnotaBunky = clsGlobalTools.StringDoPrehledu(Hodnota, dict.ElementAt(n).Value.StringFormat)
                             Else
                                 Konvertor = Vlastnosti.Converter
                                 HodnotaBunky = CStr(Konvertor.Convert(Hodnota, GetType(String), Nothing, Nothing))
@@ -227,7 +227,7 @@ Partial Public Class clsPrehledVysledek
                             Try
                                 Hodnota = clsVerejnePropertky.DejHodnotuZCesty(RadaZdroje, dict.ElementAt(n).Key)
                                 If Vlastnosti.Converter Is Nothing Then
-                                    HodnotaBunky = StringDoPrehledu(Hodnota, dict.ElementAt(n).Value.StringFormat)
+                                    HodnotaBunky = clsGlobalTools.StringDoPrehledu(Hodnota, dict.ElementAt(n).Value.StringFormat)
                                 Else
                                     Konvertor = Vlastnosti.Converter
                                     HodnotaBunky = CStr(Konvertor.Convert(Hodnota, GetType(String), Nothing, Nothing))
@@ -264,7 +264,7 @@ Partial Public Class clsPrehledVysledek
                 For n As Integer = 0 To docTABLE.Columns.Count - 1
                     Dim Klic As String = dict.ElementAt(n).Key
                     Dim Vlastnosti As VlastnostiSloupce = dict.ElementAt(n).Value
-                    Dim NastaveniSouctu As NastaveniSouctuSloupce = SouctySloupcu.Find(Function(X As NastaveniSouctuSloupce) (X.Sloupec = Klic))
+                    Dim NastaveniSouctu As NastaveniSouctuSloupce = SouctySloupcu.Find(Function(X As NastaveniSouctuSloupce) (X.CoBindovat = Klic))
 
                     Dim Soucet As Object
                     If NastaveniSouctu Is Nothing Then
@@ -285,7 +285,7 @@ Partial Public Class clsPrehledVysledek
                         If Vlastnosti.Converter IsNot Nothing Then
                             TextSouctu = CStr(Vlastnosti.Converter.Convert(Soucet, GetType(String), Nothing, Nothing))
                         Else
-                            TextSouctu = StringDoPrehledu(Soucet, Vlastnosti.StringFormat)
+                            TextSouctu = clsGlobalTools.StringDoPrehledu(Soucet, Vlastnosti.StringFormat)
                         End If
                     End If
                     Dim ParagpraphY As New Windows.Documents.Paragraph(New Documents.Run(TextSouctu))
@@ -342,12 +342,12 @@ Partial Public Class clsPrehledVysledek
             Dim MohuRoztahnoutCelkem As Double
 
             'Roztahování sloupců s nastavenou šířkou na plochu stránky
-            SirkaBezEts = mSirkySloupcu.Keys.Where(Function(X) X.Width.IsAuto = True).Sum(Of Double)(Function(key) key.Width.Value)
+            SirkaBezEts = mSirkySloupcu.Keys.Where(Function(X) X.Width.IsAuto = True).Sum(Function(key) key.Width.Value)
             ' Page width left after the auto columns. Fixed-width columns are scaled to fill it in
             ' proportion. For example, page 700 and auto columns 200 leave 500; fixed columns of
             ' 100 and 150 (250 in all) become 200 and 300. Results are truncated to whole units.
             Dim MohuRoztahnout As Double = VelikostTisknutelneOblasti.Width - SirkaBezEts
-            MohuRoztahnoutCelkem = mSirkySloupcu.Keys.Where(Function(X) X.Width.IsAuto = False).Sum(Of Double)(Function(key) key.Width.Value)
+            MohuRoztahnoutCelkem = mSirkySloupcu.Keys.Where(Function(X) X.Width.IsAuto = False).Sum(Function(key) key.Width.Value)
             ' When the auto columns already fill the page, fixed widths are kept as they are. With
             ' no fixed columns the loop is empty, so the zero total is never divided by.
             If MohuRoztahnout <= 0.0R Then

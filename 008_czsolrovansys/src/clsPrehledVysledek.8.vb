@@ -11,7 +11,7 @@ Imports System.ComponentModel
 Imports System.Collections.Specialized
 
 Partial Public Class clsPrehledVysledek
-    Inherits clsViewModelBase
+    Inherits cz.solrovan.common.clsViewModelBase
 
     Private Shared Function UmimVytisknoutSloupec(ByVal DataGrid As DataGrid, ByVal Sloupec As DataGridColumn) As Boolean
         ' Only the first item is inspected, so the grid must hold at least one item;
@@ -80,7 +80,7 @@ Partial Public Class clsPrehledVysledek
         tg.Rows.Add(tr_head)
         t.RowGroups.Add(tg)
 
-        For Each item In DG.Items
+        For Each item As Object In DG.Items
             Dim tr_data As New TableRow
             tr_data.Cells.Capacity = p
             For i As Integer = 0 To p - 1
@@ -216,7 +216,7 @@ Partial Public Class clsPrehledVysledek
             Dim pr As New PrintDialog
             ' In landscape, the printer's width and height are swapped, and then the page margins
             ' are taken off each side.
-            If mOrientaceStranky = clsZpracovaniDokumentu.OrientaceStranky.Portrait Then
+            If mOrientaceStranky = clsZpracovaniDokumentu.OrientaceStranky.NaVysku Then
                 Return New Size(pr.PrintableAreaWidth - clsZpracovaniDokumentu.OkrajeStranky.Left - clsZpracovaniDokumentu.OkrajeStranky.Right, pr.PrintableAreaHeight - clsZpracovaniDokumentu.OkrajeStranky.Top - clsZpracovaniDokumentu.OkrajeStranky.Bottom)
             Else
                 Return New Size(pr.PrintableAreaHeight - clsZpracovaniDokumentu.OkrajeStranky.Left - clsZpracovaniDokumentu.OkrajeStranky.Right, pr.PrintableAreaWidth - clsZpracovaniDokumentu.OkrajeStranky.Top - clsZpracovaniDokumentu.OkrajeStranky.Bottom)
@@ -349,7 +349,7 @@ Partial Public Class clsPrehledVysledek
 #End Region
 
     Public MustInherit Class NastaveniFiltruSloupce
-        Inherits clsViewModelBase
+        Inherits cz.solrovan.common.clsViewModelBase
 
         Protected mFiltr As String = ""
         Private mVysledek As clsPrehledVysledek

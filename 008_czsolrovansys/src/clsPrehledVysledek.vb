@@ -44,7 +44,7 @@ Partial Public Class clsPrehledVysledek
         Me.new(Prehled, Nothing, True)
     End Sub
 
-    Public Sub New(Prehled As clsPrehled, HodnotyParametru() As Object)
+    Public Sub New(Prehled As clsPrehled, ParamArray HodnotyParametru() As Object)
         ' Delegating with Vyhodnocovat False keeps each assigned value from re-evaluating the
         ' report; one evaluation follows once all values are set.
         Me.New(Prehled, Nothing, False)
@@ -209,18 +209,18 @@ Partial Public Class clsPrehledVysledek
     End Property
 
     Public Function DejURLPrehledu() As clsISKAMURL
-        ' Named parameters go under their own name. Unnamed ones get Param0, Param1… counted
-        ' over unnamed parameters only. For example, [A, "", B, ""] gives A, Param0, B,
-        ' Param1.
+        ' Named parameters go under their own name. Unnamed ones get ParamN, where N is the
+        ' index in the full list, as nastavParametry reads it back. For example, [A, "", B, ""]
+        ' gives A, Param1, B, Param3.
         Dim url As clsISKAMURL = clsISKAMURL.AddURL("Prehledy", "Prehled").AddValue("ID", Me.mPrehled.ID)
         Dim iParamIndex As Integer = 0
         For Each param In Me.Parametry
             If String.IsNullOrEmpty(param.ParametrPrehledu.Nazev) Then
                 url.AddValue("Param" & iParamIndex, param.Hodnota)
-                iParamIndex += 1
             Else
                 url.AddValue(param.ParametrPrehledu.Nazev, param.Hodnota)
             End If
+            iParamIndex += 1
         Next
         Return url
     End Function
@@ -232,10 +232,10 @@ Partial Public Class clsPrehledVysledek
     Private Function JeParametrPrehleduSDatemNastavenNaVychoziHodnotu(NastavenyParametr As clsParametrPrehleduViewModel) As Boolean
         Dim jeNastaven As Boolean = False
         Select Case NastavenyParametr.ParametrPrehledu.Typ
-            Case ParametrPrehledu.Typy.Date, ParametrPrehledu.Typy.DateTime, ParametrPrehledu.Typy.DateExpression
+            Case ParametrPrehledu.Typy.DateJeden, ParametrPrehledu.Typy.DateTimeJeden, ParametrPrehledu.Typy.DateRozsah
                 'TED jsou všechny zle, protože ukadam celou hodnotu - expression a  Date
             Case ParametrPrehledu.Typy.Text
-            Case ParametrPrehledu.Typy.Integer
+            Case ParametrPrehledu.Typy.CeleCislo
         End Select
         Return jeNastaven
     End Function
@@ -295,7 +295,7 @@ Partial Public Class clsPrehledVysledek
         Select Case Prehled.TypPrehledu
             Case clsPrehled.TypyPrehledu.AgregaceSQL
                 Return Nothing
-            Case clsPrehled.TypyPrehledu.KategorieObjektu, clsPrehled.TypyPrehledu.ObjektyDatovehoTypu
+            Case clsPrehled.TypyPrehledu.KolekceObjektuSQL, clsPrehled.TypyPrehledu.KolekceObjektuMetoda
                 Return VysledekPrehledu
             Case clsPrehled.TypyPrehledu.SQLTabulka
                 If Me.Prehled.DatovyTyp Is Nothing OrElse Not Me.VysledekPrehleduTabulka.Columns.Contains("ID") OrElse Not Me.VysledekPrehleduTabulka.Columns.Contains("Zmeneno") Then Return Nothing
@@ -450,7 +450,7 @@ Partial Public Class clsPrehledVysledek
 
     Private mDefiniceControlu As String
 
-    Private mOrientaceStranky As clsZpracovaniDokumentu.OrientaceStranky = clsZpracovaniDokumentu.OrientaceStranky.Na_vysku
+    Private mOrientaceStranky As clsZpracovaniDokumentu.OrientaceStranky = clsZpracovaniDokumentu.OrientaceStranky.NaVysku
 
     Private mVelikostPisma As clsZpracovaniDokumentu.VelikostPisma = clsZpracovaniDokumentu.VelikostPisma.Stredni
 

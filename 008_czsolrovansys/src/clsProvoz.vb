@@ -7,7 +7,7 @@ Public Class clsProvoz
 
        Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
            ' Nastavení metod načítání na IfNeeded pro tuto tabulku
-           LoadParams.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.IfNeeded
+           LoadParams.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
        End Sub
 
        ''' <summary>Všechny podprovozy pro tento</summary>
@@ -198,7 +198,7 @@ Public Class clsProvoz
 
                Case "IDkTypyProvozu"
                    ' An unknown type counts as not filled.
-                   If Me.IDkTypyProvozu = TypyProvozu.Neznamy Then Return GRS(4135)
+                   If Me.IDkTypyProvozu = TypyProvozu.Ostatni Then Return GRS(4135)
            End Select
            Return MyBase.Validace(PropertyName)
        End Function
@@ -264,7 +264,7 @@ Public Class clsProvoz
            ' TOP 0 returns the table's columns with no rows.
            LP.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Provozy"
            LP.PrimaryKeyNameForQuery = "ID"
-           LP.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.AtOnce
+           LP.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
            LP.ConnectionName = "System"
            LP.TableName = "Provozy"
            LP.HasValue = True
@@ -634,6 +634,6 @@ Public Class clsProvoz
        ''' <summary>Vrací ID záznamů oddělené čárkama, bez mezery</summary>
        Public Function IDs() As String
            ' IDs 1, 5 and 7 give "1,5,7". An empty collection gives "".
-           Return String.Join(",", (From Radek In Me Select Radek.ID.ToString))
+           Return String.Join(",", (From Radek In Me Select IDRadku = Radek.ID.ToString))
        End Function
    End Class

@@ -6,10 +6,10 @@ Public Class clsRegion
   Inherits DataRowBasedObject
   ''' <summary>
   ''' Called at the end of GetLoadParams, so the single-instance load type and the full initial
-  ''' load here replace the LoadAllMembers and TOP 0 values set there.
+  ''' load here replace the TOP 0 values set there.
   ''' </summary>
   Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadAllMembers_Singleton
+    LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
     LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Regiony"
   End Sub
   Private Shared ReadOnly mDelky As New DelkyRetezcu
@@ -20,7 +20,7 @@ Public Class clsRegion
       .LoadCommandForAllMembers = "SELECT * FROM Regiony WHERE 1=1"
       .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Regiony"
       .PrimaryKeyNameForQuery = "ID"
-      .SharedCollectionLoadType = SharedCollectionLoadTypes.LoadAllMembers
+      .SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
       .ConnectionName = "System"
       .TableName = "Regiony"
       .HasValue = True

@@ -12,7 +12,7 @@ Public Class clsRucniPohledavka
     ''' replace the SelectAll and TOP 0 values set there.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.SelectTop1
+        LoadParams.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM RucniPohledavky WHERE 1=1"
     End Sub
 
@@ -82,7 +82,7 @@ Public Class clsRucniPohledavka
         GetLoadParams.LoadCommandForAllMembers = "SELECT * FROM RucniPohledavky WHERE 1=1"
         GetLoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM RucniPohledavky"
         GetLoadParams.PrimaryKeyNameForQuery = "ID"
-        GetLoadParams.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.SelectAll
+        GetLoadParams.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         GetLoadParams.ConnectionName = "System"
         GetLoadParams.TableName = "RucniPohledavky"
         GetLoadParams.HasValue = True
@@ -227,7 +227,7 @@ Public Class clsRucniPohledavka
         End Get
     End Property
 
-    <cz.solrovan.common.PopisParametru(cz.solrovan.kody.TextTypePopis.KolekceNastaveniSmeny)> _
+    <cz.solrovan.common.PopisParametru(102)> _
     Public ReadOnly Property Zmenil() As clsUzivatel
         Get
             Return cz.solrovan.common.TableBasedCollection(Of clsUzivatel, Short).GetItem(CShort(Me("Zmenil")))

@@ -391,7 +391,7 @@ Public Class clsSMS
             ' not sent.
             If clsParametr.Jadro.SMSDorucenkyPovoleni.Hodnota Then
                 xmlAddValue(paramsNode, "1")
-                xmlAddValue(paramsNode, If(RecAckAddr = "", clsParametr.Jadro.SMSDorucenkyAdresa.Hodnota, ""))
+                xmlAddValue(paramsNode, If(RecAckAddr = "", clsParametr.Jadro.SMSDorucenkyAdresa.Hodnota, RecAckAddr))
             Else
                 xmlAddValue(paramsNode, RecAck) 'nechci potvrzeni o dorucení
                 xmlAddValue(paramsNode, RecAckAddr)

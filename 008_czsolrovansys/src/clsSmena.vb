@@ -15,7 +15,7 @@ Public Class clsSmena
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
         MyBase.UpravLoadParams(LoadParams)
-        LoadParams.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.SelectTopXasWhereCurrentTerminal
+        LoadParams.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         ' Loads the 10 most recent exchanges of this terminal, newest first.
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 10 * FROM Smeny WHERE IDTerminaly=" & cz.solrovan.common.clsSQLDatabase.NotNull(clsJadroISKAM.GetJadro.Terminal.ID) & " ORDER BY Zadano DESC"
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM Smeny WHERE 1=1"
@@ -141,7 +141,7 @@ Public Class clsSmena
         GetLoadParams.LoadCommandForAllMembers = "SELECT * FROM Smeny WHERE 1=1"
         GetLoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Smeny"
         GetLoadParams.PrimaryKeyNameForQuery = "ID"
-        GetLoadParams.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.SelectAll
+        GetLoadParams.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         GetLoadParams.ConnectionName = "System"
         GetLoadParams.TableName = "Smeny"
         GetLoadParams.HasValue = True
@@ -291,7 +291,7 @@ Public Class clsSmena
         End Get
     End Property
 
-    <cz.solrovan.common.PopisParametru(cz.solrovan.kody.TextTypePopis.KolekceNastaveniSmeny)> _
+    <cz.solrovan.common.PopisParametru(102)> _
     Public ReadOnly Property Zmenil() As clsUzivatel
         Get
             Return cz.solrovan.common.TableBasedCollection(Of clsUzivatel, Short).GetItem(CShort(Me("Zmenil")))

@@ -284,7 +284,7 @@ Partial Public Class clsSmenarnaHotovostPokladny
 #Region " Ostatní v Hoover "
 
         ' UpravLoadParams below also overwrites this value.
-        lLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.All
+        lLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         lLoadParams.ConnectionName = "System"
         lLoadParams.TableName = "SmenarnaHotovostPokladny"
         lLoadParams.HasValue = True

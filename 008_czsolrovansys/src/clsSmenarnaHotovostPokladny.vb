@@ -37,7 +37,7 @@ Partial Public Class clsSmenarnaHotovostPokladny
     ''' Terminal must be set when the load parameters are built.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As common.DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.UseWhereClauseFromPaging
+        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM SmenarnaHotovostPokladny WHERE IDTerminaly=" & clsJadroISKAM.GetJadro.Terminal.ID & " ORDER BY Zadano DESC"
     End Sub
 

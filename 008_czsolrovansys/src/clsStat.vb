@@ -8,7 +8,7 @@ Public Class clsStat
 
         ' Runs last in GetLoadParams, so this full-table load replaces the on-demand, empty
         ' initial load set there.
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.FullyLoaded
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
 
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Staty"
 
@@ -65,7 +65,7 @@ Public Class clsStat
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM Staty WHERE 1=1"
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Staty"
         LoadParams.PrimaryKeyNameForQuery = "ID"
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.OnDemand
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         LoadParams.ConnectionName = "System"
         LoadParams.TableName = "Staty"
         LoadParams.HasValue = True

@@ -11,9 +11,9 @@ Public Class clsTerminal
 
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As common.DataRowBasedObject.LoadParams)
-        ' This runs last in GetLoadParams, so FirstInstance replaces the AllInstances value set
+        ' This runs last in GetLoadParams, so its SmallStatic replaces the value set
         ' there. Moving that call or this line changes how the shared collection is loaded.
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.FirstInstance
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
     End Sub
 
 
@@ -158,7 +158,7 @@ Public Class clsTerminal
             ' schema.
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Terminaly"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllInstances
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
 
             .ConnectionName = "System"
             .TableName = "Terminaly"

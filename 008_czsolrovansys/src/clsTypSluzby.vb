@@ -10,11 +10,11 @@ Public Class clsTypSluzby
 
 #Region "OverridesKLS"
     ''' <summary>
-    ''' GetLoadParams calls this last, so CommandAllMembers replaces the LoadOnTheFly set there and
+    ''' GetLoadParams calls this last, so its SmallStatic replaces the value set there and
     ''' the shared collection is filled by LoadCommandForAllMembers.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.CommandAllMembers
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
 
     End Sub
 
@@ -65,7 +65,7 @@ Public Class clsTypSluzby
 
         LoadParams.PrimaryKeyNameForQuery = "ID"
 
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadOnTheFly
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
 
 
         LoadParams.ConnectionName = "System"
@@ -162,7 +162,7 @@ Public Class clsTypSluzby
     Public ReadOnly Property Zmenil As clsUzivatel
         Get
             ' The Zmenil column holds a Short user ID that is looked up in colUzivatel.
-            Return colUzivatel.GetItem(CShort(Me("Zmenil")))
+            Return colUzivatele.GetItem(CShort(Me("Zmenil")))
         End Get
     End Property
 

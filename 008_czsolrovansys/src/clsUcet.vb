@@ -103,9 +103,9 @@ Public Class clsUcet
 
 #Region "OverridesKLS"
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        ' This replaces the LoadOnTheFly set in GetLoadParams, and the shared collection loads
+        ' This replaces the load type set in GetLoadParams, and the shared collection loads
         ' every account.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.CommandAllMembers
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM Ucty WHERE 1=1"
 
     End Sub
@@ -136,7 +136,7 @@ Public Class clsUcet
 
         LoadParams.PrimaryKeyNameForQuery = "ID"
 
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadOnTheFly
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
 
 
         LoadParams.ConnectionName = "System"
@@ -206,7 +206,7 @@ Public Class clsUcet
     <PopisParametru(102)>
     Public ReadOnly Property Zmenil As clsUzivatel
         Get
-            Return colUzivatel.GetItem(CShort(Me("Zmenil")))
+            Return colUzivatele.GetItem(CShort(Me("Zmenil")))
         End Get
     End Property
 

@@ -24,7 +24,7 @@ Public Class clsUcetPohyb
         MyBase.UpravLoadParams(LoadParams)
         ' The initial load uses a condition that never matches. Only the schema is fetched,
         ' and no movements are loaded into the shared collection in advance.
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadForImpossibleCondition
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM UcetPohyby WHERE 0=1"
 
     End Sub
@@ -150,7 +150,7 @@ Public Class clsUcetPohyb
         Params.LoadCommandForAllMembers = "SELECT * FROM UcetPohyby WHERE 1=1"
         Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM UcetPohyby"
         Params.PrimaryKeyNameForQuery = "ID"
-        Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadAllMembers
+        Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         Params.ConnectionName = "System"
         Params.TableName = "UcetPohyby"
         Params.HasValue = True

@@ -9,9 +9,9 @@ Public Class clsUcetProvozovatele
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
 
-        ' Replaces the LoadAllMembers load type set in GetLoadParams. The command below
+        ' Replaces the load type set in GetLoadParams. The command below
         ' repeats the value already set there.
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.NezatizeniNeprovazenych
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForAllMembers = "SELECT * FROM UctyProvozovatele WHERE 1=1"
 
     End Sub
@@ -62,7 +62,7 @@ Public Class clsUcetProvozovatele
         Params.LoadCommandForAllMembers = "SELECT * FROM UctyProvozovatele WHERE 1=1"
         Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM UctyProvozovatele"
         Params.PrimaryKeyNameForQuery = "ID"
-        Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LoadAllMembers
+        Params.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         Params.ConnectionName = "System"
         Params.TableName = "UctyProvozovatele"
         Params.HasValue = True

@@ -15,7 +15,7 @@ Public Class clsUcetVypis
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
         MyBase.UpravLoadParams(LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SearchInBackground
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
         ' TOP 10 combined with ORDER BY DatumVypisu DESC keeps the newest ones, not an arbitrary
         ' ten.
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 10 * FROM UcetVypisy WHERE DatumVypisu>DATEADD(d,-366,GetDate()) ORDER BY DatumVypisu DESC"
@@ -122,7 +122,7 @@ Public Class clsUcetVypis
         ' TOP 0 loads no rows up front.
         MyLoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM UcetVypisy"
         MyLoadParams.PrimaryKeyNameForQuery = "ID"
-        MyLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.ExistenceOnly
+        MyLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
         MyLoadParams.ConnectionName = "System"
         MyLoadParams.TableName = "UcetVypisy"
         MyLoadParams.HasValue = True
@@ -223,7 +223,7 @@ Public Class clsUcetVypis
     Public Property UcetProvozovatele() As clsUcetProvozovatele
         Get
             If Me("IDUctyProvozovatele") Is Nothing Then Return Nothing
-            Return colUcetProvozovatele.GetItem(CShort(Me("IDUctyProvozovatele")))
+            Return colUctyProvozovatele.GetItem(CShort(Me("IDUctyProvozovatele")))
         End Get
         Set(ByVal Value As clsUcetProvozovatele)
             If Value Is Nothing Then

@@ -32,7 +32,7 @@ Public Class clsUhrada
         ' TOP 0 loads no payments up front, and rows arrive only when they are asked for.
         MyLoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Uhrady"
         MyLoadParams.PrimaryKeyNameForQuery = "ID"
-        MyLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.ExistenceOnly
+        MyLoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         MyLoadParams.ConnectionName = "System"
         MyLoadParams.TableName = "Uhrady"
         MyLoadParams.HasValue = True

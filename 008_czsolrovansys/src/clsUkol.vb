@@ -24,7 +24,7 @@ Public Class clsUkol
         LP.LoadCommandForAllMembers = "SELECT * FROM Ukoly WHERE 1=1"
         LP.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Ukoly"
         LP.PrimaryKeyNameForQuery = "ID"
-        LP.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.NaVyzadani
+        LP.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LP.ConnectionName = "System"
         LP.TableName = "Ukoly"
         LP.HasValue = True
@@ -39,7 +39,7 @@ Public Class clsUkol
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
         MyBase.UpravLoadParams(LoadParams)
-        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.Slovnikova
+        LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         ' Only unprocessed tasks are loaded up front. Processed ones are fetched only when
         ' asked for.
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Ukoly WHERE Zpracovano = 0"

@@ -9,7 +9,7 @@ Public Class clsUkolPrirazeni
         LP.LoadCommandForAllMembers = "SELECT * FROM UkolyPrirazeni WHERE 1=1"
         LP.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM UkolyPrirazeni"
         LP.PrimaryKeyNameForQuery = "ID"
-        LP.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.NaVyzadani
+        LP.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LP.ConnectionName = "System"
         LP.TableName = "UkolyPrirazeni"
         LP.HasValue = True

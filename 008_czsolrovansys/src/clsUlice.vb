@@ -20,7 +20,7 @@ Public Class clsUlice
         LP.LoadCommandForAllMembers = "SELECT * FROM Ulice WHERE 1=1"
         LP.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Ulice"
         LP.PrimaryKeyNameForQuery = "ID"
-        LP.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.NaVyzadani
+        LP.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LP.ConnectionName = "System"
         LP.TableName = "Ulice"
         LP.HasValue = True

@@ -3,7 +3,7 @@ Imports cz.solrovan.common
 Public Class clsUloha : Inherits DataRowBasedObject
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.ReturnCollectionEveryTime
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = _
             "SELECT * FROM Ulohy " & _
             "WHERE Zruseno=0 "
@@ -71,7 +71,7 @@ Public Class clsUloha : Inherits DataRowBasedObject
             .LoadCommandForAllMembers = "SELECT * FROM Ulohy WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Ulohy"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.LoadAllDeleteAndInsertNewsEveryTime
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
             .ConnectionName = "System"
             .TableName = "Ulohy"
             .HasValue = True

@@ -12,7 +12,7 @@ Public Class clsUlohaLogy : Inherits DataRowBasedObject
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM UlohyLogy WHERE 1=1"
         ' Runs after the defaults in GetLoadParams, so the shared data table load type and this
         ' initial command replace the ones set there.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SharedDataTable
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
     End Sub
 
     Property Hlavicka() As String
@@ -50,7 +50,7 @@ Public Class clsUlohaLogy : Inherits DataRowBasedObject
             .LoadCommandForAllMembers = "SELECT * FROM UlohyLogy WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM UlohyLogy"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = SharedCollectionLoadTypes.LoadAllDeleteAndInsertNewsEveryTime
+            .SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
             .ConnectionName = "System"
             .TableName = "UlohyLogy"
             .HasValue = True

@@ -9,7 +9,7 @@ Public Class clsUlohaPlan
 
 	Protected Overrides Sub UpravLoadParams(ByRef LoadParams As common.DataRowBasedObject.LoadParams)
 		With LoadParams
-			.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadInitialAtLoadInicialization
+			.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 			.LoadCommandForAllMembers = "SELECT * FROM UlohyPlan WHERE 1=1"
 			' The initial load holds only plans that are not cancelled. Loading all members takes
 			' cancelled ones too.
@@ -90,7 +90,7 @@ Public Class clsUlohaPlan
 			If mDnyVTydnu Is Nothing Then
 				Dim lst As New List(Of clsDnyVTydnu)
 				Dim i As Integer = 0
-				For Each s As String In clsGlobalTools.DnyVTydnu(clsGlobalTools.DnyVTydnuEnum.Cele)
+				For Each s As String In clsGlobalTools.DnyVTydnu(clsGlobalTools.DnyVTydnuEnum.Dlouhe)
 					' Bit i of the DnyVTydnu mask marks day index i. For example, indexes 0 and 2
 					' give 1 + 4 = 5.
 					Dim n As Int16 = 2 ^ (i)
@@ -162,12 +162,12 @@ Public Class clsUlohaPlan
 	Private ReadOnly Property LimityPriSpousteni As Dictionary(Of Frekvence, Integer)
 		Get
 			Static OdsazeniCasuOImplementaciUlohy As New Dictionary(Of Frekvence, Integer) From
-					{{Frekvence.Dny, 5},
-					 {Frekvence.Mesice, 60},
+					{{Frekvence.Denne, 5},
+					 {Frekvence.Mesicne, 60},
 					 {Frekvence.Tydne, 60},
-					 {Frekvence.JednaUloha, 0},
-					 {Frekvence.DlouheIntervaly, 0},
-					 {Frekvence.KratkeIntervaly, 0}}
+					 {Frekvence.JednouASmaz, 0},
+					 {Frekvence.KazdouHodinu, 0},
+					 {Frekvence.TedASmaz, 0}}
 			Return OdsazeniCasuOImplementaciUlohy
 		End Get
 	End Property
@@ -454,7 +454,7 @@ Public Class clsUlohaPlan
 
 		Dim Vysledek As Date
 		Select Case Me.IDkFrekvence
-			Case Frekvence.Dny
+			Case Frekvence.Denne
 				Vysledek = Today.AddDays(-1).Add(Me.CasSpusteni.TimeOfDay)
 				While Vysledek < Min
 					Vysledek = Vysledek.AddDays(1)
@@ -465,17 +465,16 @@ Public Class clsUlohaPlan
 				' Only the daily frequency is limited by the PouzeOd/PouzeDo day range and the
 				' selected weekdays.
 				Vysledek = DatumZRozmezi2(Vysledek)
-			Case Frekvence.Hodiny
 
-			Case Frekvence.KratkeIntervaly
+			Case Frekvence.TedASmaz
 				Dim Nyni = Now()
 				' The current time cut to the minute. For example, 14:37:52 gives 14:37:00 today.
 				Vysledek = (Today().AddHours(Nyni.Hour)).AddMinutes(Nyni.Minute)
 				Return Vysledek
-			Case Frekvence.JednaUloha
+			Case Frekvence.JednouASmaz
 				' Returned as stored, with no grace or day range applied.
 				Return Me.CasSpusteni
-			Case Frekvence.DlouheIntervaly
+			Case Frekvence.KazdouHodinu
 				Vysledek = Today.AddDays(-1).Add(Me.CasSpusteni.TimeOfDay)
 				While Vysledek < Min
 					Vysledek = Vysledek.AddHours(1)
@@ -483,7 +482,7 @@ Public Class clsUlohaPlan
 				While Vysledek.AddMinutes(Me.LimityPriSpousteni(Me.IDkFrekvence)) < Now()
 					Vysledek = Vysledek.AddHours(1)
 				End While
-			Case Frekvence.Mesice
+			Case Frekvence.Mesicne
 				' Kept on day 1 of the month while looping, so AddMonths never carries a clamped
 				' day forward. For example, Feb 28 plus one month would give Mar 28 instead of Mar
 				' 31.
@@ -508,25 +507,15 @@ Public Class clsUlohaPlan
 				End If
 
 
-			Case Frekvence.RočníDatumKonkrétníMěsíc
 
-			Case Frekvence.RočníDatumLibovolnýMěsíc
 
-			Case Frekvence.RocniPosledniDenVMesici
 
-			Case Frekvence.RočníSouhrnně
 
-			Case Frekvence.RočníVyrazDenVMesici
 
-			Case Frekvence.Sekundy
 
-			Case Frekvence.ZadanyPocetDnu
 
-			Case Frekvence.ZadanyPocetMesicu
 
-			Case Frekvence.ZadanyPocetHodin
 
-			Case Frekvence.Rocne
 
 			Case Frekvence.Tydne
 				' Lands on the weekday of CasSpusteni in the current week, counted from Sunday,
@@ -577,7 +566,7 @@ Public Class clsUlohaPlan
 		Parametry.LoadCommandForAllMembers = "SELECT * FROM UlohyPlan WHERE 1=1"
 		Parametry.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM UlohyPlan"
 		Parametry.PrimaryKeyNameForQuery = "ID"
-		Parametry.SharedCollectionLoadType = SharedCollectionLoadTypes.LoadAllAtLoadInicialization
+		Parametry.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 		Parametry.ConnectionName = "System"
 		Parametry.TableName = "UlohyPlan"
 		Parametry.HasValue = True

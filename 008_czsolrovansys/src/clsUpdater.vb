@@ -11,7 +11,7 @@ Imports cz.solrovan.common
     End Sub
     Public ReadOnly Property UploadCommand() As ICommand
         Get
-            Return New clsGenericCommand(AddressOf CanProgress, AddressOf DoUpload, Me, "DataBase", "IsUpdating")
+            Return New clsGenericCommand(AddressOf CanProgress, AddressOf DoUpload, Me, "DataBase", "IsUpgrading")
         End Get
     End Property
     Private Function CanProgress(ByVal obj As Object) As Boolean
@@ -205,6 +205,17 @@ Imports cz.solrovan.common
             Return mIsUpToDate
         End Get
     End Property
+    ''' <summary>
+    ''' Program je aktuální, když žádný soubor v tabulce Updater není novější než jeho místní kopie;
+    ''' změna se hlásí přes IsUpToDate.
+    ''' </summary>
+    Private Sub IsUpToDateByComparission()
+        Dim Aktualni As Boolean = Comparission.Values.All(Function(f) f.IsUpToDate)
+        If mIsUpToDate Is Nothing OrElse mIsUpToDate.Value <> Aktualni Then
+            mIsUpToDate = Aktualni
+            OnPropertyChanged("IsUpToDate")
+        End If
+    End Sub
     Private mRestartRequired As Boolean?
     Public ReadOnly Property RestartRequired As Boolean
         Get

@@ -43,6 +43,11 @@ Public Class clsUzelDatProSablonu
 
     End Sub
 
+    ''' <summary>Uzel bez vlastní hodnoty (rodič kolekce nebo položka), jen s potomky.</summary>
+    Public Sub New(ByVal NazevParametru As String)
+        Me.New(NazevParametru, "")
+    End Sub
+
     Public Sub New(ByVal NazevParametru As String, ByVal HodnotaParametru As String)
 
         mNazevParametru = NazevParametru

@@ -5,7 +5,7 @@ Public Class clsUzivatel
     Implements IComparable
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.All
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Uzivatele WHERE Zrus=0"
 
     End Sub
@@ -754,7 +754,7 @@ Public Class clsUzivatel
         ret.LoadCommandForAllMembers = "SELECT * FROM Uzivatele WHERE 1=1"
         ret.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Uzivatele"
         ret.PrimaryKeyNameForQuery = "ID"
-        ret.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.IDautoincAndName
+        ret.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         ret.ConnectionName = "System"
         ret.TableName = "Uzivatele"
         ret.HasValue = True

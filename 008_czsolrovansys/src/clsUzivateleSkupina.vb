@@ -18,7 +18,7 @@ Public Class clsUzivateleSkupina
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
         ' Overrides the defaults from GetLoadParams. The shared collection is loaded from the
         ' whole table as AllSharedLocal.
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.AllSharedLocal
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM UzivateleSkupiny"
     End Sub
 
@@ -130,7 +130,7 @@ Public Class clsUzivateleSkupina
             .LoadCommandForAllMembers = "SELECT * FROM UzivateleSkupiny WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM UzivateleSkupiny"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LocalDB
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
             .ConnectionName = "System"
             .TableName = "UzivateleSkupiny"
             .HasValue = True

@@ -17,7 +17,7 @@ Public Class clsZdroj
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
         ' Runs last in GetLoadParams and overrides its defaults. The shared collection is then
         ' filled from the whole Zdroje table, not the empty TOP 0 result.
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LocalTmp
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Zdroje"
     End Sub
 
@@ -114,7 +114,7 @@ Public Class clsZdroj
             .LoadCommandForAllMembers = "SELECT * FROM Zdroje WHERE 1=1"
             .LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Zdroje"
             .PrimaryKeyNameForQuery = "ID"
-            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LocalDB
+            .SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStatic
             .ConnectionName = "System"
             .TableName = "Zdroje"
             .HasValue = True

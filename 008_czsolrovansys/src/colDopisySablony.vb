@@ -41,18 +41,18 @@ Public Class colDopisySablony
         ' Types with an empty Case leave the Select without returning and get the empty default
         ' template below.
         Select Case TypDokladu
-            Case TypyDokladu.PotvrzeniODaruprijem
-            Case TypyDokladu.DaňovýDokladVPředpisu : Return clsDopisSablona.DefSablonaDanovyDokladVPredpisu(ZnakovaTiskarna)
-            Case TypyDokladu.DaňovýDokladVPoložce
-            Case TypyDokladu.DaňovýVratkovýDoklad
-            Case TypyDokladu.DokladOPoužití : Return clsDopisSablona.DefSablonaDokladOPouziti(ZnakovaTiskarna)
+            Case TypyDokladu.DokladNaPrijatouPlatbu
+            Case TypyDokladu.DanovyDokladVPredpisu : Return clsDopisSablona.DefSablonaDanovyDokladVPredpisu(ZnakovaTiskarna)
+            Case TypyDokladu.DanovyDokladNadLimit
+            Case TypyDokladu.Dobropis
+            Case TypyDokladu.DokladOPouziti : Return clsDopisSablona.DefSablonaDokladOPouziti(ZnakovaTiskarna)
             Case TypyDokladu.Faktura : Return clsDopisSablona.DefSablonaFaktura(ZnakovaTiskarna)
-            Case TypyDokladu.Objednávka
-            Case TypyDokladu.PokladníPříjmovýDoklad : Return clsDopisSablona.DefSablonaPokladniPrijmovyDoklad(ZnakovaTiskarna)
-            Case TypyDokladu.VnitřníFaktura : Return clsDopisSablona.DefSablonaVnitroFaktura(ZnakovaTiskarna)
+            Case TypyDokladu.PotvrzeniKPlatbeKartou
+            Case TypyDokladu.PrijmovyPokladniDoklad : Return clsDopisSablona.DefSablonaPokladniPrijmovyDoklad(ZnakovaTiskarna)
+            Case TypyDokladu.Vnitrofaktura : Return clsDopisSablona.DefSablonaVnitroFaktura(ZnakovaTiskarna)
             Case TypyDokladu.Vratka : Return clsDopisSablona.DefSablonaVratka(ZnakovaTiskarna)
-            Case TypyDokladu.Výdejka
-            Case TypyDokladu.ZálohováFaktura : Return clsDopisSablona.DefSablonaZalolhovaFaktura(ZnakovaTiskarna)
+            Case TypyDokladu.VydajovyPokladniDoklad
+            Case TypyDokladu.ZalohovaFaktura : Return clsDopisSablona.DefSablonaZalolhovaFaktura(ZnakovaTiskarna)
         End Select
         Return clsDopisSablona.DefPrazdnaSablona(ZnakovaTiskarna)
     End Function
@@ -77,12 +77,12 @@ Public Class colDopisySablony
         ' Codes here are mapped by hand, not derived from the enum value. Types not listed leave
         ' Rs empty.
         Select Case TypSablony
-            Case TypySablony.DohodaOPraciNaDPP : Rs = "D"
-            Case TypySablony.KoupniSmlouva : Rs = "K"
-            Case TypySablony.NajemniSmlouva : Rs = "O"
-            Case TypySablony.SmlouvaOPraciNaDohodu : Rs = "S"
-            Case TypySablony.Uvěr : Rs = "U"
-            Case TypySablony.Výpůjčka : Rs = "V"
+            Case TypySablony.Doklad : Rs = "D"
+            Case TypySablony.Klientovi : Rs = "K"
+            Case TypySablony.KObjednavceUbytovani : Rs = "O"
+            Case TypySablony.Smlouva : Rs = "S"
+            Case TypySablony.KUbytovani : Rs = "U"
+            Case TypySablony.PotrvzeniVypujcek : Rs = "V"
         End Select
 
         Return New vcolDopisySablony("Zruseno IS NULL AND IDkTypySablony='" & Rs & "'" & If(JenZobrazovane, " AND Zobrazovat=1", ""), "Nazev")

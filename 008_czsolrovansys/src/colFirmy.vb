@@ -1,7 +1,7 @@
 Imports cz.solrovan.common
 
 Public Class vcolFirmy
-    Inherits ViewBasedCollection(Of clsObec, Integer)
+    Inherits ViewBasedCollection(Of clsFirma, Integer)
 
     Public Sub New(RowFilter As String, [Sort] As String)
         MyBase.New(RowFilter, [Sort])

@@ -34,4 +34,12 @@ Partial Public Class vcolHotovostPokladny
         MyBase.New("IDTerminaly=" & IDTerminaly, "Zadano DESC")
         Dim x = New colHotovostPokladny("IDTerminaly=" & clsSQLDatabase.NotNull(IDTerminaly))
     End Sub
+
+    ''' <summary>
+    ''' Operace jednoho terminálu zadané v období (obě meze včetně), nejnovější první.
+    ''' </summary>
+    Friend Sub New(ByVal IDTerminaly As Short, ByVal Zacatek As Date, ByVal Konec As Date)
+        MyBase.New("IDTerminaly=" & IDTerminaly & " AND Zadano>=" & clsSQLDatabase.NotNullFiltr(Zacatek) & " AND Zadano<=" & clsSQLDatabase.NotNullFiltr(Konec), "Zadano DESC")
+        Dim x = New colHotovostPokladny("IDTerminaly=" & clsSQLDatabase.NotNull(IDTerminaly) & " AND Zadano>=" & clsSQLDatabase.NotNull(Zacatek) & " AND Zadano<=" & clsSQLDatabase.NotNull(Konec))
+    End Sub
 End Class

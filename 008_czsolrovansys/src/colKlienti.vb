@@ -180,13 +180,13 @@ Public Class colKlienti
 
             'Po 1000 kusech otestuju
             If RowsToLoad.Count > 1000 Then
-                TableBasedCollection(Of clsKlient, Integer).UpdateSharedTable("ID IN (" & Join(RowsToLoad.ToArray, ",") & ")")
+                TableBasedCollection(Of clsKlient, Integer).UpdateSharedTable("ID IN (" & Strings.Join(RowsToLoad.ToArray, ",") & ")")
                 RowsToLoad.Clear()
             End If
         Next
 
         If RowsToLoad.Count > 0 Then
-            TableBasedCollection(Of clsKlient, Integer).UpdateSharedTable("ID IN (" & Join(RowsToLoad.ToArray, ",") & ")")
+            TableBasedCollection(Of clsKlient, Integer).UpdateSharedTable("ID IN (" & Strings.Join(RowsToLoad.ToArray, ",") & ")")
             RowsToLoad.Clear()
         End If
 

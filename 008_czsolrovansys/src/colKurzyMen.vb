@@ -89,7 +89,7 @@ Public Class colKurzyMen
         ' lowered by SmenarnaMarzeNakup percent and sell rates are raised by SmenarnaMarzeProdej
         ' percent.
         Select Case Zdroj
-            Case clsKurzMeny.ZdrojeKurzu.RaiffeisenBank
+            Case clsKurzMeny.ZdrojeKurzu.Raiffeisenbank
                 Try
                     ' Any earlier file is removed before the download, and the Finally removes the
                     ' new one, so a stale file is never parsed and nothing is left behind after a
@@ -218,7 +218,7 @@ Public Class colKurzyMen
                     End If
                 End Try
 
-            Case clsKurzMeny.ZdrojeKurzu.KomercniBanka
+            Case clsKurzMeny.ZdrojeKurzu.KB
                 Try
                     KurzyPath = KurzyPath & "Data\kurzy.xml"
                     If System.IO.File.Exists(KurzyPath) Then
@@ -296,7 +296,7 @@ Public Class colKurzyMen
                     End If
                 End Try
 
-            Case clsKurzMeny.ZdrojeKurzu.UniCreditBanka
+            Case clsKurzMeny.ZdrojeKurzu.UniCredit
                 Try
                     KurzyPath = KurzyPath & "Data\kurzy.xml"
                     If System.IO.File.Exists(KurzyPath) Then
@@ -393,7 +393,7 @@ Public Class colKurzyMen
                     End If
                 End Try
 
-            Case clsKurzMeny.ZdrojeKurzu.CeskaNarodniBanka
+            Case clsKurzMeny.ZdrojeKurzu.CSOB
                 Try
                     KurzyPath = KurzyPath & "Data\kurzy.txt"
                     If System.IO.File.Exists(KurzyPath) Then

@@ -11,7 +11,9 @@ Public Class vcolUzivatele
             asc = False
             ' Builds a colUzivatele of cancelled users on a logged background thread. The result
             ' is discarded.
-            clsLogError.RunAsLoggedBackgroundThread(Sub() Dim abc = New colUzivatele("Zrus=1"))
+            clsLogError.RunAsLoggedBackgroundThread(Sub()
+                                                          Dim abc = New colUzivatele("Zrus=1")
+                                                      End Sub)
         End If
     End Sub
 
@@ -22,7 +24,9 @@ Public Class vcolUzivatele
         Static asc As Boolean = True
         If asc Then
             asc = False
-            clsLogError.RunAsLoggedBackgroundThread(Sub() Dim abc = New colUzivatele("Zrus=1"))
+            clsLogError.RunAsLoggedBackgroundThread(Sub()
+                                                          Dim abc = New colUzivatele("Zrus=1")
+                                                      End Sub)
         End If
     End Sub
 End Class

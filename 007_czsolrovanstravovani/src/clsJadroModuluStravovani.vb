@@ -1,0 +1,50 @@
+Imports cz.solrovan.common
+Imports cz.solrovan.sys
+
+''' <summary>
+''' Jádro modulu stravování (Stravovani.dll). Jádro iSKAMu je načte ze složky moduly (clsModulyDLL)
+''' a po přihlášení zavolá Inicializace, která registruje naplánované úlohy modulu.
+''' </summary>
+Public Class clsJadroModuluStravovani
+    Inherits clsJadroModulu
+
+    Private mVlastnostiModulu As New clsModulyDLL.Plugin
+
+    Public Overrides ReadOnly Property Nazev() As String
+        Get
+            Return "Stravování"
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Jméno DLL, které odkazy modulu uvádějí jako ModulName, např. AddURL("Stravovani", ...)
+    ''' </summary>
+    Public Overrides ReadOnly Property DLL() As String
+        Get
+            Return "Stravovani"
+        End Get
+    End Property
+
+    Public Overrides Property VlastnostiModulu() As clsModulyDLL.Plugin
+        Get
+            Return mVlastnostiModulu
+        End Get
+        Set(value As clsModulyDLL.Plugin)
+            mVlastnostiModulu = value
+        End Set
+    End Property
+
+    Protected Overrides ReadOnly Property DataTemplatesResource() As String
+        Get
+            Return ""
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Naplánované úlohy stravování
+    ''' </summary>
+    Protected Overrides Sub InicializaceNaplanovanychUloh()
+        colUlohy.PridejUlohu("Výpočet omezení odběru", AddressOf colOmezeniOdberu.VypoctiOmezeniOdberu)
+    End Sub
+
+End Class

@@ -1,0 +1,18 @@
+Imports cz.solrovan.common
+
+''' <summary>
+''' Platby jednoho terminálu a způsobu platby za období (obě meze včetně). Řádky se před vytvořením
+''' pohledu dotáhnou do sdílené tabulky plateb, která se jinak plní jen po jednom.
+''' </summary>
+Public Class vcolPlatby
+    Inherits ViewBasedCollection(Of clsPlatba, Guid)
+
+    Public Sub New(ByVal IDTerminaly As Short, ByVal Zacatek As Date, ByVal Konec As Date, ByVal ZpusobPlatby As ZpusobyPlatby)
+        MyBase.New(NactiPlatby(IDTerminaly, Zacatek, Konec, ZpusobPlatby), "Uhrazeno")
+    End Sub
+
+    Private Shared Function NactiPlatby(ByVal IDTerminaly As Short, ByVal Zacatek As Date, ByVal Konec As Date, ByVal ZpusobPlatby As ZpusobyPlatby) As String
+        TableBasedCollection(Of clsPlatba, Guid).UpdateSharedTable("IDTerminaly=" & clsSQLDatabase.NotNull(IDTerminaly) & " AND Uhrazeno>=" & clsSQLDatabase.NotNull(Zacatek) & " AND Uhrazeno<=" & clsSQLDatabase.NotNull(Konec) & " AND IDkZpusobyPlatby=" & clsSQLDatabase.NotNull(Chr(ZpusobPlatby)))
+        Return "IDTerminaly=" & clsSQLDatabase.NotNullFiltr(IDTerminaly) & " AND Uhrazeno>=" & clsSQLDatabase.NotNullFiltr(Zacatek) & " AND Uhrazeno<=" & clsSQLDatabase.NotNullFiltr(Konec) & " AND IDkZpusobyPlatby='" & Chr(ZpusobPlatby) & "'"
+    End Function
+End Class

@@ -1,0 +1,292 @@
+Imports System.Data
+Imports System.Reflection
+Imports cz.solrovan.common
+Imports cz.solrovan.sys
+Imports Xunit
+
+Namespace Sys
+
+    ''' <summary>
+    ''' Řádky Pripojeni a Parametry pro testy systému (TableFromXML + SetSharedTable). Když už sdílenou
+    ''' tabulku naplnil jiný test, řádky se do ní přidají.
+    ''' </summary>
+    Public NotInheritable Class SysTestData
+        Private Shared mHotovo As Boolean
+
+        Public Const SystemovyKatalog As String = "ISKAM_Test"
+
+        Private Shared Function ZXML(dt As DataTable) As DataTable
+            Dim sw As New IO.StringWriter
+            dt.WriteXml(sw, XmlWriteMode.WriteSchema)
+            Return clsSQLDatabase.TableFromXML(sw.ToString, dt.TableName)
+        End Function
+
+        Private Shared Sub Vloz(Of T As {New, DataRowBasedObject}, K)(dt As DataTable)
+            Try
+                TableBasedCollection(Of T, K).UpdateSharedTable(ZXML(dt))
+            Catch ex As Exception
+                ' Sdílená tabulka ještě není (načetla by se ze serveru): dostane tyto řádky.
+                TableBasedCollection(Of T, K).SetSharedTable(ZXML(dt))
+            End Try
+        End Sub
+
+        Public Shared Sub Zajisti()
+            If mHotovo Then Return
+            mHotovo = True
+
+            Dim p As New DataTable("Pripojeni")
+            p.Columns.Add("ID", GetType(Short))
+            p.Columns.Add("Test", GetType(Boolean))
+            p.Columns.Add("Param", GetType(String))
+            p.Columns.Add("Value", GetType(String))
+            Dim Radek = Sub(id As Short, test As Boolean, param As String, value As String) p.Rows.Add(id, test, clsSifrovani.EncryptAES(param), clsSifrovani.EncryptAES(value))
+            Radek(1, False, "DataSource", "sqlserver.test")
+            Radek(2, False, "Credentials", "iskam;Password=tajne")
+            Radek(3, False, "System", SystemovyKatalog)
+            Radek(4, False, "Hotel", "ISKAM_Hotel")
+            Radek(5, False, "Local", "ISKAM_Lokal")
+            Radek(6, True, "System", "ISKAM_Demo")
+            Radek(7, True, "DataSource", "sqlserver.demo")
+            Radek(8, True, "Credentials", "demo;Password=x")
+            Radek(9, True, "Local", "ISKAM_Lokal")
+            Vloz(Of clsPripojeni, Short)(p)
+
+            Dim par As New DataTable("Parametry")
+            par.Columns.Add("ID", GetType(Short))
+            par.Columns.Add("Data", GetType(String))
+            par.Columns.Add("Zmenil", GetType(Short))
+            par.Columns.Add("Zmeneno", GetType(Date))
+            par.Rows.Add(CShort(175), "+420", CShort(1), #1/2/2024#)
+            par.Rows.Add(CShort(176), "+420602,+420777", CShort(1), #1/2/2024#)
+            Vloz(Of clsParametr, Short)(par)
+        End Sub
+
+        ''' <summary>Soukromá nebo Friend metoda třídy z knihovny systému.</summary>
+        Public Shared Function Zavolej(Typ As Type, Nazev As String, ParamArray Argumenty() As Object) As Object
+            Dim m = Typ.GetMethods(BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Static Or BindingFlags.Instance) _
+                .Where(Function(x) x.Name = Nazev AndAlso x.GetParameters.Length = Argumenty.Length).First
+            Try
+                Return m.Invoke(If(m.IsStatic, Nothing, Argumenty(0)), If(m.IsStatic, Argumenty, Argumenty.Skip(1).ToArray))
+            Catch ex As TargetInvocationException
+                Throw ex.InnerException
+            End Try
+        End Function
+    End Class
+
+    ''' <summary>S1: heslo ověřené na řádku uživatele (SHA1 v Passwd).</summary>
+    Public Class SysUzivatelTests
+        <Fact>
+        Public Sub HesloSeOveriProtiHashiVRadku()
+            CoreTestData.Zajisti()
+            Dim u = TableBasedCollection(Of clsUzivatel, Short).GetItem(CoreTestData.IDUzivatele)
+            Assert.True(u.OverHeslo("heslo"))
+            Assert.False(u.OverHeslo("Heslo"))
+            Assert.False(u.OverHeslo(""))
+            Assert.False(u.IsRemote)
+            Assert.False(u.IsJobworker)
+        End Sub
+    End Class
+
+    ''' <summary>S9: soubor stlačený do textu tabulky Updater a zpět.</summary>
+    Public Class SysUpdaterTests
+        <Fact>
+        Public Sub SouborProjdeKompresiDoTextuAZpet()
+            Dim Zdroj = IO.Path.GetTempFileName
+            Dim Cil = IO.Path.GetTempFileName
+            Try
+                Dim Data = Text.Encoding.UTF8.GetBytes(String.Concat(Enumerable.Repeat("ISKAM aktualizace; ", 200)) & "konec")
+                IO.File.WriteAllBytes(Zdroj, Data)
+                Dim Retezec = CStr(SysTestData.Zavolej(GetType(clsUpdater), "CompressFileAsString", Zdroj))
+                Convert.FromBase64String(Retezec)
+                Assert.True(Retezec.Length < Data.Length)
+                SysTestData.Zavolej(GetType(clsUpdater), "DecompressStringAsFile", Retezec, Cil)
+                Assert.Equal(Data, IO.File.ReadAllBytes(Cil))
+            Finally
+                IO.File.Delete(Zdroj)
+                IO.File.Delete(Cil)
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub SouborMimoSlozkuProgramuSeNestahne()
+            Dim Slozka = IO.Path.GetTempPath & "iskam" & IO.Path.DirectorySeparatorChar
+            Assert.True(CBool(SysTestData.Zavolej(GetType(clsUpdater), "JeVeSlozce", Slozka, "moduly/Hotel.dll")))
+            Assert.False(CBool(SysTestData.Zavolej(GetType(clsUpdater), "JeVeSlozce", Slozka, "../jinde.dll")))
+        End Sub
+    End Class
+
+    ''' <summary>S11: clsINI zapíše a přečte hodnoty sekcí v XML souboru.</summary>
+    Public Class SysINITests
+        <Fact>
+        Public Sub HodnotySeZapisouAPrectouPoSekcich()
+            Dim Puvodni = clsINI.IniFile
+            Dim Soubor = IO.Path.Combine(IO.Path.GetTempPath, "iskam-test-" & Guid.NewGuid.ToString & ".ini")
+            clsINI.IniFile = Soubor
+            Try
+                Assert.False(clsINI.Existuje)
+                clsINI.Uloz("Pripojeni", "Server", "sqlserver")
+                clsINI.Uloz("Pripojeni", "Katalog", "ISKAM")
+                clsINI.Uloz("Okno", "Sirka", "800")
+                clsINI.Uloz("Pripojeni", "Server", "jiny")
+                Assert.True(clsINI.Existuje)
+                Assert.Equal("jiny", clsINI.Cti("Pripojeni", "Server"))
+                Assert.Equal("ISKAM", clsINI.Cti("Pripojeni", "Katalog"))
+                Assert.Equal("800", clsINI.Cti("Okno", "Sirka"))
+                Assert.Equal("", clsINI.Cti("Okno", "Vyska"))
+                Assert.Equal(1, Xml.Linq.XDocument.Load(Soubor).Root.Elements("Pripojeni").Count)
+            Finally
+                clsINI.IniFile = Puvodni
+                IO.File.Delete(Soubor)
+            End Try
+        End Sub
+    End Class
+
+    ''' <summary>S12: rozsah dat parametru a jeho textový tvar "dd.MM.yyyy;dd.MM.yyyy".</summary>
+    Public Class SysRozsahDatTests
+        <Fact>
+        Public Sub RozsahSeZapiseAPrectePresText()
+            Dim r As New clsParametr.RozsahDat(#3/1/2024#, #3/31/2024#)
+            Assert.Equal("01.03.2024;31.03.2024", r.Data)
+            Dim z As clsParametr.RozsahDat = "01.03.2024;31.03.2024"
+            Assert.True(z = r)
+            z.NastavData("02.03.2024;31.03.2024")
+            Assert.True(z <> r)
+            Assert.Equal(#3/2/2024#, z.Zacatek)
+            Assert.Throws(Of ArgumentException)(Sub() z.NastavData("01.03.2024"))
+            z.NastavData("")
+            Assert.Equal(Today, z.Zacatek)
+            Assert.Equal(Today.AddDays(1), z.Konec)
+        End Sub
+    End Class
+
+    ''' <summary>S13: data pro šablonu dopisu z XML a zpět.</summary>
+    Public Class SysDataProSablonuTests
+        <Fact>
+        Public Sub DataSeNactouZXMLAVratiStejne()
+            Dim Xml = "<?xml version=""1.0"" encoding=""utf-16""?><root><clsDoklad><CisloDokladu>2024001</CisloDokladu><Klient><CeleJmeno>Jan Novák</CeleJmeno></Klient><Polozky>True</Polozky><PolozkaDokladu><Popis>Nocleh</Popis><Pocet>2</Pocet></PolozkaDokladu><Poznamka /></clsDoklad></root>"
+            Dim d As New clsDataProSablonu(Xml)
+            Assert.Equal("2024001", d.dejHodnotu("«clsDoklad/CisloDokladu»"))
+            Assert.Equal("Jan Novák", d.dejHodnotu("clsDoklad/Klient/CeleJmeno"))
+            Assert.Equal("", d.dejHodnotu("clsDoklad/Klient/Adresa"))
+            Assert.Equal("", d.dejHodnotu("clsDoklad/Poznamka"))
+            Assert.Null(d.dejUzelDleCesty("clsDoklad/Nic"))
+            Assert.Equal("Nocleh", d.dejPolozkyDokladu.Single.Potomci.First.HodnotaParametru)
+            Assert.Equal(Xml, d.getXML)
+        End Sub
+    End Class
+
+    ''' <summary>S14: telefonní číslo pro SMS bránu (předvolba, povolené předvolby).</summary>
+    Public Class SysSMSTests
+        Private Shared Function Over(Cislo As String) As String
+            Return CStr(SysTestData.Zavolej(GetType(clsSMS), "validPhoneNumber", Cislo))
+        End Function
+
+        <Fact>
+        Public Sub CisloDostanePredvolbuAProjdeJenPovolene()
+            SysTestData.Zajisti()
+            Assert.Equal("+420602123456", Over("602 123 456"))
+            Assert.Equal("+420602123456", Over("00420 602/123 456"))
+            Assert.Equal("+420777123456", Over("+420 777 123 456"))
+            Assert.Equal("+420602123456", Over("123;6O2123456"))
+            Assert.Equal("", Over("+420 731 123 456"))
+            Assert.Equal("", Over("12345"))
+        End Sub
+    End Class
+
+    ''' <summary>Připojení: řádky Pripojeni se dekódují a skládají připojovací řetězce katalogů.</summary>
+    Public Class SysPripojeniTests
+        <Fact>
+        Public Sub KatalogySeDekodujiASkladajiRetezce()
+            SysTestData.Zajisti()
+            Dim jadro = clsJadroISKAM.GetJadro
+            Dim Puvodni = jadro.TestMode
+            jadro.TestMode = False
+            Try
+                Assert.Equal(SysTestData.SystemovyKatalog, clsPripojeni.ActualSystemCatalog)
+                Assert.Equal("ISKAM_Hotel", clsPripojeni.HotelCatalog)
+                Assert.Equal("", clsPripojeni.SkladyCatalog)
+                Assert.Contains(colPripojeni.Catalogs(False), Function(c) c.Databaze = clsPripojeni.DatabazeEnum.Hotel)
+                Assert.DoesNotContain(colPripojeni.Catalogs(False), Function(c) c.IsSpecial)
+                Assert.Equal("Data Source=sqlserver.test;Initial Catalog=ISKAM_Test;User ID=iskam;Password=tajne", colPripojeni.DejConnectionString(clsPripojeni.DatabazeEnum.System, False))
+                Assert.Equal("Data Source=sqlserver.demo;Initial Catalog=ISKAM_Demo;User ID=demo;Password=x", colPripojeni.DejConnectionString(clsPripojeni.DatabazeEnum.System, True))
+                Assert.StartsWith("Data Source=.\SQLExpress;Initial Catalog=ISKAM_Lokal_Demo;", colPripojeni.DejConnectionString(clsPripojeni.DatabazeEnum.Local, True))
+                Assert.Equal("", colPripojeni.DejConnectionString(clsPripojeni.DatabazeEnum.Sklady, False))
+                Dim Par = clsPripojeni.DejParamAndValue(TableBasedCollection(Of clsPripojeni, Short).GetItem(2).GetRow)
+                Assert.True(Par.IsSpecial)
+                Assert.Equal("iskam;Password=tajne", Par.Value)
+            Finally
+                jadro.TestMode = Puvodni
+            End Try
+        End Sub
+    End Class
+
+    ''' <summary>S18 a text T-SQL: fulltextové hledání a volání vkládání a storna plateb.</summary>
+    Public Class SysTSQLTests
+        Private Shared Function Hledej(Pohled As String, Co As String, Vlastnosti As DBBase.VyhledavaciVlastnosti, FTPohledy As String()) As String
+            Return CStr(GetType(DBBase).GetMethod("HledejVPohleduBase", BindingFlags.NonPublic Or BindingFlags.Static, Nothing,
+                        {GetType(String), GetType(String), GetType(Dictionary(Of String, String)), GetType(DBBase.VyhledavaciVlastnosti), GetType(String()), GetType(String)}, Nothing) _
+                        .Invoke(Nothing, New Object() {Pohled, Co, Nothing, Vlastnosti, FTPohledy, "P.ID"}))
+        End Function
+
+        <Fact>
+        Public Sub FulltextovyDotazSkladaContainsALike()
+            SysTestData.Zajisti()
+            Dim s = Hledej("vKlienti", "nov ""x +jan", DBBase.VyhledavaciVlastnosti.PodporujePlus, {"vKlientiFT"})
+            Assert.Contains("SELECT ID FROM vKlientiFT", s)
+            Assert.Contains("INNER JOIN vKlienti P ON P.ID=FT.ID", s)
+            Assert.Contains("WHERE CONTAINS(Hledat,N'""nov*"" AND """"""x*""')", s)
+            Assert.Contains("+dbo.Relevance(P.Hledat, N'nov')", s)
+            Assert.Contains("P.HledatPlus LIKE N'% jan%' COLLATE Latin1_General_100_CI_AI", s)
+            Assert.Contains("P.Hledat LIKE N'% nov%' COLLATE Latin1_General_100_CI_AI", s)
+            Assert.EndsWith("ORDER BY Relevance DESC, Hledat" & Environment.NewLine, s)
+
+            Dim bezFT = Hledej("vKlienti", "O'Neil", DBBase.VyhledavaciVlastnosti.PodporujeSeradit, New String() {})
+            Assert.Contains("SELECT DISTINCT TOP 51 P.ID,", bezFT)
+            Assert.Contains("FROM vKlienti P", bezFT)
+            Assert.Contains("N'% O''Neil%'", bezFT)
+            Assert.Contains(", Seradit", bezFT)
+            Assert.Null(Hledej("vKlienti", "   ", DBBase.VyhledavaciVlastnosti.Zadne, New String() {}))
+        End Sub
+
+        <Fact>
+        Public Sub VolaniPlatebZWebuNeseTabulkyAPodpis()
+            Dim s = DBBase.ZavolejVlozPlatbyAPohledavkyZWebu(New DBBase.NazvyTabulek With {.Platby = "@DP", .Uhrady = "@DU"})
+            Assert.Matches("^EXEC dbo\.VlozPlatbyAPohledavky '[0-9a-f-]{36}', 0, -6, 0x[0-9A-Fa-f]{40}, @DoPlatby=@DP, @DoUhrady=@DU$", s)
+
+            Dim storno = DBBase.ZavolejStornoPohledavekZWebu("P.ID=@ID", "T1")
+            Assert.Contains("DECLARE @T1DP DoPohledavky", storno)
+            Assert.Contains("WHERE (P.IDPohledavkyDobr IS NULL AND PDobr.ID IS NULL) AND (P.ID=@ID)", storno)
+            Assert.Contains("@DoPohledavky=@T1DP, @DoUhrady=@T1DU", storno)
+            Assert.Contains("EXEC dbo.VystavVratky @T1DP2, 9,-6,''", storno)
+        End Sub
+    End Class
+
+    ''' <summary>S19: soubor dojezdnosti (CHAPS, pevné sloupce podle značek v záhlaví).</summary>
+    Public Class SysDojezdnostTests
+        <Fact>
+        Public Sub SouborDojezdnostiSeRozdeliNaSloupce()
+            Dim Soubor = IO.Path.GetTempFileName
+            Try
+                IO.File.WriteAllText(Soubor, String.Join(vbCrLf, {
+                    "PPPPP MMMMMMMMMMMMMMM DDDD",
+                    "11000 Praha           0035",
+                    "60200 Brno            0150",
+                    "",
+                    "39601 Humpolec        xx"}) & vbCrLf, Text.Encoding.ASCII)
+#Disable Warning BC40008
+                Dim Misto As New clsDojezdnostiMisto
+#Enable Warning BC40008
+                Dim t As DataTable = Misto.NactiDataZChapsDoTabulky(Soubor)
+                Assert.Equal(2, t.Rows.Count)
+                Assert.Equal("11000", t.Rows(0)("PSC"))
+                Assert.Equal("Praha", t.Rows(0)("Obec"))
+                Assert.Equal(35, t.Rows(0)("Minuty"))
+                Assert.Equal("Brno", t.Rows(1)("Obec"))
+                Assert.Equal(150, t.Rows(1)("Minuty"))
+            Finally
+                IO.File.Delete(Soubor)
+            End Try
+        End Sub
+    End Class
+
+End Namespace
