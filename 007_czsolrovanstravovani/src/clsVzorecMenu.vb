@@ -197,7 +197,7 @@ End Class
 
 Public Class colVzorceMenu
 	Inherits cz.solrovan.common.TableBasedCollection(Of clsVzorecMenu, Short)
-	Private Shared ReadOnly mMyCollection As New colProdukty(SharedDataTable)
+	Private Shared ReadOnly mMyCollection As New colVzorceMenu(SharedDataTable)
 
 #Region "Metody objektu"
 	''' <summary>

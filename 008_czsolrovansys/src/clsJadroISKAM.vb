@@ -292,7 +292,7 @@ Public Class clsJadroISKAM
     ''' </summary>
     Private Sub RegistrujPripojeni()
         clsSQLDatabase.InitConnection(clsPripojeni.DatabazeEnum.System.ToString, colPripojeni.DejConnectionStringNL(clsPripojeni.DatabazeEnum.System))
-        For Each P As clsPripojeni In colPripojeni.Catalogs(TestMode).ToList
+        For Each P As clsPripojeni In colPripojeni.Catalogs(TestMode).Where(Function(r) r.JeDatabaze).ToList
             clsSQLDatabase.InitConnection(P.Databaze.ToString, colPripojeni.DejConnectionString(P.Databaze, TestMode))
         Next
         clsLogError.ConnectionNameForLogError = clsPripojeni.DatabazeEnum.System.ToString

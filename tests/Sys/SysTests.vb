@@ -30,9 +30,16 @@ Namespace Sys
             End Try
         End Sub
 
+        Private Shared ReadOnly mZamek As New Object
+
         Public Shared Sub Zajisti()
-            If mHotovo Then Return
-            mHotovo = True
+            SyncLock mZamek
+                If Not mHotovo Then Napln()
+                mHotovo = True
+            End SyncLock
+        End Sub
+
+        Private Shared Sub Napln()
 
             Dim p As New DataTable("Pripojeni")
             p.Columns.Add("ID", GetType(Short))
