@@ -424,7 +424,7 @@ Partial Public Class StravovaniDB
         query.AppendLine("	JeZbozi = P.Zbozi,")
         query.AppendLine("	Zmenil = @IDUzivatele,")
         query.AppendLine("	Zmeneno = GETDATE(),")
-        query.AppendLine("	IDImportovaneKomodity = (CASE  P.Zruseno WHEN 1 THEN NULL ELSE P.ID END)")
+        query.AppendLine("	IDImportovaneKomodity = (CASE WHEN P.Zruseno IS NOT NULL THEN NULL ELSE P.ID END)")
         query.AppendLine("FROM " & SkladyCatalog & ".dbo.Komodity K")
         query.AppendLine("INNER JOIN Produkty P ON P.ID = K.IDImportovaneKomodity AND P.ID = @IDProdukt")
         ' Without a category imported from the product's tree node, the inner join matches nothing

@@ -142,8 +142,9 @@ Partial Public Class StravovaniDB
         Dim SQL As New Text.StringBuilder
         SQL.AppendLine("SELECT OS.ID, OS.Zmeneno ")
         SQL.AppendLine("FROM ObjednavkyStravovani OS")
+        SQL.AppendLine("LEFT JOIN [" & clsPripojeni.ActualSystemCatalog & "].dbo.Objednavky O ON O.ID=OS.IDObjednavky ")
         SQL.AppendLine("WHERE OS.Zruseno IS NULL")
-        SQL.AppendLine("ORDER BY OS.Zacatek DESC")
+        SQL.AppendLine("ORDER BY O.Zacatek DESC")
         Return RemoteDB.SQL(SQL.ToString)
     End Function
 

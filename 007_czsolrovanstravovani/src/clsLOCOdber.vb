@@ -875,6 +875,7 @@ Public Class clsLOCOdber
                 CelkovyOdber = Math.Floor(mCelkovyOdberNeZaokr * (10 ^ clsVydej.PocetMistZaokrouhleni)) / (10 ^ clsVydej.PocetMistZaokrouhleni)
                 Return True
             Else
+                RaiseEvent NejdeStornovat()
                 Return False
             End If
         End If

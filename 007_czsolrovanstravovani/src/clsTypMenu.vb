@@ -293,7 +293,7 @@ Public Class colTypyMenu
 End Class
 
 Public Class vcolTypyMenu
-   Inherits cz.solrovan.common.ViewBasedCollection(Of clsTypMenu, Integer)
+   Inherits cz.solrovan.common.ViewBasedCollection(Of clsTypMenu, Short)
 
    Public Sub New(RowFilter As String, Sort As String)
        MyBase.New(RowFilter, Sort)

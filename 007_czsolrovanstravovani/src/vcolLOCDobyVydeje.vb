@@ -4,7 +4,7 @@ Imports cz.solrovan.common
 ''' Pohled pro kolekci dob vydeje
 ''' </summary>
 Public Class vcolLOCDobyVydeje
-    Inherits ViewBasedCollection(Of clsLOCDobaVydeje, Int16)
+    Inherits ViewBasedCollection(Of clsLOCDobaVydeje, Byte)
 
 
     ''' <summary>

@@ -2,7 +2,7 @@ Imports cz.solrovan.common
 
 Public Class vcolTypyZalozekTS
 
-    Inherits ViewBasedCollection(Of clsTypZalozkyTS, Integer)
+    Inherits ViewBasedCollection(Of clsTypZalozkyTS, Int16)
 
     Friend Sub New()
         ' The filter 0=1 matches no row, so this view starts empty.

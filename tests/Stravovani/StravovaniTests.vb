@@ -128,12 +128,18 @@ Namespace Stravovani
 
         ''' <summary>V3: vzorec složeného menu se hledá podle produktu; produkt bez vzorce dostane nový.</summary>
         <Fact>
-        Public Sub VzorecMenuPodleProduktu()
+        Public Sub VzorecATypMenu()
             TableBasedCollection(Of clsVzorecMenu, Short).SetSharedTable(Tabulka("VzorceMenu",
                 "ID:Int16, IDProdukty:Int32, IDAutomatickeProdukty:Int32", {5S, 9, 14}, {6S, 10, Nothing}))
             Assert.Equal(5S, colVzorceMenu.DejVzorecMenu(9).ID)
             Assert.Equal(14, colVzorceMenu.DejVzorecMenu(9).IDAutomatickeProdukty)
             Assert.True(colVzorceMenu.DejVzorecMenu(11).IsNew)
+
+            ' Typ menu z pohledu je tentýž objekt jako v kolekci typů; zrušený se nevrací.
+            TableBasedCollection(Of clsTypMenu, Short).SetSharedTable(Tabulka("TypyMenu",
+                "ID:Int16, Nazev:String, Zruseno:DateTime", {2S, "Polévka", Nothing}, {3S, "Staré", #1/1/2024#}))
+            Assert.Same(TableBasedCollection(Of clsTypMenu, Short).GetItem(2S), colTypyMenu.VratTypMenu(2))
+            Assert.Null(colTypyMenu.VratTypMenu(3))
         End Sub
 
         ''' <summary>
