@@ -10,7 +10,7 @@ Namespace Hotel
     ''' <summary>
     ''' Řádky tabulek modulu ubytování a Parametry pro jeho testy (TableFromXML + SetSharedTable, nebo
     ''' UpdateSharedTable, když tabulku už naplnil jiný test). ID 701.., 801.. a parametry 11, 159, 194,
-    ''' 230-236 jsou vyhrazena těmto testům; Pripojeni (katalogy) plní testy systému.
+    ''' 230-238 jsou vyhrazena těmto testům; Pripojeni (katalogy) plní testy systému.
     ''' </summary>
     Public NotInheritable Class HotelTestData
         Private Shared mHotovo As Boolean
@@ -65,11 +65,17 @@ Namespace Hotel
             u.Columns.Add("Konec", GetType(Date))
             u.Columns.Add("CelkovaCena", GetType(Decimal))
             u.Columns.Add("Zruseno", GetType(Date))
+            u.Columns.Add("CenaZaNocRucne", GetType(Decimal))
+            u.Columns.Add("IDTypyOsob", GetType(Short))
             u.Columns.Add("Zmenil", GetType(Short))
             u.Columns.Add("Zmeneno", GetType(Date))
-            u.Rows.Add(701, #3/1/2024#, #3/4/2024#, 4500D, DBNull.Value, CShort(1), #1/2/2024#)
-            u.Rows.Add(702, #3/1/2024#, DBNull.Value, 4500D, DBNull.Value, CShort(1), #1/2/2024#)
-            u.Rows.Add(703, #3/1/2024#, #3/10/2024#, DBNull.Value, DBNull.Value, CShort(1), #1/2/2024#)
+            u.Rows.Add(701, #3/1/2024#, #3/4/2024#, 4500D, DBNull.Value, DBNull.Value, DBNull.Value, CShort(1), #1/2/2024#)
+            u.Rows.Add(702, #3/1/2024#, DBNull.Value, 4500D, DBNull.Value, DBNull.Value, DBNull.Value, CShort(1), #1/2/2024#)
+            u.Rows.Add(703, #3/1/2024#, #3/10/2024#, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value, CShort(1), #1/2/2024#)
+            ' Kauce: 400 za noc ručně, 10 a 40 nocí; typ osoby 702 má pevnou kauci.
+            u.Rows.Add(704, #3/1/2024#, #3/11/2024#, DBNull.Value, DBNull.Value, 400D, CShort(701), CShort(1), #1/2/2024#)
+            u.Rows.Add(705, #3/1/2024#, #4/10/2024#, DBNull.Value, DBNull.Value, 400D, CShort(701), CShort(1), #1/2/2024#)
+            u.Rows.Add(706, #3/1/2024#, #3/11/2024#, DBNull.Value, DBNull.Value, 400D, CShort(702), CShort(1), #1/2/2024#)
             Vloz(Of clsUbytovani, Integer)(u)
 
             Dim z As New DataTable("Zadosti")
@@ -116,10 +122,12 @@ Namespace Hotel
             Dim tos As New DataTable("TypyOsob")
             tos.Columns.Add("ID", GetType(Short))
             tos.Columns.Add("Nazev", GetType(String))
+            tos.Columns.Add("MesicniCeny", GetType(Boolean))
+            tos.Columns.Add("Kauce", GetType(Decimal))
             tos.Columns.Add("Zmenil", GetType(Short))
             tos.Columns.Add("Zmeneno", GetType(Date))
-            tos.Rows.Add(CShort(701), "Test: student", CShort(1), #1/2/2024#)
-            tos.Rows.Add(CShort(702), "Test: host", CShort(1), #1/2/2024#)
+            tos.Rows.Add(CShort(701), "Test: student", False, DBNull.Value, CShort(1), #1/2/2024#)
+            tos.Rows.Add(CShort(702), "Test: host", False, 5000D, CShort(1), #1/2/2024#)
             Vloz(Of clsTypOsoby, Short)(tos)
 
             Dim c As New DataTable("CenyPokoju")
@@ -177,6 +185,27 @@ Namespace Hotel
             mp.Rows.Add(7012, 701, #4/1/2024#, #4/5/2024#, #3/1/2024#, CShort(1), #1/2/2024#)
             Vloz(Of clsObdobiMimoProvozPokoje, Integer)(mp)
 
+            Dim sk As New DataTable("Skupiny")
+            sk.Columns.Add("ID", GetType(Integer))
+            sk.Columns.Add("PocetOsob", GetType(Integer))
+            sk.Columns.Add("PocetPokoju", GetType(Integer))
+            sk.Columns.Add("Zacatek", GetType(Date))
+            sk.Columns.Add("Konec", GetType(Date))
+            sk.Columns.Add("IDTypyOsob", GetType(Short))
+            sk.Columns.Add("IDKapacity", GetType(Integer))
+            sk.Columns.Add("Zruseno", GetType(Date))
+            sk.Columns.Add("Zmenil", GetType(Short))
+            sk.Columns.Add("Zmeneno", GetType(Date))
+            sk.Rows.Add(701, 3, 2, #3/1/2024#, #3/4/2024#, CShort(701), DBNull.Value, DBNull.Value, CShort(1), #1/2/2024#)
+            Vloz(Of clsSkupina, Integer)(sk)
+
+            Dim o As New DataTable("ObjednavkyHotel")
+            o.Columns.Add("ID", GetType(Integer))
+            o.Columns.Add("Zmenil", GetType(Short))
+            o.Columns.Add("Zmeneno", GetType(Date))
+            o.Rows.Add(701, CShort(1), #1/2/2024#)
+            Vloz(Of clsObjednavkaHotel, Integer)(o)
+
             ' Hromadné vyúčtování: 20 nocí, mód 0, včetně dříve končících, bez záloh, kauce se vrací.
             NastavParametr(230, "20")
             NastavParametr(231, "0")
@@ -189,6 +218,8 @@ Namespace Hotel
             NastavParametr(235, CInt(clsVyuctovaniUbytovani.MesicVyuctovani.Nasledujici).ToString)
             NastavParametr(11, "2")
             NastavParametr(236, "N")
+            NastavParametr(237, "30")
+            NastavParametr(238, "50")
         End Sub
     End Class
 
@@ -270,6 +301,61 @@ Namespace Hotel
             Assert.InRange(v.Konec, pred.AddMinutes(150), Now.AddMinutes(150))
             Assert.Equal(#3/4/2024#, klic.Pujcit(colUbytovani.GetItem(701)).Konec)
             Assert.Equal(Today.AddDays(1), klic.Pujcit(colUbytovani.GetItem(702)).Konec)
+        End Sub
+    End Class
+
+    ''' <summary>H6: požadovaná kauce z ceny za noc, parametrů a pevné kauce typu osoby; seznam rezervací.</summary>
+    Public Class HotelKauceTests
+        Public Sub New()
+            HotelTestData.Zajisti()
+        End Sub
+
+        <Fact>
+        Public Sub KauceZCenyZaNocOmezenaPoctemDni()
+            ' 400 za noc, 50 %, nejvýš 30 nocí: 10 nocí dá 2000, 40 nocí 6000.
+            Assert.Equal(2000D, colUbytovani.GetItem(704).PozadovanaKauce)
+            Assert.Equal(6000D, colUbytovani.GetItem(705).PozadovanaKauce)
+            ' Pevná kauce typu osoby má přednost před výpočtem.
+            Assert.Equal(5000D, colUbytovani.GetItem(706).DejPozadovanouKauci)
+        End Sub
+
+        <Fact>
+        Public Sub SeznamRezervaciJenZCelychCisel()
+            Assert.Equal("1,7", HotelTestData.Zavolej("SeznamIDRezervaci", "1, 007"))
+            Assert.Equal("''", HotelTestData.Zavolej("SeznamIDRezervaci", ""))
+            Assert.Throws(Of ArgumentException)(Function() HotelTestData.Zavolej("SeznamIDRezervaci", "1,,2"))
+        End Sub
+    End Class
+
+    ''' <summary>H7: data skupin objednávky pro šablonu tisku.</summary>
+    Public Class HotelObjednavkaTests
+        Public Sub New()
+            HotelTestData.Zajisti()
+        End Sub
+
+        <Fact>
+        Public Sub SkupinyObjednavkyDoStromuSablony()
+            Dim o = colObjednavkyHotel.GetItem(701)
+            o.SkupinyProTisk = New List(Of clsSkupina) From {colSkupiny.GetItem(701)}
+            Dim koren As New clsUzelDatProSablonu("root", "")
+            Assert.True(o.ZpracujCestu("clsObjednavkaHotel/SkupinyProSablony", koren, Nothing))
+            Dim skupina = koren.Potomci.Single.Potomci.Single
+            Assert.Equal("PolozkaSkupina", skupina.NazevParametru)
+            Dim hodnoty = skupina.Potomci.ToDictionary(Function(u) u.NazevParametru, Function(u) u.HodnotaParametru)
+            Assert.Equal("3", hodnoty("PocetOsob"))
+            Assert.Equal("2", hodnoty("PocetPokoju"))
+            Assert.Equal("Test: student", hodnoty("TypOsoby"))
+            Assert.Equal("", hodnoty("TypPokoje"))
+            Assert.False(o.ZpracujCestu("clsObjednavkaHotel/Neznama", koren, Nothing))
+        End Sub
+    End Class
+
+    ''' <summary>H12: seznam ID pokojů pro elektroměry (sestavená kopie SeznamID z HotelDB.5).</summary>
+    Public Class HotelElektromeryTests
+        <Fact>
+        Public Sub SeznamIDPokojuBezPrazdnychAUvozovek()
+            Assert.Equal("1,2,3", HotelTestData.Zavolej("SeznamID", " 1, '2', ,3"))
+            Assert.Equal("''", HotelTestData.Zavolej("SeznamID", ""))
         End Sub
     End Class
 

@@ -154,6 +154,27 @@ Namespace Sys
         End Sub
     End Class
 
+    ''' <summary>P1: ukončení aplikace (ComZavrit i Application.OnExit volají OnExitApplication).</summary>
+    Public Class CoreKonecTests
+
+        <Fact>
+        Public Sub UkonceniVyvolaExitApplicationJenJednou()
+            Dim jadro = clsJadroISKAM.GetJadro
+            Dim pocet As Integer = 0
+            Dim h As clsJadroISKAM.ExitApplicationEventHandler = Sub() pocet += 1
+            AddHandler jadro.ExitApplication, h
+            Try
+                ' Bez modulů, které by nesouhlasily, skončí; druhé volání (OnExit po ComZavrit) už ne.
+                jadro.OnExitApplication()
+                jadro.OnExitApplication()
+                Assert.Equal(1, pocet)
+                Assert.False(jadro.Jobworker)
+            Finally
+                RemoveHandler jadro.ExitApplication, h
+            End Try
+        End Sub
+    End Class
+
     ''' <summary>P3: jobworker provede registrovanou úlohu zapsaného spuštění plánu.</summary>
     Public Class CoreJobworkerTests
 

@@ -268,6 +268,41 @@ Namespace Sys
         End Sub
     End Class
 
+    ''' <summary>S7: hodnota parametru přehledu a její typové pohledy (rozsah dat, celé číslo).</summary>
+    Public Class SysParametrPrehleduTests
+        Private Shared Function Parametr(Xml As String) As ParametrPrehledu
+            Dim p = CType(GetType(ParametrPrehledu).GetConstructors(BindingFlags.NonPublic Or BindingFlags.Instance).Single.Invoke(New Object() {Nothing}), ParametrPrehledu)
+            p.XML = Xml
+            Return p
+        End Function
+
+        <Fact>
+        Public Sub RozsahACisloSeCtouAZapisujiPresHodnotu()
+            Dim rozsah As New clsParametrPrehleduViewModel(Parametr("<PARAM><TYP>DateRozsah</TYP><NAZEV>Obdobi</NAZEV></PARAM>"))
+            Dim zmeny As New List(Of String)
+            AddHandler rozsah.PropertyChanged, Sub(s, e) zmeny.Add(e.PropertyName)
+            rozsah.Hodnota = "2024-03-01;2024-03-31"
+            Assert.Equal(#3/1/2024#, rozsah.HodnotaDatumZacatek)
+            Assert.Equal(#3/31/2024#, rozsah.HodnotaDatumKonec)
+            rozsah.HodnotaDatumKonec = #4/30/2024#
+            Assert.Equal(#3/1/2024#, rozsah.HodnotaDatumZacatek)
+            Assert.Equal(#4/30/2024#, rozsah.HodnotaDatumKonec)
+            Assert.StartsWith("2024-03-01;", rozsah.Hodnota)
+            Assert.Contains("Hodnota", zmeny)
+            Assert.Contains("HodnotaDatumKonec", zmeny)
+
+            Dim cislo As New clsParametrPrehleduViewModel(Parametr("<PARAM><TYP>CeleCislo</TYP><NAZEV>Pocet</NAZEV><VYCHOZIHODNOTA>5</VYCHOZIHODNOTA></PARAM>"))
+            Assert.Equal("5", cislo.Hodnota)
+            Assert.Equal(5, cislo.HodnotaInt)
+            cislo.HodnotaInt = 9
+            Assert.Equal("9", cislo.Hodnota)
+            ' Text parametru se na číslo neplete: jeho číselný pohled je výchozí hodnota.
+            Dim text As New clsParametrPrehleduViewModel(Parametr("<PARAM><TYP>Text</TYP><NAZEV>Poznamka</NAZEV><VYCHOZIHODNOTA>3</VYCHOZIHODNOTA></PARAM>"))
+            text.Hodnota = "abc"
+            Assert.Equal(3, text.HodnotaInt)
+        End Sub
+    End Class
+
     ''' <summary>S19: soubor dojezdnosti (CHAPS, pevné sloupce podle značek v záhlaví).</summary>
     Public Class SysDojezdnostTests
         <Fact>
