@@ -1,5 +1,4 @@
 Imports System.ComponentModel
-Imports System.Windows.Threading
 Imports cz.solrovan.common
 Imports Xunit
 
@@ -44,26 +43,9 @@ Namespace TestyCommon
         End Sub
 
         <Fact>
-        Public Sub PrikazHlasiZmenuPodleVlastnostiModelu()
-            Dim Model As New clsTestModel
-            Dim Provedeno As Object = Nothing
-            Dim Prikaz As New clsGenericCommand(Function(x) Model.A > 0, Sub(x) Provedeno = x, Model, "A")
-            Dim Zmen As Integer = 0
-            AddHandler Prikaz.CanExecuteChanged, Sub(s, e) Zmen += 1
-            Assert.False(Prikaz.CanExecute(Nothing))
-            Model.A = 1
-            ' Oznámení jde přes dispečer vlákna; vyprázdní se frontou s nižší prioritou.
-            Dispatcher.CurrentDispatcher.Invoke(DispatcherPriority.Background, New Action(Sub()
-                                                                                             End Sub))
-            Assert.Equal(1, Zmen)
-            Assert.True(Prikaz.CanExecute(Nothing))
-            Prikaz.Execute(5)
-            Assert.Equal(5, Provedeno)
-        End Sub
-
-        <Fact>
         Public Sub ChybaAkcePrikazuSeJenZaloguje()
-            Dim Prikaz As New clsGenericCommand(Sub(x) Throw New InvalidOperationException("x"))
+            Dim Model As New clsTestModel With {.A = 1}
+            Dim Prikaz As New clsGenericCommand(Function(x) Model.A > 0, Sub(x) Throw New InvalidOperationException("x"), Model, "A", "B")
             Prikaz.Execute(Nothing)
             Assert.True(Prikaz.CanExecute(Nothing))
         End Sub

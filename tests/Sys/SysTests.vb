@@ -268,38 +268,39 @@ Namespace Sys
         End Sub
     End Class
 
-    ''' <summary>S7: hodnota parametru přehledu a její typové pohledy (rozsah dat, celé číslo).</summary>
+    ''' <summary>S7: hodnota parametru přehledu (text z URL) čtená a zapisovaná podle typu parametru.</summary>
     Public Class SysParametrPrehleduTests
+        ''' <summary>Parametr bez přehledu (clsPrehled pod Mono nenačte WPF), typ a výchozí hodnota z XML.</summary>
         Private Shared Function Parametr(Xml As String) As ParametrPrehledu
-            Dim p = CType(GetType(ParametrPrehledu).GetConstructors(BindingFlags.NonPublic Or BindingFlags.Instance).Single.Invoke(New Object() {Nothing}), ParametrPrehledu)
+            Dim p = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(ParametrPrehledu)), ParametrPrehledu)
+            GetType(clsViewModelBase).GetConstructor(Type.EmptyTypes).Invoke(p, Nothing)
             p.XML = Xml
             Return p
         End Function
 
         <Fact>
-        Public Sub RozsahACisloSeCtouAZapisujiPresHodnotu()
-            Dim rozsah As New clsParametrPrehleduViewModel(Parametr("<PARAM><TYP>DateRozsah</TYP><NAZEV>Obdobi</NAZEV></PARAM>"))
-            Dim zmeny As New List(Of String)
-            AddHandler rozsah.PropertyChanged, Sub(s, e) zmeny.Add(e.PropertyName)
-            rozsah.Hodnota = "2024-03-01;2024-03-31"
-            Assert.Equal(#3/1/2024#, rozsah.HodnotaDatumZacatek)
-            Assert.Equal(#3/31/2024#, rozsah.HodnotaDatumKonec)
-            rozsah.HodnotaDatumKonec = #4/30/2024#
-            Assert.Equal(#3/1/2024#, rozsah.HodnotaDatumZacatek)
-            Assert.Equal(#4/30/2024#, rozsah.HodnotaDatumKonec)
-            Assert.StartsWith("2024-03-01;", rozsah.Hodnota)
-            Assert.Contains("Hodnota", zmeny)
-            Assert.Contains("HodnotaDatumKonec", zmeny)
+        Public Sub RozsahACisloSeCtouAZapisujiPodleTypu()
+            Dim rozsah = Parametr("<PARAM><TYP>DateRozsah</TYP><NAZEV>Obdobi</NAZEV></PARAM>")
+            Dim h As String = "2024-03-01;2024-03-31"
+            Assert.Equal(#3/1/2024#, ParametrPrehledu.DejZacatekDatumu(rozsah, h))
+            Assert.Equal(#3/31/2024#, ParametrPrehledu.DejKonecDatumu(rozsah, h))
+            ParametrPrehledu.NastavDatumKonec(rozsah, #4/30/2024#, h)
+            Assert.StartsWith("2024-03-01;", h)
+            Assert.Equal(#4/30/2024#, ParametrPrehledu.DejKonecDatumu(rozsah, h))
+            Dim prazdny As String = ""
+            ParametrPrehledu.NastavDatumZacatek(rozsah, #5/1/2024#, prazdny)
+            Assert.Equal(#5/1/2024#, ParametrPrehledu.DejKonecDatumu(rozsah, prazdny))
+            Assert.Equal(Today, ParametrPrehledu.textToDate(rozsah, "Dnes"))
 
-            Dim cislo As New clsParametrPrehleduViewModel(Parametr("<PARAM><TYP>CeleCislo</TYP><NAZEV>Pocet</NAZEV><VYCHOZIHODNOTA>5</VYCHOZIHODNOTA></PARAM>"))
-            Assert.Equal("5", cislo.Hodnota)
-            Assert.Equal(5, cislo.HodnotaInt)
-            cislo.HodnotaInt = 9
-            Assert.Equal("9", cislo.Hodnota)
-            ' Text parametru se na číslo neplete: jeho číselný pohled je výchozí hodnota.
-            Dim text As New clsParametrPrehleduViewModel(Parametr("<PARAM><TYP>Text</TYP><NAZEV>Poznamka</NAZEV><VYCHOZIHODNOTA>3</VYCHOZIHODNOTA></PARAM>"))
-            text.Hodnota = "abc"
-            Assert.Equal(3, text.HodnotaInt)
+            Dim cislo = Parametr("<PARAM><TYP>CeleCislo</TYP><NAZEV>Pocet</NAZEV><VYCHOZIHODNOTA>5</VYCHOZIHODNOTA></PARAM>")
+            Assert.Equal(5, ParametrPrehledu.DejInt(cislo, ""))
+            Assert.Equal(7, ParametrPrehledu.DejInt(cislo, "7"))
+            Dim c As String = "7"
+            ParametrPrehledu.NastavInt(cislo, 9, c)
+            Assert.Equal("9", c)
+            ' Jiný typ než celé číslo dává na číselný dotaz výchozí hodnotu, ne svůj text.
+            Dim text = Parametr("<PARAM><TYP>Text</TYP><NAZEV>Poznamka</NAZEV><VYCHOZIHODNOTA>3</VYCHOZIHODNOTA></PARAM>")
+            Assert.Equal(3, ParametrPrehledu.DejInt(text, "abc"))
         End Sub
     End Class
 
