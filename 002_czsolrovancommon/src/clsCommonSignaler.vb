@@ -142,6 +142,8 @@ Public Class clsCommonSignaler
     ''' exit.
     ''' </summary>
     Public Sub OnHledej(SearchEngine As clsSearchEngine)
+        ' No source registered for the search: nothing to start.
+        If HledejEvent Is Nothing Then Exit Sub
         Dim AC = New With {.SE = SearchEngine, .S = Me}
         For Each Kde In HledejEvent.GetInvocationList()
             Dim H As HledejEventHandler = DirectCast(Kde, HledejEventHandler)
