@@ -15,21 +15,6 @@ Namespace Hotel
     Public NotInheritable Class HotelTestData
         Private Shared mHotovo As Boolean
 
-        Private Shared Function ZXML(dt As DataTable) As DataTable
-            Dim sw As New IO.StringWriter
-            dt.WriteXml(sw, XmlWriteMode.WriteSchema)
-            Return clsSQLDatabase.TableFromXML(sw.ToString, dt.TableName)
-        End Function
-
-        Private Shared Sub Vloz(Of T As {New, DataRowBasedObject}, K)(dt As DataTable)
-            Try
-                TableBasedCollection(Of T, K).UpdateSharedTable(ZXML(dt))
-            Catch ex As Exception
-                ' Sdílená tabulka ještě není (načetla by se ze serveru): dostane tyto řádky.
-                TableBasedCollection(Of T, K).SetSharedTable(ZXML(dt))
-            End Try
-        End Sub
-
         ''' <summary>Soukromá nebo Friend sdílená metoda HotelDB.</summary>
         Public Shared Function Zavolej(Nazev As String, ParamArray Argumenty() As Object) As Object
             Dim m = GetType(HotelDB).GetMethods(BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Static) _
@@ -51,7 +36,7 @@ Namespace Hotel
             par.Columns.Add("Zmenil", GetType(Short))
             par.Columns.Add("Zmeneno", GetType(Date))
             par.Rows.Add(ID, Data, CShort(1), Now)
-            Vloz(Of clsParametr, Short)(par)
+            Sys.SysTestData.Vloz(Of clsParametr, Short)(par)
         End Sub
 
         Public Shared Sub Zajisti()
@@ -76,7 +61,7 @@ Namespace Hotel
             u.Rows.Add(704, #3/1/2024#, #3/11/2024#, DBNull.Value, DBNull.Value, 400D, CShort(701), CShort(1), #1/2/2024#)
             u.Rows.Add(705, #3/1/2024#, #4/10/2024#, DBNull.Value, DBNull.Value, 400D, CShort(701), CShort(1), #1/2/2024#)
             u.Rows.Add(706, #3/1/2024#, #3/11/2024#, DBNull.Value, DBNull.Value, 400D, CShort(702), CShort(1), #1/2/2024#)
-            Vloz(Of clsUbytovani, Integer)(u)
+            Sys.SysTestData.Vloz(Of clsUbytovani, Integer)(u)
 
             Dim z As New DataTable("Zadosti")
             z.Columns.Add("ID", GetType(Integer))
@@ -86,7 +71,7 @@ Namespace Hotel
             z.Columns.Add("Zmeneno", GetType(Date))
             z.Rows.Add(801, #9/1/2024#, #9/30/2024#, CShort(1), #1/2/2024#)
             z.Rows.Add(802, #9/1/2024#, DBNull.Value, CShort(1), #1/2/2024#)
-            Vloz(Of clsZadost, Integer)(z)
+            Sys.SysTestData.Vloz(Of clsZadost, Integer)(z)
 
             Dim p As New DataTable("Poradniky")
             p.Columns.Add("ID", GetType(Short))
@@ -95,7 +80,7 @@ Namespace Hotel
             p.Columns.Add("Zmeneno", GetType(Date))
             p.Rows.Add(CShort(801), "Test: pořadník", CShort(1), #1/2/2024#)
             p.Rows.Add(CShort(802), "Test: jiný pořadník", CShort(1), #1/2/2024#)
-            Vloz(Of clsPoradnik, Short)(p)
+            Sys.SysTestData.Vloz(Of clsPoradnik, Short)(p)
 
             Dim l As New DataTable("PoradnikyVolnaLuzka")
             l.Columns.Add("ID", GetType(Integer))
@@ -109,7 +94,7 @@ Namespace Hotel
             l.Rows.Add(8012, CShort(801), "Z", CShort(3), CShort(3), CShort(1), #1/2/2024#)
             l.Rows.Add(8013, CShort(801), "X", CShort(1), CShort(2), CShort(1), #1/2/2024#)
             l.Rows.Add(8021, CShort(802), "M", CShort(5), CShort(5), CShort(1), #1/2/2024#)
-            Vloz(Of clsPoradnikyVolneLuzko, Integer)(l)
+            Sys.SysTestData.Vloz(Of clsPoradnikyVolneLuzko, Integer)(l)
 
             Dim cs As New DataTable("CenoveSkupiny")
             cs.Columns.Add("ID", GetType(Short))
@@ -117,7 +102,7 @@ Namespace Hotel
             cs.Columns.Add("Zmenil", GetType(Short))
             cs.Columns.Add("Zmeneno", GetType(Date))
             cs.Rows.Add(CShort(701), "Test: dvoulůžkové", CShort(1), #1/2/2024#)
-            Vloz(Of clsCenovaSkupina, Short)(cs)
+            Sys.SysTestData.Vloz(Of clsCenovaSkupina, Short)(cs)
 
             Dim tos As New DataTable("TypyOsob")
             tos.Columns.Add("ID", GetType(Short))
@@ -128,7 +113,7 @@ Namespace Hotel
             tos.Columns.Add("Zmeneno", GetType(Date))
             tos.Rows.Add(CShort(701), "Test: student", False, DBNull.Value, CShort(1), #1/2/2024#)
             tos.Rows.Add(CShort(702), "Test: host", False, 5000D, CShort(1), #1/2/2024#)
-            Vloz(Of clsTypOsoby, Short)(tos)
+            Sys.SysTestData.Vloz(Of clsTypOsoby, Short)(tos)
 
             Dim c As New DataTable("CenyPokoju")
             c.Columns.Add("ID", GetType(Integer))
@@ -142,7 +127,7 @@ Namespace Hotel
             c.Rows.Add(7012, CShort(701), CShort(701), #3/1/2024#, DBNull.Value, CShort(1), #1/2/2024#)
             c.Rows.Add(7013, CShort(701), CShort(701), #3/10/2024#, #3/5/2024#, CShort(1), #1/2/2024#)
             c.Rows.Add(7014, CShort(701), CShort(702), #3/12/2024#, DBNull.Value, CShort(1), #1/2/2024#)
-            Vloz(Of clsCenaPokoje, Integer)(c)
+            Sys.SysTestData.Vloz(Of clsCenaPokoje, Integer)(c)
 
             Dim tv As New DataTable("TypyVypujcek")
             tv.Columns.Add("ID", GetType(Short))
@@ -152,7 +137,7 @@ Namespace Hotel
             tv.Columns.Add("Zmeneno", GetType(Date))
             tv.Rows.Add(CShort(701), "Test: žehlička", #1/1/2000 2:30:00 AM#, CShort(1), #1/2/2024#)
             tv.Rows.Add(CShort(702), "Test: klíč", DBNull.Value, CShort(1), #1/2/2024#)
-            Vloz(Of clsTypVypujcky, Short)(tv)
+            Sys.SysTestData.Vloz(Of clsTypVypujcky, Short)(tv)
 
             Dim v As New DataTable("Vypujcky")
             v.Columns.Add("ID", GetType(Integer))
@@ -163,7 +148,7 @@ Namespace Hotel
             v.Columns.Add("Prijato", GetType(Date))
             v.Columns.Add("Zmenil", GetType(Short))
             v.Columns.Add("Zmeneno", GetType(Date))
-            Vloz(Of clsVypujcka, Integer)(v)
+            Sys.SysTestData.Vloz(Of clsVypujcka, Integer)(v)
 
             Dim pk As New DataTable("Pokoje")
             pk.Columns.Add("ID", GetType(Integer))
@@ -171,7 +156,7 @@ Namespace Hotel
             pk.Columns.Add("Zmenil", GetType(Short))
             pk.Columns.Add("Zmeneno", GetType(Date))
             pk.Rows.Add(701, "Test: 101", CShort(1), #1/2/2024#)
-            Vloz(Of clsPokoj, Integer)(pk)
+            Sys.SysTestData.Vloz(Of clsPokoj, Integer)(pk)
 
             Dim mp As New DataTable("ObdobiMimoProvozPokoju")
             mp.Columns.Add("ID", GetType(Integer))
@@ -183,7 +168,7 @@ Namespace Hotel
             mp.Columns.Add("Zmeneno", GetType(Date))
             mp.Rows.Add(7011, 701, #3/10/2024#, #3/15/2024#, DBNull.Value, CShort(1), #1/2/2024#)
             mp.Rows.Add(7012, 701, #4/1/2024#, #4/5/2024#, #3/1/2024#, CShort(1), #1/2/2024#)
-            Vloz(Of clsObdobiMimoProvozPokoje, Integer)(mp)
+            Sys.SysTestData.Vloz(Of clsObdobiMimoProvozPokoje, Integer)(mp)
 
             Dim sk As New DataTable("Skupiny")
             sk.Columns.Add("ID", GetType(Integer))
@@ -197,14 +182,14 @@ Namespace Hotel
             sk.Columns.Add("Zmenil", GetType(Short))
             sk.Columns.Add("Zmeneno", GetType(Date))
             sk.Rows.Add(701, 3, 2, #3/1/2024#, #3/4/2024#, CShort(701), DBNull.Value, DBNull.Value, CShort(1), #1/2/2024#)
-            Vloz(Of clsSkupina, Integer)(sk)
+            Sys.SysTestData.Vloz(Of clsSkupina, Integer)(sk)
 
             Dim o As New DataTable("ObjednavkyHotel")
             o.Columns.Add("ID", GetType(Integer))
             o.Columns.Add("Zmenil", GetType(Short))
             o.Columns.Add("Zmeneno", GetType(Date))
             o.Rows.Add(701, CShort(1), #1/2/2024#)
-            Vloz(Of clsObjednavkaHotel, Integer)(o)
+            Sys.SysTestData.Vloz(Of clsObjednavkaHotel, Integer)(o)
 
             ' Hromadné vyúčtování: 20 nocí, mód 0, včetně dříve končících, bez záloh, kauce se vrací.
             NastavParametr(230, "20")

@@ -18,9 +18,7 @@ Namespace Stravovani
             For Each r In Radky
                 dt.Rows.Add(r.Select(Function(v) If(v, DBNull.Value)).ToArray)
             Next
-            Dim sw As New IO.StringWriter
-            dt.WriteXml(sw, XmlWriteMode.WriteSchema)
-            Return clsSQLDatabase.TableFromXML(sw.ToString, Nazev)
+            Return Global.ISKAM.Tests.Sys.SysTestData.ZXML(dt)
         End Function
 
     End Module
@@ -191,14 +189,6 @@ Namespace Stravovani
 
     Public Class SynchronizaceTests
 
-        Private Shared Sub Vloz(Of T As {New, DataRowBasedObject}, K)(dt As DataTable)
-            Try
-                TableBasedCollection(Of T, K).UpdateSharedTable(dt)
-            Catch ex As Exception
-                TableBasedCollection(Of T, K).SetSharedTable(dt)
-            End Try
-        End Sub
-
         ''' <summary>
         ''' V11: skript jednorázových objednávek pro lokální databázi terminálu. Bere provoz a číslo
         ''' terminálu z jádra, katalog stravování a linked server z připojení a končí vlastní dávkou
@@ -207,10 +197,10 @@ Namespace Stravovani
         <Fact>
         Public Sub SkriptObjednavekJednorazovychJeDavkaProTerminalAProvoz()
             Global.ISKAM.Tests.Sys.SysTestData.Zajisti()
-            Vloz(Of cz.solrovan.sys.clsPripojeni, Short)(Tabulka("Pripojeni", "ID:Int16, Test:Boolean, Param:String, Value:String",
+            Global.ISKAM.Tests.Sys.SysTestData.Vloz(Of cz.solrovan.sys.clsPripojeni, Short)(Tabulka("Pripojeni", "ID:Int16, Test:Boolean, Param:String, Value:String",
                 {40S, False, clsSifrovani.EncryptAES("Stravovani"), clsSifrovani.EncryptAES("ISKAM_Strav")}))
-            Vloz(Of cz.solrovan.sys.clsProvoz, Short)(Tabulka("Provozy", "ID:Int16, Nazev:String", {77S, "Menza"}))
-            Vloz(Of cz.solrovan.sys.clsTerminal, Short)(Tabulka("Terminaly", "ID:Int16, IDProvozy:Int16", {412S, 77S}))
+            Global.ISKAM.Tests.Sys.SysTestData.Vloz(Of cz.solrovan.sys.clsProvoz, Short)(Tabulka("Provozy", "ID:Int16, Nazev:String", {77S, "Menza"}))
+            Global.ISKAM.Tests.Sys.SysTestData.Vloz(Of cz.solrovan.sys.clsTerminal, Short)(Tabulka("Terminaly", "ID:Int16, IDProvozy:Int16", {412S, 77S}))
             ' Terminál jádra se jinak nastaví jen při inicializaci proti databázi.
             Dim Jadro = cz.solrovan.sys.clsJadroISKAM.GetJadro
             Dim Pole = GetType(cz.solrovan.sys.clsJadroISKAM).GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).

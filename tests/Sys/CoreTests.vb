@@ -26,12 +26,6 @@ Namespace Sys
         Public Const NazevUlohyC As String = "Test: úloha C"
         Public Const NazevUlohyProgramu As String = "Test: úloha programu"
 
-        Private Shared Function ZXML(dt As DataTable) As DataTable
-            Dim sw As New IO.StringWriter
-            dt.WriteXml(sw, XmlWriteMode.WriteSchema)
-            Return clsSQLDatabase.TableFromXML(sw.ToString, dt.TableName)
-        End Function
-
         Public Shared Sub Zajisti()
             If mHotovo Then Return
             mHotovo = True
@@ -46,7 +40,7 @@ Namespace Sys
             u.Columns.Add("Zmenil", GetType(Short))
             u.Columns.Add("Zmeneno", GetType(Date))
             u.Rows.Add(IDUzivatele, "novak", "Jan", "Novák", clsSifrovani.SHA1guid("heslo"), False, 1, #1/2/2024#)
-            TableBasedCollection(Of clsUzivatel, Short).SetSharedTable(ZXML(u))
+            TableBasedCollection(Of clsUzivatel, Short).SetSharedTable(SysTestData.ZXML(u))
             ' GetItem si instanci zapamatuje, takže ji nepřepíše ani jiný test, který tabulku vymění.
             TableBasedCollection(Of clsUzivatel, Short).GetItem(IDUzivatele)
 
@@ -60,7 +54,7 @@ Namespace Sys
             ul.Rows.Add(IDUlohyB, NazevUlohyB, False, 1, #1/2/2024#)
             ul.Rows.Add(IDUlohyC, NazevUlohyC, False, 1, #1/2/2024#)
             ul.Rows.Add(IDUlohyProgramu, NazevUlohyProgramu, False, 1, #1/2/2024#)
-            TableBasedCollection(Of clsUloha, Short).SetSharedTable(ZXML(ul))
+            TableBasedCollection(Of clsUloha, Short).SetSharedTable(SysTestData.ZXML(ul))
             colUlohy.DejUlohy()
 
             Dim pl As New DataTable("UlohyPlan")
@@ -78,7 +72,7 @@ Namespace Sys
             For i As Integer = 0 To 3
                 pl.Rows.Add(9001 + i, CShort(IDUlohyA + i), "J", Now.AddMinutes(-1), True, 0, False, DBNull.Value, DBNull.Value, 1, #1/2/2024#)
             Next
-            TableBasedCollection(Of clsUlohaPlan, Integer).SetSharedTable(ZXML(pl))
+            TableBasedCollection(Of clsUlohaPlan, Integer).SetSharedTable(SysTestData.ZXML(pl))
 
             Dim pr As New DataTable("UlohyProvedene")
             pr.Columns.Add("ID", GetType(Integer))
@@ -96,7 +90,7 @@ Namespace Sys
             For i As Integer = 0 To 3
                 pr.Rows.Add(90001 + i, 9001 + i, 1, Now, DBNull.Value, Now, 0, 0, 1, 1, Now, CShort(IDUlohyA + i))
             Next
-            TableBasedCollection(Of clsUlohaProvedena, Integer).SetSharedTable(ZXML(pr))
+            TableBasedCollection(Of clsUlohaProvedena, Integer).SetSharedTable(SysTestData.ZXML(pr))
             For i As Integer = 0 To 3
                 TableBasedCollection(Of clsUloha, Short).GetItem(CShort(IDUlohyA + i))
                 TableBasedCollection(Of clsUlohaPlan, Integer).GetItem(9001 + i)

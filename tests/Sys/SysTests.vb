@@ -15,13 +15,13 @@ Namespace Sys
 
         Public Const SystemovyKatalog As String = "ISKAM_Test"
 
-        Private Shared Function ZXML(dt As DataTable) As DataTable
+        Public Shared Function ZXML(dt As DataTable) As DataTable
             Dim sw As New IO.StringWriter
             dt.WriteXml(sw, XmlWriteMode.WriteSchema)
             Return clsSQLDatabase.TableFromXML(sw.ToString, dt.TableName)
         End Function
 
-        Private Shared Sub Vloz(Of T As {New, DataRowBasedObject}, K)(dt As DataTable)
+        Public Shared Sub Vloz(Of T As {New, DataRowBasedObject}, K)(dt As DataTable)
             Try
                 TableBasedCollection(Of T, K).UpdateSharedTable(ZXML(dt))
             Catch ex As Exception
