@@ -390,6 +390,24 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
         Return vrat
     End Function
 
+    ''' <summary>
+    ''' Zapíše do clsTypeInfo typu položek, jak se položka najde (DejItem: text klíče, prázdný text
+    ''' dá Nothing), vytvoří (DejNewItem), její tabulku a adresu okna položky v modulu DLL (DejURL).
+    ''' </summary>
+    Public Shared Sub RegistrujTypeInfo(ByVal DLL As String)
+        Dim Info As clsTypeInfo = clsTypeInfo.GetTypeInfo(GetType(ItemType))
+        Info.DejItem = AddressOf DejItemDleTextuKlice
+        Info.DejNewItem = AddressOf GetNewItem
+        Info.DejURL = Function(Polozka As Object) clsISKAMURL.AddURL(DLL, Info.NazevObjektuProUrl).AddValue("ID", CType(Polozka, IID).ID.ToString)
+        ' Parametry načítání mohou záviset na přihlášeném uživateli nebo terminálu, proto až nakonec.
+        Info.NazevTabulky = GetLoadParams().TableName
+    End Sub
+
+    Private Shared Function DejItemDleTextuKlice(ByVal Klic As String) As Object
+        If String.IsNullOrEmpty(Klic) Then Return Nothing
+        Return GetItem(CType(ComponentModel.TypeDescriptor.GetConverter(GetType(IndexType)).ConvertFromInvariantString(Klic), IndexType))
+    End Function
+
     Public Shared ReadOnly Property GetItemType() As Type
         Get
             Return GetType(ItemType)

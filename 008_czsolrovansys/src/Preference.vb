@@ -220,7 +220,7 @@ Partial Public Class clsPreference
                 ' always raises the change.
                 If Not aClsTypeInfo Is Nothing AndAlso GetType(T).FullName.StartsWith("cz.solrovan.") Then
                     If Not value Is Nothing Then
-                        Me.Preference.Data = CType(aClsTypeInfo.DejItem(aClsTypeInfo.Typ.GetProperty("ID", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public).GetValue(value, Nothing)), IID).ID
+                        Me.Preference.Data = CType(aClsTypeInfo.DejItem(GetType(IID).GetProperty("ID").GetValue(value, Nothing)), IID).ID
                     Else
                         Me.Preference.Data = Nothing
                     End If

@@ -405,6 +405,12 @@ Public Class clsJadroISKAM
     ''' knihovny). Moduly si při tom registrují své naplánované úlohy.
     ''' </summary>
     Private Sub InicializujModuly()
+        ' Jádro první: jeho typy (clsTypeInfo) čtou parametry i moduly.
+        Try
+            InicializujModulJadra()
+        Catch ex As Exception
+            clsLogError.LogError(ex)
+        End Try
         For Each Modul As IModul In NacteneModuly()
             Try
                 If Modul.MaUzivatelPravoKModulu() Then Modul.Inicializace()
@@ -412,11 +418,6 @@ Public Class clsJadroISKAM
                 clsLogError.LogError(ex)
             End Try
         Next
-        Try
-            InicializujModulJadra()
-        Catch ex As Exception
-            clsLogError.LogError(ex)
-        End Try
     End Sub
 
     Private Shared mModulJadra As Object

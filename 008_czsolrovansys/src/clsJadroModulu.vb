@@ -49,6 +49,7 @@ Public MustInherit Class clsJadroModulu
     ''' ale může volat i obecný kód v této podtřídě
     ''' </summary>
     Public Overridable Sub Inicializace() Implements IModul.Inicializace
+        clsTypeInfo.RegistrujKolekce(Me.GetType.Assembly, DLL)
         ' Each call adds another subscription. Calling Inicializace twice makes DejURLInfo run
         ' twice per event.
         AddHandler clsCommonSignaler.GetSignaler.DejURLInfo, AddressOf signaler_DejURLInfo

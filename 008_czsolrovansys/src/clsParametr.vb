@@ -295,7 +295,7 @@ Partial Public Class clsParametr
                         ' The ID is read by reflection, resolved to the stored item, and that
                         ' item's ID is what gets saved. Hodnota is notified even when the value
                         ' has not changed.
-                        Parametr.Data = DirectCast(typeinfo.DejItem(typeinfo.Typ.GetProperty(NameOf(IID.ID), System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public).GetValue(value, Nothing)), IID).ID
+                        Parametr.Data = DirectCast(typeinfo.DejItem(GetType(IID).GetProperty(NameOf(IID.ID)).GetValue(value, Nothing)), IID).ID
                     Else
                         Parametr.Data = Nothing
                     End If
