@@ -15,7 +15,7 @@ Public Class clsSQLDatabase
     End Enum
 
     ''' <summary>
-    ''' Stav spojení pro UI: mění se po každém příkazu kterékoliv databáze.
+    ''' Stav spojení pro UI: mění se po každém příkazu kterékoliv databáze s připojovacím řetězcem.
     ''' </summary>
     Public Class ConnectionState
         Inherits clsPropertyChangedBase
@@ -137,9 +137,13 @@ Public Class clsSQLDatabase
         End Get
     End Property
 
+    ''' <summary>
+    ''' Název bez připojovacího řetězce (např. "Local" bez řádku v Pripojeni) selže jen ve vlastním
+    ''' volání; sdílený stav a s ním offline celého programu se řídí nastavenými připojeními.
+    ''' </summary>
     Private Sub NastavStav(Stav As States)
         mState = Stav
-        SharedConnectionState.State = Stav
+        If mConnectionString <> "" Then SharedConnectionState.State = Stav
     End Sub
 
 #End Region
