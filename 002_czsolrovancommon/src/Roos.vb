@@ -1,6 +1,6 @@
 ''' <summary>
-''' Lokalizované texty podle čísla. Texty jsou v roos.dat, který v repozitáři není; bez něj GRS
-''' vrací jen číslo textu v hranatých závorkách (a připojené přípony), žádné texty nevymýšlí.
+''' Lokalizované texty podle čísla. GRS vrací číslo textu v hranatých závorkách (a připojené
+''' přípony); roos.dat (v repozitáři není) nečte ani nedekóduje, ani když je nasazený, a texty nevymýšlí.
 ''' </summary>
 Public Module Roos
 
