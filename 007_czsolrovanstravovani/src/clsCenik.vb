@@ -8,11 +8,11 @@ Public Class clsCenik
     Inherits DataRowBasedObject
 
     ''' <summary>
-    ''' The shared collection is read-only and holds only price lists not cancelled (Zruseno is
-    ''' null), ordered by name.
+    ''' The shared collection starts with the price lists not cancelled (Zruseno is null), ordered
+    ''' by name. The timer then merges changed rows, and an unknown ID is loaded on its own.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStaticNoUpdate
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Ceniky WHERE Zruseno IS NULL ORDER BY Nazev"
     End Sub
 
@@ -67,8 +67,7 @@ Public Class clsCenik
         LoadParams.HasColumnZmenil = True
         LoadParams.HasColumnZmeneno = True
         LoadParams.CollectionName = "colCeniky"
-        ' Called last so the read-only type and the non-cancelled query replace the defaults
-        ' above.
+        ' Called last so the load type and the non-cancelled query replace the defaults above.
         UpravLoadParams(LoadParams)
         Return LoadParams
     End Function

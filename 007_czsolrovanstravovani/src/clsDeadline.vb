@@ -10,10 +10,10 @@ Public Class clsDeadline
         ' The base settings are applied first, then replaced by the values below.
         MyBase.UpravLoadParams(LoadParams)
 
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallStaticNoUpdate
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 
         ' Only deadlines no older than seven days before the database's current time are loaded at
-        ' start. A deadline eight days old is left out.
+        ' start. A deadline eight days old is left out until it is asked for by ID.
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Deadline WHERE Deadline>=dateadd(d,-7,GetDate())"
     End Sub
 
@@ -32,7 +32,7 @@ Public Class clsDeadline
         LoadParams.HasColumnZmenil = True
         LoadParams.HasColumnZmeneno = True
         LoadParams.CollectionName = "colDeadline"
-        ' Called last, so SmallStaticNoUpdate and the seven-day query replace SmallWithTimestampNoUpdates and TOP 0.
+        ' Called last, so LargeOnDemandUpdateIfPossible and the seven-day query replace SmallWithTimestampNoUpdates and TOP 0.
         UpravLoadParams(LoadParams)
         Return LoadParams
     End Function

@@ -10,7 +10,7 @@ Public Class clsKonstanta
         MyBase.UpravLoadParams(LoadParams)
         ' Replaces the generated load type with its WithoutThread variant and loads only constants
         ' that are not cancelled.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Konstanty WHERE Zruseno IS NULL"
     End Sub
 

@@ -5,8 +5,8 @@ Public Class clsLOCJidelnicek
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
         ' Keeps loading one row per key, but the initial load reads the whole table instead of the
-        ' empty TOP 0 result.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
+        ' empty TOP 0 result, and the timer reloads it.
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM LOCJidelnicky WHERE 1=1"
     End Sub
 

@@ -500,12 +500,12 @@ Public Class clsLOCOdber
 #Region "Ukončení Odběru"
     ''' <summary>
     ''' Checks run in this order and nothing is saved if one fails. The voucher flag is refreshed
-    ''' first. Then a negative payroll total raises ZapornyOdber, and a set menu with no components
-    ''' raises PrazdneMenu.
+    ''' first. Then a negative payroll total outside a storno raises ZapornyOdber, and a set menu
+    ''' with no components raises PrazdneMenu.
     ''' </summary>
     Public Sub UkonciOdber(Optional pPotvrzeni As Boolean = False)
         ZkontrolujStravenky()
-        If ZeMzdy = True AndAlso CelkovyOdber < 0 Then
+        If ZeMzdy = True AndAlso mStorno = False AndAlso CelkovyOdber < 0 Then
             RaiseEvent ZapornyOdber()
             Exit Sub
         End If
@@ -570,12 +570,12 @@ Public Class clsLOCOdber
     ''' <summary>
     ''' The order matters. The passage is saved first and the returned instance replaces mPruchod,
     ''' because every record below refers to it. Entitlements of deferred preorders are given back
-    ''' before the limits are saved.
+    ''' before the limits are saved. A storno has no passage of its own, so none is saved.
     ''' </summary>
     Private Sub SpracovaniUkonceniOdberu(pPotvrzeni As Boolean)
 
         'ulozenie pruchodu
-        mPruchod = StravovaniDB.UlozPruchod(mPruchod)
+        If mPruchod IsNot Nothing Then mPruchod = StravovaniDB.UlozPruchod(mPruchod)
         VratOmezeniOdlozenychObjednavek()
         'ulozenie omezeni
         For Each lOmezeni As clsLOCOmezeniOdberu In mKolekceOmezeni
@@ -837,11 +837,6 @@ Public Class clsLOCOdber
 #Region "Načtení starého odběru za účelem storna"
     Private Sub NactiOdber(Optional ByVal Pruchod As clsPruchod = Nothing)
         Dim lDt As DataTable
-        ' The storno is a purchase of its own, so it gets its own passage record.
-        mPruchod = TableBasedCollection(Of clsLOCPruchod, Guid).GetNewItem
-        mPruchod.LOCKlient = mKlient
-        mPruchod.DatumPruchodu = Date.Now
-        mPruchod.JePreneseno = False
         If Pruchod Is Nothing = False Then
             lDt = StravovaniDB.DejOdberPruchodu(Pruchod, mKlient)
         Else
@@ -852,6 +847,9 @@ Public Class clsLOCOdber
             ' The storno takes its date from the passage of the first loaded record.
             DatumOdberu = lOdbery.First().Pruchod.DatumPruchodu
             For Each lOdber As clsOdber In lOdbery
+                ' StrornujPohledavku refunds an item of a payroll order through payroll, so such a
+                ' storno takes the payroll branches and nothing is paid out in cash.
+                If lOdber.Pohledavka.Objednavka.SrazetZeMzdy Then mZeMzdy = True
                 Dim lPolozka As New PolozkaOdberu(lOdber)
                 NastavPoradiAPridej(lPolozka)
             Next

@@ -9,11 +9,11 @@ Public Class clsLOCVypoctenaCena
     Inherits DataRowBasedObject
 
     ''' <summary>
-    ''' Runs last in GetLoadParams, so SmallWithTimestampNoUpdates replaces LargeLoadInAdvance. The initial load
-    ''' also becomes a full read instead of TOP 0.
+    ''' Runs last in GetLoadParams, so LargeOnDemandUpdateIfPossible replaces LargeLoadInAdvance: an
+    ''' unknown ID is loaded on its own. The initial load also becomes a full read instead of TOP 0.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM LOCVypocteneCeny WHERE 1=1"
     End Sub
