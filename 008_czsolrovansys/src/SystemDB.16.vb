@@ -91,6 +91,9 @@ Partial Friend Class SystemDB
     ''' </summary>
     Friend Shared Sub dejKInkasu(ByVal Klient As clsKlient, ByVal Castka As Decimal)
         Dim sb As New StringBuilder
+        ' Otevřené požadavky klienta na konto 0 bez příkazu se zruší jako v SystemDB.VlozPozadavkyNaUhrady.
+        sb.AppendLine("UPDATE PozadavkyNaUhrady SET Zmeneno=GETDATE(), Zmenil=@Zmenil, Zruseno=GETDATE(), IDUzivateleZrusil=@Zmenil")
+        sb.AppendLine("WHERE IDKlienti=@IDKlienti AND IDTypyKont=0 AND Zpracovano IS NULL AND IDUcetVypisyPrikaz IS NULL AND Zruseno IS NULL")
         sb.AppendLine("INSERT INTO PozadavkyNaUhrady (IDKlienti, IDTypyKont, IDPohledavky, Inkasovat, TerminSplatnosti, Castka, Zmenil, Zmeneno)")
         sb.AppendLine("VALUES (@IDKlienti, 0, NULL, @Inkasovat, GETDATE(), @Castka, @Zmenil, GETDATE())")
         RemoteDB.SQL(sb.ToString, SParametry(Parametr("IDKlienti", "Int", Klient.ID), Parametr("Inkasovat", "Bit", Castka > 0),
@@ -243,9 +246,8 @@ Partial Friend Class SystemDB
         Dim sb As New StringBuilder
         sb.AppendLine("DECLARE @DP DoPohledavky")
         sb.AppendLine("INSERT INTO @DP (ID, IDKlienti, IDKarty, IDObjednavky, TypSluzby, Zkratka, Popis, IDZdroje, CastkaHotove, CastkaFaktura, DUZP, SazbaDPH, IDProvozy, Splatnost, IDPohledavkyDobr, KartaRucne, Vlozeno, Uhrazeno, IDTypyKontUhrazeno)")
-        sb.AppendLine("SELECT @ID, @IDKlienti, NULL, NULL, PP.TypSluzby, PP.Zkratka, PP.Popis, RP.IDZdroje, @Castka, 0, GETDATE(), RP.SazbaDPH, @IDProvozy, @Splatnost, NULL, 0, GETDATE(), NULL, NULL")
+        sb.AppendLine("SELECT @ID, @IDKlienti, NULL, NULL, 'MAN', RP.Zkratka, RP.Popis, RP.IDZdroje, @Castka, 0, GETDATE(), dbo.DejSazbuDPH(RP.IDkSazbyDPH, GETDATE()), @IDProvozy, @Splatnost, NULL, 0, GETDATE(), NULL, NULL")
         sb.AppendLine("FROM RucniPohledavky RP")
-        sb.AppendLine("INNER JOIN PopisyPohledavek PP ON PP.ID=RP.IDPopisyPohledavek")
         sb.AppendLine("WHERE RP.ID=@IDRucniPohledavky")
         If Parametry.Uhrazena Then
             Nazvy.Uhrady = "@DU"
@@ -290,7 +292,7 @@ Partial Friend Class SystemDB
 
     ''' <summary>
     ''' Uloží nový výpis z účtu provozovatele (k příkazu Prikaz, je-li zadán) a vrátí ho. Parametry
-    ''' jdou s dotazem, aby je vkládací příkaz mohl použít.
+    ''' volajícího (např. @FileHash) se zapíší do sloupců výpisu svého jména.
     ''' </summary>
     Friend Shared Function UlozVypis(ByVal UcetProvozovatele As clsUcetProvozovatele, ByVal TypVypisu As TypyVypisu, ByVal CisloVypisu As String, ByVal Soubor As String, ByVal StZustatek As Decimal, ByVal DatumStZustatku As Date, ByVal NovyZustatek As Decimal, ByVal DatumVypisu As Date, ByVal Prikaz As clsUcetVypis, ByVal Parametry As List(Of clsSQLDatabase.DbTableType)) As clsUcetVypis
         Dim qp As New clsSQLDatabase.QueryParams With {.Transaction = True}
@@ -305,10 +307,11 @@ Partial Friend Class SystemDB
         qp.Parametry.Add(Parametr("DatumVypisu", "DateTime", DatumVypisu))
         qp.Parametry.Add(Parametr("IDPrikazu", "Int", If(Prikaz Is Nothing, Nothing, CObj(Prikaz.ID))))
         qp.Parametry.Add(Parametr("Zmenil", "SmallInt", Logged))
+        Dim Volajici As IEnumerable(Of clsSQLDatabase.DbTableType) = If(Parametry, New List(Of clsSQLDatabase.DbTableType))
         Dim sb As New StringBuilder
-        sb.AppendLine("INSERT INTO UcetVypisy (IDUctyProvozovatele, IDkTypyVypisu, CisloVypisu, Soubor, StZustatek, DatumStZustatku, NovyZustatek, DatumVypisu, IDUcetVypisyInkaso, Zmenil, Zmeneno)")
+        sb.AppendLine("INSERT INTO UcetVypisy (IDUctyProvozovatele, IDkTypyVypisu, CisloVypisu, Soubor, StZustatek, DatumStZustatku, NovyZustatek, DatumVypisu, IDUcetVypisyInkaso, Zmenil, Zmeneno" & String.Concat(Volajici.Select(Function(p) ", " & p.Nazev.Substring(1))) & ")")
         sb.AppendLine("OUTPUT inserted.*")
-        sb.AppendLine("VALUES (@IDUctyProvozovatele, @IDkTypyVypisu, @CisloVypisu, @Soubor, @StZustatek, @DatumStZustatku, @NovyZustatek, @DatumVypisu, @IDPrikazu, @Zmenil, GETDATE())")
+        sb.AppendLine("VALUES (@IDUctyProvozovatele, @IDkTypyVypisu, @CisloVypisu, @Soubor, @StZustatek, @DatumStZustatku, @NovyZustatek, @DatumVypisu, @IDPrikazu, @Zmenil, GETDATE()" & String.Concat(Volajici.Select(Function(p) ", " & p.Nazev)) & ")")
         Dim DT As DataTable = RemoteDB.SQL(sb.ToString, qp)
         If DT Is Nothing OrElse DT.Rows.Count = 0 Then Return Nothing
         colUcetVypisy.UpdateSharedTable(DT)
@@ -317,7 +320,8 @@ Partial Friend Class SystemDB
 
     ''' <summary>
     ''' Vytvoří příkaz k úhradě z požadavků na úhradu splatných do DoData (inkaso = CR, výplaty = DT)
-    ''' a požadavky k němu přiřadí. Vrací příkaz, nebo Nothing, když nebylo co zařadit.
+    ''' a požadavky k němu přiřadí; každý je položkou příkazu (pohyb v UcetPohyby, inkaso kladně jako CR,
+    ''' výplata záporně jako DT, na účet klienta). Vrací příkaz, nebo Nothing, když nebylo co zařadit.
     ''' </summary>
     Friend Shared Function UlozPrikaz(ByVal UcetProvozovatele As clsUcetProvozovatele, ByVal DoData As Date, ByVal TerminSplatnosti As Date, ByVal CR As Boolean, ByVal DT As Boolean, ByVal PouzePripravenePolozky As Boolean) As clsUcetVypis
         Dim sb As New StringBuilder
@@ -331,6 +335,11 @@ Partial Friend Class SystemDB
         sb.AppendLine("   UPDATE PozadavkyNaUhrady SET IDUcetVypisyPrikaz=@ID, Zmenil=@Zmenil, Zmeneno=GETDATE()")
         sb.AppendLine("   WHERE Zruseno IS NULL AND Zpracovano IS NULL AND IDUcetVypisyPrikaz IS NULL AND TerminSplatnosti<=@DoData")
         sb.AppendLine("         AND ((Inkasovat=1 AND @CR=1) OR (Inkasovat=0 AND @DT=1)) AND (@PouzePripravene=0 OR IDPohledavky IS NOT NULL)")
+        sb.AppendLine("   INSERT INTO UcetPohyby (IDUcetVypisy, IDKlienti, CisloUctu, Banka, Castka, Datum, VarSymbol, Poznamka, IDkTypyPohybu, IDkTypyParovani, Zmenil, Zmeneno)")
+        sb.AppendLine("   SELECT @ID, PNU.IDKlienti, SUBSTRING(U.IBAN,9,16), SUBSTRING(U.IBAN,5,4), CASE WHEN PNU.Inkasovat=1 THEN PNU.Castka ELSE -PNU.Castka END, @TerminSplatnosti,")
+        sb.AppendLine("          K.VarSymbol, PNU.Popis, CASE WHEN PNU.Inkasovat=1 THEN 'C' ELSE 'D' END, 'X', @Zmenil, GETDATE()")
+        sb.AppendLine("   FROM PozadavkyNaUhrady PNU INNER JOIN Klienti K ON K.ID=PNU.IDKlienti LEFT JOIN Ucty U ON U.ID=K.IDUcty")
+        sb.AppendLine("   WHERE PNU.IDUcetVypisyPrikaz=@ID")
         sb.AppendLine("   SELECT * FROM UcetVypisy WHERE ID=@ID")
         sb.AppendLine("END")
         Dim Vysledek As DataTable = RemoteDB.SQL(sb.ToString, New clsSQLDatabase.QueryParams With {.Transaction = True, .Parametry = New List(Of clsSQLDatabase.DbTableType) From {
@@ -346,7 +355,7 @@ Partial Friend Class SystemDB
     ''' <summary>Smaže příkaz, ke kterému ještě nepřišel výpis; jeho požadavky se uvolní. Vrací, zda se smazal.</summary>
     Friend Shared Function SmazPrikaz(ByVal Prikaz As clsUcetVypis) As Boolean
         Dim sb As New StringBuilder
-        sb.AppendLine("IF NOT EXISTS (SELECT * FROM UcetVypisy WHERE IDUcetVypisyInkaso=@ID)")
+        sb.AppendLine("IF EXISTS (SELECT * FROM UcetVypisy WHERE ID=@ID AND IDkTypyVypisu='P') AND NOT EXISTS (SELECT * FROM UcetVypisy WHERE IDUcetVypisyInkaso=@ID)")
         sb.AppendLine("BEGIN")
         sb.AppendLine("   UPDATE PozadavkyNaUhrady SET IDUcetVypisyPrikaz=NULL, Zmenil=@Zmenil, Zmeneno=GETDATE() WHERE IDUcetVypisyPrikaz=@ID AND Zpracovano IS NULL")
         sb.AppendLine("   DELETE FROM UcetPohyby WHERE IDUcetVypisy=@ID")

@@ -5,16 +5,16 @@ Partial Friend Class SystemDB
     Inherits DBBase
 
     ''' <summary>
-    ''' Builds the VAT summary per rate for one document. Issued invoices and received orders are
-    ''' read through the IDDokladyHotove link and the CastkaHotove amounts. Advance invoices,
-    ''' payment confirmations and issued quotes use IDDokladyFaktura and CastkaFaktura. Any other
-    ''' document type gets Nothing.
+    ''' Builds the VAT summary per rate for one document. Tax documents of claims and documents of
+    ''' use are read through the IDDokladyHotove link and the CastkaHotove amounts. Advance
+    ''' invoices, documents for received payments and invoices use IDDokladyFaktura and
+    ''' CastkaFaktura. Any other document type gets Nothing.
     ''' </summary>
     Friend Shared Function DejRekapitulaciDPH(ByVal Doklad As clsDoklad) As DataTable
         Dim sb As New System.Text.StringBuilder
         sb.AppendLine("DECLARE @Doklad as INT = " & clsSQLDatabase.NotNull(Doklad.ID))
         Select Case Doklad.IDkTypyDokladu
-            Case TypyDokladu.Faktura, TypyDokladu.DokladOPouziti
+            Case TypyDokladu.DanovyDokladVPredpisu, TypyDokladu.DokladOPouziti
                 sb.AppendLine("SELECT P.Sazba as SazbaDPH,SUM(dbo.DejZakladDPH(P.Castka, P.Sazba)) as ZakladDPH, SUM(P.Castka) as Celkem")
                 sb.AppendLine("FROM")
                 ' Each visible claim is merged with the hidden claims pointing at it through
@@ -31,7 +31,7 @@ Partial Friend Class SystemDB
                 sb.AppendLine("GROUP BY P.ID) P")
                 sb.AppendLine("GROUP BY P.Sazba")
                 sb.AppendLine("ORDER BY P.Sazba ")
-            Case TypyDokladu.ZalohovaFaktura, TypyDokladu.DokladNaPrijatouPlatbu, TypyDokladu.Vnitrofaktura
+            Case TypyDokladu.ZalohovaFaktura, TypyDokladu.DokladNaPrijatouPlatbu, TypyDokladu.Faktura
                 sb.AppendLine("SELECT P.Sazba as SazbaDPH,SUM(dbo.DejZakladDPH(P.Castka, P.Sazba)) as ZakladDPH, SUM(P.Castka) as Celkem")
                 sb.AppendLine("FROM")
                 sb.AppendLine("(SELECT P.ID,MIN(P.CastkaFaktura)+ISNULL(SUM(SP.CastkaFaktura),0) as Castka,MIN(P.SazbaDPH) as Sazba")

@@ -354,9 +354,9 @@ Partial Friend Class SystemDB
         Dim SQL As New StringBuilder
         SQL.AppendLine("DECLARE @Doklad as INT = " + NotNull(Doklad.ID))
         Select Case Doklad.IDkTypyDokladu
-            ' Proforma, advance and card documents read the CastkaHotove/IDDokladyHotove pair.
-            ' Invoices, refunds and PpFaktura read the CastkaFaktura/IDDokladyFaktura pair.
-            Case TypyDokladu.PrijmovyPokladniDoklad, TypyDokladu.ZalohovaFaktura, TypyDokladu.PotvrzeniKPlatbeKartou
+            ' Tax documents of claims, advance and card documents read the CastkaHotove/IDDokladyHotove
+            ' pair. Invoices, refunds and credit notes read the CastkaFaktura/IDDokladyFaktura pair.
+            Case TypyDokladu.DanovyDokladVPredpisu, TypyDokladu.ZalohovaFaktura, TypyDokladu.PotvrzeniKPlatbeKartou
                 SQL.AppendLine("SELECT P.IDPopisyPohledavek, P.SazbaDPH, PS.Castka as JednSDPH, COUNT(*) as Pocet, dbo.DejZakladDPH(PS.Castka, P.SazbaDPH) as JednBezDPH")
                 SQL.AppendLine("FROM")
                 ' Hidden receivables are folded into the one they are hidden in. MIN only

@@ -296,7 +296,8 @@ Public Class vcolUlohyProvedene
     ''' </summary>
     Friend Sub New(ByVal Uloha As clsUloha)
         MyBase.New("IDUlohy=" & Uloha.ID, "Zacatek DESC")
-        Dim lProvedene As New colUlohyProvedene("IDUlohyPlan IN (SELECT ID FROM UlohyPlan WHERE IDUlohy=" & clsSQLDatabase.NotNull(Uloha.ID) & ")")
+        Dim Parametry As New List(Of clsSQLDatabase.DbTableType) From {New clsSQLDatabase.DbTableType("IDUlohy", "SmallInt", Uloha.ID)}
+        colUlohyProvedene.UpdateSharedTable(clsSQLDatabase.GetDatabase("System").SQL(colUlohyProvedene.LoadCommandForAllMembers & " AND UP.IDUlohy=@IDUlohy", Parametry, 30))
     End Sub
 
 End Class

@@ -62,8 +62,8 @@ Public Class clsDopisSablona
 
                 End If
             Case "IDkTypySablony"
-                ' A template must have a type, and Prazdne counts as none.
-                If IDkTypySablony = TypySablony.Klientovi Then
+                ' A template must have a type; no value in the column counts as none.
+                If Me.Item("IDkTypySablony") Is Nothing Then
 
                     Return GRS(4113)
 

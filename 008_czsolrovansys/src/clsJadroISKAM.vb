@@ -469,6 +469,7 @@ Public Class clsJadroISKAM
         Friend Shared Sub RegistrujUlohy()
             colUlohy.PridejUlohu("Import klientů", AddressOf colKlienti.ImportujKlienty)
             colUlohy.PridejUlohu("Import karet", AddressOf colKarty.ImportujKarty)
+            colUlohy.PridejUlohu("Import firem", AddressOf colFirmy.ImportujFirmy)
             colUlohy.PridejUlohu("Aktualizace kurzů měn", AddressOf colKurzyMen.AktualizujKurzyUloha)
             colUlohy.PridejUlohu("Úhrada splatných pohledávek", AddressOf clsPohledavka.UhradSplatnePohledavky)
             colUlohy.PridejUlohu("Úhrada nesplatných pohledávek", AddressOf clsPohledavka.UhradNeSplatnePohledavky)
@@ -506,7 +507,7 @@ Public Class clsJadroISKAM
                 If Plan.Terminal IsNot Nothing AndAlso (mTerminal Is Nothing OrElse Plan.Terminal.ID <> mTerminal.ID) Then Continue For
                 ' Úlohu modulu, který tu není nahrán, nechá jobworkeru, který ji umí.
                 If Plan.Uloha Is Nothing OrElse Plan.Uloha.Delegat Is Nothing Then Continue For
-                If Plan.CasPristihoSpusteni > Now Then Continue For
+                If Not JeNaRade(Plan) Then Continue For
                 SyncLock mBeziciPlany
                     If Not mBeziciPlany.Add(Plan.ID) Then Continue For
                 End SyncLock
@@ -536,6 +537,20 @@ Public Class clsJadroISKAM
             End Try
         Next
     End Sub
+
+    ''' <summary>
+    ''' Plán je na řadě, když jeho termín (clsUlohaPlan.DalsiTermin) nenastane až po Now. DalsiTermin
+    ''' posouvá termín, dokud je i s tolerancí LimityPriSpousteni v minulosti; každá hodina má toleranci
+    ''' 0, takže dostane vždy až příští hodinu: je na řadě, když hodina před ní nastala po posledním
+    ''' spuštění úlohy (nebo se úloha ještě nespustila).
+    ''' </summary>
+    Private Shared Function JeNaRade(ByVal Plan As clsUlohaPlan) As Boolean
+        Dim Termin As Date = Plan.CasPristihoSpusteni
+        If Termin <= Now Then Return True
+        If Plan.IDkFrekvence <> Frekvence.KazdouHodinu Then Return False
+        Dim Posledni As Date? = Plan.CasMinulehoSpusteni
+        Return Not Posledni.HasValue OrElse Termin.AddHours(-1) > Posledni.Value
+    End Function
 
     ''' <summary>
     ''' Provede zapsané spuštění plánu: registrovaný výkonný kód úlohy dostane svůj

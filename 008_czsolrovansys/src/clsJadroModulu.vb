@@ -199,8 +199,8 @@ Public MustInherit Class clsJadroModulu
                     e.Opravneni = _Ti.OpravneniZobrazit.Invoke(e.Co)
                 End If
                 If e.NastavitModulISKAMu Then
-                    ' Module names that are not listed here fall back to the SystemoveUdaje
-                    ' submenu style.
+                    ' Module names that are not listed here fall back to the Sprava submenu
+                    ' style.
                     Select Case e.Co.ModulName.ToLower
                         Case "hotel"
                             e.ModulISKAMu = clsPodmenu.StylyPodmenu.Ubytovani

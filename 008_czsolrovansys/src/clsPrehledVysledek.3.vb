@@ -15,7 +15,13 @@ Partial Public Class clsPrehledVysledek
         ' refer to it. An empty value leaves the variable NULL, or the table variable empty.
         For Each Parametr In Parametry
             Select Case Parametr.ParametrPrehledu.Typ
-                Case ParametrPrehledu.Typy.DateTimeJeden, ParametrPrehledu.Typy.DateTimeJeden, ParametrPrehledu.Typy.DateJeden
+                Case ParametrPrehledu.Typy.CeleCislo
+                    'jedináček, pokud není zadaný Zpříjemníme mu to
+                    SB.AppendLine("DECLARE @" + Parametr.ParametrPrehledu.Nazev + " AS INTEGER")
+                    If Parametr.Hodnota <> "" Then
+                        SB.AppendLine("SET @" + Parametr.ParametrPrehledu.Nazev + "=" + clsSQLDatabase.NotNull(Parametr.HodnotaInt))
+                    End If
+                Case ParametrPrehledu.Typy.DateTimeJeden, ParametrPrehledu.Typy.DateMesic, ParametrPrehledu.Typy.DateJeden
                     SB.AppendLine("DECLARE @" + Parametr.ParametrPrehledu.Nazev + " AS DATETIME")
                     If Parametr.Hodnota <> "" Then
                         SB.AppendLine("SET @" + Parametr.ParametrPrehledu.Nazev + "=" + clsSQLDatabase.NotNull(Parametr.HodnotaDatumZacatek))
@@ -48,7 +54,7 @@ Partial Public Class clsPrehledVysledek
                     End If
 
                 Case ParametrPrehledu.Typy.StavovaciProvozy,
-                     ParametrPrehledu.Typy.Provozy,
+                     ParametrPrehledu.Typy.Bloky,
                      ParametrPrehledu.Typy.SkladoveProvozy
                     SB.AppendLine("DECLARE @" + Parametr.ParametrPrehledu.Nazev + " TABLE(ID SMALLINT,Nazev VARCHAR(40))")
                     If Parametr.Hodnota <> "" Then

@@ -197,8 +197,8 @@ Public Class clsProvoz
                    If Me.Nazev Is Nothing OrElse Me.Nazev = "" Then Return GRS(4134)
 
                Case "IDkTypyProvozu"
-                   ' An unknown type counts as not filled.
-                   If Me.IDkTypyProvozu = TypyProvozu.Ostatni Then Return GRS(4135)
+                   ' A type with no value in the column counts as not filled.
+                   If Me("IDkTypyProvozu") Is Nothing Then Return GRS(4135)
            End Select
            Return MyBase.Validace(PropertyName)
        End Function

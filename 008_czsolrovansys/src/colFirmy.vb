@@ -48,6 +48,14 @@ Public Class colFirmy
 
 #End Region
 
+    ''' <summary>
+    ''' Úloha jobworkeru (jako colKlienti.ImportujKlienty): import firem z databáze ImportExport.
+    ''' Výjimku zapíše do logu úlohy a do jejího Status jádro (clsJadroISKAM.ProvedUlohu).
+    ''' </summary>
+    Public Shared Sub ImportujFirmy(ByVal Log As clsUlohaProvedena)
+        SystemDB.ImportujFirmy(Log.UlohaLogy.ID)
+    End Sub
+
     Public Sub New(ByVal DT As DataTable)
         MyBase.New(DT)
     End Sub

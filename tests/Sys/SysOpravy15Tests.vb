@@ -1,0 +1,88 @@
+Imports System.ComponentModel
+Imports System.Data
+Imports System.Reflection
+Imports cz.solrovan.common
+Imports cz.solrovan.sys
+Imports Xunit
+
+Namespace Sys
+
+    ''' <summary>
+    ''' Text T-SQL, který datová vrstva poslala: bez serveru příkaz selže a clsSQLDatabase ho zaloguje
+    ''' (clsLogError přes SureSQL), takže zůstane mezi odloženými dotazy připojení logu.
+    ''' </summary>
+    Friend NotInheritable Class OdeslanyDotaz15
+        Public Shared Function Zachyt(Akce As Action) As String
+            Dim Puvodni = clsLogError.ConnectionNameForLogError
+            clsLogError.ConnectionNameForLogError = "TestLog15"
+            Dim Fronta = CType(GetType(clsSQLDatabase).GetField("mOdlozeneDotazy", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(clsSQLDatabase.GetDatabase("TestLog15")), List(Of String))
+            Fronta.Clear()
+            Try
+                Assert.ThrowsAny(Of Exception)(Akce)
+                Return String.Join(vbLf, Fronta)
+            Finally
+                Fronta.Clear()
+                clsLogError.ConnectionNameForLogError = Puvodni
+            End Try
+        End Function
+    End Class
+
+    ''' <summary>S4: položky a rekapitulace DPH dokladu čtou stejnou dvojici sloupců pohledávek.</summary>
+    Public Class SysDokladyPolozkyTests
+        <Fact>
+        Public Sub DanovyDokladPohledavekMaPolozkyARekapitulaciFakturaCteFakturovane()
+            Dim d As New DataTable("Doklady")
+            d.Columns.Add("ID", GetType(Integer))
+            d.Columns.Add("IDkTypyDokladu", GetType(Byte))
+            d.Columns.Add("Zmenil", GetType(Short))
+            d.Columns.Add("Zmeneno", GetType(Date))
+            d.Rows.Add(1501, CByte(TypyDokladu.DanovyDokladVPredpisu), 1S, #1/2/2024#)
+            d.Rows.Add(1502, CByte(TypyDokladu.Faktura), 1S, #1/2/2024#)
+            SysTestData.Vloz(Of clsDoklad, Integer)(d)
+
+            Dim dd = TableBasedCollection(Of clsDoklad, Integer).GetItem(1501)
+            Dim Polozky = OdeslanyDotaz15.Zachyt(Sub() dd.PolozkyDokladu.ToList())
+            Assert.Contains("DECLARE @Doklad as INT = 1501", Polozky)
+            Assert.Contains("WHERE P.IDDokladyHotove =@Doklad", Polozky)
+            Assert.Contains("WHERE P.IDDokladyHotove=@Doklad", OdeslanyDotaz15.Zachyt(Sub() dd.RekapitulaceDPH.ToList()))
+
+            Dim f = TableBasedCollection(Of clsDoklad, Integer).GetItem(1502)
+            Assert.Contains("WHERE P.IDDokladyFaktura =@Doklad", OdeslanyDotaz15.Zachyt(Sub() f.PolozkyDokladu.ToList()))
+            Assert.Contains("WHERE P.IDDokladyFaktura=@Doklad", OdeslanyDotaz15.Zachyt(Sub() f.RekapitulaceDPH.ToList()))
+        End Sub
+    End Class
+
+    ''' <summary>S17 a S13: nevyplněný typ provozu nebo šablony neprojde, skutečné typy ano.</summary>
+    Public Class SysValidaceTypuTests
+        Private Shared Function Chyba(Objekt As Object, Sloupec As String) As String
+            Return CType(Objekt, IDataErrorInfo)(Sloupec)
+        End Function
+
+        ''' <summary>Řádek 1501 s kódem typu a řádek 1502 bez něj.</summary>
+        Private Shared Function Radky(Tabulka As String, Sloupec As String, Kod As String) As DataTable
+            Dim t As New DataTable(Tabulka)
+            t.Columns.Add("ID", GetType(Short))
+            t.Columns.Add("Nazev", GetType(String))
+            t.Columns.Add(Sloupec, GetType(String))
+            t.Rows.Add(1501S, "S typem", Kod)
+            t.Rows.Add(1502S, "Bez typu", DBNull.Value)
+            Return t
+        End Function
+
+        <Fact>
+        Public Sub ProvozOstatniASablonaKlientoviProjdouNevyplnenyTypNe()
+            SysTestData.Vloz(Of clsProvoz, Short)(Radky("Provozy", "IDkTypyProvozu", "O"))
+            Dim Ostatni = TableBasedCollection(Of clsProvoz, Short).GetItem(1501S)
+            Assert.Equal(TypyProvozu.Ostatni, Ostatni.IDkTypyProvozu)
+            Assert.Equal("", Chyba(Ostatni, "IDkTypyProvozu"))
+            Assert.Equal(Roos.GRS(4135), Chyba(TableBasedCollection(Of clsProvoz, Short).GetItem(1502S), "IDkTypyProvozu"))
+
+            SysTestData.Vloz(Of clsDopisSablona, Short)(Radky("DopisySablony", "IDkTypySablony", "K"))
+            Dim Klientovi = TableBasedCollection(Of clsDopisSablona, Short).GetItem(1501S)
+            Assert.Equal(TypySablony.Klientovi, Klientovi.IDkTypySablony)
+            Assert.Equal("", Chyba(Klientovi, "IDkTypySablony"))
+            Assert.Equal(Roos.GRS(4113), Chyba(TableBasedCollection(Of clsDopisSablona, Short).GetItem(1502S), "IDkTypySablony"))
+        End Sub
+    End Class
+
+End Namespace
