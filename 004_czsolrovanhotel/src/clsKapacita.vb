@@ -8,7 +8,7 @@ Public Class clsKapacita
         MyBase.UpravLoadParams(LoadParams)
         ' Runs after GetLoadParams has set SmallStatic, so this value is the one that
         ' takes effect.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
     End Sub
 #End Region 'Úprava načítacích parametrů
 
@@ -103,8 +103,8 @@ Public Class clsKapacita
     Private Shared ReadOnly mDelky As New DelkyRetezcu
     Protected Overrides Function GetLoadParams() As LoadParams
         Dim LP As New LoadParams
-        ' LoadCommandForInitialLoad returns no rows and only gives the table its schema. Rows come
-        ' from the all-members command.
+        ' LoadCommandForInitialLoad (no rows) is not run under SmallStatic. Rows come from the
+        ' all-members command: all of them at the first load (colKapacity.DejVsechnyKapacity).
         LP.LoadCommandForAllMembers = "SELECT * FROM Kapacity WHERE 1=1"
         LP.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Kapacity"
         LP.PrimaryKeyNameForQuery = "ID"

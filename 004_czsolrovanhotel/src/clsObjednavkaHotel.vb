@@ -915,7 +915,7 @@ Partial Public Class clsObjednavkaHotel
         ' they set for the same fields.
         MyBase.UpravLoadParams(LoadParams)
 
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeLoadInAdvance
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
 
         ' Returns the table schema with no rows.
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM ObjednavkyHotel WHERE 0=1"

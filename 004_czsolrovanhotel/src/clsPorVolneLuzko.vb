@@ -9,7 +9,7 @@ Public Class clsPoradnikyVolneLuzko
     Inherits DataRowBasedObject
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadWhenNeeded
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         ' WHERE 0=1 loads no rows, only the schema. Rows come later through the shared view.
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM PoradnikyVolnaLuzka WHERE 0=1"
     End Sub
@@ -28,7 +28,7 @@ Public Class clsPoradnikyVolneLuzko
         Params.HasColumnZmenil = True
         Params.HasColumnZmeneno = True
         Params.CollectionName = "colPoradnikyVolnaLuzka"
-        ' Runs last, so LargeLoadWhenNeeded and the empty initial load replace the values set above.
+        ' Runs last, so the empty initial load replaces the TOP 0 set above.
         UpravLoadParams(Params)
         Return Params
     End Function

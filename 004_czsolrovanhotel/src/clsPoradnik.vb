@@ -351,6 +351,8 @@ Public Class clsPoradnik
 
  Public ReadOnly Property VolnaLuzka() As vcolPoradnikyVolnaLuzka
   Get
+   ' Sdílená tabulka volných lůžek začíná prázdná (WHERE 0=1): řádky pořadníku se napřed načtou.
+   colPoradnikyVolnaLuzka.NactiVolnaLuzka(Me)
    Return colPoradnikyVolnaLuzka.DejVolnaLuzka(Me)
   End Get
  End Property

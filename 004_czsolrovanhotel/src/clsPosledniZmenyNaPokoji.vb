@@ -6,9 +6,9 @@ Public Class clsPosledniZmenaNaPokoji
     Inherits DataRowBasedObject
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As DataRowBasedObject.LoadParams)
-        ' Base settings are applied first, then replaced by LargeLoadWhenNeeded and an empty initial load.
+        ' Base settings are applied first, then the initial load is replaced by an empty one.
         MyBase.UpravLoadParams(LoadParams)
-        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadWhenNeeded
+        LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM PosledniZmenyNaPokoji WHERE 0=1"
     End Sub
 
@@ -24,7 +24,7 @@ Public Class clsPosledniZmenaNaPokoji
         Params.HasColumnZmenil = True
         Params.HasColumnZmeneno = True
         Params.CollectionName = "colPosledniZmenyNaPokoji"
-        ' Runs last, so the overrides above replace OnDemand and TOP 0.
+        ' Runs last, so the empty initial load above replaces TOP 0.
         UpravLoadParams(Params)
         Return Params
     End Function

@@ -10,11 +10,11 @@ Public Class clsUklid
         Dim Params As LoadParams
         ' WHERE 1=1 lets further conditions be appended, each starting with AND.
         Params.LoadCommandForAllMembers = "SELECT * FROM Uklidy WHERE 1=1"
-        ' TOP 0 returns no rows, only the table's columns, so the initial load gets the schema
-        ' without reading any cleanings.
+        ' Not run under SmallWithTimestampNoUpdates: its first load is the query above with AND
+        ' 0=1, which gets the schema without reading any cleanings. GetItem loads them one by one.
         Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM Uklidy"
         Params.PrimaryKeyNameForQuery = "ID"
-        Params.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
+        Params.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
         Params.ConnectionName = "Hotel"
         Params.TableName = "Uklidy"
         Params.HasValue = True
