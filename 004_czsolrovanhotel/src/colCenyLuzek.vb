@@ -33,17 +33,15 @@ Public Class colCenyLuzek
     End Function
 
     ''' <summary>
-    ''' The bed prices of one room price, kept per room price after the first call.
+    ''' The bed prices of one room price. One collection is kept per room price and brought to the
+    ''' shared table's current rows on every call, so bed prices added later appear in it.
     ''' </summary>
     Public Shared Function DejCenyLuzekNaPokoji(ByVal CenaPokoje As clsCenaPokoje) As colCenyLuzek
         SyncLock mCenyLuzekNaPokoji
             If Not mCenyLuzekNaPokoji.ContainsKey(CenaPokoje) Then
-                Dim DT As DataTable = SharedDataTable.Clone
-                For Each Radek As DataRow In SharedDataTable.Select("IDCenyPokoju=" & clsSQLDatabase.NotNullFiltr(CenaPokoje.ID))
-                    DT.ImportRow(Radek)
-                Next
-                mCenyLuzekNaPokoji.Add(CenaPokoje, New colCenyLuzek(DT))
+                mCenyLuzekNaPokoji.Add(CenaPokoje, New colCenyLuzek(SharedDataTable.Clone))
             End If
+            mCenyLuzekNaPokoji(CenaPokoje).Prizpusob(From Radek As DataRow In SharedDataTable.Select("IDCenyPokoju=" & clsSQLDatabase.NotNullFiltr(CenaPokoje.ID)) Select GetItem(Radek("ID")))
             Return mCenyLuzekNaPokoji(CenaPokoje)
         End SyncLock
     End Function
