@@ -47,11 +47,11 @@ Partial Public Class HotelDB
         ' A Mesic value not listed here leaves the shift at 0.
         Dim MesicPosun As Integer
         Select Case Mesic
-            Case clsVyuctovaniUbytovani.MesicVyuctovani.Aktualni
-                MesicPosun = 0
             Case clsVyuctovaniUbytovani.MesicVyuctovani.Nasledujici
+                MesicPosun = 0
+            Case clsVyuctovaniUbytovani.MesicVyuctovani.Dalsi
                 MesicPosun = 1
-            Case clsVyuctovaniUbytovani.MesicVyuctovani.Predchazejici
+            Case clsVyuctovaniUbytovani.MesicVyuctovani.Aktualni
                 MesicPosun = -1
         End Select
 

@@ -42,13 +42,13 @@ Partial Public Class HotelDB
         Mesic = CType(clsSQLDatabase.NotNull(clsParametr.Hotel.VyuctovaniMesic.Hodnota), MesicVyuctovani)
         Posun = 0
 
-        ' Aktualni, and any other value, keeps the due date in the month of the interval end.
-        ' Nasledujici moves it one month later and Predchazejici one month earlier.
+        ' Nasledujici, and any other value, keeps the due date in the month of the interval end. Dalsi
+        ' moves it one month later and Aktualni one month earlier.
         Select Case Mesic
-            Case MesicVyuctovani.Aktualni
             Case MesicVyuctovani.Nasledujici
+            Case MesicVyuctovani.Dalsi
                 Posun = 1
-            Case MesicVyuctovani.Predchazejici
+            Case MesicVyuctovani.Aktualni
                 Posun = -1
         End Select
 

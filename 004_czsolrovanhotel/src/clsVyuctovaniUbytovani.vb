@@ -87,6 +87,7 @@ Public Class clsVyuctovaniUbytovani
         Predchazejici
         Aktualni
         Nasledujici
+        Dalsi
     End Enum
 
     Private Shared vccMesiceVyuctovani As ReadOnlyCollection(Of clsPopisEnumu(Of MesicVyuctovani))
