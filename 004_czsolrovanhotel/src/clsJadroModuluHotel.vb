@@ -41,6 +41,23 @@ Public Class clsJadroModuluHotel
     End Property
 
     ''' <summary>
+    ''' Modul ubytování má uživatel s právem Hotel.Modul; jobworker jej dostane vždy kvůli
+    ''' naplánovaným úlohám.
+    ''' </summary>
+    Public Overrides Function MaUzivatelPravoKModulu() As Boolean
+        Return clsOpravneni.Hotel.Modul OrElse clsJadroISKAM.GetJadro.PrihlasenyUzivatel.IsJobworker
+    End Function
+
+    ''' <summary>
+    ''' Po obecné inicializaci předá signaleru hledání aktuálního ubytování klienta (ptají se ho
+    ''' clsKlient a clsZadost).
+    ''' </summary>
+    Public Overrides Sub Inicializace()
+        MyBase.Inicializace()
+        clsCommonSignaler.GetSignaler.FunkceProUbytovani = AddressOf clsUbytovani.AktualniUbytovani
+    End Sub
+
+    ''' <summary>
     ''' Naplánované úlohy ubytování
     ''' </summary>
     Protected Overrides Sub InicializaceNaplanovanychUloh()

@@ -41,6 +41,14 @@ Public Class clsJadroModuluStravovani
     End Property
 
     ''' <summary>
+    ''' Modul stravování má uživatel s právem Stravovani.Modul; jobworker jej dostane vždy kvůli
+    ''' naplánovaným úlohám.
+    ''' </summary>
+    Public Overrides Function MaUzivatelPravoKModulu() As Boolean
+        Return clsOpravneni.Stravovani.Modul OrElse clsJadroISKAM.GetJadro.PrihlasenyUzivatel.IsJobworker
+    End Function
+
+    ''' <summary>
     ''' Naplánované úlohy stravování
     ''' </summary>
     Protected Overrides Sub InicializaceNaplanovanychUloh()
