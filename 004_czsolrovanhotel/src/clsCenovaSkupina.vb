@@ -45,8 +45,8 @@ Public Class clsCenovaSkupina
 
 #Region " Virtuální procedury "
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
-        ' With SmallStaticNoUpdate, the initial query below brings in every price group sorted by
-        ' Nazev.
+        ' SmallStaticNoUpdate loads every price group with LoadCommandForAllMembers (unsorted);
+        ' the initial query below is not run.
         LoadParams.SharedCollectionLoadType = common.DataRowBasedObject.SharedCollectionLoadTypes.SmallStaticNoUpdate
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM CenoveSkupiny ORDER BY Nazev"
     End Sub

@@ -7,11 +7,12 @@ Public Class clsTypUbytovaciSluzbyDPH
 
     ''' <summary>
     ''' Runs last in GetLoadParams, so values set here replace the defaults set there, and load type
-    ''' 1 becomes 3.
+    ''' 1 (LargeLoadWhenNeeded) becomes SmallWithTimestampNoUpdates.
     ''' </summary>
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As cz.solrovan.common.DataRowBasedObject.LoadParams)
         LoadParams.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
-        ' TOP 0 returns only the column layout, so the initial load brings no rows.
+        ' Not run under SmallWithTimestampNoUpdates, whose first load (all-members query AND 0=1)
+        ' likewise brings no rows; GetItem loads them one by one.
         LoadParams.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM TypyUbytovacichSluzebDPH"
     End Sub
 
