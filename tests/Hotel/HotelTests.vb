@@ -358,7 +358,7 @@ Namespace Hotel
 
         <Fact>
         Public Sub VolnaLuzkaPoradnikuSectenaPodleObsazenosti()
-            Dim v = colPoradniky.GetItem(801).VolnaLuzka
+            Dim v = colPoradnikyVolnaLuzka.DejVolnaLuzka(colPoradniky.GetItem(801))
             Assert.Equal(3, v.Count)
             Assert.Equal(2, v.VolnychLuzekProMuze)
             Assert.Equal(3, v.VolnychLuzekProZeny)
@@ -408,11 +408,24 @@ Namespace Hotel
 
         <Fact>
         Public Sub SplatnostUbytovaniISluzebPosunutaStejne()
-            ' H5: VyuctovaniMesic = Nasledujici dává splatnost 15. den měsíce po konci období, v obou dotazech.
-            Dim ubyt = CStr(HotelTestData.Zavolej("VyuctujUbytovaniDotaz", "U.ID=701", "'20240331'", Nothing, "A"))
-            Dim sluz = CStr(HotelTestData.Zavolej("VyuctujSluzbyDotaz", "U.ID=701", "'20240331'", Nothing, "B"))
-            Assert.Contains("SET Splatnost=DATEADD(m,1,DATEADD(d,15-DAY(Konec),Konec))", ubyt)
-            Assert.Contains("SET Splatnost=DATEADD(m,1,DATEADD(d,15-DAY(Konec),Konec))", sluz)
+            ' H5: splatnost 15. den měsíce konce období posunutá o tolik měsíců, kolik pro uložený
+            ' VyuctovaniMesic dává Select v HotelDB.15 (první commit), v obou dotazech.
+            Dim posuny As New Dictionary(Of clsVyuctovaniUbytovani.MesicVyuctovani, Integer) From {
+                {clsVyuctovaniUbytovani.MesicVyuctovani.Predchazejici, 0}, {clsVyuctovaniUbytovani.MesicVyuctovani.Aktualni, -1},
+                {clsVyuctovaniUbytovani.MesicVyuctovani.Nasledujici, 0}, {clsVyuctovaniUbytovani.MesicVyuctovani.Dalsi, 1}}
+            Assert.Equal([Enum].GetValues(GetType(clsVyuctovaniUbytovani.MesicVyuctovani)).Length, posuny.Count)
+            Dim ubyt As String = ""
+            Try
+                For Each p In posuny
+                    HotelTestData.NastavParametr(235, CInt(p.Key).ToString)
+                    ubyt = CStr(HotelTestData.Zavolej("VyuctujUbytovaniDotaz", "U.ID=701", "'20240331'", Nothing, "A"))
+                    Dim sluz = CStr(HotelTestData.Zavolej("VyuctujSluzbyDotaz", "U.ID=701", "'20240331'", Nothing, "B"))
+                    Assert.Contains("SET Splatnost=DATEADD(m," & p.Value & ",DATEADD(d,15-DAY(Konec),Konec))", ubyt)
+                    Assert.Contains("SET Splatnost=DATEADD(m," & p.Value & ",DATEADD(d,15-DAY(Konec),Konec))", sluz)
+                Next
+            Finally
+                HotelTestData.NastavParametr(235, CInt(clsVyuctovaniUbytovani.MesicVyuctovani.Nasledujici).ToString)
+            End Try
             Assert.Contains("USE [" & Sys.SysTestData.SystemovyKatalog & "]", ubyt)
         End Sub
 
