@@ -18,6 +18,7 @@ Public Class MainWindowModel
     Dim mSearchEngine As clsSearchEngine = Nothing
     Dim mOpenSearchResults As Boolean
     Dim mVyhledavaniFocused As Boolean
+    Dim mHlavniMenu As clsHlavniMenu
 
     Public Sub New()
         Try
@@ -483,6 +484,31 @@ Public Class MainWindowModel
         End Get
     End Property
 
+    ''' <summary>
+    ''' Hlavní menu (tlačítko Menu), naplněné po přihlášení: přehledy každého instalovaného modulu
+    ''' (clsModul.Prehledy) pod jeho podmenu (clsModul.StylPodmenu); přehled bez oprávnění PridatDoPodmenu vynechá.
+    ''' </summary>
+    Public ReadOnly Property HlavniMenu As clsHlavniMenu
+        Get
+            Return mHlavniMenu
+        End Get
+    End Property
+
+    Private Sub NaplnHlavniMenu()
+        Dim Menu As New clsHlavniMenu(False)
+        Try
+            For Each Modul As clsModul In colModuly.DejInstalovaneModuly()
+                For Each Prehled As clsPrehled In Modul.Prehledy
+                    Menu.PridatDoPodmenu(Modul.StylPodmenu, 163, clsISKAMURL.AddURL("Prehledy", "Prehled").AddValue("ID", Prehled.ID))
+                Next
+            Next
+        Catch ex As Exception
+            clsLogError.LogError(ex)
+        End Try
+        mHlavniMenu = Menu
+        OnPropertyChanged("HlavniMenu")
+    End Sub
+
     Public ReadOnly Property ComPrintScreen As System.Windows.Input.ICommand
         Get
             Return New clsGenericCommand(Sub() clsJadroISKAM.GetJadro.UdelejScreenShot())
@@ -505,6 +531,25 @@ Public Class MainWindowModel
                 e.ChildWindow = New clsChildWindow(tmpVC)
                 If tmpVM.ComHledej.CanExecute(Nothing) Then tmpVM.ComHledej.Execute(Nothing)
             End If
+        ElseIf e.Co.ModulName = "Prehledy" AndAlso (e.Co.DialogName = "Prehled" OrElse e.Co.DialogName = "EditorPrehledu") Then
+            ' Přehled ID (hlavní menu, ZobrazDetailPrehleduCommand, DejURLPrehledu) a jeho editor (clsPrehled.EditCommand)
+            Dim Editor As Boolean = e.Co.DialogName = "EditorPrehledu"
+            Dim Prehled As clsPrehled = TableBasedCollection(Of clsPrehled, Short).GetItem(CShort(e.Co("ID")))
+            If Prehled Is Nothing Then Return
+            If e.NastavitOpravneni Then e.Opravneni = If(Editor, clsOpravneni.Prehledy.EditorPrehledu, clsOpravneni.Prehledy.ZobrazitPrehledy)
+            If e.NastavitPopis Then e.Popis = Prehled.Nazev
+            If e.NastavitToolTip Then e.ToolTip = If(Editor, "Editor přehledu", "Přehled")
+            If e.NastavitModulISKAMu Then e.ModulISKAMu = Prehled.ModulISKAMu
+            If e.NastavitIcon Then e.Icon = Prehled.IkonaPrvku
+            If e.NastavitChildWindow Then
+                If Editor Then
+                    e.ChildWindow = New clsChildWindow(New EditorPrehledu With {.DataContext = Prehled})
+                Else
+                    ' Hodnoty parametrů z adresy (vedle ID) se nastaví a přehled se hned vyhodnotí, bez nich podle AutomatickyNacitat.
+                    Dim Vysledek As clsPrehledVysledek = If(e.Co.Values.Count > 1, New clsPrehledVysledek(Prehled, e.Co.Values), New clsPrehledVysledek(Prehled))
+                    e.ChildWindow = New clsChildWindow(New ZobrazeniPrehledu With {.DataContext = Vysledek})
+                End If
+            End If
         End If
     End Sub
 
@@ -517,6 +562,7 @@ Public Class MainWindowModel
             Case "PrihlasenyUzivatel"
                 OnPropertyChanged("ZobrazitPF")
                 If Not mJadroISKAM.PrihlasenyUzivatel Is Nothing Then
+                    NaplnHlavniMenu()
                     clsLogError.RunAsLoggedThread(Sub()
                                                       System.Threading.Thread.Sleep(100)
                                                       VyhledavaniFocused = True

@@ -438,7 +438,7 @@ Public Class clsJadroISKAM
 
     ''' <summary>
     ''' Vlastní část jádra jako modul "Jadro": odpovídá na adresy clsISKAMURL("Jadro", typ) podle
-    ''' clsTypeInfo a registruje naplánované úlohy knihovny.
+    ''' clsTypeInfo (a na dialog NastaveniTiskuDlg) a registruje naplánované úlohy knihovny.
     ''' </summary>
     Private Class clsModulJadra
         Inherits clsJadroModulu
@@ -465,6 +465,17 @@ Public Class clsJadroISKAM
 
         Protected Overrides Sub InicializaceNaplanovanychUloh()
             RegistrujUlohy()
+        End Sub
+
+        ''' <summary>Dialog nastavení tisku přehledu IDPrehledu (clsPrehledVysledek.Tisk), ostatní adresy podle clsTypeInfo.</summary>
+        Protected Overrides Sub DejURLInfo(ByVal e As clsCommonSignaler.URLInfoEventArgs)
+            If e.Co.DialogName <> "NastaveniTiskuDlg" Then
+                MyBase.DejURLInfo(e)
+                Return
+            End If
+            If e.NastavitOpravneni Then e.Opravneni = True
+            If e.NastavitPopis Then e.Popis = "Nastavení tisku"
+            If e.NastavitChildWindow Then e.ChildWindow = New clsChildWindow(New GarmeNixNastaveniTisku(TableBasedCollection(Of clsPrehled, Short).GetItem(CShort(e.Co("IDPrehledu")))))
         End Sub
 
         Friend Shared Sub RegistrujUlohy()
@@ -685,11 +696,6 @@ Public Class clsJadroISKAM
     End Function
 
     Private Sub ZobrazVZalozce(ByVal Okno As clsChildWindow, ByVal Co As clsISKAMURL, ByVal NovaZalozka As Boolean)
-        Try
-            Okno.LogHistory = colLogHistory.OtevrenoNoveURL(Co)
-        Catch ex As Exception
-            clsLogError.LogError(ex)
-        End Try
         Dim Vybrana As clsChildWindow = SelectedChildWindow
         Dim Index As Integer = If(Vybrana Is Nothing, -1, ChildWindows.IndexOf(Vybrana))
         If NovaZalozka OrElse Index < 0 OrElse Vybrana.IsLocked Then
@@ -697,11 +703,18 @@ Public Class clsJadroISKAM
             Okno.HistorieOkna.PridejOkno(Co)
             ChildWindows.AddNewChild(Okno)
         Else
+            ' Jako při zavření záložky: neuloženou práci nejdřív potvrdí uživatel, jinak se obsah nenahradí.
+            If Not Vybrana.OpravduOpustitChildWindowBezUlozeni() Then Return
             If Vybrana.LogHistory IsNot Nothing Then Vybrana.LogHistory.NastavZavreno()
             Okno.HistorieOkna = If(Vybrana.HistorieOkna, New clsChildWindow.clsHistorieOkna)
             Okno.HistorieOkna.PridejOkno(Co)
             ChildWindows.ReplaceChildWindow(Index, Okno)
         End If
+        Try
+            Okno.LogHistory = colLogHistory.OtevrenoNoveURL(Co)
+        Catch ex As Exception
+            clsLogError.LogError(ex)
+        End Try
         SelectedChildWindow = Okno
     End Sub
 
