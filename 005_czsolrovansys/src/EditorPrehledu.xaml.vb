@@ -1,4 +1,3 @@
-Imports System.Windows.Controls
 Imports cz.solrovan.common
 ''' <summary>
 ''' Editor přehledu ("Prehledy", "EditorPrehledu"): šablona zobrazení (DefiniceControlu) přehledu clsPrehled (DataContext)

@@ -1,4 +1,3 @@
-Imports System.Windows.Controls
 Imports cz.solrovan.common
 ''' <summary>
 ''' Okno přehledu ("Prehledy", "Prehled"): parametry a výsledek clsPrehledVysledek (DataContext) a jeho tisk.
