@@ -41,6 +41,23 @@ Public Class clsJadroModuluStravovani
     End Property
 
     ''' <summary>
+    ''' Na výdejním terminálu (-foodout) nastaví výdej z parametrů a na pozadí spustí úvodní
+    ''' a průběžné synchronizace lokální databáze. Program nastaví FoodOut až po přihlášení, během
+    ''' kterého Inicializace běží, proto rozhoduje i přihlášený uživatel foodout.
+    ''' </summary>
+    Public Overrides Sub Inicializace()
+        MyBase.Inicializace()
+        Dim Jadro As clsJadroISKAM = clsJadroISKAM.GetJadro
+        If Jadro.FoodOut OrElse Jadro.PrihlasenyUzivatel.IsFoodout Then
+            clsVydej.NactiNastaveni()
+            clsLogError.RunAsLoggedBackgroundThread(Sub()
+                                                        clsVydej.SynchronizujLocalStart()
+                                                        clsVydej.SpustiSynchrnizace()
+                                                    End Sub)
+        End If
+    End Sub
+
+    ''' <summary>
     ''' Naplánované úlohy stravování
     ''' </summary>
     Protected Overrides Sub InicializaceNaplanovanychUloh()

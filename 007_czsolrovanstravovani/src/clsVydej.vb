@@ -199,6 +199,26 @@ Public Class clsVydej
     End Property
 
     ''' <summary>
+    ''' Nastavení výdeje z parametrů stravování (clsParametr.Stravovani), počet míst zaokrouhlení
+    ''' celku z parametru jádra. Nenastavený zdroj nebo klient dává 0.
+    ''' </summary>
+    Public Shared Sub NactiNastaveni()
+        Dim IDZdroje As Func(Of clsParametr.ParamObj(Of clsZdroj), Integer) = Function(p) If(p.Hodnota Is Nothing, 0, p.Hodnota.ID)
+        With clsParametr.Stravovani
+            IDVychoziPodobjednavkaHS = .VychoziObjednavka.Hodnota
+            IDVychoziPodobjednavkaZAM = .VychoziObjednavkaZam.Hodnota
+            IDHotovostnihoStravnika = If(.HotovostniStravnik.Hodnota Is Nothing, 0, .HotovostniStravnik.Hodnota.ID)
+            ZdrojMarkovani = IDZdroje(.ZdrojMarkovani)
+            ZdrojPreplatekCenin = IDZdroje(.ZdrojPreplatekCenin)
+            ZdrojHalerovehoVyrovnani = IDZdroje(.ZdrojHaleroveVyrovnani)
+            ZdrojPreplatekCeninDPH = .ZdrojPreplatekCeninDPH.Hodnota
+            VracetNaStravenkyDo = .VracetNaStravenkyDo.Hodnota
+            PocetMistZaokrouhleniPolozky = .PocetMistZaokrouhleniPolozkyVydeje.Hodnota
+        End With
+        PocetMistZaokrouhleni = clsParametr.Jadro.PocetMistZaokrouhleni.Hodnota
+    End Sub
+
+    ''' <summary>
     ''' A plain shared flag with no change notification; the sync handlers and
     ''' SynchronizujLocalStart also set it.
     ''' </summary>

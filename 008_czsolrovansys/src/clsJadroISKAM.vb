@@ -251,7 +251,8 @@ Public Class clsJadroISKAM
     End Sub
 
     ''' <summary>
-    ''' Připojení, terminál, aktualizace a moduly. Dokončí se i po chybě, aby okno nečekalo.
+    ''' Připojení, terminál s jeho zařízeními a lokální databází, aktualizace a moduly. Dokončí se i
+    ''' po chybě, aby okno nečekalo.
     ''' </summary>
     Private Sub Inicializuj()
         Try
@@ -260,6 +261,14 @@ Public Class clsJadroISKAM
             NactiNastaveni()
             RegistrujPripojeni()
             NajdiTerminal()
+            PripojZarizeni(mTerminal)
+            If mTerminal.LocalDB Then
+                Try
+                    SpustLokalniDB()
+                Catch ex As Exception
+                    clsLogError.LogError(ex)
+                End Try
+            End If
             Aktualizuj()
             Dim Moduly = clsModulyDLL.Moduly
         Catch ex As Exception
@@ -271,14 +280,19 @@ Public Class clsJadroISKAM
     End Sub
 
     ''' <summary>
-    ''' Server, systémový katalog a přihlášení prvního připojení z nastavení programu
-    ''' (iskam.exe.config, appSettings); hodnoty jsou uložené zakódované (clsSifrovani.EncryptAES).
+    ''' Server, systémový katalog a přihlášení prvního připojení, pro lokální databázi i přihlášení
+    ''' jejího linkovaného serveru a adresa serveru, z nastavení programu (iskam.exe.config,
+    ''' appSettings); hodnoty jsou uložené zakódované (clsSifrovani.EncryptAES).
     ''' </summary>
     Private Shared Sub NactiNastaveni()
         clsPripojeni.ServerName = DejNastaveni("ServerName")
         clsPripojeni.ServerNameTest = DejNastaveni("ServerNameTest")
         clsPripojeni.SystemCatalog = DejNastaveni("SystemCatalog")
         clsPripojeni.NotLoggedCredentials = DejNastaveni("NotLoggedCredentials")
+        clsPripojeni.DBUserName = DejNastaveni("DBUserName")
+        clsPripojeni.DBPassword = DejNastaveni("DBPassword")
+        clsPripojeni.ServerAddress = DejNastaveni("ServerAddress")
+        clsPripojeni.ServerAddressTest = DejNastaveni("ServerAddressTest")
     End Sub
 
     Private Shared Function DejNastaveni(Klic As String) As String
@@ -303,6 +317,71 @@ Public Class clsJadroISKAM
         If mTerminal Is Nothing Then mTerminal = clsTerminal.VytvorNovyTerminal()
         clsGlobalParams.GetParams.IDTerminalu = mTerminal.ID
         SystemDB.NastavAktivniTerminal(mTerminal.ID, False, Nothing)
+    End Sub
+
+    ''' <summary>
+    ''' Zařízení terminálu podle jeho nastavení, předaná dál přes clsComputer a clsSystemSignaler:
+    ''' sériová čtečka karet (port, úvodní a ukončovací znak), čtečka čárových kódů, čtečka dokladů
+    ''' (port COMn), účtenková tiskárna (OPOS alias ve FiskalniModul), pokladní zásuvka a displej
+    ''' (OPOS aliasy v PortEuroSupliku a PortDispleje). Zařízení, které nejde vytvořit (např. port
+    ''' neexistuje), se zapíše do logu a ostatní se připojí i bez něj.
+    ''' </summary>
+    Public Shared Sub PripojZarizeni(ByVal T As clsTerminal)
+        Dim Pocitac As clsComputer = clsComputer.ThisComputer
+        Dim Signaler As clsSystemSignaler = clsSystemSignaler.GetSignaler
+        If Not String.IsNullOrEmpty(T.PortCteckyKaret) Then
+            Pripoj(Sub() Signaler.NastavCtecku(New clsCtecka(New clsCtecka.ParametrySerioveCtecky With {
+                       .Port = T.PortCteckyKaret, .UvodniZnak = T.UvodniZnakCteckyKaret, .UkoncovaciZnak = T.UkoncovaciZnakCteckyKaret})))
+        End If
+        If T.CteckaCarKodu Then
+            Pripoj(Sub()
+                       Dim Ctecka As New clsCteckaCarKodu
+                       Pocitac.SetCteckaCarovychKodu(Ctecka)
+                       Signaler.NastavCteckuCarovychKodu(Ctecka)
+                   End Sub)
+        End If
+        If Not String.IsNullOrEmpty(T.PortCteckyDokladu) Then
+            Pripoj(Sub()
+                       Dim Ctecka As New clsCteckaDokladu(CInt(T.PortCteckyDokladu.ToUpper.Replace("COM", "")))
+                       Pocitac.SetCteckaDokladu(Ctecka)
+                       Signaler.NastavCteckuDokladu(Ctecka)
+                   End Sub)
+        End If
+        If Not String.IsNullOrEmpty(T.FiskalniModul) Then Pripoj(Sub() Pocitac.SetZnakovaTiskarna(New clsPosPrinter(T.FiskalniModul) With {.Testovaci = GetJadro.TestMode}))
+        If Not String.IsNullOrEmpty(T.PortEuroSupliku) Then Pripoj(Sub() Pocitac.SetPokladniZasuvka(New clsPOSCashDrawer(T.PortEuroSupliku)))
+        If Not String.IsNullOrEmpty(T.PortDispleje) Then Pripoj(Sub() Pocitac.SetDisplej(New clsPOSLineDisplay(T.PortDispleje)))
+    End Sub
+
+    ''' <summary>Vytvoří a předá jedno zařízení; chybu jen zapíše do logu.</summary>
+    Private Shared Sub Pripoj(ByVal Vytvor As Action)
+        Try
+            Vytvor()
+        Catch ex As Exception
+            clsLogError.LogError(ex)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Lokální databáze terminálu (Terminal.LocalDB), než se použije připojení Local: spustí SQL
+    ''' LocalDB, MSDTC (s pravidly firewallu pro DTC ze serveru), databázi bez souboru vytvoří i
+    ''' s tabulkami, jinak ji podle potřeby znovu připojí, a převede ji na aktuální verzi. Chyby se
+    ''' pak zapisují do jejího logu (LogChyb), který se synchronizuje na server.
+    ''' </summary>
+    Private Sub SpustLokalniDB()
+        clsLogError.ConnectionNameForLogError = clsPripojeni.DatabazeEnum.Local.ToString
+        If Not clsLocalDB.BeziLocalDB Then clsLocalDB.StartLocalDB()
+        If Not clsLocalDB.BeziMSDTC Then
+            clsLocalDB.ZkontrolujStavMSDTC()
+            clsLocalDB.VytvorPravidlaProFirewall(If(TestMode, clsPripojeni.ServerAddressTest, clsPripojeni.ServerAddress))
+        End If
+        If Not If(TestMode, clsLocalDB.ExistujeLocalDBTestFile, clsLocalDB.ExistujeLocalDBFile) Then
+            SystemDB.VytvorLocalDB(TestMode)
+            SystemDB.VytvorTabulkyVLocalDB(TestMode)
+        ElseIf SystemDB.JePotrebaReattachLocalDB(TestMode) Then
+            SystemDB.ReattachLocalDB(TestMode)
+        End If
+        SystemDB.KotrolaVerzeLocalDB(TestMode)
+        colLogChyb.NastartujSynchronizaciLoguChyb()
     End Sub
 
     ''' <summary>
@@ -347,9 +426,13 @@ Public Class clsJadroISKAM
         End Select
     End Sub
 
-    ''' <summary>Ztráta spojení s databází přepne signaler do offline, obnovení zpět.</summary>
+    ''' <summary>
+    ''' Ztráta spojení s databází přepne signaler do offline, obnovení zpět; po obnovení se na pozadí
+    ''' provedou zápisy do logu chyb odložené během výpadku (clsLogError.PerformDelayedQueries).
+    ''' </summary>
     Private Sub StavSpojeni_PropertyChanged(sender As Object, e As PropertyChangedEventArgs)
         clsCommonSignaler.GetSignaler.Offline = (clsSQLDatabase.SharedConnectionState.State = clsSQLDatabase.States.Closed)
+        If Not clsCommonSignaler.GetSignaler.Offline Then clsLogError.RunAsLoggedBackgroundThread(AddressOf clsLogError.PerformDelayedQueries)
     End Sub
 
     Private Sub Signaler_PrechodDoOffline(sender As Object, e As EventArgs)
