@@ -86,6 +86,9 @@ Public Class clsChildWindow
     Public Sub New(ByVal NadrazenaKolekce As ObjectModel.ObservableCollection(Of clsChildWindow), ByVal Content As FrameworkElement, ByVal CoHledatProRychleOdkazy As String)
         mNadrazenaKolekce = NadrazenaKolekce
         mContent = Content
+        ' Model obsahu zná své okno (např. HledejModel podle něj mění adresu záložky).
+        Dim VM = TryCast(If(Content Is Nothing, Nothing, Content.DataContext), clsViewModelBase)
+        If VM IsNot Nothing Then VM.ChildWindow = Me
         Me.CoHledatProRychleOdkazy = CoHledatProRychleOdkazy
     End Sub
 
