@@ -76,6 +76,14 @@ Partial Public Class HotelDB
 
   End Function
 
+  ''' <summary>
+  ''' Zdroje hledání v pohledech ubytování, pokojů a klientů pro vrátnici; jádro modulu je přihlásí
+  ''' ke clsCommonSignaler.Hledej.
+  ''' </summary>
+  Public Shared ReadOnly ZdrojeHledani As List(Of clsCommonSignaler.HledejEventHandler) =
+    DejZdrojeHledani(AddressOf HledejVPohledu, AddressOf PocetFTPohledu, New Dictionary(Of String, Type) From {
+                     {"vUbytovani", GetType(clsUbytovani)}, {"vPokoje", GetType(clsPokoj)}, {"vKlientiProVratnici", GetType(clsKlient)}})
+
 #End Region 'Connection Strings
 
   Friend Shared Function VytvorDD(Ubytovani As clsUbytovani) As DataTable

@@ -41,6 +41,18 @@ Public Class clsJadroModuluHotel
     End Property
 
     ''' <summary>
+    ''' Vyhledávač (pole Hledat, okno Hledej) hledá i v pohledech ubytování (HotelDB.ZdrojeHledani).
+    ''' Inicializace běží po každém přihlášení, zdroje se přihlásí jen jednou.
+    ''' </summary>
+    Public Overrides Sub Inicializace()
+        MyBase.Inicializace()
+        For Each Zdroj In HotelDB.ZdrojeHledani
+            RemoveHandler clsCommonSignaler.GetSignaler.Hledej, Zdroj
+            AddHandler clsCommonSignaler.GetSignaler.Hledej, Zdroj
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Naplánované úlohy ubytování
     ''' </summary>
     Protected Overrides Sub InicializaceNaplanovanychUloh()

@@ -234,6 +234,28 @@ Public Class DBBase
         Return sSql.ToString
     End Function
 
+    ''' <summary>
+    ''' Zdroje hledání vyhledávače (clsCommonSignaler.Hledej), jeden na pohled, takže každý pohled
+    ''' hledá ve svém vlákně. Pohled hledá text a přesné parametry vyhledávače, je-li filtr vyhledávače
+    ''' prázdný nebo název typu jeho položek v adrese (např. -ubytovani), a nalezená ID předá vyhledávači
+    ''' do sady výsledků toho typu.
+    ''' </summary>
+    ''' <param name="Pohledy">pohled a typ položek, jejichž ID pohled vrací</param>
+    Protected Friend Shared Function DejZdrojeHledani(HledejVPohledu As Func(Of String, String, Dictionary(Of String, String), VyhledavaciVlastnosti, Integer, DataTable) _
+                                                     , PocetFTPohledu As Func(Of String, Integer) _
+                                                     , Pohledy As Dictionary(Of String, Type)) _
+                                                        As List(Of clsCommonSignaler.HledejEventHandler)
+        Return Pohledy.Select(Function(P) New clsCommonSignaler.HledejEventHandler(
+            Sub(sender As Object, e As clsCommonSignaler.HledejEventArgs)
+                Dim SE As clsSearchEngine = e.SearchEngine
+                Dim Filtr As String = clsTypeInfo.GetTypeInfo(P.Value).NazevObjektuProUrl.ToLower
+                If SE.Filtr <> "" AndAlso SE.Filtr <> Filtr Then Return
+                ' Výsledek hledání staršího textu vyhledávač zahodí.
+                Dim CoHledat As String = SE.CoHledat
+                SE.ProcessResultsAsDT(HledejVPohledu(P.Key, SE.FullText, SE.ExactParameters, VyhledavaciVlastnosti.Zadne, PocetFTPohledu(P.Key)), P.Value, CoHledat, Filtr)
+            End Sub)).ToList
+    End Function
+
     Private Shared Function FTVyraz(s As String) As String
         Return s.Replace("""", """""")
     End Function

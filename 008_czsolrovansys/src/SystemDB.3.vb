@@ -395,6 +395,15 @@ Partial Friend Class SystemDB
     End Function
 
     ''' <summary>
+    ''' Zdroje hledání v pohledech provozů a přehledů; modul jádra (clsModulJadra) je přihlásí ke
+    ''' clsCommonSignaler.Hledej.
+    ''' </summary>
+    Friend Shared Function ZdrojeHledani() As List(Of clsCommonSignaler.HledejEventHandler)
+        Return DejZdrojeHledani(AddressOf HledejVPohledu, AddressOf PocetFTPohledu, New Dictionary(Of String, Type) From {
+                                {"vProvozy", GetType(clsProvoz)}, {"vPrehledy", GetType(clsPrehled)}})
+    End Function
+
+    ''' <summary>
     ''' Returns the postal code entry for the address, reusing existing municipality, district and
     ''' postal code rows where they match and inserting only the missing levels. Stat and the
     ''' logged-in user must be set, as their IDs are read unguarded.

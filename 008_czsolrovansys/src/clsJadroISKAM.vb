@@ -144,6 +144,8 @@ Public Class clsJadroISKAM
                 mDispatcher = value.Dispatcher
                 ' Změny stavu příkazů hlášené z vláken na pozadí (inicializace, úlohy) jdou na vlákno okna.
                 clsGenericCommand.MainDispatcher = value.Dispatcher
+                ' Výsledky hledání (clsSearchEngine) se plní na vlákně okna.
+                clsSearchEngine.SetDispatcher(value.Dispatcher)
             End If
             If value IsNot Nothing AndAlso Not mDesignMode Then SpustInicializaci()
         End Set
@@ -462,6 +464,14 @@ Public Class clsJadroISKAM
                 Return ""
             End Get
         End Property
+
+        ''' <summary>Vyhledávač (pole Hledat, okno Hledej) hledá i v pohledech jádra (SystemDB.ZdrojeHledani).</summary>
+        Public Overrides Sub Inicializace()
+            MyBase.Inicializace()
+            For Each Zdroj In SystemDB.ZdrojeHledani
+                AddHandler clsCommonSignaler.GetSignaler.Hledej, Zdroj
+            Next
+        End Sub
 
         Protected Overrides Sub InicializaceNaplanovanychUloh()
             RegistrujUlohy()
