@@ -50,11 +50,16 @@ Public Class clsJadroModuluHotel
 
     ''' <summary>
     ''' Po obecné inicializaci předá signaleru hledání aktuálního ubytování klienta (ptají se ho
-    ''' clsKlient a clsZadost).
+    ''' clsKlient a clsZadost) a vyhledávač (pole Hledat, okno Hledej) hledá i v pohledech ubytování
+    ''' (HotelDB.ZdrojeHledani). Inicializace běží po každém přihlášení, zdroje se přihlásí jen jednou.
     ''' </summary>
     Public Overrides Sub Inicializace()
         MyBase.Inicializace()
         clsCommonSignaler.GetSignaler.FunkceProUbytovani = AddressOf clsUbytovani.AktualniUbytovani
+        For Each Zdroj In HotelDB.ZdrojeHledani
+            RemoveHandler clsCommonSignaler.GetSignaler.Hledej, Zdroj
+            AddHandler clsCommonSignaler.GetSignaler.Hledej, Zdroj
+        Next
     End Sub
 
     ''' <summary>
