@@ -12,8 +12,6 @@ Namespace Hotel
     ''' nedostupném připojení odloží mezi odložené dotazy, odkud ho test čte.
     ''' </summary>
     Public Class HotelHledaniTests
-        Private Const LogPripojeni As String = "TestHledani1330"
-
         ''' <summary>
         ''' Vyhledávač s textem z pole. Jeho konstruktor Mono nenačte (příkaz přes clsChildWindow, typ s
         ''' poli WPF), proto pole, která konstruktor plní, naplní test.
@@ -38,26 +36,19 @@ Namespace Hotel
         ''' </summary>
         Private Shared Function Hledej(CoHledat As String) As List(Of String)
             Dim SE = Vyhledavac(CoHledat)
-            clsCommonSignaler.GetSignaler.OnHledej(SE)
-            Dim Konec = Now.AddSeconds(20)
-            Do While SE.SearchInProgress AndAlso Now < Konec
-                Threading.Thread.Sleep(20)
-            Loop
-            Dim Odlozene = CType(GetType(clsSQLDatabase).GetField("mOdlozeneDotazy", BindingFlags.NonPublic Or BindingFlags.Instance) _
-                                 .GetValue(clsSQLDatabase.GetDatabase(LogPripojeni)), List(Of String))
-            SyncLock Odlozene
-                Dim Dotazy = Odlozene.Where(Function(d) d.Contains("INFORMATION_SCHEMA.VIEWS")).ToList
-                Odlozene.Clear()
-                Return Dotazy
-            End SyncLock
+            Return Sys.SysTestData.OdeslaneDotazy(Sub()
+                                                      clsCommonSignaler.GetSignaler.OnHledej(SE)
+                                                      Dim Konec = Now.AddSeconds(20)
+                                                      Do While SE.SearchInProgress AndAlso Now < Konec
+                                                          Threading.Thread.Sleep(20)
+                                                      Loop
+                                                  End Sub).Where(Function(d) d.Contains("INFORMATION_SCHEMA.VIEWS")).ToList
         End Function
 
         <Fact>
         Public Sub HledaniDojdeKPohledumUbytovaniPodleFiltru()
             HotelTestData.Zajisti()
             Dim Zdroje = HotelDB.ZdrojeHledani
-            Dim PuvodniSpojeni = clsLogError.ConnectionNameForLogError
-            clsLogError.ConnectionNameForLogError = LogPripojeni
             For Each Zdroj In Zdroje
                 AddHandler clsCommonSignaler.GetSignaler.Hledej, Zdroj
             Next
@@ -75,7 +66,6 @@ Namespace Hotel
                 For Each Zdroj In Zdroje
                     RemoveHandler clsCommonSignaler.GetSignaler.Hledej, Zdroj
                 Next
-                clsLogError.ConnectionNameForLogError = PuvodniSpojeni
             End Try
         End Sub
     End Class

@@ -16,20 +16,9 @@ Namespace Stravovani
             End Function
         End Class
 
-        ''' <summary>
-        ''' Dotaz, který Akce pošle serveru. Bez serveru selže a datová vrstva ho s názvem připojení
-        ''' zapíše do logu chyb (odložený INSERT do LogChyb).
-        ''' </summary>
+        ''' <summary>Dotaz, který Akce pošle serveru (bez serveru selže a zůstane v logu chyb).</summary>
         Private Shared Function PoslanyDotaz(Akce As Action, Pripojeni As String, NazevTabulky As String) As String
-            Dim Log = clsSQLDatabase.GetDatabase("LogChyb17")
-            Dim Puvodni = clsLogError.ConnectionNameForLogError
-            clsLogError.ConnectionNameForLogError = "LogChyb17"
-            Try
-                Assert.ThrowsAny(Of Exception)(Akce)
-            Finally
-                clsLogError.ConnectionNameForLogError = Puvodni
-            End Try
-            Dim Odlozene = CType(GetType(clsSQLDatabase).GetField("mOdlozeneDotazy", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Log), List(Of String))
+            Dim Odlozene = Global.ISKAM.Tests.Sys.SysTestData.OdeslaneDotazy(Sub() Assert.ThrowsAny(Of Exception)(Akce))
             Dim Zaznam = Odlozene.Last(Function(d) d.Contains(Pripojeni & ": SELECT") AndAlso d.Contains(" FROM " & NazevTabulky))
             ' Poznámka končí dotazem a uzavírá ji apostrof literálu.
             Dim Zacatek = Zaznam.IndexOf(Pripojeni & ": ") + Pripojeni.Length + 2

@@ -1,4 +1,3 @@
-Imports System.Data
 Imports cz.solrovan.common
 Imports cz.solrovan.sys
 Imports Xunit
@@ -15,22 +14,10 @@ Namespace Sys
         <Fact>
         Public Sub ParametrTypuObjektuCteAUkladaSvouPolozku()
             SysTestData.Zajisti()
-            Dim m As New DataTable("Meny")
-            m.Columns.Add("ID", GetType(Short))
-            m.Columns.Add("Zkratka", GetType(String))
-            m.Columns.Add("Zmenil", GetType(Short))
-            m.Columns.Add("Zmeneno", GetType(Date))
-            m.Rows.Add(CShort(1301), "CZK", CShort(1), #1/2/2024#)
-            m.Rows.Add(CShort(1302), "EUR", CShort(1), #1/2/2024#)
-            SysTestData.Vloz(Of clsMena, Short)(m)
-            Dim par As New DataTable("Parametry")
-            par.Columns.Add("ID", GetType(Short))
-            par.Columns.Add("Data", GetType(String))
-            par.Columns.Add("Zmenil", GetType(Short))
-            par.Columns.Add("Zmeneno", GetType(Date))
-            par.Rows.Add(CShort(205), "1301", CShort(1), #1/2/2024#)
-            SysTestData.Vloz(Of clsParametr, Short)(par)
-
+            SysTestData.Vloz(Of clsMena, Short)(Stravovani.Tabulka("Meny", "ID:Int16, Zkratka:String, Zmenil:Int16, Zmeneno:DateTime",
+                {1301S, "CZK", 1S, #1/2/2024#}, {1302S, "EUR", 1S, #1/2/2024#}))
+            SysTestData.Vloz(Of clsParametr, Short)(Stravovani.Tabulka("Parametry", "ID:Int16, Data:String, Zmenil:Int16, Zmeneno:DateTime",
+                {205S, "1301", 1S, #1/2/2024#}))
             ' Jako RegistrujKolekce modulu jádra pro colMeny (celou knihovnu systému Mono nenačte).
             TableBasedCollection(Of clsMena, Short).RegistrujTypeInfo("Jadro")
             Dim p = clsParametr.Jadro.VychoziMena

@@ -1,34 +1,18 @@
 Imports System.ComponentModel
 Imports System.Data
-Imports System.Reflection
 Imports cz.solrovan.common
 Imports cz.solrovan.sys
 Imports Xunit
 
 Namespace Sys
 
-    ''' <summary>
-    ''' Text T-SQL, který datová vrstva poslala: bez serveru příkaz selže a clsSQLDatabase ho zaloguje
-    ''' (clsLogError přes SureSQL), takže zůstane mezi odloženými dotazy připojení logu.
-    ''' </summary>
-    Friend NotInheritable Class OdeslanyDotaz15
-        Public Shared Function Zachyt(Akce As Action) As String
-            Dim Puvodni = clsLogError.ConnectionNameForLogError
-            clsLogError.ConnectionNameForLogError = "TestLog15"
-            Dim Fronta = CType(GetType(clsSQLDatabase).GetField("mOdlozeneDotazy", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(clsSQLDatabase.GetDatabase("TestLog15")), List(Of String))
-            Fronta.Clear()
-            Try
-                Assert.ThrowsAny(Of Exception)(Akce)
-                Return String.Join(vbLf, Fronta)
-            Finally
-                Fronta.Clear()
-                clsLogError.ConnectionNameForLogError = Puvodni
-            End Try
-        End Function
-    End Class
-
     ''' <summary>S4: položky a rekapitulace DPH dokladu čtou stejnou dvojici sloupců pohledávek.</summary>
     Public Class SysDokladyPolozkyTests
+        ''' <summary>T-SQL, který Akce bez serveru neúspěšně poslala.</summary>
+        Private Shared Function Selhany(Akce As Action) As String
+            Return String.Join(vbLf, SysTestData.OdeslaneDotazy(Sub() Assert.ThrowsAny(Of Exception)(Akce)))
+        End Function
+
         <Fact>
         Public Sub DanovyDokladPohledavekMaPolozkyARekapitulaciFakturaCteFakturovane()
             Dim d As New DataTable("Doklady")
@@ -41,14 +25,14 @@ Namespace Sys
             SysTestData.Vloz(Of clsDoklad, Integer)(d)
 
             Dim dd = TableBasedCollection(Of clsDoklad, Integer).GetItem(1501)
-            Dim Polozky = OdeslanyDotaz15.Zachyt(Sub() dd.PolozkyDokladu.ToList())
+            Dim Polozky = Selhany(Sub() dd.PolozkyDokladu.ToList())
             Assert.Contains("DECLARE @Doklad as INT = 1501", Polozky)
             Assert.Contains("WHERE P.IDDokladyHotove =@Doklad", Polozky)
-            Assert.Contains("WHERE P.IDDokladyHotove=@Doklad", OdeslanyDotaz15.Zachyt(Sub() dd.RekapitulaceDPH.ToList()))
+            Assert.Contains("WHERE P.IDDokladyHotove=@Doklad", Selhany(Sub() dd.RekapitulaceDPH.ToList()))
 
             Dim f = TableBasedCollection(Of clsDoklad, Integer).GetItem(1502)
-            Assert.Contains("WHERE P.IDDokladyFaktura =@Doklad", OdeslanyDotaz15.Zachyt(Sub() f.PolozkyDokladu.ToList()))
-            Assert.Contains("WHERE P.IDDokladyFaktura=@Doklad", OdeslanyDotaz15.Zachyt(Sub() f.RekapitulaceDPH.ToList()))
+            Assert.Contains("WHERE P.IDDokladyFaktura =@Doklad", Selhany(Sub() f.PolozkyDokladu.ToList()))
+            Assert.Contains("WHERE P.IDDokladyFaktura=@Doklad", Selhany(Sub() f.RekapitulaceDPH.ToList()))
         End Sub
     End Class
 

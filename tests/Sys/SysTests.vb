@@ -68,6 +68,29 @@ Namespace Sys
             Vloz(Of clsParametr, Short)(par)
         End Sub
 
+        ''' <summary>
+        ''' Záznamy logu chyb s příkazy, které datová vrstva během Akce poslala: bez serveru příkaz selže,
+        ''' clsSQLDatabase ho zaloguje a LogError ho na nenastaveném připojení logu odloží mezi odložené
+        ''' dotazy (soukromé mOdlozeneDotazy), odkud se přečtou. Připojení logu se pak vrátí.
+        ''' </summary>
+        Public Shared Function OdeslaneDotazy(Akce As Action) As List(Of String)
+            Dim Fronta = CType(GetType(clsSQLDatabase).GetField("mOdlozeneDotazy", BindingFlags.NonPublic Or BindingFlags.Instance) _
+                                 .GetValue(clsSQLDatabase.GetDatabase("TestLog")), List(Of String))
+            Dim Puvodni = clsLogError.ConnectionNameForLogError
+            clsLogError.ConnectionNameForLogError = "TestLog"
+            Try
+                Akce()
+                SyncLock Fronta
+                    Return Fronta.ToList
+                End SyncLock
+            Finally
+                SyncLock Fronta
+                    Fronta.Clear()
+                End SyncLock
+                clsLogError.ConnectionNameForLogError = Puvodni
+            End Try
+        End Function
+
         ''' <summary>Soukromá nebo Friend metoda třídy z knihovny systému.</summary>
         Public Shared Function Zavolej(Typ As Type, Nazev As String, ParamArray Argumenty() As Object) As Object
             Dim m = Typ.GetMethods(BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Static Or BindingFlags.Instance) _
