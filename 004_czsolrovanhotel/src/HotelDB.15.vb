@@ -256,10 +256,10 @@ Partial Public Class HotelDB
         SQL.AppendLine("            NULL, NULL, IDObjednavky ")
         SQL.AppendLine("FROM #" & PredponaPromennych & "Intervaly I")
         SQL.AppendLine("DECLARE @" & PredponaPromennych & "PP as dbo.DoPodKontaPrevody")
-        ' -1 means no deposit adjustment. Account type 1 is moved to the target amount through
+        ' -1 or MinValue: no deposit change. Account type 1 is moved to the target amount through
         ' type 0. Example: target 5000, balance 7000 moves 2000 to type 0; balance 3000 moves 2000
         ' from it. A balance equal to the target is left alone.
-        If Parametry.NastavitKauciNa <> -1 Then
+        If Parametry.NastavitKauciNa <> -1 AndAlso Parametry.NastavitKauciNa <> Decimal.MinValue Then
             SQL.AppendLine("INSERT INTO @" & PredponaPromennych & "PP (IDKlienti, IDTypyKontZdroj, IDTypyKontCil, Castka, Datum)")
             SQL.AppendLine("SELECT K.IDKlienti, K.IDTypyKont, 0, K.Konto-" & clsSQLDatabase.NotNull(Parametry.NastavitKauciNa) & ", GetDate()")
             SQL.AppendLine("FROM Konta K")

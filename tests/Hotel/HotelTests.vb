@@ -430,6 +430,18 @@ Namespace Hotel
         End Sub
 
         <Fact>
+        Public Sub KauceJenPriNoveCastce()
+            ' Výchozí parametry (NastavitKauciNa = Decimal.MinValue) kauci nechají, nová kauce (i 0) ji nastaví.
+            Dim bez = CStr(HotelTestData.Zavolej("VyuctujUbytovaniDotaz", "U.ID=701", "'20240331'", New HotelDB.ParametryVyuctovani, "A"))
+            Assert.DoesNotContain("WHERE K.IDTypyKont = 1", bez)
+            For Each kauce In {5000D, 0D}
+                Dim s = CStr(HotelTestData.Zavolej("VyuctujUbytovaniDotaz", "U.ID=701", "'20240331'", New HotelDB.ParametryVyuctovani With {.NastavitKauciNa = kauce}, "A"))
+                Assert.Contains("K.Konto-" & kauce & ", GetDate()", s)
+                Assert.Contains("   AND K.Konto<" & kauce, s)
+            Next
+        End Sub
+
+        <Fact>
         Public Sub VolnePokojeKapacitatoruJenZCiselBloku()
             ' H9: #Ret (Den, IDKapacity, IDProvozyBlok, Volnych), ze kterého počítá clsSledovacVolneKapacity.
             Dim s = CStr(HotelTestData.Zavolej("DejVolnePokojeProKapacitatorDotaz", #3/1/2024#, #3/8/2024#, " 3, x,5", ""))
