@@ -63,10 +63,10 @@ Public Class MainWindowModel
                     Orders = True
                     Login = "foodout"
                     JadroISKAM.TestMode = cla.Count > 1 AndAlso cla(1) = "-test"
-                    ComPrihlas.Execute(Nothing)
 
                     'Externi udalosti
                     mJadroISKAM.FoodOut = True
+                    ComPrihlas.Execute(Nothing)
                 ElseIf cla(0).ToLower = "-AccountView".ToLower Then
                     CekejNaDokonceniInicializace()
                     Orders = True

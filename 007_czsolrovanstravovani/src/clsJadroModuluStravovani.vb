@@ -50,8 +50,8 @@ Public Class clsJadroModuluStravovani
 
     ''' <summary>
     ''' Na výdejním terminálu (-foodout) nastaví výdej z parametrů a na pozadí spustí úvodní
-    ''' a průběžné synchronizace lokální databáze. Program nastaví FoodOut až po přihlášení, během
-    ''' kterého Inicializace běží, proto rozhoduje i přihlášený uživatel foodout.
+    ''' a průběžné synchronizace lokální databáze. Program nastaví FoodOut už před přihlášením, během
+    ''' kterého Inicializace běží.
     ''' </summary>
     Public Overrides Sub Inicializace()
         MyBase.Inicializace()
