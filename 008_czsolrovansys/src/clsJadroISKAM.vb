@@ -560,8 +560,13 @@ Public Class clsJadroISKAM
             RegistrujUlohy()
         End Sub
 
-        ''' <summary>Dialog nastavení tisku přehledu IDPrehledu (clsPrehledVysledek.Tisk), ostatní adresy podle clsTypeInfo.</summary>
+        ''' <summary>Dialog nastavení tisku přehledu IDPrehledu (clsPrehledVysledek.Tisk), ostatní adresy podle clsTypeInfo;
+        ''' přehled (např. nález ve vPrehledy) se otevírá jako okno přehledu ("Prehledy", "Prehled").</summary>
         Protected Overrides Sub DejURLInfo(ByVal e As clsCommonSignaler.URLInfoEventArgs)
+            If e.Co.DialogName = "Prehled" Then
+                e.RedirectURL = clsISKAMURL.AddURL("Prehledy", "Prehled").AddValue("ID", e.Co("ID"))
+                If e.NastavitChildWindow Then Return
+            End If
             If e.Co.DialogName <> "NastaveniTiskuDlg" Then
                 MyBase.DejURLInfo(e)
                 Return
