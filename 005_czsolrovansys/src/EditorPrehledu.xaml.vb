@@ -1,7 +1,7 @@
 Imports cz.solrovan.common
 ''' <summary>
-''' Editor přehledu ("Prehledy", "EditorPrehledu"): šablona zobrazení (DefiniceControlu) přehledu clsPrehled (DataContext)
-''' nad strukturou jeho datového typu.
+''' Editor přehledu ("Prehledy", "EditorPrehledu"): šablona zobrazení (DefiniceControlu) přehledu clsPrehled (DataContext
+''' panelu Obsah; DataContext záložky je model s OnClose) nad strukturou jeho datového typu.
 ''' </summary>
 Public Partial Class EditorPrehledu
   Inherits UserControl
@@ -15,7 +15,7 @@ Public Partial Class EditorPrehledu
 
   Private Sub Uloz_Click(sender As Object, e As System.Windows.RoutedEventArgs)
     Try
-      DirectCast(DataContext, clsPrehled).SaveMe()
+      DirectCast(Obsah.DataContext, clsPrehled).SaveMe()
     Catch ex As Exception
       clsLogError.LogError(ex)
       clsJadroISKAM.GetJadro.ErrorDialog(ex.Message)

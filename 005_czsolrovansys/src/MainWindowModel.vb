@@ -543,7 +543,9 @@ Public Class MainWindowModel
             If e.NastavitIcon Then e.Icon = Prehled.IkonaPrvku
             If e.NastavitChildWindow Then
                 If Editor Then
-                    e.ChildWindow = New clsChildWindow(New EditorPrehledu With {.DataContext = Prehled})
+                    Dim View As New EditorPrehledu With {.DataContext = New clsViewModelBase}
+                    View.Obsah.DataContext = Prehled
+                    e.ChildWindow = New clsChildWindow(View)
                 Else
                     ' Hodnoty parametrů z adresy (vedle ID) se nastaví a přehled se hned vyhodnotí, bez nich podle AutomatickyNacitat.
                     Dim Vysledek As clsPrehledVysledek = If(e.Co.Values.Count > 1, New clsPrehledVysledek(Prehled, e.Co.Values), New clsPrehledVysledek(Prehled))
