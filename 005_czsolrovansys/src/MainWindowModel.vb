@@ -486,7 +486,7 @@ Public Class MainWindowModel
 
     ''' <summary>
     ''' Hlavní menu (tlačítko Menu), naplněné po přihlášení: přehledy každého instalovaného modulu
-    ''' (clsModul.Prehledy) pod jeho podmenu (clsModul.StylPodmenu); přehled bez oprávnění PridatDoPodmenu vynechá.
+    ''' (clsModul.Prehledy) pod jeho podmenu (clsModul.StylPodmenu), každý jednou i tam, kde má podmenu víc modulů; přehled bez oprávnění PridatDoPodmenu vynechá.
     ''' </summary>
     Public ReadOnly Property HlavniMenu As clsHlavniMenu
         Get
@@ -497,7 +497,7 @@ Public Class MainWindowModel
     Private Sub NaplnHlavniMenu()
         Dim Menu As New clsHlavniMenu(False)
         Try
-            For Each Modul As clsModul In colModuly.DejInstalovaneModuly()
+            For Each Modul As clsModul In colModuly.DejInstalovaneModuly().GroupBy(Function(m) m.StylPodmenu).Select(Function(g) g.First)
                 For Each Prehled As clsPrehled In Modul.Prehledy
                     Menu.PridatDoPodmenu(Modul.StylPodmenu, 163, clsISKAMURL.AddURL("Prehledy", "Prehled").AddValue("ID", Prehled.ID))
                 Next

@@ -52,7 +52,7 @@ Public Class clsModul
         Case "Stravovani" : Return clsPodmenu.StylyPodmenu.Stravovani
         Case "Sklady" : Return clsPodmenu.StylyPodmenu.Sklady
         Case "Prehledy" : Return clsPodmenu.StylyPodmenu.Prehledy
-        Case Else : Return clsPodmenu.StylyPodmenu.Zadne
+        Case Else : Return clsPodmenu.StylyPodmenu.Sprava
       End Select
     End Get
   End Property

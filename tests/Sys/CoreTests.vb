@@ -203,4 +203,18 @@ Namespace Sys
         End Sub
     End Class
 
+    ''' <summary>
+    ''' Řádek Moduly, jehož DLL podmenu nemá (jádro), padne do výchozího podmenu Sprava, kam patří
+    ''' přehledy jádra (clsModul.Prehledy je vybírá podle StylPodmenu). ID 2101 patří tomuto testu.
+    ''' </summary>
+    Public Class CoreModulTests
+
+        <Fact>
+        Public Sub ModulJadraMaPodmenuSprava()
+            SysTestData.Vloz(Of clsModul, Short)(Stravovani.Tabulka("Moduly", "ID:Int16, DLL:String, Zmenil:Int16, Zmeneno:DateTime",
+                {2101S, "Jadro", 1S, #1/2/2024#}))
+            Assert.Equal(clsPodmenu.StylyPodmenu.Sprava, TableBasedCollection(Of clsModul, Short).GetItem(2101).StylPodmenu)
+        End Sub
+    End Class
+
 End Namespace
