@@ -139,11 +139,11 @@ Public Class clsSQLDatabase
 
     ''' <summary>
     ''' Název bez připojovacího řetězce (např. "Local" bez řádku v Pripojeni) selže jen ve vlastním
-    ''' volání; sdílený stav a s ním offline celého programu se řídí nastavenými připojeními.
+    ''' volání; sdílený stav a s ním offline celého programu se řídí nastavenými připojeními serveru (ne Local).
     ''' </summary>
     Private Sub NastavStav(Stav As States)
         mState = Stav
-        If mConnectionString <> "" Then SharedConnectionState.State = Stav
+        If mConnectionString <> "" AndAlso ConnectionName <> "Local" Then SharedConnectionState.State = Stav
     End Sub
 
 #End Region

@@ -28,6 +28,22 @@ Namespace TestyCommon
             End Try
         End Sub
 
+        <Fact>
+        Public Sub LokalniDatabazeSdilenyStavNemeni()
+            Dim Sdileny = clsSQLDatabase.SharedConnectionState
+            Dim Puvodni = Sdileny.State
+            Try
+                ' Server běží; selhání lokální databáze terminálu offline programu nepřepne.
+                Sdileny.State = clsSQLDatabase.States.Connected
+                clsSQLDatabase.InitConnection("Local", "Data Source=localhost,1;Initial Catalog=Testy;Connect Timeout=3")
+                Assert.ThrowsAny(Of Exception)(Sub() clsSQLDatabase.GetDatabase("Local").SQL("SELECT 1", New clsSQLDatabase.QueryParams With {.SkipLogErrors = True}))
+                Assert.Equal(clsSQLDatabase.States.Connected, Sdileny.State)
+            Finally
+                clsSQLDatabase.InitConnection("Local", "")
+                Sdileny.State = Puvodni
+            End Try
+        End Sub
+
     End Class
 
 End Namespace
