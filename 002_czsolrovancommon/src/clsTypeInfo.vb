@@ -98,12 +98,14 @@ Public Class clsTypeInfo
             ' Typy, které nejdou načíst (bez WPF), kolekcemi nejsou.
             Typy = ex.Types.Where(Function(t) t IsNot Nothing).ToArray
         End Try
-        For Each Typ As Type In Typy
+        ' Každý typ položky jednou, z kolekce své tabulky: pohledy (ViewBasedCollection) až za kolekcemi tabulek.
+        Dim Zaregistrovane As New HashSet(Of Type)
+        For Each Typ As Type In Typy.OrderBy(Function(t) t.BaseType IsNot Nothing AndAlso t.BaseType.IsGenericType AndAlso t.BaseType.GetGenericTypeDefinition Is GetType(ViewBasedCollection(Of ,)))
             Dim Kolekce As Type = Typ.BaseType
             Do While Kolekce IsNot Nothing AndAlso Not (Kolekce.IsGenericType AndAlso Kolekce.GetGenericTypeDefinition Is GetType(TableBasedCollection(Of ,)))
                 Kolekce = Kolekce.BaseType
             Loop
-            If Kolekce IsNot Nothing AndAlso Not Kolekce.ContainsGenericParameters AndAlso Kolekce.GetGenericArguments(0).Assembly Is Modul Then
+            If Kolekce IsNot Nothing AndAlso Not Kolekce.ContainsGenericParameters AndAlso Kolekce.GetGenericArguments(0).Assembly Is Modul AndAlso Zaregistrovane.Add(Kolekce.GetGenericArguments(0)) Then
                 Try
                     Kolekce.GetMethod("RegistrujTypeInfo").Invoke(Nothing, New Object() {DLL})
                 Catch ex As Exception

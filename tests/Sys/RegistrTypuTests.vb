@@ -39,4 +39,44 @@ Namespace Sys
         End Sub
     End Class
 
+    ''' <summary>Položka s kolekcí tabulky (klíč Short) a pohledem s jiným typem klíče, jako clsBunka.</summary>
+    Public Class clsTestBunka
+        Inherits DataRowBasedObject
+
+        Protected Overrides Function GetLoadParams() As LoadParams
+            Dim ret As LoadParams
+            ret.TableName = "TestyBunky"
+            ret.ConnectionName = "Test"
+            ret.LoadCommandForAllMembers = "SELECT * FROM TestyBunky WHERE 1=1"
+            ret.PrimaryKeyNameForQuery = "ID"
+            ret.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
+            Return ret
+        End Function
+    End Class
+
+    Public Class colTestBunky
+        Inherits TableBasedCollection(Of clsTestBunka, Short)
+        Public Sub New(DT As Data.DataTable)
+            MyBase.New(DT)
+        End Sub
+    End Class
+
+    Public Class vcolTestBunky
+        Inherits ViewBasedCollection(Of clsTestBunka, Integer)
+        Public Sub New(RowFilter As String, Sort As String)
+            MyBase.New(RowFilter, Sort)
+        End Sub
+    End Class
+
+    ''' <summary>Typ položky se zaregistruje jednou, z kolekce své tabulky (ne z pohledu vcol*).</summary>
+    Public Class RegistrTypuPohledyTests
+
+        <Fact>
+        Public Sub PolozkaSeCteZKolekceSveTabulky()
+            SysTestData.Vloz(Of clsTestBunka, Short)(Stravovani.Tabulka("TestyBunky", "ID:Int16", {1S}))
+            clsTypeInfo.RegistrujKolekce(GetType(RegistrTypuTests).Assembly, "Testy")
+            Assert.Same(TableBasedCollection(Of clsTestBunka, Short).GetItem(1), clsTypeInfo.GetTypeInfo(GetType(clsTestBunka)).DejItem("1"))
+        End Sub
+    End Class
+
 End Namespace
