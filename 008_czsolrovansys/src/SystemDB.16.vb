@@ -95,9 +95,9 @@ Partial Friend Class SystemDB
         sb.AppendLine("UPDATE PozadavkyNaUhrady SET Zmeneno=GETDATE(), Zmenil=@Zmenil, Zruseno=GETDATE(), IDUzivateleZrusil=@Zmenil")
         sb.AppendLine("WHERE IDKlienti=@IDKlienti AND IDTypyKont=0 AND Zpracovano IS NULL AND IDUcetVypisyPrikaz IS NULL AND Zruseno IS NULL")
         sb.AppendLine("INSERT INTO PozadavkyNaUhrady (IDKlienti, IDTypyKont, IDPohledavky, Inkasovat, TerminSplatnosti, Castka, Zmenil, Zmeneno)")
-        sb.AppendLine("VALUES (@IDKlienti, 0, NULL, @Inkasovat, GETDATE(), @Castka, @Zmenil, GETDATE())")
-        RemoteDB.SQL(sb.ToString, SParametry(Parametr("IDKlienti", "Int", Klient.ID), Parametr("Inkasovat", "Bit", Castka > 0),
-                                             Parametr("Castka", "Money", Math.Abs(Castka)), Parametr("Zmenil", "SmallInt", Logged)))
+        sb.AppendLine("VALUES (@IDKlienti, 0, NULL, 1, GETDATE(), @Castka, @Zmenil, GETDATE())")
+        RemoteDB.SQL(sb.ToString, SParametry(Parametr("IDKlienti", "Int", Klient.ID),
+                                             Parametr("Castka", "Money", Castka), Parametr("Zmenil", "SmallInt", Logged)))
         colPozadavkyNaUhrady.UpdateSharedTable()
     End Sub
 
@@ -183,7 +183,7 @@ Partial Friend Class SystemDB
         Dim sb As New StringBuilder
         sb.AppendLine("UPDATE Pohledavky SET Splatnost=@Splatnost, DUZP=@DUZP, IDZdroje=@IDZdroje, IDProvozy=@IDProvozy, IDTerminaly=@IDTerminaly, Zmenil=@Zmenil, Zmeneno=GETDATE()")
         sb.AppendLine("WHERE ID=@ID AND IDDokladyHotove IS NULL AND IDDokladyFaktura IS NULL")
-        sb.AppendLine("UPDATE PohledavkyNeuhrazene SET Splatnost=@Splatnost, Zmeneno=GETDATE() WHERE ID=@ID")
+        sb.AppendLine("IF @@ROWCOUNT>0 UPDATE PohledavkyNeuhrazene SET Splatnost=@Splatnost, Zmeneno=GETDATE() WHERE ID=@ID")
         RemoteDB.SQL(sb.ToString, SParametry(Parametr("ID", "UniqueIdentifier", Pohledavka.ID), Parametr("Splatnost", "DateTime", Splatnost), Parametr("DUZP", "DateTime", DUZP),
                                              Parametr("IDZdroje", "SmallInt", If(Zdroj Is Nothing, Nothing, CObj(Zdroj.ID))), Parametr("IDProvozy", "SmallInt", If(Provoz Is Nothing, Nothing, CObj(Provoz.ID))),
                                              Parametr("IDTerminaly", "SmallInt", If(Terminal Is Nothing, Nothing, CObj(Terminal.ID))), Parametr("Zmenil", "SmallInt", Logged)))
@@ -319,27 +319,28 @@ Partial Friend Class SystemDB
     End Function
 
     ''' <summary>
-    ''' Vytvoří příkaz k úhradě z požadavků na úhradu splatných do DoData (inkaso = CR, výplaty = DT)
-    ''' a požadavky k němu přiřadí; každý je položkou příkazu (pohyb v UcetPohyby, inkaso kladně jako CR,
-    ''' výplata záporně jako DT, na účet klienta). Vrací příkaz, nebo Nothing, když nebylo co zařadit.
+    ''' Vytvoří příkaz k úhradě z požadavků k inkasu splatných do DoData (kladné = CR, záporné vratky = DT)
+    ''' a požadavky k němu přiřadí; každý je položkou příkazu (pohyb v UcetPohyby se svou částkou, kladná jako CR,
+    ''' záporná jako DT, na účet klienta). Vrací příkaz, nebo Nothing, když nebylo co zařadit.
     ''' </summary>
     Friend Shared Function UlozPrikaz(ByVal UcetProvozovatele As clsUcetProvozovatele, ByVal DoData As Date, ByVal TerminSplatnosti As Date, ByVal CR As Boolean, ByVal DT As Boolean, ByVal PouzePripravenePolozky As Boolean) As clsUcetVypis
         Dim sb As New StringBuilder
         sb.AppendLine("DECLARE @ID INT")
         sb.AppendLine("IF EXISTS (SELECT * FROM PozadavkyNaUhrady WHERE Zruseno IS NULL AND Zpracovano IS NULL AND IDUcetVypisyPrikaz IS NULL AND TerminSplatnosti<=@DoData")
-        sb.AppendLine("           AND ((Inkasovat=1 AND @CR=1) OR (Inkasovat=0 AND @DT=1)) AND (@PouzePripravene=0 OR IDPohledavky IS NOT NULL))")
+        sb.AppendLine("           AND Inkasovat=1 AND ((Castka>0 AND @CR=1) OR (Castka<0 AND @DT=1)) AND (@PouzePripravene=0 OR IDPohledavky IS NOT NULL))")
         sb.AppendLine("BEGIN")
         sb.AppendLine("   INSERT INTO UcetVypisy (IDUctyProvozovatele, IDkTypyVypisu, CisloVypisu, StZustatek, DatumStZustatku, NovyZustatek, DatumVypisu, Zmenil, Zmeneno)")
         sb.AppendLine("   VALUES (@IDUctyProvozovatele, 'P', @Cislo, 0, GETDATE(), 0, @TerminSplatnosti, @Zmenil, GETDATE())")
         sb.AppendLine("   SET @ID=SCOPE_IDENTITY()")
         sb.AppendLine("   UPDATE PozadavkyNaUhrady SET IDUcetVypisyPrikaz=@ID, Zmenil=@Zmenil, Zmeneno=GETDATE()")
         sb.AppendLine("   WHERE Zruseno IS NULL AND Zpracovano IS NULL AND IDUcetVypisyPrikaz IS NULL AND TerminSplatnosti<=@DoData")
-        sb.AppendLine("         AND ((Inkasovat=1 AND @CR=1) OR (Inkasovat=0 AND @DT=1)) AND (@PouzePripravene=0 OR IDPohledavky IS NOT NULL)")
+        sb.AppendLine("         AND Inkasovat=1 AND ((Castka>0 AND @CR=1) OR (Castka<0 AND @DT=1)) AND (@PouzePripravene=0 OR IDPohledavky IS NOT NULL)")
         sb.AppendLine("   INSERT INTO UcetPohyby (IDUcetVypisy, IDKlienti, CisloUctu, Banka, Castka, Datum, VarSymbol, Poznamka, IDkTypyPohybu, IDkTypyParovani, Zmenil, Zmeneno)")
-        sb.AppendLine("   SELECT @ID, PNU.IDKlienti, SUBSTRING(U.IBAN,9,16), SUBSTRING(U.IBAN,5,4), CASE WHEN PNU.Inkasovat=1 THEN PNU.Castka ELSE -PNU.Castka END, @TerminSplatnosti,")
-        sb.AppendLine("          K.VarSymbol, PNU.Popis, CASE WHEN PNU.Inkasovat=1 THEN 'C' ELSE 'D' END, 'X', @Zmenil, GETDATE()")
+        sb.AppendLine("   SELECT @ID, PNU.IDKlienti, SUBSTRING(U.IBAN,9,16), SUBSTRING(U.IBAN,5,4), PNU.Castka, @TerminSplatnosti,")
+        sb.AppendLine("          K.VarSymbol, PNU.Popis, CASE WHEN PNU.Castka>0 THEN 'C' ELSE 'D' END, 'X', @Zmenil, GETDATE()")
         sb.AppendLine("   FROM PozadavkyNaUhrady PNU INNER JOIN Klienti K ON K.ID=PNU.IDKlienti LEFT JOIN Ucty U ON U.ID=K.IDUcty")
         sb.AppendLine("   WHERE PNU.IDUcetVypisyPrikaz=@ID")
+        sb.AppendLine("   UPDATE UcetVypisy SET SumaCR=ISNULL((SELECT SUM(Castka) FROM UcetPohyby WHERE IDUcetVypisy=@ID AND IDkTypyPohybu='C'),0), SumaDT=ISNULL((SELECT SUM(Castka) FROM UcetPohyby WHERE IDUcetVypisy=@ID AND IDkTypyPohybu='D'),0) WHERE ID=@ID")
         sb.AppendLine("   SELECT * FROM UcetVypisy WHERE ID=@ID")
         sb.AppendLine("END")
         Dim Vysledek As DataTable = RemoteDB.SQL(sb.ToString, New clsSQLDatabase.QueryParams With {.Transaction = True, .Parametry = New List(Of clsSQLDatabase.DbTableType) From {

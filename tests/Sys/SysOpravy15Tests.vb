@@ -9,7 +9,7 @@ Namespace Sys
     ''' <summary>S4: položky a rekapitulace DPH dokladu čtou stejnou dvojici sloupců pohledávek.</summary>
     Public Class SysDokladyPolozkyTests
         ''' <summary>T-SQL, který Akce bez serveru neúspěšně poslala.</summary>
-        Private Shared Function Selhany(Akce As Action) As String
+        Friend Shared Function Selhany(Akce As Action) As String
             Return String.Join(vbLf, SysTestData.OdeslaneDotazy(Sub() Assert.ThrowsAny(Of Exception)(Akce)))
         End Function
 
@@ -66,6 +66,25 @@ Namespace Sys
             Assert.Equal(TypySablony.Klientovi, Klientovi.IDkTypySablony)
             Assert.Equal("", Chyba(Klientovi, "IDkTypySablony"))
             Assert.Equal(Roos.GRS(4113), Chyba(TableBasedCollection(Of clsDopisSablona, Short).GetItem(1502S), "IDkTypySablony"))
+        End Sub
+    End Class
+
+    ''' <summary>Požadavky k inkasu a změna pohledávky (SystemDB.16); klient 2201 a pohledávka 22...03 patří těmto testům.</summary>
+    Public Class SysInkasoAPohledavkyTests
+
+        <Fact>
+        Public Sub VratkaPreplatkuJdeKInkasu()
+            SysTestData.Vloz(Of clsKlient, Integer)(Stravovani.Tabulka("Klienti", "ID:Int32, Zmenil:Int16, Zmeneno:DateTime", {2201, 1S, #1/2/2024#}))
+            Dim Klient = TableBasedCollection(Of clsKlient, Integer).GetItem(2201)
+            Assert.Contains("VALUES (@IDKlienti, 0, NULL, 1, GETDATE(), @Castka,", SysDokladyPolozkyTests.Selhany(Sub() Klient.DejKInkasuNeboVratitPreplatek(-100D, Nothing)))
+        End Sub
+
+        <Fact>
+        Public Sub SplatnostNeuhrazeneSeMeniJenSPohledavkou()
+            Dim ID As New Guid("22000000-0000-0000-0000-000000000003")
+            SysTestData.Vloz(Of clsPohledavka, Guid)(Stravovani.Tabulka("Pohledavky", "ID:Guid, Zmenil:Int16, Zmeneno:DateTime", {ID, 1S, #1/2/2024#}))
+            Dim Pohledavka = TableBasedCollection(Of clsPohledavka, Guid).GetItem(ID)
+            Assert.Contains("IF @@ROWCOUNT>0 UPDATE PohledavkyNeuhrazene", SysDokladyPolozkyTests.Selhany(Sub() Pohledavka.ZmenPohledavku(#2/1/2024#, #1/2/2024#, Nothing, Nothing, Nothing)))
         End Sub
     End Class
 
