@@ -6,8 +6,8 @@ Namespace Sys
 
     ''' <summary>
     ''' Registr typů (clsTypeInfo), jak ho po přihlášení plní moduly (clsJadroModulu.Inicializace, jejíž
-    ''' třídu Mono nenačte): parametr typu objektu čte a ukládá svou položku. Měny 1301, 1302 a parametr
-    ''' 205 (VychoziMena) patří tomuto testu.
+    ''' třídu Mono nenačte): parametr typu objektu čte a ukládá svou položku. Měny 1301, 1302, parametr
+    ''' 205 (VychoziMena) a řádek Testy 1303 patří tomuto testu.
     ''' </summary>
     Public Class RegistrTypuTests
 
@@ -31,10 +31,17 @@ Namespace Sys
 
         <Fact>
         Public Sub KolekceAssemblySeZaregistrujiPodleSvehoKlice()
-            clsTypeInfo.RegistrujKolekce(GetType(RegistrTypuTests).Assembly, "Testy")
+            SysTestData.Vloz(Of TestyCommon.clsTestRadek, Integer)(Stravovani.Tabulka("Testy", "ID:Int32, Jmeno:String, Castka:Decimal, Zmenil:Int32, Zmeneno:DateTime",
+                {1303, "Registr", 1D, 5, #1/2/2024#}))
+            clsTypeInfo.RegistrujKolekce(GetType(RegistrTypuTests).Assembly, "TestyModul")
             Dim Info = clsTypeInfo.GetTypeInfo(GetType(TestyCommon.clsTestRadek))
             Assert.Equal("Testy", Info.NazevTabulky)
             Assert.Null(Info.DejItem(""))
+            Dim Radek = Info.DejItem("1303")
+            Assert.Same(TableBasedCollection(Of TestyCommon.clsTestRadek, Integer).GetItem(1303), Radek)
+            ' DejURL staví adresu v modulu svého klíče (clsISKAMURL.AddURL, tu Mono nenačte): klíč, který si drží.
+            Dim Adresa = Info.DejURL.Target
+            Assert.Equal("TestyModul", Adresa.GetType.GetFields.Single(Function(f) f.FieldType Is GetType(String)).GetValue(Adresa))
             Assert.NotNull(Info.DejNewItem)
         End Sub
     End Class
