@@ -329,6 +329,7 @@ Partial Friend Class SystemDB
         sb.AppendLine("IF EXISTS (SELECT * FROM PozadavkyNaUhrady WHERE Zruseno IS NULL AND Zpracovano IS NULL AND IDUcetVypisyPrikaz IS NULL AND TerminSplatnosti<=@DoData")
         sb.AppendLine("           AND Inkasovat=1 AND ((Castka>0 AND @CR=1) OR (Castka<0 AND @DT=1)) AND (@PouzePripravene=0 OR IDPohledavky IS NOT NULL))")
         sb.AppendLine("BEGIN")
+        sb.AppendLine("   DECLARE @Cislo VARCHAR(20) = (SELECT ISNULL(MAX(CAST(CisloVypisu AS INT)),0)+1 FROM UcetVypisy WHERE IDkTypyVypisu='P' AND ISNUMERIC(CisloVypisu)=1)")
         sb.AppendLine("   INSERT INTO UcetVypisy (IDUctyProvozovatele, IDkTypyVypisu, CisloVypisu, StZustatek, DatumStZustatku, NovyZustatek, DatumVypisu, Zmenil, Zmeneno)")
         sb.AppendLine("   VALUES (@IDUctyProvozovatele, 'P', @Cislo, 0, GETDATE(), 0, @TerminSplatnosti, @Zmenil, GETDATE())")
         sb.AppendLine("   SET @ID=SCOPE_IDENTITY()")
@@ -346,7 +347,7 @@ Partial Friend Class SystemDB
         Dim Vysledek As DataTable = RemoteDB.SQL(sb.ToString, New clsSQLDatabase.QueryParams With {.Transaction = True, .Parametry = New List(Of clsSQLDatabase.DbTableType) From {
                             Parametr("IDUctyProvozovatele", "SmallInt", UcetProvozovatele.ID), Parametr("DoData", "DateTime", DoData), Parametr("TerminSplatnosti", "DateTime", TerminSplatnosti),
                             Parametr("CR", "Bit", CR), Parametr("DT", "Bit", DT), Parametr("PouzePripravene", "Bit", PouzePripravenePolozky),
-                            Parametr("Cislo", "VarChar", CStr(DejCisloDalsihoPrikazu())), Parametr("Zmenil", "SmallInt", Logged)}})
+                            Parametr("Zmenil", "SmallInt", Logged)}})
         If Vysledek Is Nothing OrElse Vysledek.Rows.Count = 0 Then Return Nothing
         colUcetVypisy.UpdateSharedTable(Vysledek)
         colPozadavkyNaUhrady.UpdateSharedTable()

@@ -69,7 +69,7 @@ Namespace Sys
         End Sub
     End Class
 
-    ''' <summary>Požadavky k inkasu a změna pohledávky (SystemDB.16); klient 2201 a pohledávka 22...03 patří těmto testům.</summary>
+    ''' <summary>Požadavky k inkasu a změna pohledávky (SystemDB.16); klient 2201, účet provozovatele 2202 a pohledávka 22...03 patří těmto testům.</summary>
     Public Class SysInkasoAPohledavkyTests
 
         <Fact>
@@ -77,6 +77,16 @@ Namespace Sys
             SysTestData.Vloz(Of clsKlient, Integer)(Stravovani.Tabulka("Klienti", "ID:Int32, Zmenil:Int16, Zmeneno:DateTime", {2201, 1S, #1/2/2024#}))
             Dim Klient = TableBasedCollection(Of clsKlient, Integer).GetItem(2201)
             Assert.Contains("VALUES (@IDKlienti, 0, NULL, 1, GETDATE(), @Castka,", SysDokladyPolozkyTests.Selhany(Sub() Klient.DejKInkasuNeboVratitPreplatek(-100D, Nothing)))
+        End Sub
+
+        <Fact>
+        Public Sub PrikazBereJenPozadavkyKInkasuSeZnamenkem()
+            SysTestData.Vloz(Of clsUcetProvozovatele, Short)(Stravovani.Tabulka("UctyProvozovatele", "ID:Int16, Zmenil:Int16, Zmeneno:DateTime", {2202S, 1S, #1/2/2024#}))
+            Dim s = SysDokladyPolozkyTests.Selhany(Sub() clsUcetVypis.UlozNovyPrikaz(TableBasedCollection(Of clsUcetProvozovatele, Short).GetItem(2202), #2/1/2024#, #2/5/2024#, True, True, False))
+            Assert.Contains("AND Inkasovat=1 AND ((Castka>0 AND @CR=1) OR (Castka<0 AND @DT=1))", s)
+            Assert.Contains("PNU.Castka, @TerminSplatnosti,", s)
+            Assert.Contains("CASE WHEN PNU.Castka>0 THEN", s)
+            Assert.Contains("UPDATE UcetVypisy SET SumaCR=", s)
         End Sub
 
         <Fact>
