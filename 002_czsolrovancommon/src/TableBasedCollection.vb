@@ -902,6 +902,13 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
         UpdateSharedTable(DT)
     End Sub
 
+    ''' <summary>
+    ''' As UpdateSharedTable(Filtr), with the filter's values sent as parameters (@Name).
+    ''' </summary>
+    Public Shared Sub UpdateSharedTable(ByVal Filtr As String, ByVal ParamArray Parametry() As clsSQLDatabase.DbTableType)
+        UpdateSharedTable(SQL(GetLoadParams.LoadCommandForAllMembers & " AND (" & Filtr & ")", New clsSQLDatabase.QueryParams With {.Parametry = Parametry.ToList}))
+    End Sub
+
     Public Shared Sub UpdateSharedTable()
         Dim Params As New clsSQLDatabase.QueryParams With {.AddTimeStamp = True}
         Dim s As String = GetLoadParams.LoadCommandForAllMembers

@@ -152,7 +152,7 @@ Partial Friend Class SystemDB
         sb.AppendLine("WHERE NOT EXISTS (SELECT * FROM Uzaverky WHERE Zruseno IS NULL AND Datum>=@Datum)")
         Dim DT As DataTable = RemoteDB.SQL(sb.ToString, SParametry(Parametr("Datum", "DateTime", Datum), Parametr("Zmenil", "SmallInt", Logged)))
         If DT Is Nothing OrElse DT.Rows.Count = 0 Then Return Nothing
-        colUzaverky.UpdateSharedTable(RemoteDB.SQL(colUzaverky.LoadCommandForAllMembers & " AND ID=@ID", SParametry(Parametr("ID", "Int", CInt(DT.Rows(0)("ID"))))))
+        colUzaverky.UpdateSharedTable("ID=@ID", Parametr("ID", "Int", CInt(DT.Rows(0)("ID"))))
         Return CInt(DT.Rows(0)("ID"))
     End Function
 
@@ -173,7 +173,7 @@ Partial Friend Class SystemDB
 #Region "Pohledávky"
 
     Private Shared Sub ObnovPohledavku(ByVal IDPohledavky As Guid)
-        TableBasedCollection(Of clsPohledavka, Guid).UpdateSharedTable(RemoteDB.SQL(TableBasedCollection(Of clsPohledavka, Guid).LoadCommandForAllMembers & " AND ID=@ID", SParametry(Parametr("ID", "UniqueIdentifier", IDPohledavky))))
+        TableBasedCollection(Of clsPohledavka, Guid).UpdateSharedTable("ID=@ID", Parametr("ID", "UniqueIdentifier", IDPohledavky))
         colKonta.UpdateSharedTable()
         colCelkoveDluhyKlientu.UpdateSharedTable()
     End Sub
@@ -188,14 +188,14 @@ Partial Friend Class SystemDB
                                              Parametr("IDZdroje", "SmallInt", If(Zdroj Is Nothing, Nothing, CObj(Zdroj.ID))), Parametr("IDProvozy", "SmallInt", If(Provoz Is Nothing, Nothing, CObj(Provoz.ID))),
                                              Parametr("IDTerminaly", "SmallInt", If(Terminal Is Nothing, Nothing, CObj(Terminal.ID))), Parametr("Zmenil", "SmallInt", Logged)))
         ObnovPohledavku(Pohledavka.ID)
-        TableBasedCollection(Of clsPohledavkaNeuhrazena, Guid).UpdateSharedTable(RemoteDB.SQL(TableBasedCollection(Of clsPohledavkaNeuhrazena, Guid).LoadCommandForAllMembers & " AND ID=@ID", SParametry(Parametr("ID", "UniqueIdentifier", Pohledavka.ID))))
+        TableBasedCollection(Of clsPohledavkaNeuhrazena, Guid).UpdateSharedTable("ID=@ID", Parametr("ID", "UniqueIdentifier", Pohledavka.ID))
     End Sub
 
     ''' <summary>Stornuje pohledávku dobropisem s vrácením úhrad (DBBase.ZavolejStornoPohledavek).</summary>
     Friend Shared Sub StornujPohledavku(ByVal Pohledavka As clsPohledavka)
         RemoteDB.SQL(ZavolejStornoPohledavek("P.ID=@IDStornovane"), New clsSQLDatabase.QueryParams With {.Transaction = True, .Parametry = New List(Of clsSQLDatabase.DbTableType) From {Parametr("IDStornovane", "UniqueIdentifier", Pohledavka.ID)}})
         ObnovPohledavku(Pohledavka.ID)
-        TableBasedCollection(Of clsPohledavka, Guid).UpdateSharedTable(RemoteDB.SQL(TableBasedCollection(Of clsPohledavka, Guid).LoadCommandForAllMembers & " AND IDPohledavkyDobr=@ID", SParametry(Parametr("ID", "UniqueIdentifier", Pohledavka.ID))))
+        TableBasedCollection(Of clsPohledavka, Guid).UpdateSharedTable("IDPohledavkyDobr=@ID", Parametr("ID", "UniqueIdentifier", Pohledavka.ID))
     End Sub
 
     ''' <summary>Přesune fakturovanou částku pohledávky do částky hotově (pohledávka se pak hradí z konta).</summary>
@@ -214,7 +214,7 @@ Partial Friend Class SystemDB
         sb.AppendLine("END")
         RemoteDB.SQL(sb.ToString, New clsSQLDatabase.QueryParams With {.Transaction = True, .Parametry = New List(Of clsSQLDatabase.DbTableType) From {Parametr("ID", "UniqueIdentifier", Pohledavka.ID), Parametr("Zmenil", "SmallInt", Logged)}})
         ObnovPohledavku(Pohledavka.ID)
-        TableBasedCollection(Of clsPohledavkaNeuhrazena, Guid).UpdateSharedTable(RemoteDB.SQL(TableBasedCollection(Of clsPohledavkaNeuhrazena, Guid).LoadCommandForAllMembers & " AND ID=@ID", SParametry(Parametr("ID", "UniqueIdentifier", Pohledavka.ID))))
+        TableBasedCollection(Of clsPohledavkaNeuhrazena, Guid).UpdateSharedTable("ID=@ID", Parametr("ID", "UniqueIdentifier", Pohledavka.ID))
     End Sub
 
     ''' <summary>

@@ -296,8 +296,7 @@ Public Class vcolUlohyProvedene
     ''' </summary>
     Friend Sub New(ByVal Uloha As clsUloha)
         MyBase.New("IDUlohy=" & Uloha.ID, "Zacatek DESC")
-        Dim Parametry As New List(Of clsSQLDatabase.DbTableType) From {New clsSQLDatabase.DbTableType("IDUlohy", "SmallInt", Uloha.ID)}
-        colUlohyProvedene.UpdateSharedTable(clsSQLDatabase.GetDatabase("System").SQL(colUlohyProvedene.LoadCommandForAllMembers & " AND UP.IDUlohy=@IDUlohy", Parametry, 30))
+        colUlohyProvedene.UpdateSharedTable("UP.IDUlohy=@IDUlohy", New clsSQLDatabase.DbTableType("IDUlohy", "SmallInt", Uloha.ID))
     End Sub
 
 End Class

@@ -40,7 +40,7 @@ Partial Public Class vcolHotovostPokladny
     ''' </summary>
     Friend Sub New(ByVal IDTerminaly As Short, ByVal Zacatek As Date, ByVal Konec As Date)
         MyBase.New("IDTerminaly=" & IDTerminaly & " AND Zadano>=" & clsSQLDatabase.NotNullFiltr(Zacatek) & " AND Zadano<=" & clsSQLDatabase.NotNullFiltr(Konec), "Zadano DESC")
-        Dim Parametry As New List(Of clsSQLDatabase.DbTableType) From {New clsSQLDatabase.DbTableType("IDTerminaly", "SmallInt", IDTerminaly), New clsSQLDatabase.DbTableType("Zacatek", "DateTime", Zacatek), New clsSQLDatabase.DbTableType("Konec", "DateTime", Konec)}
-        colHotovostPokladny.UpdateSharedTable(clsSQLDatabase.GetDatabase("System").SQL(colHotovostPokladny.LoadCommandForAllMembers & " AND IDTerminaly=@IDTerminaly AND Zadano>=@Zacatek AND Zadano<=@Konec", Parametry, 30))
+        colHotovostPokladny.UpdateSharedTable("IDTerminaly=@IDTerminaly AND Zadano>=@Zacatek AND Zadano<=@Konec", New clsSQLDatabase.DbTableType("IDTerminaly", "SmallInt", IDTerminaly),
+                                              New clsSQLDatabase.DbTableType("Zacatek", "DateTime", Zacatek), New clsSQLDatabase.DbTableType("Konec", "DateTime", Konec))
     End Sub
 End Class

@@ -12,8 +12,8 @@ Public Class vcolPlatby
     End Sub
 
     Private Shared Function NactiPlatby(ByVal IDTerminaly As Short, ByVal Zacatek As Date, ByVal Konec As Date, ByVal ZpusobPlatby As ZpusobyPlatby) As String
-        Dim Parametry As New List(Of clsSQLDatabase.DbTableType) From {New clsSQLDatabase.DbTableType("IDTerminaly", "SmallInt", IDTerminaly), New clsSQLDatabase.DbTableType("Zacatek", "DateTime", Zacatek), New clsSQLDatabase.DbTableType("Konec", "DateTime", Konec), New clsSQLDatabase.DbTableType("Zpusob", "Char", Chr(ZpusobPlatby))}
-        TableBasedCollection(Of clsPlatba, Guid).UpdateSharedTable(clsSQLDatabase.GetDatabase("System").SQL(TableBasedCollection(Of clsPlatba, Guid).LoadCommandForAllMembers & " AND IDTerminaly=@IDTerminaly AND Uhrazeno>=@Zacatek AND Uhrazeno<=@Konec AND IDkZpusobyPlatby=@Zpusob", Parametry, 30))
+        TableBasedCollection(Of clsPlatba, Guid).UpdateSharedTable("IDTerminaly=@IDTerminaly AND Uhrazeno>=@Zacatek AND Uhrazeno<=@Konec AND IDkZpusobyPlatby=@Zpusob", New clsSQLDatabase.DbTableType("IDTerminaly", "SmallInt", IDTerminaly),
+                                                                   New clsSQLDatabase.DbTableType("Zacatek", "DateTime", Zacatek), New clsSQLDatabase.DbTableType("Konec", "DateTime", Konec), New clsSQLDatabase.DbTableType("Zpusob", "Char", Chr(ZpusobPlatby)))
         Return "IDTerminaly=" & clsSQLDatabase.NotNullFiltr(IDTerminaly) & " AND Uhrazeno>=" & clsSQLDatabase.NotNullFiltr(Zacatek) & " AND Uhrazeno<=" & clsSQLDatabase.NotNullFiltr(Konec) & " AND IDkZpusobyPlatby='" & Chr(ZpusobPlatby) & "'"
     End Function
 End Class
