@@ -5,6 +5,6 @@ Public Class ConvFiltr
     Inherits common.ConvFunction
     Sub New()
         ' For example, "abc" gives "-ABC"; ToUpper follows the current culture.
-        MyBase.New(Function(f As String) If(f Is Nothing, "", "-" & f.ToUpper))
+        MyBase.New(Function(f As String) If(String.IsNullOrEmpty(f), "", "-" & f.ToUpper))
     End Sub
 End Class
