@@ -81,8 +81,8 @@ Public Class GarmeNixDateTimePicker : Inherits UserControl
       End Set
    End Property
    ''' <summary>
-   ''' The default collection is a single instance shared by every control that does not assign its
-   ''' own.
+   ''' The default collection in the metadata is a single shared instance, so the constructor gives
+   ''' every control its own.
    ''' </summary>
    Public Shared ReadOnly NastavDataTlacikaProperty As DependencyProperty = _
           DependencyProperty.Register("NastavDataTlacika", GetType(ObjectModel.ObservableCollection(Of Date)), GetType(GarmeNixDateTimePicker),
@@ -162,6 +162,11 @@ Public Class GarmeNixDateTimePicker : Inherits UserControl
       DefaultStyleKeyProperty.OverrideMetadata(GetType(GarmeNixDateTimePicker), New FrameworkPropertyMetadata(GetType(GarmeNixDateTimePicker)))
    End Sub
 
+   Public Sub New()
+      ' Each instance starts with its own collection instead of the shared default.
+      SetCurrentValue(NastavDataTlacikaProperty, New ObjectModel.ObservableCollection(Of Date))
+   End Sub
+
    Private mPopupKalendar As Popup
 
    Public Overrides Sub OnApplyTemplate()
@@ -219,7 +224,10 @@ Public Class GarmeNixDateTimePicker : Inherits UserControl
       End If
       If DTP.ZobrazovatCas Then
          Dim TimeToSet As Date
-         If DTP.ObsahujeDatum Then
+         If DTP.ObsahujeDatum AndAlso DTP.SelectedDateTime.HasValue AndAlso DTP.SelectedDateTime.Value.Date = DTP.Datum.Value.Date Then
+            ' SelectedDateTime already lies on this day, so its time is kept.
+            TimeToSet = DTP.SelectedDateTime.Value
+         ElseIf DTP.ObsahujeDatum Then
             ' Example: the day of Datum with 14:30:15.250 taken from Cas gives that day at
             ' 14:30:15.250.
             TimeToSet = New Date(DTP.Datum.Value.Year, DTP.Datum.Value.Month, DTP.Datum.Value.Day,
@@ -229,9 +237,10 @@ Public Class GarmeNixDateTimePicker : Inherits UserControl
                                 DTP.Cas.Hour, DTP.Cas.Minute, DTP.Cas.Second, DTP.Cas.Millisecond)
          End If
 
-         ' If SelectedDateTime is Nothing, this comparison yields Nothing, which If treats as
-         ' False, so an empty SelectedDateTime is not filled here.
-         If DTP.SelectedDateTime <> TimeToSet Then
+         ' An empty SelectedDateTime is filled here only when a date is present, so clearing the
+         ' value is not undone.
+         If (DTP.ObsahujeDatum AndAlso Not DTP.SelectedDateTime.HasValue) OrElse
+            (DTP.SelectedDateTime.HasValue AndAlso DTP.SelectedDateTime.Value <> TimeToSet) Then
             DTP.SelectedDateTime = TimeToSet
          End If
       Else
@@ -266,8 +275,9 @@ Public Class GarmeNixDateTimePicker : Inherits UserControl
                              DTP.Cas.Hour, DTP.Cas.Minute, DTP.Cas.Second, DTP.Cas.Millisecond)
       End If
 
-      ' As above, an empty SelectedDateTime makes this condition False.
-      If TimeToSet <> DTP.SelectedDateTime Then
+      ' In time mode an empty SelectedDateTime is filled with the picked time.
+      If (DTP.ZobrazovatCas AndAlso Not DTP.SelectedDateTime.HasValue) OrElse
+         (DTP.SelectedDateTime.HasValue AndAlso TimeToSet <> DTP.SelectedDateTime.Value) Then
          DTP.SelectedDateTime = TimeToSet
       End If
    End Sub
