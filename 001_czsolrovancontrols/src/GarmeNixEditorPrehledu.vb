@@ -169,7 +169,7 @@ Public Class GarmeNixEditorPrehledu : Inherits UserControl
       Dim EDP As GarmeNixEditorPrehledu = CType(d, GarmeNixEditorPrehledu)
       ' ProTridu is set first so that nastavStrukturu, run by the VybranaTrida change, already
       ' uses the new type's namespace.
-      EDP.ProTridu = e.NewValue
+      If Not e.NewValue Is Nothing Then EDP.ProTridu = e.NewValue
       EDP.VybranaTrida = e.NewValue
    End Sub
 End Class
