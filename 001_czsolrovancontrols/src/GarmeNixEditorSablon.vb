@@ -171,10 +171,10 @@ Public Class GarmeNixEditorSablon
             zns.AddRange(Editor.PropertkyZNamespacu)
         End If
 
-        ' ProTridu's namespace is always searched but never listed twice. With {"A"} given and
+        ' ProTridu's namespace, when ProTridu is set, is searched but never listed twice. With {"A"} given and
         ' ProTridu in "B", the search uses {"A","B"}. If ProTridu is in "A", it uses just
         ' {"A"}.
-        If Not zns.Contains(Editor.ProTridu.Namespace) Then
+        If Editor.ProTridu IsNot Nothing AndAlso Not zns.Contains(Editor.ProTridu.Namespace) Then
             zns.Add(Editor.ProTridu.Namespace)
         End If
 
