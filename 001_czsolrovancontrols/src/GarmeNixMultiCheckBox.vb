@@ -22,6 +22,32 @@ New FrameworkPropertyMetadata(AddressOf Kolekce_Changed))
                 New FrameworkPropertyMetadata(GetType(GarmeNixMultiCheckBox)))
     End Sub
 
+    Public Sub New()
+        AddHandler Loaded, AddressOf GarmeNixMultiCheckBox_Loaded
+        AddHandler Unloaded, AddressOf GarmeNixMultiCheckBox_Unloaded
+    End Sub
+
+    Private Sub GarmeNixMultiCheckBox_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        Dim notify As INotifyCollectionChanged = TryCast(Kolekce, INotifyCollectionChanged)
+        If notify IsNot Nothing Then
+            RemoveHandler notify.CollectionChanged, AddressOf CollectionChanged
+            AddHandler notify.CollectionChanged, AddressOf CollectionChanged
+            If Objekt IsNot Nothing Then
+                Dim isChecked As Boolean = Kolekce.Contains(Objekt)
+                If Me.IsChecked <> isChecked Then
+                    Me.IsChecked = isChecked
+                End If
+            End If
+        End If
+    End Sub
+
+    Private Sub GarmeNixMultiCheckBox_Unloaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        Dim notify As INotifyCollectionChanged = TryCast(Kolekce, INotifyCollectionChanged)
+        If notify IsNot Nothing Then
+            RemoveHandler notify.CollectionChanged, AddressOf CollectionChanged
+        End If
+    End Sub
+
     <Category("GarmeNix")> _
     Public Property Objekt() As Object
         Get
