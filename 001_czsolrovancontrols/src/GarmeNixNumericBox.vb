@@ -480,7 +480,7 @@ Public Class GarmeNixNumericBox
                 End Try
                 ' Value is taken from the reformatted text, so Value and displayed text agree
                 ' after leaving the box.
-                Value = CDec(Text.Replace(" ", String.Empty))
+                Value = If(String.IsNullOrEmpty(Text), 0D, CDec(Text.Replace(" ", String.Empty)))
             End If
         End If
     End Sub
