@@ -58,6 +58,17 @@ Public Class GarmeNixPrintPreview
         ' Closes the preview stream when the dispatcher shuts down. This covers the last stream,
         ' which no later document change would close.
         AddHandler Dispatcher.ShutdownStarted, AddressOf Dispatcher_ShutdownStarted
+        AddHandler Loaded, AddressOf GarmeNixPrintPreview_Loaded
+        AddHandler Unloaded, AddressOf GarmeNixPrintPreview_Unloaded
+    End Sub
+
+    Private Sub GarmeNixPrintPreview_Loaded(sender As Object, e As RoutedEventArgs)
+        RemoveHandler Dispatcher.ShutdownStarted, AddressOf Dispatcher_ShutdownStarted
+        AddHandler Dispatcher.ShutdownStarted, AddressOf Dispatcher_ShutdownStarted
+    End Sub
+
+    Private Sub GarmeNixPrintPreview_Unloaded(sender As Object, e As RoutedEventArgs)
+        RemoveHandler Dispatcher.ShutdownStarted, AddressOf Dispatcher_ShutdownStarted
     End Sub
     ''' <summary>
     ''' Název zobrazovaný na spool managerovi
@@ -156,9 +167,9 @@ Public Class GarmeNixPrintPreview
     End Sub
 
     Protected Overrides Sub OnPrintCommand()
-        ' A set flow document takes precedence. Its paginator comes from Nahled. Otherwise the
+        ' A set flow document takes precedence while its paginator from Nahled is current. Otherwise the
         ' stored fixed document is printed.
-        If Not Dokument Is Nothing Then
+        If Not Dokument Is Nothing AndAlso Not mPaginator Is Nothing Then
 
             clsZpracovaniDokumentu.TiskniPaginator(mPaginator, Nazev, OrientaceStranky)
         Else
