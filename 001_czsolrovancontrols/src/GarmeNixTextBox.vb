@@ -43,7 +43,7 @@ Public Class GarmeNixTextBox
     ''' </summary>
     Protected Overrides Sub OnPreviewMouseLeftButtonDown(ByVal e As System.Windows.Input.MouseButtonEventArgs)
         MyBase.OnPreviewMouseLeftButtonDown(e)
-        If Not Me.IsKeyboardFocusWithin Then
+        If SelectAllOnFocus AndAlso Not Me.IsKeyboardFocusWithin Then
             Me.Focus()
             e.Handled = True
         End If
