@@ -29,7 +29,7 @@ Public Class GarmeNixTextRange
                 Dim run As Run = TryCast(position.Parent, Run)
 
                 If run IsNot Nothing Then
-                    output.Add(run)
+                    output.Add(ClipRun(run, StartPosition, EndPosition))
                 Else
                     Dim paragraph As Paragraph = TryCast(position.Parent, Paragraph)
 
@@ -54,7 +54,37 @@ Public Class GarmeNixTextRange
             position = position.GetNextContextPosition(LogicalDirection.Forward)
         End While
 
+        ' A run that contains EndPosition closes after it, so only its part up to EndPosition is added.
+        Dim endRun As Run = TryCast(EndPosition.Parent, Run)
+
+        If endRun IsNot Nothing AndAlso EndPosition.CompareTo(endRun.ContentStart) > 0 AndAlso EndPosition.CompareTo(endRun.ContentEnd) < 0 Then
+            output.Add(ClipRun(endRun, StartPosition, EndPosition))
+        End If
+
         Return output
+    End Function
+
+    ''' <summary>
+    ''' Returns the run itself, or a copy with its formatting that holds only its text inside the range.
+    ''' </summary>
+    Private Shared Function ClipRun(ByVal run As Run, ByVal StartPosition As TextPointer, ByVal EndPosition As TextPointer) As Run
+        If run.ContentStart.CompareTo(StartPosition) >= 0 AndAlso run.ContentEnd.CompareTo(EndPosition) <= 0 Then
+            Return run
+        End If
+
+        Dim clipStart As TextPointer = If(run.ContentStart.CompareTo(StartPosition) < 0, StartPosition, run.ContentStart)
+        Dim clipEnd As TextPointer = If(run.ContentEnd.CompareTo(EndPosition) > 0, EndPosition, run.ContentEnd)
+        Dim part As New Run(New TextRange(clipStart, clipEnd).Text)
+
+        part.FontFamily = run.FontFamily
+        part.FontStyle = run.FontStyle
+        part.FontWeight = run.FontWeight
+        part.FontSize = run.FontSize
+        part.Foreground = run.Foreground
+        part.FontStretch = run.FontStretch
+        part.TextDecorations = run.TextDecorations
+
+        Return part
     End Function
 
     ''' <summary>
