@@ -107,13 +107,13 @@ Public Class GarmeNixTime
             If ZobrazovatHodiny Then
                 If i = 0 AndAlso mPozice Mod 2 = 0 Then
                     If j > 2 Then
-                        e.Handled = True : Exit Sub
+                        e.Handled = True : AddHandler mTextBox.SelectionChanged, AddressOf mTextBox_SelectionChanged : Exit Sub
                     End If
                 ElseIf i = 0 AndAlso mPozice Mod 2 = 1 Then
                     ' On the second keystroke Chars(1) holds the first hour digit, so with a first
                     ' digit of 2 only 0 to 3 pass, capping hours at 23.
                     If mTextBox.Text.Chars(1) = "2" AndAlso j > 3 Then
-                        e.Handled = True : Exit Sub
+                        e.Handled = True : AddHandler mTextBox.SelectionChanged, AddressOf mTextBox_SelectionChanged : Exit Sub
                     End If
                 End If
             End If
@@ -123,13 +123,13 @@ Public Class GarmeNixTime
             ' A first minute digit above 5 is refused, keeping minutes at 59 or below.
             If i = 3 + vOffset1 AndAlso mPozice Mod 2 = 0 Then
                 If mTextBox.Text.Chars(i) <> " " AndAlso j > 5 Then
-                    e.Handled = True : Exit Sub
+                    e.Handled = True : AddHandler mTextBox.SelectionChanged, AddressOf mTextBox_SelectionChanged : Exit Sub
                 End If
             End If
             If ZobrazovatSekundy Then
                 If i = 6 + vOffset1 AndAlso mPozice Mod 2 = 0 Then
                     If mTextBox.Text.Chars(i) <> " " AndAlso j > 5 Then
-                        e.Handled = True : Exit Sub
+                        e.Handled = True : AddHandler mTextBox.SelectionChanged, AddressOf mTextBox_SelectionChanged : Exit Sub
                     End If
                 End If
             End If
@@ -319,10 +319,11 @@ Public Class GarmeNixTime
             Dim Sek As Integer = CInt(If(ZobrazovatSekundy, CInt(mTextBox.Text.Substring(IIf(ZobrazovatHodiny, 6, 3), 2)), 0))
             ' Set before writing Value so OnValueChanged leaves the text alone; otherwise the text
             ' would be rebuilt from Value, dropping the selection and a half-typed segment.
-            ' OnValueChanged clears the flag again.
+            ' The flag is cleared again after the write.
             mNemenitText = True
             ' Only the time is replaced; the year, month and day of the current Value are kept.
             Value = New Date(Value.Year, Value.Month, Value.Day, Hod, Min, Sek)
+            mNemenitText = False
         End If
 
     End Sub
