@@ -225,11 +225,13 @@ Public Class GarmeNixTimePicker
                     'Převod hodin
                     If iHodnota1 > 2 Then
                         e.Handled = True
+                        Call Me.mTextBox.AddHandler(TextBox.SelectionChangedEvent, New RoutedEventHandler(AddressOf mTextBox_SelectionChanged))
                         Exit Sub
                     End If
                 ElseIf iStart = 0 AndAlso mPozice Mod 2 = 1 Then
                     If Me.mTextBox.Text.Chars(1) = "2" AndAlso iHodnota1 > 3 Then
                         e.Handled = True
+                        Call Me.mTextBox.AddHandler(TextBox.SelectionChangedEvent, New RoutedEventHandler(AddressOf mTextBox_SelectionChanged))
                         Exit Sub
                     End If
                 End If
@@ -244,6 +246,7 @@ Public Class GarmeNixTimePicker
                 'Převod minut
                 If Me.mTextBox.Text.Chars(iStart) <> " " AndAlso iHodnota1 > 5 Then
                     e.Handled = True
+                    Call Me.mTextBox.AddHandler(TextBox.SelectionChangedEvent, New RoutedEventHandler(AddressOf mTextBox_SelectionChanged))
                     Exit Sub
                 End If
             End If
@@ -251,6 +254,7 @@ Public Class GarmeNixTimePicker
             If Me.ZobrazovatSekundy AndAlso iStart = 6 + iHodnota2 AndAlso mPozice Mod 2 = 0 Then
                 If Me.mTextBox.Text.Chars(iStart) <> " " AndAlso iHodnota1 > 5 Then
                     e.Handled = True
+                    Call Me.mTextBox.AddHandler(TextBox.SelectionChangedEvent, New RoutedEventHandler(AddressOf mTextBox_SelectionChanged))
                     Exit Sub
                 End If
             End If
@@ -520,8 +524,8 @@ Public Class GarmeNixTimePicker
             'Mohu si vzít Hodnotu
             Dim iHour As Integer = CInt(IIf(Me.ZobrazovatHodiny, Me.mTextBox.Text.Substring(0, 2), 0))
             ' Without hours, minutes are the first field.
-            Dim iMinute As Integer = CInt(IIf(Me.ZobrazovatHodiny, Me.mTextBox.Text.Substring(3, 2), Me.mTextBox.Text.Substring(0, 2)))
-            Dim iSecond As Integer = CInt(IIf(Me.ZobrazovatSekundy, Me.mTextBox.Text.Substring(IIf(Me.ZobrazovatHodiny, 6, 3), 2), 0))
+            Dim iMinute As Integer = CInt(If(Me.ZobrazovatHodiny, Me.mTextBox.Text.Substring(3, 2), Me.mTextBox.Text.Substring(0, 2)))
+            Dim iSecond As Integer = CInt(If(Me.ZobrazovatSekundy, Me.mTextBox.Text.Substring(IIf(Me.ZobrazovatHodiny, 6, 3), 2), "0"))
 
             ' Setting the flag before the assignment stops OnValueChanged from rebuilding the
             ' text the user is editing.
@@ -529,6 +533,7 @@ Public Class GarmeNixTimePicker
 
             ' The date part of Value is kept and only the time is replaced.
             Me.Value = New DateTime(Me.Value.Year, Me.Value.Month, Me.Value.Day, iHour, iMinute, iSecond)
+            mNemenitText = False
         End If
     End Sub
 
