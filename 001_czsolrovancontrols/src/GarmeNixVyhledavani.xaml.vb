@@ -96,6 +96,7 @@ Implements System.ComponentModel.INotifyPropertyChanged
             Me.Vyber = DirectCast(TypKolekce.GetMethod("GetItem", System.Reflection.BindingFlags.Static Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.FlattenHierarchy).Invoke(Nothing, New Object() {CShort(parametr.GetValue("ID"))}), common.DataRowBasedObject)
         End Try
         If Vyber IsNot Nothing Then
+            RemoveHandler DirectCast(Vyber, common.clsPropertyChangedBase).PropertyChanged, AddressOf Vyber_PropertyChanged
             AddHandler DirectCast(Vyber, common.clsPropertyChangedBase).PropertyChanged, AddressOf Vyber_PropertyChanged
         End If
     End Sub
@@ -382,7 +383,11 @@ Implements System.ComponentModel.INotifyPropertyChanged
         ' A Vyber set before the template existed skipped VyberCallBack's text update, so its text
         ' is shown here.
         If Me.Vyber IsNot Nothing Then
-            mTextBox.Text = Me.Vyber.ToStringP
+            If Not Me.PouzitToStringPvP Then
+                mTextBox.Text = Me.Vyber.ToStringP
+            Else
+                mTextBox.Text = Me.Vyber.ToStringPvP
+            End If
             mTmpText = mTextBox.Text
         End If
         If mTextBox IsNot Nothing Then
@@ -406,6 +411,9 @@ Implements System.ComponentModel.INotifyPropertyChanged
     Protected mTextBox As System.Windows.Controls.TextBox
     Private Shared Sub VyberCallBack(d As DependencyObject, e As System.Windows.DependencyPropertyChangedEventArgs)
         Dim boxik As GarmeNixVyhledavani = d
+        If e.OldValue IsNot Nothing Then
+            RemoveHandler DirectCast(e.OldValue, common.clsPropertyChangedBase).PropertyChanged, AddressOf boxik.Vyber_PropertyChanged
+        End If
         If boxik.mTextBox IsNot Nothing Then
             If e.NewValue Is Nothing Then
                 boxik.mTextBox.Text = boxik.mZnakPriZmene
@@ -474,6 +482,7 @@ Implements System.ComponentModel.INotifyPropertyChanged
                 mTextBox.Text = Vyber.ToStringPvP
             End If
             AddHandler mTextBox.TextChanged, AddressOf mTextBox_TextChanged
+            mTmpText = mTextBox.Text
         End If
     End Sub
 
