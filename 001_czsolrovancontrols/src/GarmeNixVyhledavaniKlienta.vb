@@ -15,10 +15,22 @@ Public Class GarmeNixVyhledavaniKlienta
         Me.TypHledanehoObjektu = GetType(clsKlient)
         Me.TypKolekce = GetType(colKlienti)
         Me.Novy = clsISKAMURL.AddURL("Jadro", "Klient")
-        ' Both handlers run for every instance of this box; each one acts only when its own
+        ' Both handlers run for every loaded instance of this box; each one acts only when its own
         ' text box holds keyboard focus, so a scan goes to the focused box alone.
+        AddHandler Me.Loaded, AddressOf GarmeNixVyhledavaniKlienta_Loaded
+        AddHandler Me.Unloaded, AddressOf GarmeNixVyhledavaniKlienta_Unloaded
+    End Sub
+
+    Private Sub GarmeNixVyhledavaniKlienta_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        RemoveHandler clsSystemSignaler.GetSignaler.NactenaKarta, AddressOf SystemSignaler_NactenaKarta
+        RemoveHandler clsSystemSignaler.GetSignaler.NactenyDoklad, AddressOf SystemSignaler_NactenyDoklad
         AddHandler clsSystemSignaler.GetSignaler.NactenaKarta, AddressOf SystemSignaler_NactenaKarta
         AddHandler clsSystemSignaler.GetSignaler.NactenyDoklad, AddressOf SystemSignaler_NactenyDoklad
+    End Sub
+
+    Private Sub GarmeNixVyhledavaniKlienta_Unloaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        RemoveHandler clsSystemSignaler.GetSignaler.NactenaKarta, AddressOf SystemSignaler_NactenaKarta
+        RemoveHandler clsSystemSignaler.GetSignaler.NactenyDoklad, AddressOf SystemSignaler_NactenyDoklad
     End Sub
 
     Private Sub SystemSignaler_NactenaKarta(ByVal sender As Object, ByVal e As clsSystemSignaler.NactenaKartaEventArgs)
