@@ -36,7 +36,7 @@ Public Class GarmeNixWrapPanel
 
         ' Column count and target column height. Example: width 500 and widest child 120 give
         ' 4 columns; total height 900 then gives a target of 225 per column.
-        Dim col As Integer = Fix(finalSize.Width / maxwidth)
+        Dim col As Integer = Math.Max(1, Fix(finalSize.Width / maxwidth))
         Dim rows As Integer = totalHeight / col
         Dim x As Integer = col
         Dim i As Integer = 0
@@ -60,15 +60,12 @@ Public Class GarmeNixWrapPanel
                 ' The last column takes every remaining child, stacked below.
                 If i > col - 1 Then
                     i = col - 1
-                    prev += child.DesiredSize.Height
                 Else
                     prev = 0
                 End If
 
                 child.Arrange(New Rect(i * maxwidth, prev, maxwidth, child.DesiredSize.Height))
-                If prev = 0 Then
-                    prev += child.DesiredSize.Height
-                End If
+                prev += child.DesiredSize.Height
 
             End If
             If prev > maxHeight Then
