@@ -126,6 +126,7 @@ Public Class GarmeNixMultiselectListBox
     End Sub
 
     Private Sub nastavHandler_SelectionChanged()
+        RemoveHandler SelectionChanged, AddressOf selection_Changed
         AddHandler SelectionChanged, AddressOf selection_Changed
     End Sub
 
