@@ -11,7 +11,7 @@ Public Class HtmlFormatter
         Dim lTextRange = New TextRange(document.ContentStart, document.ContentEnd)
         Using lStream As New System.IO.MemoryStream()
             lTextRange.Save(lStream, System.Windows.DataFormats.Xaml)
-            Return HtmlFromXamlConverter.ConvertXamlToHtml(System.Text.Encoding.Default.GetString(lStream.ToArray()))
+            Return HtmlFromXamlConverter.ConvertXamlToHtml(System.Text.Encoding.UTF8.GetString(lStream.ToArray()))
         End Using
     End Function
 
