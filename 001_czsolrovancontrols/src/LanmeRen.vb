@@ -80,12 +80,11 @@ Public Class LanmeRen
         End Get
         Set(ByVal value As Date?)
             If (value.HasValue) Then
-                ' The stored date is built from the day, month and year in the text, not from
-                ' the parts of value. Value only decides whether the typed year or mPuvodniRok
-                ' is used.
-                SetValue(SelectedDateProperty, If((((value.Value.Year >= Me.DejDisplayDateStart.Year) And (value.Value.Year <= Me.DejDisplayDateEnd.Year))), New DateTime(Rok, Mesic, Den), New DateTime(mPuvodniRok, Mesic, Den)))
+                ' The stored date is value. Only when its year lies outside the bounds is
+                ' mPuvodniRok used as the year instead.
+                SetValue(SelectedDateProperty, If((((value.Value.Year >= Me.DejDisplayDateStart.Year) And (value.Value.Year <= Me.DejDisplayDateEnd.Year))), value.Value, New DateTime(mPuvodniRok, value.Value.Month, value.Value.Day)))
             Else
-                SetValue(SelectedDateProperty, New DateTime(Rok, Mesic, Den))
+                SetValue(SelectedDateProperty, value)
             End If
         End Set
     End Property
@@ -115,6 +114,10 @@ Public Class LanmeRen
     Shared Sub New()
         DefaultStyleKeyProperty.OverrideMetadata(GetType(LanmeRen), New FrameworkPropertyMetadata(GetType(LanmeRen)))
 
+    End Sub
+
+    Public Sub New()
+        Me.PridavnaTlacitka = New ObservableCollection(Of PridavnaData)
     End Sub
 
     Public ReadOnly Property NastavDnesCommand As ICommand
@@ -183,6 +186,7 @@ Public Class LanmeRen
         On Error GoTo Ingorovat
         Me.SelectedDate = New Date(Rok, Mesic, Den)
 Ingorovat:
+        mNemenitText = False
     End Sub
 
     Private Property Den As Integer
@@ -374,9 +378,9 @@ Ingorovat:
                 ' new date is not after the end bound.
                 If (Date.Compare(New Date(Rok, Mesic, IIf(maxDay(Rok, Mesic) < DenPlusJeden, 1, DenPlusJeden)), Me.DejDisplayDateEnd) <= 0) Then Den = IIf(maxDay(Rok, Mesic) < DenPlusJeden, 1, DenPlusJeden)
             ElseIf pozice < IndexOf(Me.mTextBox.Text, "."c, 2) Then
-                If (Date.Compare(New Date(Rok, IIf(Mesic = 12, 1, Mesic + 1), Den), Me.DejDisplayDateEnd) <= 0) Then Mesic = IIf(Mesic = 12, 1, Mesic + 1)
+                If (Date.Compare(New Date(Rok, IIf(Mesic = 12, 1, Mesic + 1), Math.Min(Den, maxDay(Rok, IIf(Mesic = 12, 1, Mesic + 1)))), Me.DejDisplayDateEnd) <= 0) Then Mesic = IIf(Mesic = 12, 1, Mesic + 1)
             Else
-                If (Date.Compare(New Date(Rok + 1, Mesic, Den), Me.DejDisplayDateEnd) <= 0) Then Rok = Rok + 1
+                If (Date.Compare(New Date(Rok + 1, Mesic, Math.Min(Den, maxDay(Rok + 1, Mesic))), Me.DejDisplayDateEnd) <= 0) Then Rok = Rok + 1
             End If
             e.Handled = True
             mPozice = 0
@@ -391,10 +395,10 @@ Ingorovat:
                 ' the new date is not before the start bound.
                 If (Date.Compare(New Date(Rok, Mesic, IIf(denMinusJeden = 1, maxDay(Rok, Mesic), denMinusJeden - 1)), Me.DejDisplayDateStart) >= 0) Then Den = IIf(denMinusJeden = 1, maxDay(Rok, Mesic), denMinusJeden - 1)
             ElseIf pozice < IndexOf(Me.mTextBox.Text, "."c, 2) Then
-                If (Date.Compare(New Date(Rok, IIf(Mesic = 1, 12, Mesic - 1), Den), Me.DejDisplayDateStart) >= 0) Then Mesic = IIf(Mesic = 1, 12, Mesic - 1)
+                If (Date.Compare(New Date(Rok, IIf(Mesic = 1, 12, Mesic - 1), Math.Min(Den, maxDay(Rok, IIf(Mesic = 1, 12, Mesic - 1)))), Me.DejDisplayDateStart) >= 0) Then Mesic = IIf(Mesic = 1, 12, Mesic - 1)
 
             Else
-                If (Date.Compare(New Date(Rok - 1, Mesic, Den), Me.DejDisplayDateStart) >= 0) Then Rok = Rok - 1
+                If (Date.Compare(New Date(Rok - 1, Mesic, Math.Min(Den, maxDay(Rok - 1, Mesic))), Me.DejDisplayDateStart) >= 0) Then Rok = Rok - 1
             End If
             mPozice = 0
             e.Handled = True
@@ -530,7 +534,7 @@ Ingorovat:
         ' When the change came from typing, the text already holds the value and is left
         ' alone. mPuvodniRok then becomes the year to revert to.
         If (Not Con.mNemenitText) Then TextZValue(Con)
-        Con.mPuvodniRok = Con.Rok
+        Con.mPuvodniRok = If(Con.SelectedDate.HasValue, Con.SelectedDate.Value.Year, Con.Rok)
         Con.mNemenitText = False
         ' Without the template there is no text to read Datum from, so the value stays as bound.
         If Con.mTextBox IsNot Nothing AndAlso Con.SelectedDate <> Con.Datum Then
@@ -543,7 +547,7 @@ Ingorovat:
         ' A year outside the bounds falls back to mPuvodniRok. The resulting date is then
         ' clamped into the start–end range.
         Dim drok As Integer = IIf(Me.Rok < Me.DejDisplayDateStart.Year Or Me.Rok > Me.DejDisplayDateEnd.Year, Me.mPuvodniRok, Me.Rok)
-        Dim datum As Date = New DateTime(drok, Me.Mesic, Me.Den)
+        Dim datum As Date = New DateTime(drok, Me.Mesic, Math.Max(Me.Den, 1))
         If datum > Me.DejDisplayDateEnd Then
             Me.Datum = Me.DejDisplayDateEnd
         ElseIf datum < Me.DejDisplayDateStart Then
@@ -604,6 +608,8 @@ Ingorovat:
 
     Private Shared Sub NastavTlacitka_Changed(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
         Dim Con As LanmeRen = d
+        Dim StaraKolekce As ObservableCollection(Of DateTime) = e.OldValue
+        If Not StaraKolekce Is Nothing Then RemoveHandler StaraKolekce.CollectionChanged, AddressOf Con.kolekce_changed
         If Not e.NewValue Is Nothing Then
             Con.nastavCommandyProPridavnaData()
             Dim Kolekce As ObservableCollection(Of DateTime) = e.NewValue
