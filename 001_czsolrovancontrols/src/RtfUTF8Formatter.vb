@@ -26,6 +26,7 @@ Public Class RtfUTF8Formatter
                 End Using
             End If
         Catch ex As Exception
+            Throw
 
         End Try
     End Sub
