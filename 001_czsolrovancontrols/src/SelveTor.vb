@@ -357,9 +357,9 @@ Public Class SelveTor
                         If PrvniKliknuti.Value Then
                             pomPara.TextDecorations.Add(TextDecorations.Underline.AsEnumerable)
                         Else
-                            ' Setting Nothing drops every decoration on the element, not only
+                            ' Setting an empty collection drops every decoration on the element, not only
                             ' the underline.
-                            pomPara.TextDecorations = Nothing
+                            pomPara.TextDecorations = New TextDecorationCollection()
                         End If
                     ElseIf pozice.Parent.GetType = GetType(Run) Then
                         Dim pomRun As Run = CType(pozice.Parent, Run)
@@ -367,7 +367,7 @@ Public Class SelveTor
                         If PrvniKliknuti.Value Then
                             pomRun.TextDecorations.Add(TextDecorations.Underline.AsEnumerable())
                         Else
-                            pomRun.TextDecorations = Nothing
+                            pomRun.TextDecorations = New TextDecorationCollection()
                         End If
                     ElseIf pozice.Parent.GetType = GetType(InlineUIContainer) Then
                         Dim pomInline As InlineUIContainer = CType(pozice.Parent, InlineUIContainer)
@@ -375,7 +375,7 @@ Public Class SelveTor
                         If PrvniKliknuti.Value Then
                             pomInline.TextDecorations.Add(TextDecorations.Underline.AsEnumerable())
                         Else
-                            pomInline.TextDecorations = Nothing
+                            pomInline.TextDecorations = New TextDecorationCollection()
                         End If
                     End If
                 End If
