@@ -36,7 +36,7 @@ Public Class XAML_UTF8Formatter
                 End Using
             End If
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 End Class
