@@ -15,6 +15,9 @@ Public Class behZavriKalendar
     End Sub
 
     Protected Overrides Sub OnDetaching()
+        If Me.AssociatedObject IsNot Nothing Then
+            RemoveHandler Me.AssociatedObject.PreviewMouseUp, AddressOf Me.MouseUp
+        End If
         MyBase.OnDetaching()
     End Sub
 
