@@ -178,12 +178,12 @@ Public Class usrProvozyViewModel
 
         For i As Integer = 0 To Children.Count - 1
 
-            ' The parent takes the first child's state. A later child with a differing True/False
-            ' turns it indeterminate.
+            ' The parent takes the first child's state. A later child with a differing state,
+            ' indeterminate included, turns it indeterminate.
             Dim current As Boolean? = Children(i).IsChecked
             If i = 0 Then
                 state = current
-            ElseIf state <> current Then
+            ElseIf Not Nullable.Equals(state, current) Then
                 state = Nothing
                 Exit For
             End If
