@@ -170,8 +170,10 @@ Public Class clsISKAMURL
         Dim TypT As Type = GetType(T)
         If TypT Is GetType(Date) Then
             Return CType(CObj(GetValueDate(ElementName)), T)
+        ElseIf TypT Is GetType(Guid) Then
+            Return CType(CObj(New Guid(Hodnota)), T)
         Else
-            Return CType(CObj(GetValue(ElementName)), T)
+            Return CType(Convert.ChangeType(Hodnota, TypT), T)
         End If
     End Function
 
