@@ -221,7 +221,7 @@ Public MustInherit Class DataRowBasedObject
             ' When the latest value equals the first Original, the entry is dropped, so
             ' editing a field and setting it back leaves no change to save. Two empty values
             ' also count as equal, e.g. DBNull and "".
-            If (IsNullOrEmpty(lChangeThisProp.Original) And (IsNullOrEmpty(NewValue))) OrElse ((Not IsNullOrEmpty(lChangeThisProp.Original)) AndAlso (Not IsNullOrEmpty(NewValue)) AndAlso ((lChangeThisProp.Original = NewValue))) Then
+            If (IsNullOrEmpty(lChangeThisProp.Original) And (IsNullOrEmpty(NewValue))) OrElse ((Not IsNullOrEmpty(lChangeThisProp.Original)) AndAlso (Not IsNullOrEmpty(NewValue)) AndAlso (JsouStejne(lChangeThisProp.Original, NewValue))) Then
                 mChangesCollection.Remove(PropertyName)
             End If
 
@@ -321,7 +321,7 @@ Public MustInherit Class DataRowBasedObject
                         lColumns += lSeparator + lColumn.ColumnName
                         lValues += lSeparator + clsSQLDatabase.NotNull(mRow(lColumn))
 
-                        If lColumn.ColumnName = "ID" Then
+                        If lColumn.ColumnName = "ID" AndAlso Not TypeOf ID Is Guid Then
                             lAddedID = True
                         End If
                     End If
@@ -332,7 +332,7 @@ Public MustInherit Class DataRowBasedObject
                 If (lColumns <> "") Then lSeparator = ","
             Next
 
-            ' An explicit value in a column named "ID" switches identity insert on and deletes
+            ' An explicit non-Guid value in a column named "ID" switches identity insert on and deletes
             ' any row with that ID first. The INSERT then replaces that row instead of failing
             ' on the key.
             If (lAddedID) Then
@@ -346,7 +346,11 @@ Public MustInherit Class DataRowBasedObject
             If (lAddedID) Then
                 lSQL.AppendLine("SET IDENTITY_INSERT [" + lParams.TableName + "] OFF")
             End If
-            lSQL.AppendLine("SET @ID=SCOPE_IDENTITY()")
+            If (TypeOf ID Is Guid) Then
+                lSQL.AppendLine("SET @ID=" + clsSQLDatabase.NotNull(ID))
+            Else
+                lSQL.AppendLine("SET @ID=SCOPE_IDENTITY()")
+            End If
             AlterSaveQuery(lSQL)
         Else
             ' An existing item with no recorded changes returns "", which SaveMe treats like
@@ -433,16 +437,18 @@ Public MustInherit Class DataRowBasedObject
                             lColExtProp(ldts.Tables(0).Rows(0)("ID")) = Me
                         End If
                     End If
-                    Try
-                        ' Adding fails when the shared table already holds a row with this
-                        ' key. The existing row is then looked up by column 0, which needs a
-                        ' primary key on the shared table.
-                        mRow = mSharedTable.Rows.Add(ldts.Tables(0).Rows(0).ItemArray)
-                    Catch ex As Exception
-                        ' Do nothing as already in DB / FindByID here
-                        mRow = mSharedTable.Rows.Find(ldts.Tables(0).Rows(0)(0))
-                    End Try
-                    mRow.AcceptChanges()
+                    If (ldts.Tables(0).Rows.Count > 0) Then
+                        Try
+                            ' Adding fails when the shared table already holds a row with this
+                            ' key. The existing row is then looked up by column 0, which needs a
+                            ' primary key on the shared table.
+                            mRow = mSharedTable.Rows.Add(ldts.Tables(0).Rows(0).ItemArray)
+                        Catch ex As Exception
+                            ' Do nothing as already in DB / FindByID here
+                            mRow = mSharedTable.Rows.Find(ldts.Tables(0).Rows(0)(0))
+                        End Try
+                        mRow.AcceptChanges()
+                    End If
 
                     ' A second result set, if present, is merged into the same table. The
                     ' change list is cleared afterwards for the same reason.

@@ -265,4 +265,58 @@ Namespace TestyCommon
             Assert.Throws(Of ArgumentException)(Sub() clsVerejnePropertky.VratHodnotu("«clsJiny/Adresa»", o))
         End Sub
     End Class
+
+    ''' <summary>Řádek tabulky s klíčem Guid a binárním sloupcem.</summary>
+    Public Class clsTestGuidRadek
+        Inherits DataRowBasedObject
+
+        Protected Overrides Function GetLoadParams() As LoadParams
+            Dim ret As LoadParams
+            ret.TableName = "TestyGuid"
+            ret.ConnectionName = "Test"
+            ret.LoadCommandForAllMembers = "SELECT * FROM TestyGuid WHERE 1=1"
+            ret.PrimaryKeyNameForQuery = "ID"
+            ret.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
+            ret.HasValue = True
+            Return ret
+        End Function
+    End Class
+
+    Public Class DataRowBasedObjectGuidTests
+
+        Private Shared ReadOnly mKlic As New Guid("00000000-0000-0000-0000-000000000001")
+        Private Shared ReadOnly mInit As Boolean = Inicializuj()
+
+        Private Shared Function Inicializuj() As Boolean
+            Dim dt As New DataTable("TestyGuid")
+            dt.Columns.Add("ID", GetType(Guid))
+            dt.Columns.Add("Data", GetType(Byte()))
+            dt.Rows.Add(mKlic, New Byte() {1, 2})
+            dt.AcceptChanges()
+            TableBasedCollection(Of clsTestGuidRadek, Guid).SetSharedTable(dt)
+            Return True
+        End Function
+
+        <Fact>
+        Public Sub ZmenaBinarnihoSloupceSeEvidujeANavratJiZrusi()
+            Dim o = TableBasedCollection(Of clsTestGuidRadek, Guid).GetItem(mKlic)
+            o("Data") = New Byte() {3}
+            Assert.True(o.HasChanged)
+            o("Data") = New Byte() {1, 2}
+            Assert.False(o.HasChanged)
+        End Sub
+
+        <Fact>
+        Public Sub NovaPolozkaSKlicemGuidVratiSvujKlic()
+            Dim n = TableBasedCollection(Of clsTestGuidRadek, Guid).GetNewItem()
+            n("ID") = New Guid("00000000-0000-0000-0000-000000000002")
+            n("Data") = New Byte() {5}
+            Dim sql = n.SaveQuery()
+            Assert.Contains("INSERT INTO [TestyGuid] (ID,Data)", sql)
+            Assert.Contains("SET @ID='00000000-0000-0000-0000-000000000002'", sql)
+            Assert.DoesNotContain("SCOPE_IDENTITY", sql)
+            Assert.DoesNotContain("IDENTITY_INSERT", sql)
+        End Sub
+    End Class
+
 End Namespace
