@@ -27,17 +27,19 @@ Public Class DefaultFocusExtension
             Dim focusElement As FrameworkElement = DirectCast(d, FrameworkElement)
             Dim element As FrameworkElement = DirectCast(d, FrameworkElement)
 
-            ' Climbs the logical tree to the root. Every parent must be a FrameworkElement, or the
-            ' cast throws.
-            While element.Parent IsNot Nothing
+            ' Climbs the logical tree to the root, stopping at the first parent that is not a
+            ' FrameworkElement.
+            While TypeOf element.Parent Is FrameworkElement
                 element = DirectCast(element.Parent, FrameworkElement)
             End While
 
             If element IsNot Nothing Then
-                ' Focusing waits for the root's Loaded event. Each change to True adds another
-                ' handler, and none is ever removed.
-                AddHandler element.Loaded, _
+                ' Focusing waits for the root's Loaded event. Each handler removes itself after
+                ' it runs once.
+                Dim handler As RoutedEventHandler = Nothing
+                handler = _
                     Sub(sender As Object, er As RoutedEventArgs)
+                        RemoveHandler element.Loaded, handler
                         ' Focus is skipped when the process runs from a folder path containing
                         ' \IDE\.
                         If (AppDomain.CurrentDomain.BaseDirectory.Contains("\IDE\")) Then
@@ -49,6 +51,7 @@ Public Class DefaultFocusExtension
                         ' Selecting the existing text means typing replaces it.
                         If textBox IsNot Nothing Then textBox.SelectAll()
                     End Sub
+                AddHandler element.Loaded, handler
             End If
         End If
     End Sub
