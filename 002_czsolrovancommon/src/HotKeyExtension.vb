@@ -113,7 +113,7 @@ Public Class HotKeyExtension
 
                                                Dim chk = TryCast(uie, CheckBox)
                                                If chk IsNot Nothing AndAlso chk.IsEnabled Then
-                                                   chk.IsChecked = Not chk.IsChecked.Value
+                                                   chk.IsChecked = Not chk.IsChecked.GetValueOrDefault()
                                                End If
                                                Dim comb = TryCast(uie, ComboBox)
                                                ' Only a combo box with exactly two items is toggled
