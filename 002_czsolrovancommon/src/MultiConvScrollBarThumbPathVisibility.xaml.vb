@@ -43,7 +43,7 @@ Public Class MultiConvScrollBarThumbPathVisibility
 
             Return Visibility.Collapsed
         Catch ex As Exception
-            Return True
+            Return Visibility.Visible
         End Try
     End Function
 
