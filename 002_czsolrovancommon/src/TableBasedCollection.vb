@@ -284,11 +284,11 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
     Public Shared Function GetItemIfInitialized(ByVal Key As IndexType) As ItemType
         If Key Is Nothing Then
             Return Nothing
-        ElseIf mCol IsNot Nothing AndAlso mCol.ContainsKey(Key) Then
-            Return mCol(Key)
-        Else
-            Return Nothing
         End If
+        SyncLock mCol
+            If mCol.ContainsKey(Key) Then Return mCol(Key)
+        End SyncLock
+        Return Nothing
     End Function
 
     ''' <summary>
@@ -304,23 +304,25 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
         If Key Is Nothing Then
             Return Nothing
         End If
-        ' The cache is read without the lock. A concurrent insert is settled by the
+        ' The cache is read under the lock. A concurrent insert is settled by the
         ' ArgumentException catch below.
-        If mCol.ContainsKey(Key) Then
-            Return mCol.Item(Key)
-        End If
+        SyncLock mCol
+            If mCol.ContainsKey(Key) Then
+                Return mCol.Item(Key)
+            End If
+        End SyncLock
         Dim dr As DataRow
-        Try
-            dr = mSharedDataTable.Rows.Find(Key)
-        Catch Exc As MissingPrimaryKeyException
-            'někdo v Initu smaže primární klíč, tak jej nastavíme
-            SyncLock mSharedDataTable
+        SyncLock mSharedDataTableSync
+            Try
+                dr = mSharedDataTable.Rows.Find(Key)
+            Catch Exc As MissingPrimaryKeyException
+                'někdo v Initu smaže primární klíč, tak jej nastavíme
                 If mSharedDataTable.PrimaryKey Is Nothing OrElse mSharedDataTable.PrimaryKey.Count = 0 Then
                     mSharedDataTable.PrimaryKey = New DataColumn() {mSharedDataTable.Columns(0)}
                 End If
-            End SyncLock
-            dr = mSharedDataTable.Rows.Find(Key)
-        End Try
+                dr = mSharedDataTable.Rows.Find(Key)
+            End Try
+        End SyncLock
         If dr Is Nothing Then
             'zkusme načíst
             Dim SingleItem As DataTable = Nothing
@@ -349,7 +351,9 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
             SingleItem.PrimaryKey = New DataColumn() {SingleItem.Columns(0)}
             MergeWithShared(SingleItem, True)
         End If
-        dr = mSharedDataTable.Rows.Find(Key)
+        SyncLock mSharedDataTableSync
+            dr = mSharedDataTable.Rows.Find(Key)
+        End SyncLock
         If Not dr Is Nothing Then
             Dim vrat As New ItemType
             vrat.SetRow(dr)
@@ -363,11 +367,13 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
                 End Try
             End SyncLock
         End If
-        If mCol.ContainsKey(Key) Then
-            Return mCol.Item(Key)
-        Else
-            Return Nothing
-        End If
+        SyncLock mCol
+            If mCol.ContainsKey(Key) Then
+                Return mCol.Item(Key)
+            Else
+                Return Nothing
+            End If
+        End SyncLock
     End Function
 
     ''' <summary>
@@ -605,10 +611,12 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
                 DT = SQL(params.LoadCommandForAllMembers, New clsSQLDatabase.QueryParams With {.AddTimeStamp = True})
                 mUpdateTimer.Start()
             Case DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadInAdvance
-                DT = SQL(params.LoadCommandForInitialLoad, Nothing)
-                Dim thrd As New Threading.Thread(AddressOf LoadAllData)
-                thrd.IsBackground = True
-                thrd.Start()
+                If params.LoadCommandForInitialLoad = "" Then
+                    DT = SQL(params.LoadCommandForAllMembers & " AND 0=1", Nothing)
+                Else
+                    DT = SQL(params.LoadCommandForInitialLoad, Nothing)
+                End If
+                clsLogError.RunAsLoggedBackgroundThread(AddressOf LoadAllData)
             Case DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
                 DT = SQL(params.LoadCommandForInitialLoad, New clsSQLDatabase.QueryParams With {.AddTimeStamp = True})
                 mUpdateTimer.Start()
@@ -705,18 +713,22 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
     ''' A second filter for the same view is ignored.
     ''' </summary>
     Protected Shared Sub RegisterFilter(ByVal Key As DataView, ByVal Filtr As String)
-        If Not mFiltrCol.ContainsKey(Key) Then
-            mFiltrCol.Add(Key, Filtr)
-            mUpdateTimer.Start()
-        End If
+        SyncLock mFiltrCol
+            If Not mFiltrCol.ContainsKey(Key) Then
+                mFiltrCol.Add(Key, Filtr)
+                mUpdateTimer.Start()
+            End If
+        End SyncLock
     End Sub
 
     Protected Shared Sub UnRegisterFilter(ByVal Key As DataView)
-        mFiltrCol.Remove(Key)
-        ' Only LargeLoadWhenNeeded stops updating when no filters remain.
-        If mFiltrCol.Count = 0 And GetLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadWhenNeeded Then
-            mUpdateTimer.Stop()
-        End If
+        SyncLock mFiltrCol
+            mFiltrCol.Remove(Key)
+            ' Only LargeLoadWhenNeeded stops updating when no filters remain.
+            If mFiltrCol.Count = 0 And GetLoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadWhenNeeded Then
+                mUpdateTimer.Stop()
+            End If
+        End SyncLock
     End Sub
 
     Public Overridable ReadOnly Property Count() As Integer Implements TableBasedCollection(Of ItemType, IndexType).IHasItemAt.Count
@@ -946,15 +958,17 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
         End If
         ' Registered filters are ORed together. With "A=1" and "B=2" the result is " AND
         ' ((A=1) OR(B=2))", plus the line breaks added by AppendLine.
-        If mFiltrCol.Count > 0 Then
-            Dim fltr As New StringBuilder
-            Dim andOr As String = ""
-            For Each filtr2 As String In mFiltrCol.Values
-                fltr.AppendLine(andOr & "(" & filtr2 & ")")
-                andOr = "OR"
-            Next
-            s = s & " AND (" & fltr.ToString & ")"
-        End If
+        SyncLock mFiltrCol
+            If mFiltrCol.Count > 0 Then
+                Dim fltr As New StringBuilder
+                Dim andOr As String = ""
+                For Each filtr2 As String In mFiltrCol.Values
+                    fltr.AppendLine(andOr & "(" & filtr2 & ")")
+                    andOr = "OR"
+                Next
+                s = s & " AND (" & fltr.ToString & ")"
+            End If
+        End SyncLock
         Dim d As DataTable = SQL(s, Params)
         UpdateSharedTable(d)
     End Sub
