@@ -299,7 +299,7 @@ Public Class clsChildWindow
         End Get
         Set(ByVal value As Boolean)
             mIsAlwaysLocked = value
-            OnPropertyChanged("IsLocked")
+            OnPropertyChanged("IsAlwaysLocked")
             ' Setting True forces the lock; setting False leaves IsLocked as it is.
             If mIsAlwaysLocked = True Then
                 IsLocked = True
