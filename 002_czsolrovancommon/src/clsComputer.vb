@@ -67,11 +67,17 @@ Public Class clsComputer
 
         ' First() throws when the computer entry has no children. The machine SID is the
         ' account-domain part of that child's SID.
-        Dim ud As System.DirectoryServices.DirectoryEntry = (From chld In de.Children.Cast(Of System.DirectoryServices.DirectoryEntry)()).First()
+        Dim ud As System.DirectoryServices.DirectoryEntry = Nothing
+        Try
+            ud = (From chld In de.Children.Cast(Of System.DirectoryServices.DirectoryEntry)()).First()
 
-        Dim sid As New Security.Principal.SecurityIdentifier(DirectCast(ud.InvokeGet("objectSID"), Byte()), 0)
+            Dim sid As New Security.Principal.SecurityIdentifier(DirectCast(ud.InvokeGet("objectSID"), Byte()), 0)
 
-        Return sid.AccountDomainSid
+            Return sid.AccountDomainSid
+        Finally
+            If ud IsNot Nothing Then ud.Dispose()
+            de.Dispose()
+        End Try
 
     End Function
 
@@ -151,6 +157,7 @@ Public Class clsComputer
                 ' The first sample of a rate counter reads 0, so it is discarded. The returned
                 ' Single is converted to Integer.
                 c.NextValue()
+                Threading.Thread.Sleep(1000)
                 Return c.NextValue
             End Using
         End Get
