@@ -66,9 +66,13 @@ Public Class clsCtecka
 
 #Region "Atributy používané čtečkou"
 
-    Private ReadOnly mSynchro As New Object()
+    Private Shared ReadOnly mSynchro As New Object()
 
     Public Sub Close()
+        mKontrolaCtecky.Stop()
+        If mPort IsNot Nothing AndAlso mPort.IsOpen Then
+            mPort.Close()
+        End If
         If mInputDevice IsNot Nothing Then
             RemoveHandler mInputDevice.KeyPressed, AddressOf _KeyPressed
         End If
@@ -79,11 +83,13 @@ Public Class clsCtecka
             Try
                 hWnd = New WindowInteropHelper(formular).Handle() 'Získání windows handle daného okna
             Catch ex As System.Exception
-                Console.WriteLine(ex)
+                clsLogError.LogError(ex)
             End Try
 
             Dim hWndSource As HwndSource = HwndSource.FromHwnd(hWnd) 'Okno k tomuto handle
-            hWndSource.RemoveHook(mMyHook)
+            If hWndSource IsNot Nothing Then
+                hWndSource.RemoveHook(mMyHook)
+            End If
         End If
     End Sub
 
@@ -237,23 +243,25 @@ Public Class clsCtecka
         clsCommonSignaler.GetSignaler().OnKeyDownHookDebugInfo(e)
         ' Every key from this reader is marked handled, including keys not listed below.
         If e.Keyboard.UniqueID = mHandle Then
-            ' Alt (Keys.Menu) flushes any earlier Alt code and starts collecting a new one.
-            If e.Keyboard.myKey = Keys.Menu Then
-                mBuffer &= ZpracujZnakyVALTRezimu()
-                mALTRezim = True
-            End If
-            Select Case e.Keyboard.myKey
-                Case Keys.D0 To Keys.D9, Keys.NumPad0 To Keys.NumPad9
-                    ZpracujCislo(e.Keyboard.myKey)
-                Case Keys.A To Keys.F
-                    ZpracujZnak(e.Keyboard.myKey)
-                Case Keys.Enter
-                    ' A lone Enter on an empty buffer is ignored.
-                    If mBuffer <> "" Then
-                        mBuffer = mBuffer & ZpracujZnakyVALTRezimu() & vbCr
-                        ZpracujBuffer()
-                    End If
-            End Select
+            SyncLock mSynchro
+                ' Alt (Keys.Menu) flushes any earlier Alt code and starts collecting a new one.
+                If e.Keyboard.myKey = Keys.Menu Then
+                    mBuffer &= ZpracujZnakyVALTRezimu()
+                    mALTRezim = True
+                End If
+                Select Case e.Keyboard.myKey
+                    Case Keys.D0 To Keys.D9, Keys.NumPad0 To Keys.NumPad9
+                        ZpracujCislo(e.Keyboard.myKey)
+                    Case Keys.A To Keys.F
+                        ZpracujZnak(e.Keyboard.myKey)
+                    Case Keys.Enter
+                        ' A lone Enter on an empty buffer is ignored.
+                        If mBuffer <> "" Then
+                            mBuffer = mBuffer & ZpracujZnakyVALTRezimu() & vbCr
+                            ZpracujBuffer()
+                        End If
+                End Select
+            End SyncLock
             e.Handled = True
         End If
     End Sub
@@ -315,7 +323,9 @@ Public Class clsCtecka
                 ZpracujBuffer()
             End If
         Finally
-            mKontrolaCtecky.Start()
+            If mPort.IsOpen Then
+                mKontrolaCtecky.Start()
+            End If
         End Try
     End Sub
 
@@ -366,6 +376,8 @@ Public Class clsCtecka
                         Else
                             Exit Sub
                         End If
+                    Else
+                        Exit Sub
                     End If
                 Else
                     Exit Sub
