@@ -47,6 +47,12 @@ Public Class clsCteckaCarKodu
                     AddHandler mCtecka.ErrorEvent, AddressOf NactenaChyba
                 Catch ex As Exception
                     clsLogError.LogError(ex)
+                    Try
+                        mCtecka.Close()
+                    Catch closeEx As Exception
+                        clsLogError.LogError(closeEx)
+                    End Try
+                    mCtecka = Nothing
                 End Try
 
             End If
