@@ -67,13 +67,16 @@ Public Class clsCteckaDokladu
                     Dim Pos As Integer
                     Dim ZapBytes As String = ""
                     ' The port is polled every 100 ms, and whatever bytes are waiting form one
-                    ' read.
+                    ' read. A read that starts with 28 keeps waiting while more bytes arrive
+                    ' until its last byte is 29.
                     If SP.BytesToRead > 0 Then
                         Pos = 0
                         MyByte = New Byte(100) {}
                         While SP.BytesToRead > 0
+                            If Pos = MyByte.Length Then Array.Resize(MyByte, Pos * 2)
                             MyByte(Pos) = SP.ReadByte
                             Pos = Pos + 1
+                            If SP.BytesToRead = 0 AndAlso MyByte(0) = 28 AndAlso MyByte(Pos - 1) <> 29 Then Threading.Thread.Sleep(100)
                         End While
                         Array.Resize(MyByte, Pos)
                         ' A read is parsed only when its first byte is 28 and its last is 29.
@@ -96,6 +99,7 @@ Public Class clsCteckaDokladu
                 End While
             End Using
         Catch ex As Exception
+            clsLogError.LogError(ex, "COM" & mPort)
         Finally
             If Not (SP Is Nothing) Then
                 SP.Close()
@@ -252,7 +256,8 @@ Public Class clsCteckaDokladu
 
             RaiseEvent NactenyDoklad(Struct)
         Catch ex As Exception
-
+            MsgBox(ex.Message, MsgBoxStyle.Critical, "Doklad se nepodařilo zpracovat")
+            clsLogError.LogError(ex, New String(Znaky))
         End Try
     End Sub
     ''' <summary>
