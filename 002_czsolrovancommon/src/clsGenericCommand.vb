@@ -88,7 +88,7 @@ Public Class clsGenericCommand
                 Continue For
             End If
             Dim DefaultDispatcher As Dispatcher = MainDispatcher
-            If DefaultDispatcher Is Nothing Then DefaultDispatcher = System.Windows.Threading.Dispatcher.CurrentDispatcher
+            If DefaultDispatcher Is Nothing Then DefaultDispatcher = System.Windows.Threading.Dispatcher.FromThread(System.Threading.Thread.CurrentThread)
             If DefaultDispatcher IsNot Nothing Then
                 ' Queued, not called inline, so subscribers run only after CanExecute has
                 ' returned.
