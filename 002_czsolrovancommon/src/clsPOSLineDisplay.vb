@@ -6,6 +6,7 @@ Public Class clsPOSLineDisplay : Implements iDisplej
   Private mDisplay As LineDisplay = Nothing
   Private mDelkaRadku As Integer = 20
   Private Shared mSyncDisplay As New Object
+  Private mVerze(1) As Integer
 
 
   ''' <summary>
@@ -30,14 +31,24 @@ Public Class clsPOSLineDisplay : Implements iDisplej
   Public Sub DruhyRadek(ByVal Text As String, ByVal Zarovnani As System.Windows.TextAlignment) Implements iDisplej.DruhyRadek
     If mDisplay Is Nothing Then
     Else
-      clsLogError.RunAsLoggedBackgroundThread(Sub() VypisCore(1, Text, Zarovnani))
+      Dim v As Integer = System.Threading.Interlocked.Increment(mVerze(1))
+      clsLogError.RunAsLoggedBackgroundThread(Sub()
+                                                SyncLock mSyncDisplay
+                                                  If v = mVerze(1) Then VypisCore(1, Text, Zarovnani)
+                                                End SyncLock
+                                              End Sub)
     End If
   End Sub
 
   Public Sub PrvniRadek(ByVal Text As String, ByVal Zarovnani As System.Windows.TextAlignment) Implements iDisplej.PrvniRadek
     If mDisplay Is Nothing Then
     Else
-      clsLogError.RunAsLoggedBackgroundThread(Sub() VypisCore(0, Text, Zarovnani))
+      Dim v As Integer = System.Threading.Interlocked.Increment(mVerze(0))
+      clsLogError.RunAsLoggedBackgroundThread(Sub()
+                                                SyncLock mSyncDisplay
+                                                  If v = mVerze(0) Then VypisCore(0, Text, Zarovnani)
+                                                End SyncLock
+                                              End Sub)
     End If
   End Sub
 
