@@ -28,6 +28,7 @@ Public Class clsPosPrinter
             posExplorer = New PosExplorer
         Catch ex As Exception
             clsLogError.LogError(ex, "Patrně není v iskam.exe.config element configuration/runtime/NetFx40_LegacySecurityPolicy nastaven na Enabled=""true"".")
+            Return
         End Try
         Dim posDeviceInfo As DeviceInfo = posExplorer.GetDevice("PosPrinter", LogicalName)
         If Not (posDeviceInfo Is Nothing) Then mPrinter = posExplorer.CreateInstance(posDeviceInfo)
