@@ -201,19 +201,26 @@ Public Class clsSearchEngine
     ''' </summary>
     Public Function GetResultSet(ItemType As Type, Filtr As String) As clsResultSet
         Filtr = Filtr.ToLower
-        If Not mRSsKeyd.ContainsKey(Filtr) Then
-            Dim RS = New clsResultSet(Me, ItemType, Filtr)
-            Me.Dispatcher.Invoke(New Action(Of clsResultSet)(AddressOf AddResultSetCore), RS)
-        End If
-        Return mRSsKeyd(Filtr)
+        Dim Nalezeny As clsResultSet = Nothing
+        SyncLock mRSsKeyd
+            If mRSsKeyd.TryGetValue(Filtr, Nalezeny) Then Return Nalezeny
+        End SyncLock
+        Dim RS = New clsResultSet(Me, ItemType, Filtr)
+        Me.Dispatcher.Invoke(New Action(Of clsResultSet)(AddressOf AddResultSetCore), RS)
+        SyncLock mRSsKeyd
+            If mRSsKeyd.TryGetValue(Filtr, Nalezeny) Then Return Nalezeny
+        End SyncLock
+        Return RS
     End Function
 
     Public Sub RemoveResultSet(ItemType As Type, Filtr As String)
         Filtr = Filtr.ToLower
         If MazatPrazdneResultSety Then
-            If mRSsKeyd.ContainsKey(Filtr) Then
-                Dim RS = mRSsKeyd(Filtr)
-                mRSsKeyd.Remove(Filtr)
+            Dim RS As clsResultSet = Nothing
+            SyncLock mRSsKeyd
+                If mRSsKeyd.TryGetValue(Filtr, RS) Then mRSsKeyd.Remove(Filtr)
+            End SyncLock
+            If RS IsNot Nothing Then
                 Me.Dispatcher.Invoke(New Action(Of clsResultSet)(AddressOf RemoveResultSetCore), RS)
 
             End If
@@ -258,7 +265,7 @@ Public Class clsSearchEngine
             Dim RS As clsResultSet = GetResultSet(Typ, Filtr)
             Me.Dispatcher.BeginInvoke(New Action(Of Collection, clsResultSet)(AddressOf ProcessResultsAsColCore), Col, RS)
         End If
-        OverHighlightedResult()
+        Me.Dispatcher.BeginInvoke(New Action(AddressOf OverHighlightedResult))
     End Sub
 
     Private Sub VymazHighLightedResult()
@@ -370,8 +377,8 @@ Public Class clsSearchEngine
                         For k = i - 1 To 0 Step -1
                             ' The last item of the previous non-empty set sits three rows above
                             ' the current set's first item. Example: from 7 back to 4.
-                            Offset = Offset - 3
                             If ResultSets(k).Results.Count > 0 Then
+                                Offset = Offset - 3
                                 Me.HighLightedResult = ResultSets(k).Results.Last
                                 Me.HighLightedOffset = Offset
                                 Exit Sub
@@ -408,12 +415,12 @@ Public Class clsSearchEngine
             SyncLock cnt
                 mSearchThreads.Remove(Threading.Thread.CurrentThread)
                 pocet = mSearchThreads.Count
+                If pocet = 0 Then mSearchInProgress = False
             End SyncLock
             ' The 2 s check restarts on every removal. SearchInProgress clears as soon as the last
             ' thread leaves.
             mSecurityTimer.Stop()
             If pocet = 0 Then
-                mSearchInProgress = False
                 OnPropertyChanged("SearchInProgress")
             ElseIf pocet <= 2 Then
                 mSecurityTimer.Start()
@@ -433,15 +440,17 @@ Public Class clsSearchEngine
             Thread.Name = Now.ToFileTimeUtc.ToString
             Dim pocet As Integer = 0
             Dim cnt = mSearchThreadsLock
+            Dim bylSpusten As Boolean = False
 
             SyncLock cnt
                 mSearchThreads.Add(Thread)
                 pocet = mSearchThreads.Count
+                bylSpusten = mSearchInProgress
+                mSearchInProgress = True
 
             End SyncLock
             mSecurityTimer.Stop()
-            If Not mSearchInProgress Then
-                mSearchInProgress = True
+            If Not bylSpusten Then
                 OnPropertyChanged("SearchInProgress")
 
             End If
@@ -475,10 +484,9 @@ Public Class clsSearchEngine
                 Continue For
             ElseIf testovana.Contains("=") Then
                 ' Empty pieces are dropped, so "a=" and "=b" give one part and "a=b=c" gives
-                ' three; those tokens are discarded. A repeated key makes Dictionary.Add throw out
-                ' of the CoHledat setter.
+                ' three; those tokens are discarded. For a repeated key the last value is kept.
                 Dim pars = testovana.Split({"="}, StringSplitOptions.RemoveEmptyEntries)
-                If pars.Length = 2 Then mExactParameters.Add(pars(0), pars(1))
+                If pars.Length = 2 Then mExactParameters(pars(0)) = pars(1)
                 Continue For
             End If
             celkem = celkem & prvni & testovana
@@ -565,32 +573,34 @@ Public Class clsSearchEngine
             Try
                 ' A second thread can create a set for the same filter. The ArgumentException from
                 ' Add then leaves the first set in place, and GetResultSet returns that one.
-                mRSsKeyd.Add(RS.Filtr, RS)
-                ' Fixed order at the top is m, u, z, k. Each is inserted after whichever of the
-                ' earlier ones already exist; any other filter is appended.
-                If RS.Filtr = "m" Then
-                    ResultSets.Insert(0, RS)
-                ElseIf RS.Filtr = "u" Then
-                    Dim pocet As Integer = 0
-                    If mRSsKeyd.ContainsKey("m") Then pocet += 1
+                SyncLock mRSsKeyd
+                    mRSsKeyd.Add(RS.Filtr, RS)
+                    ' Fixed order at the top is m, u, z, k. Each is inserted after whichever of the
+                    ' earlier ones already exist; any other filter is appended.
+                    If RS.Filtr = "m" Then
+                        ResultSets.Insert(0, RS)
+                    ElseIf RS.Filtr = "u" Then
+                        Dim pocet As Integer = 0
+                        If mRSsKeyd.ContainsKey("m") Then pocet += 1
 
-                    ResultSets.Insert(pocet, RS)
-                ElseIf RS.Filtr = "z" Then
-                    Dim pocet As Integer = 0
-                    If mRSsKeyd.ContainsKey("m") Then pocet += 1
-                    If mRSsKeyd.ContainsKey("u") Then pocet += 1
+                        ResultSets.Insert(pocet, RS)
+                    ElseIf RS.Filtr = "z" Then
+                        Dim pocet As Integer = 0
+                        If mRSsKeyd.ContainsKey("m") Then pocet += 1
+                        If mRSsKeyd.ContainsKey("u") Then pocet += 1
 
-                    ResultSets.Insert(pocet, RS)
-                ElseIf RS.Filtr = "k" Then
-                    Dim pocet As Integer = 0
-                    If mRSsKeyd.ContainsKey("m") Then pocet += 1
-                    If mRSsKeyd.ContainsKey("u") Then pocet += 1
-                    If mRSsKeyd.ContainsKey("z") Then pocet += 1
+                        ResultSets.Insert(pocet, RS)
+                    ElseIf RS.Filtr = "k" Then
+                        Dim pocet As Integer = 0
+                        If mRSsKeyd.ContainsKey("m") Then pocet += 1
+                        If mRSsKeyd.ContainsKey("u") Then pocet += 1
+                        If mRSsKeyd.ContainsKey("z") Then pocet += 1
 
-                    ResultSets.Insert(pocet, RS)
-                Else
-                    ResultSets.Add(RS)
-                End If
+                        ResultSets.Insert(pocet, RS)
+                    Else
+                        ResultSets.Add(RS)
+                    End If
+                End SyncLock
 
             Catch ex As ArgumentException
 
@@ -649,11 +659,11 @@ Public Class clsSearchEngine
 
                 End If
                 pocet = mSearchThreads.Count
+                If pocet = 0 Then mSearchInProgress = False
             End SyncLock
             ' As in RemoveFromSearchThreads, the check repeats only while one or two threads
             ' remain.
             If pocet = 0 Then
-                mSearchInProgress = False
                 OnPropertyChanged("SearchInProgress")
             ElseIf pocet <= 2 Then
                 mSecurityTimer.Start()
