@@ -36,10 +36,13 @@ Public Class clsSifrovani
         'načtení pole Cipher do stream
         Dim s As New System.IO.MemoryStream(Cipher)
         'nastaví initializační vektor a klíč
-        mDESalg.IV = New System.Text.ASCIIEncoding().GetBytes(Left(IIf(Heslo <> "", Heslo, mHeslo), 8))
-        mDESalg.Key = New System.Text.ASCIIEncoding().GetBytes(Left("lkj" & IIf(Heslo <> "", Heslo, mHeslo) & "ha3489faA34uDS93AJL#f", 24))
-        'decrypter čte data ze streamu
-        Dim dec As CryptoStream = New CryptoStream(s, mDESalg.CreateDecryptor, CryptoStreamMode.Read)
+        Dim dec As CryptoStream
+        SyncLock mDESalg
+            mDESalg.IV = New System.Text.ASCIIEncoding().GetBytes(Left(IIf(Heslo <> "", Heslo, mHeslo) & "9faA34uDS93AJL#f", 8))
+            mDESalg.Key = New System.Text.ASCIIEncoding().GetBytes(Left("lkj" & IIf(Heslo <> "", Heslo, mHeslo) & "ha3489faA34uDS93AJL#f", 24))
+            'decrypter čte data ze streamu
+            dec = New CryptoStream(s, mDESalg.CreateDecryptor, CryptoStreamMode.Read)
+        End SyncLock
         'read the decrypted data out of the crypto stream
         'and place it into a byte array
         Dim buffer(mBlockSize - 1) As Byte
@@ -61,10 +64,13 @@ Public Class clsSifrovani
         'string se převede do pole bytů
         Dim KZakodovaniBuffer() As Byte = New UnicodeEncoding().GetBytes(KZakodovani)
         'nastaví initializační vektor a klíč
-        mDESalg.IV = New System.Text.ASCIIEncoding().GetBytes(Left(IIf(Heslo <> "", Heslo, mHeslo), 8))
-        mDESalg.Key = New System.Text.ASCIIEncoding().GetBytes(Left("lkj" & IIf(Heslo <> "", Heslo, mHeslo) & "ha3489faA34uDS93AJL#f", 24))
-        'objekt pro šifrování se napojí na medium a připraví se na zápis do něj
-        Dim C As New CryptoStream(M, mDESalg.CreateEncryptor, CryptoStreamMode.Write)
+        Dim C As CryptoStream
+        SyncLock mDESalg
+            mDESalg.IV = New System.Text.ASCIIEncoding().GetBytes(Left(IIf(Heslo <> "", Heslo, mHeslo) & "9faA34uDS93AJL#f", 8))
+            mDESalg.Key = New System.Text.ASCIIEncoding().GetBytes(Left("lkj" & IIf(Heslo <> "", Heslo, mHeslo) & "ha3489faA34uDS93AJL#f", 24))
+            'objekt pro šifrování se napojí na medium a připraví se na zápis do něj
+            C = New CryptoStream(M, mDESalg.CreateEncryptor, CryptoStreamMode.Write)
+        End SyncLock
         'ze vstupu se zakódují data a zapíšou se tím do media
         C.Write(KZakodovaniBuffer, 0, KZakodovaniBuffer.Length)
         C.Close()
