@@ -77,14 +77,12 @@ Public Class clsTypeInfo
     ''' Always returns the same instance for a given type, creating it if needed.
     ''' </summary>
     Public Shared Function GetTypeInfo(Typ As Type) As clsTypeInfo
-        If Not mCol.ContainsKey(Typ) Then
-            SyncLock mCol
-                If Not mCol.ContainsKey(Typ) Then
-                    mCol.Add(Typ, New clsTypeInfo(Typ))
-                End If
-            End SyncLock
-        End If
-        Return mCol(Typ)
+        SyncLock mCol
+            If Not mCol.ContainsKey(Typ) Then
+                mCol.Add(Typ, New clsTypeInfo(Typ))
+            End If
+            Return mCol(Typ)
+        End SyncLock
     End Function
     ''' <summary>
     ''' Zaregistruje položky kolekcí, které assembly modulu sama deklaruje
