@@ -186,9 +186,10 @@ Partial Public Class clsZpracovaniDokumentu
                 If PrintDialogNaPocetStranek.PageRangeSelection = Controls.PageRangeSelection.AllPages Then
                     For i As Integer = 1 To PocetKopii
                         Dim XpsDocumentWriter As XpsDocumentWriter = PrintQueue.CreateXpsDocumentWriter(PrintDialogNaPocetStranek.PrintQueue)
-                        ' This branch builds its paginator from a fresh default definition, so Def
-                        ' applies only to the path that prints without a dialog.
-                        Dim VybranyPaginator As New GarmeNixPaginator(Dokument, New GarmeNixPaginator.definition)
+                        ' This branch builds its paginator from Def as well, like the path that
+                        ' prints without a dialog.
+                        PrintDialogNaPocetStranek.PrintQueue.CurrentJobSettings.Description = Popis
+                        Dim VybranyPaginator As New GarmeNixPaginator(Dokument, Def)
                         XpsDocumentWriter.WriteAsync(VybranyPaginator, PrintDialogNaPocetStranek.PrintTicket)
                     Next
                 Else
@@ -319,7 +320,7 @@ Partial Public Class clsZpracovaniDokumentu
     End Function
 
     Public Shared Function VytvorFixedDocument(Dokument As System.Windows.Documents.FlowDocument, ByVal OrientaceStranky As OrientaceStranky) As Windows.Documents.FixedDocument
-        Using MS As New MemoryStream
+        Dim MS As New MemoryStream
 
             Dim xpsPackageMemoryStream As Package = Package.Open(MS, FileMode.Create, FileAccess.ReadWrite)
 
@@ -347,7 +348,6 @@ Partial Public Class clsZpracovaniDokumentu
             Dim RegularniPaginator As New GarmeNixPaginator(Dokument, New GarmeNixPaginator.definition() With {.PageSize = ConvOrientaceStrankyToSize.Convert(OrientaceStranky, Nothing, Nothing, Nothing), .Margins = OkrajeStranky, .TypZahlavi = GarmeNixPaginator.definition.TypZahlaviEnum.JednoRadkove})
             xpsSm.SaveAsXaml(RegularniPaginator)
             Return xpsDoc.GetFixedDocumentSequence.References(0).GetDocument(True)
-        End Using
 
 
     End Function
@@ -360,6 +360,7 @@ Partial Public Class clsZpracovaniDokumentu
         Dim xpsDoc As System.Windows.Xps.Packaging.XpsDocument = Nothing
         Dim XpsModel As PdfSharp.Xps.XpsModel.XpsDocument = Nothing
         Dim cesta As String = Nothing
+        Dim pathUri As Uri = Nothing
         Try
             'memory stream
             xpspackage = Package.Open(MS, FileMode.Create, FileAccess.ReadWrite)
@@ -368,7 +369,7 @@ Partial Public Class clsZpracovaniDokumentu
             Static Cinka As New Random
             Dim ZderzeniPathUriToTempFile As Integer = Cinka.Next
             Dim StrKod As String = "memorystream://myXps" & ZderzeniPathUriToTempFile & ".xps"
-            Dim pathUri As Uri = New Uri(StrKod)
+            pathUri = New Uri(StrKod)
 
             'vychozi cesta pro ulozeni
             cesta = Directory.GetCurrentDirectory() & "\..\Data\SmlouvyWeb\" & ZderzeniPathUriToTempFile & ".pdf"
@@ -416,6 +417,9 @@ Partial Public Class clsZpracovaniDokumentu
         Finally
             If Not XpsModel Is Nothing Then
                 XpsModel.Close()
+            End If
+            If Not pathUri Is Nothing Then
+                PackageStore.RemovePackage(pathUri)
             End If
             If Not xpspackage Is Nothing Then
                 xpspackage.Close()
@@ -721,7 +725,7 @@ Partial Public Class clsZpracovaniDokumentu
                 Case GetType(InlineUIContainer)
 
                 Case GetType(LineBreak)
-                    Return
+                    App.Selection.TypeText(vbVerticalTab)
             End Select
         Next
     End Sub
