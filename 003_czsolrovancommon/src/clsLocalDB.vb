@@ -82,13 +82,14 @@ Public Class clsLocalDB
         Try
             ' Starts the LocalDB instance v11.0 and waits with no time limit for the tool to exit.
             Dim oInfo As New ProcessStartInfo("sqllocaldb", "start v11.0")
-            Dim oProcess As New Process
-            oInfo.RedirectStandardOutput = True
-            oInfo.UseShellExecute = False
-            oInfo.CreateNoWindow = True
-            oProcess.StartInfo = oInfo
-            oProcess.Start()
-            oProcess.WaitForExit()
+            Using oProcess As New Process
+                oInfo.RedirectStandardOutput = True
+                oInfo.UseShellExecute = False
+                oInfo.CreateNoWindow = True
+                oProcess.StartInfo = oInfo
+                oProcess.Start()
+                oProcess.WaitForExit()
+            End Using
 
         Catch ex As Exception
             ' The error is logged through the System connection because the local engine may be
@@ -152,13 +153,14 @@ Public Class clsLocalDB
     Public Shared Sub NainstalujMSDTC()
         Try
             Dim oInfo As New ProcessStartInfo("msdtc", "-install")
-            Dim oProcess As New Process
-            oInfo.RedirectStandardOutput = True
-            oInfo.UseShellExecute = False
-            oInfo.CreateNoWindow = True
-            oProcess.StartInfo = oInfo
-            oProcess.Start()
-            oProcess.WaitForExit()
+            Using oProcess As New Process
+                oInfo.RedirectStandardOutput = True
+                oInfo.UseShellExecute = False
+                oInfo.CreateNoWindow = True
+                oProcess.StartInfo = oInfo
+                oProcess.Start()
+                oProcess.WaitForExit()
+            End Using
             ' True makes the check rethrow if the service is still unreachable, instead of calling
             ' this install again; that error is then logged here.
             ZkontrolujStavMSDTC(True)
@@ -173,11 +175,12 @@ Public Class clsLocalDB
     ''' </summary>
     Public Shared Sub ZkontrolujStavMSDTC(Optional ByVal ZamezitCykleni As Boolean = False)
         Try
-            Dim sc As New ServiceProcess.ServiceController("MSDTC")
-            If sc.Status <> ServiceControllerStatus.Running Then
-                ' Start only requests the start and can return before the service reaches Running.
-                sc.Start()
-            End If
+            Using sc As New ServiceProcess.ServiceController("MSDTC")
+                If sc.Status <> ServiceControllerStatus.Running Then
+                    ' Start only requests the start and can return before the service reaches Running.
+                    sc.Start()
+                End If
+            End Using
         Catch ex As InvalidOperationException
             If ZamezitCykleni Then
                 Throw ex
@@ -194,12 +197,13 @@ Public Class clsLocalDB
     ''' </summary>
     Public Shared Function BeziMSDTC() As Boolean
         Try
-            Dim sc As New ServiceProcess.ServiceController("MSDTC")
-            If sc.Status = ServiceControllerStatus.Running Then
-                Return True
-            Else
-                Return False
-            End If
+            Using sc As New ServiceProcess.ServiceController("MSDTC")
+                If sc.Status = ServiceControllerStatus.Running Then
+                    Return True
+                Else
+                    Return False
+                End If
+            End Using
         Catch ex As Exception
             Return False
         End Try
@@ -208,28 +212,29 @@ Public Class clsLocalDB
     Public Shared Function BeziLocalDB() As Boolean
 
         Try
-            Dim oProcess As New Process
-            Dim TimeOut As Integer = 10000
-            ' Any output of info v11.0 that contains the text Running counts as a running
-            ' instance.
-            Dim oInfo As New ProcessStartInfo("sqllocaldb", "info v11.0")
-            oInfo.RedirectStandardOutput = True
-            oInfo.UseShellExecute = False
-            oInfo.CreateNoWindow = True
-            oProcess.StartInfo = oInfo
-            oProcess.Start()
-            Dim sb As New StringBuilder
-            ' Waits up to 10 s, then reads whatever output there is; the read itself has no time
-            ' limit.
-            oProcess.WaitForExit(TimeOut)
-            Do Until oProcess.StandardOutput.EndOfStream
-                sb.Append(oProcess.StandardOutput.ReadLine())
-            Loop
-            If sb.ToString.Contains("Running") Then
-                Return True
-            Else
-                Return False
-            End If
+            Using oProcess As New Process
+                Dim TimeOut As Integer = 10000
+                ' Any output of info v11.0 that contains the text Running counts as a running
+                ' instance.
+                Dim oInfo As New ProcessStartInfo("sqllocaldb", "info v11.0")
+                oInfo.RedirectStandardOutput = True
+                oInfo.UseShellExecute = False
+                oInfo.CreateNoWindow = True
+                oProcess.StartInfo = oInfo
+                oProcess.Start()
+                Dim sb As New StringBuilder
+                ' Waits up to 10 s, then reads whatever output there is; the read itself has no time
+                ' limit.
+                oProcess.WaitForExit(TimeOut)
+                Do Until oProcess.StandardOutput.EndOfStream
+                    sb.Append(oProcess.StandardOutput.ReadLine())
+                Loop
+                If sb.ToString.Contains("Running") Then
+                    Return True
+                Else
+                    Return False
+                End If
+            End Using
         Catch ex As Exception
             Return False
         End Try
