@@ -22,7 +22,7 @@ Public Class clsLogError
                 If idxZacatkuChyby <= 0 Then Return StackTrace
                 Dim idxPoslLomitka As Integer = StackTrace.LastIndexOf(" in ", idxZacatkuChyby)
                 If idxPoslLomitka <= 0 Then Return StackTrace
-                Dim Nazev As String = StackTrace.Substring(idxPoslLomitka + 4, idxZacatkuChyby - idxPoslLomitka + 4)
+                Dim Nazev As String = StackTrace.Substring(idxPoslLomitka + 4, idxZacatkuChyby - idxPoslLomitka - 4)
                 StackTrace = StackTrace.Replace(Nazev, "")
             Loop
         Catch ex As Exception
@@ -133,6 +133,7 @@ Public Class clsLogError
 
         Try
 
+            SyncLock mDebugLog
             Dim dr As Data.DataRow = mDebugLog.NewRow
             dr("Cas") = Now
             dr("Popis") = Popis
@@ -145,6 +146,7 @@ Public Class clsLogError
                 dr("Stack") &= sf.GetMethod.Name & " " & vbCrLf
             Next
             mDebugLog.Rows.Add(dr)
+            End SyncLock
 
         Catch ex As Exception
             ' A failure here goes to the error table, not to the debug log.

@@ -319,4 +319,13 @@ Namespace TestyCommon
         End Sub
     End Class
 
+    Public Class LogErrorStackTests
+
+        <Fact>
+        Public Sub ZeStackuSeUbereJenCestaPredSources()
+            Dim m = GetType(clsLogError).GetMethod("UpravStackTrace", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+            Dim Stack = "   at A.B() in C:\Build\Sources\Common\a.vb:line 5" & vbCrLf & "   at A.C() in C:\Build\Sources\Common\b.vb:line 7"
+            Assert.Equal("   at A.B() in \Sources\Common\a.vb:line 5" & vbCrLf & "   at A.C() in \Sources\Common\b.vb:line 7", m.Invoke(Nothing, {Stack}))
+        End Sub
+    End Class
 End Namespace
