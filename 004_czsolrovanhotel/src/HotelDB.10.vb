@@ -44,7 +44,7 @@ Partial Public Class HotelDB
         sb.AppendLine("LEFT JOIN ObdobiMimoProvozPokoju OMPP ON OMPP.Zruseno IS NULL AND OMPP.IDPokoje = P.ID AND OMPP.Konec>@Zacatek AND OMPP.Zacatek<@Konec --mimo provoz")
         ' Keeps rooms with free beds, e.g. 3 beds and 2 occupied gives 1 and stays, while 3 and 3
         ' gives 0 and is dropped.
-        sb.AppendLine("WHERE CS.Luzek-Obs.Obsazeno>0 ")
+        sb.AppendLine("WHERE CS.Luzek-Obs.Obsazeno>0 AND TP.IDTypyPokoju=K.IDTypyPokoju ")
         If BlokyIDs <> "" Then
             ' Every comma-separated item must parse as Integer before the list goes into IN,
             ' otherwise ArgumentException is thrown. An empty item, as in "1,,2" or a trailing
@@ -223,7 +223,7 @@ Partial Public Class HotelDB
 
         Dim dt As DataTable = RemoteDB.SQL(sb.ToString)
         For Each r As DataRow In dt.Rows
-            PocetZadosti.Add(r("Pohlavi"), r("Pocet"))
+            If Not IsDBNull(r("Pohlavi")) Then PocetZadosti.Add(r("Pohlavi"), r("Pocet"))
         Next
         ' Makes sure the M and Z keys are always present, with 0 when nobody of that gender waits.
         If Not PocetZadosti.ContainsKey("M"c) Then PocetZadosti.Add("M"c, 0)
