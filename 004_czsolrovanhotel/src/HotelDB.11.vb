@@ -344,8 +344,8 @@ Partial Public Class HotelDB
         sb.AppendLine("SELECT U.ID")
         sb.AppendLine("FROM Ubytovani U")
         sb.AppendLine("LEFT JOIN Skupiny S ON S.ID=U.IDSkupiny")
-        ' Type 'L' rows and rows that already have a client are not given a new client.
-        sb.AppendLine("WHERE U.Zruseno IS NULL AND U.IDKlienti IS NULL AND U.IDkTypyUbytovani<>" & clsSQLDatabase.NotNull("L"c) & " AND (" & Where & ")")
+        ' Only type 'R' rows without a client are given a new client.
+        sb.AppendLine("WHERE U.Zruseno IS NULL AND U.IDKlienti IS NULL AND U.IDkTypyUbytovani=" & clsSQLDatabase.NotNull("R"c) & " AND (" & Where & ")")
         sb.AppendLine("")
         ' One client row is created for each accommodation collected above, in the current
         ' system catalog.
