@@ -83,6 +83,7 @@ Partial Public Class HotelDB
         sbSQL.AppendLine(DBBase.ZavolejVlozPlatbyAPohledavky(Tabulky))
 
         SystemDB.SQL(sbSQL.ToString)
+        TableBasedCollection(Of clsCelkovyDluhKlienta, Integer).UpdateSharedTable()
         TableBasedCollection(Of clsKonto, Integer).UpdateSharedTable()
     End Sub
 
@@ -155,7 +156,7 @@ Partial Public Class HotelDB
         sbSQL.AppendLine("					AND NOT EXISTS (SELECT U3.ID")
         sbSQL.AppendLine("									FROM Ubytovani U3")
         sbSQL.AppendLine("									WHERE U3.IDkTypyUbytovani IN ('R', 'U') AND U3.Zruseno IS NULL AND U3.Pristylka=0 AND U3.ID<>U.ID AND U.IDPokoje=U3.IDPokoje AND U.Zacatek=U3.Zacatek AND U.Konec=U3.Konec)) NL")
-        sbSQL.AppendLine("WHERE " & UbytovaniWhere & " AND U.Pristylka=0")
+        sbSQL.AppendLine("WHERE " & UbytovaniWhere & " AND U.Pristylka=0 AND U.ID IN (SELECT ID FROM @ZmenenaUbyt)")
         sbSQL.AppendLine("")
 
         'zruším nalezná neobsazená lůžka
