@@ -403,8 +403,8 @@ Partial Public Class HotelDB
         sqlComm.AppendLine("DECLARE @Logged AS SMALLINT = " & Logged)
         sqlComm.AppendLine("")
         sqlComm.AppendLine("SELECT U.ID, ISNULL(U.IDKlientiPlatce, U.IDKlienti) AS Platce, U.Zacatek, U.Konec, ISNULL(KON.Konto, 0) AS Konto, " & _
-                           "ISNULL(U.CenaZaNocRucne, (U.Cena/DATEDIFF(d, U.Zacatek, U.Konec))) AS CenaZaNoc, " & _
-                           "CASE WHEN TOS.Kauce IS NOT NULL THEN TOS.Kauce WHEN DATEDIFF(D, U.Zacatek, U.Konec)<@PocetDni THEN ISNULL(U.CenaZaNocRucne, (U.Cena/DATEDIFF(d, U.Zacatek, U.Konec)))*DATEDIFF(D, U.Zacatek, U.Konec)*(@Procenta/100) ELSE ISNULL(U.CenaZaNocRucne, (U.Cena/DATEDIFF(d, U.Zacatek, U.Konec)))*@PocetDni*(@Procenta/100) END AS PozadovanaKauce, " & _
+                           "ISNULL(U.CenaZaNocRucne, (U.Cena/NULLIF(DATEDIFF(d, U.Zacatek, U.Konec), 0))) AS CenaZaNoc, " & _
+                           "CASE WHEN TOS.Kauce IS NOT NULL THEN TOS.Kauce WHEN DATEDIFF(D, U.Zacatek, U.Konec)<@PocetDni THEN ISNULL(U.CenaZaNocRucne, (U.Cena/NULLIF(DATEDIFF(d, U.Zacatek, U.Konec), 0)))*DATEDIFF(D, U.Zacatek, U.Konec)*(@Procenta/100) ELSE ISNULL(U.CenaZaNocRucne, (U.Cena/NULLIF(DATEDIFF(d, U.Zacatek, U.Konec), 0)))*@PocetDni*(@Procenta/100) END AS PozadovanaKauce, " & _
                            "ISNULL(PNU.Castka, 0) AS Pozadavky")
         ' This must be filled before the state change below, because its WHERE selects only
         ' reservations ('R').
