@@ -171,9 +171,9 @@ Partial Public Class HotelDB
         ' at or below the amount caps it at the limit. A smaller amount goes to invoice only when
         ' NefakturovatMeneNezLimit=0. Otherwise the CASE gives NULL and the row is deleted below.
         ' Mesic is the first day of the interval end's month.
-        SQL.AppendLine("CREATE TABLE #" & PredponaPromennych & "PrevodyNaFakturu (ID INT, IDPlatce INT, IDObjednavky INT, Mesic DATE, NaFakturu MONEY)")
+        SQL.AppendLine("CREATE TABLE #" & PredponaPromennych & "PrevodyNaFakturu (ID UNIQUEIDENTIFIER, IDPlatce INT, IDObjednavky INT, Mesic DATE, NaFakturu MONEY)")
         SQL.AppendLine("INSERT INTO #" & PredponaPromennych & "PrevodyNaFakturu")
-        SQL.AppendLine("SELECT I.ID, I.IDPlatce, S.IDObjednavky, CONVERT(datetime,CONVERT(VARCHAR(7),I.Konec,120)+'-01',120), CASE WHEN ISNULL(OH.MesicniFakturacniLimitNaKlienta,0)=0")
+        SQL.AppendLine("SELECT I.IDPohledavky, I.IDPlatce, S.IDObjednavky, CONVERT(datetime,CONVERT(VARCHAR(7),I.Konec,120)+'-01',120), CASE WHEN ISNULL(OH.MesicniFakturacniLimitNaKlienta,0)=0")
         SQL.AppendLine("                       THEN I.CastkaHotove")
         SQL.AppendLine("                  WHEN OH.MesicniFakturacniLimitNaKlienta<=I.CastkaHotove")
         SQL.AppendLine("                       THEN OH.MesicniFakturacniLimitNaKlienta")
@@ -192,7 +192,7 @@ Partial Public Class HotelDB
         ' Excess over the monthly limit per payer, order and month: planned invoice amounts plus
         ' receivables already invoiced with DUZP in that month, minus the limit. Example: limit
         ' 10000, already invoiced 6000, new 3000 and 5000 gives 4000 to move back to cash.
-        SQL.AppendLine("CREATE TABLE #" & PredponaPromennych & "Navic (IDPlatce INT, IDObjednavky INT, Mesic DATE, Navic MONEY, IDPrevody INT NULL, KolikOdecist MONEY NULL)")
+        SQL.AppendLine("CREATE TABLE #" & PredponaPromennych & "Navic (IDPlatce INT, IDObjednavky INT, Mesic DATE, Navic MONEY, IDPrevody UNIQUEIDENTIFIER NULL, KolikOdecist MONEY NULL)")
         SQL.AppendLine("INSERT INTO #" & PredponaPromennych & "Navic (IDPlatce, IDObjednavky, Mesic, Navic)")
         SQL.AppendLine("SELECT IDPlatce, P.IDObjednavky, P.Mesic, ")
         SQL.AppendLine("   SUM(NaFakturu)+ISNULL((SELECT SUM(CastkaFaktura) FROM Pohledavky WHERE DATEDIFF(m,P.Mesic,DUZP)=0 AND IDKlienti=P.IDPlatce AND IDObjednavky=P.IDObjednavky),0)-OH.MesicniFakturacniLimitNaKlienta as Navic")
@@ -212,8 +212,8 @@ Partial Public Class HotelDB
         SQL.AppendLine(vbTab & "UPDATE #" & PredponaPromennych & "Navic")
         SQL.AppendLine(vbTab & "SET IDPrevody=P.ID, KolikOdecist = CASE WHEN N.Navic<P.NaFakturu THEN N.Navic ELSE P.NaFakturu END")
         SQL.AppendLine(vbTab & "FROM #" & PredponaPromennych & "Navic N")
-        SQL.AppendLine(vbTab & "INNER JOIN #" & PredponaPromennych & "PrevodyNaFakturu P ON P.IDPlatce = N.IDPlatce AND P.IDObjednavky = N.IDObjednavky AND P.Mesic=N.Mesic ")
-        SQL.AppendLine(vbTab & "LEFT JOIN #" & PredponaPromennych & "PrevodyNaFakturu P2 ON P2.IDPlatce = N.IDPlatce AND P2.IDObjednavky = N.IDObjednavky AND P2.Mesic=N.Mesic  AND P2.NaFakturu < P.NaFakturu ")
+        SQL.AppendLine(vbTab & "INNER JOIN #" & PredponaPromennych & "PrevodyNaFakturu P ON P.IDPlatce = N.IDPlatce AND P.IDObjednavky = N.IDObjednavky AND P.Mesic=N.Mesic AND P.NaFakturu > 0 ")
+        SQL.AppendLine(vbTab & "LEFT JOIN #" & PredponaPromennych & "PrevodyNaFakturu P2 ON P2.IDPlatce = N.IDPlatce AND P2.IDObjednavky = N.IDObjednavky AND P2.Mesic=N.Mesic  AND P2.NaFakturu < P.NaFakturu AND P2.NaFakturu > 0 ")
         SQL.AppendLine(vbTab & "WHERE P2.ID IS NULL")
         SQL.AppendLine(vbTab & "DELETE FROM #" & PredponaPromennych & "Navic WHERE IDPrevody IS NULL ")
         SQL.AppendLine(vbTab & "UPDATE #" & PredponaPromennych & "PrevodyNaFakturu ")
@@ -236,7 +236,7 @@ Partial Public Class HotelDB
         SQL.AppendLine("UPDATE #" & PredponaPromennych & "Intervaly")
         SQL.AppendLine("SET CastkaFaktura=P.NaFakturu, CastkaHotove=I.CastkaHotove-P.NaFakturu")
         SQL.AppendLine("FROM #" & PredponaPromennych & "Intervaly I")
-        SQL.AppendLine("INNER JOIN #" & PredponaPromennych & "PrevodyNaFakturu P ON P.ID=I.ID")
+        SQL.AppendLine("INNER JOIN #" & PredponaPromennych & "PrevodyNaFakturu P ON P.ID=I.IDPohledavky")
 
         ' IDPohledavky was generated per interval. The same value links the receivable to the
         ' VyuctovaniUbytovani row inserted at the end. DUZP and the VAT rate use the interval end.
@@ -292,11 +292,11 @@ Partial Public Class HotelDB
         ' Existing unpaid receivables are matched by the stay's IDKlienti, not by the payer.
         ' OUTPUT limits the second update to the rows changed by the first.
         If Parametry.ZesplatnitVse Then
-            SQL.AppendLine("DECLARE @PohledavkyUbytovaniID AS TABLE (ID UNIQUEIDENTIFIER)")
+            SQL.AppendLine("DECLARE @" & PredponaPromennych & "PohledavkyUbytovaniID AS TABLE (ID UNIQUEIDENTIFIER)")
             SQL.AppendLine("")
             SQL.AppendLine("UPDATE P")
             SQL.AppendLine("SET P.Splatnost=GETDATE(), P.Zmeneno=GETDATE(), P.Zmenil=" & Logged)
-            SQL.AppendLine("OUTPUT INSERTED.ID INTO @PohledavkyUbytovaniID")
+            SQL.AppendLine("OUTPUT INSERTED.ID INTO @" & PredponaPromennych & "PohledavkyUbytovaniID")
             SQL.AppendLine("FROM Pohledavky P")
             SQL.AppendLine("INNER JOIN PohledavkyNeuhrazene PN ON PN.ID=P.ID")
             SQL.AppendLine("INNER JOIN [" & FirstCat & "].dbo.Ubytovani U ON U.IDKlienti=PN.IDKlienti")
@@ -307,7 +307,7 @@ Partial Public Class HotelDB
             SQL.AppendLine("SET PN.Splatnost=GETDATE(), PN.Zmeneno=GETDATE(), PN.Zmenil=" & Logged)
             SQL.AppendLine("FROM PohledavkyNeuhrazene PN")
             SQL.AppendLine("INNER JOIN Pohledavky P ON P.ID=PN.ID")
-            SQL.AppendLine("INNER JOIN @PohledavkyUbytovaniID PID ON PID.ID=PN.ID")
+            SQL.AppendLine("INNER JOIN @" & PredponaPromennych & "PohledavkyUbytovaniID PID ON PID.ID=PN.ID")
         End If
         Dim Nazvy As DBBase.NazvyTabulek : Nazvy.Pohledavky = "@" & PredponaPromennych & "DP" : Nazvy.PodKontaPrevody = "@" & PredponaPromennych & "PP"
         ' Raised before the insert call is appended, so SQL a handler adds runs before the

@@ -454,6 +454,19 @@ Namespace Hotel
             Assert.Contains("AND P.IDKapacity IN (7)", prazdny)
             Assert.Contains("AND 0=1", prazdny)
         End Sub
+
+        <Fact>
+        Public Sub DveVyuctovaniSeZesplatnenimVJedneDavce()
+            ' H15: dva skripty vyúčtování s předponami A a B a se zesplatněním v jedné dávce
+            ' nedeklarují žádnou proměnnou dvakrát; smyčka limitu bere jen nevyčerpané převody.
+            Dim p As New HotelDB.ParametryVyuctovani With {.ZesplatnitVse = True}
+            Dim davka = CStr(HotelTestData.Zavolej("VyuctujUbytovaniDotaz", "U.ID=701", "'20240331'", p, "A")) &
+                        CStr(HotelTestData.Zavolej("VyuctujUbytovaniDotaz", "U.ID=702", "'20240331'", p, "B"))
+            Dim Deklarace = Text.RegularExpressions.Regex.Matches(davka, "DECLARE\s+(@\w+)", Text.RegularExpressions.RegexOptions.IgnoreCase) _
+                .Cast(Of Text.RegularExpressions.Match).Select(Function(m) m.Groups(1).Value.ToUpperInvariant)
+            Assert.Empty(Deklarace.GroupBy(Function(d) d).Where(Function(g) g.Count > 1).Select(Function(g) g.Key))
+            Assert.Contains("P.Mesic=N.Mesic AND P.NaFakturu > 0", davka)
+        End Sub
     End Class
 
 End Namespace
