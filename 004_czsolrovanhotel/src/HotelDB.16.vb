@@ -292,6 +292,7 @@ Partial Public Class HotelDB
         sb.AppendLine("UNION ")
         sb.AppendLine("SELECT Konec")
         sb.AppendLine("FROM #U")
+        sb.AppendLine("ORDER BY 1")
         sb.AppendLine("UPDATE #Dny")
         ' Free places on a boundary day = bed count minus stays covering it, where a stay covers
         ' [Zacatek, Konec). Existing free beds in #U count as occupied. Example: 3 beds, 2 stays →
