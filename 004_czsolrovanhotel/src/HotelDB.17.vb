@@ -102,6 +102,7 @@ Partial Public Class HotelDB
         Q.AppendLine("DECLARE @ID as INT=" & clsSQLDatabase.NotNull(Ubytovani.ID))
         Q.AppendLine("DECLARE @IDSkupiny as INT=" & clsSQLDatabase.NotNull(Ubytovani.Skupina.ID))
         Q.AppendLine("DECLARE @PoradiPokoje as SMALLINT=" & clsSQLDatabase.NotNull(Ubytovani.PoradiPokojeSkupina.Value))
+        Q.AppendLine("CREATE TABLE #Ubyt (ID INT)")
 
         Q.AppendLine("IF NOT EXISTS(SELECT * FROM VyuctovaniUbytovani WHERE IDUbytovani=@ID AND Zruseno IS NULL)")
         Q.AppendLine("BEGIN")
@@ -111,7 +112,6 @@ Partial Public Class HotelDB
         Q.AppendLine(SmazSluzbyDotaz("U.ID=@ID"))
         Q.AppendLine("IF NOT EXISTS(SELECT * FROM Sluzby WHERE IDUbytovani=@ID AND Zruseno IS NULL)")
         Q.AppendLine("BEGIN")
-        Q.AppendLine("CREATE TABLE #Ubyt (ID INT)")
         Q.AppendLine("UPDATE Ubytovani")
         Q.AppendLine("SET IDUzivateleZrusil=@Logged, Zruseno=GETDATE(), Zmenil=@Logged, Zmeneno=GetDate()")
         Q.AppendLine("OUTPUT inserted.ID INTO #Ubyt")
@@ -403,7 +403,7 @@ Partial Public Class HotelDB
         Q.AppendLine("SELECT @IDTypyUbytovacichSluzeb, U.ID, U.Zacatek, U.Konec, 0, 0, ISNULL(@IDProvoz, U.IDProvozyBlok), @CenaRucne, 0, @Logged, GETDATE(), @Logged, GETDATE()")
         Q.AppendLine("FROM Ubytovani U ")
         ' Unused bed rows ('L') get no services.
-        Q.AppendLine("WHERE IDSkupiny = @IDSkupiny AND U.IDkTypyUbytovani <> 'L'")
+        Q.AppendLine("WHERE IDSkupiny = @IDSkupiny AND U.IDkTypyUbytovani <> 'L' AND U.Zruseno IS NULL")
         If UbytovaniIDs IsNot Nothing AndAlso UbytovaniIDs.Count > 0 Then
             Dim UbytovaniToChange = String.Join(",", UbytovaniIDs)
             Q.AppendLine("AND U.ID IN ( " & UbytovaniToChange & ")")
