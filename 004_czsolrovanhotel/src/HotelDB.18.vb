@@ -30,7 +30,7 @@ Partial Public Class HotelDB
         SB.AppendLine("SET Zruseno = GETDATE(), Zmeneno = GETDATE(), Zmenil = @Logged, IDUzivateleZrusil = @Logged")
         SB.AppendLine("FROM Sluzby S")
         SB.AppendLine("INNER JOIN Ubytovani U ON U.ID = S.IDUbytovani")
-        SB.AppendLine("WHERE IDSkupiny = @IDSkupiny AND S.IDTypyUbytovacichSluzeb=@IDTypyUbytovacichSluzeb")
+        SB.AppendLine("WHERE IDSkupiny = @IDSkupiny AND S.IDTypyUbytovacichSluzeb=@IDTypyUbytovacichSluzeb AND S.Zruseno IS NULL")
         ' A Nothing or empty list means every stay in the group.
         If UbytovaniIDs IsNot Nothing AndAlso UbytovaniIDs.Count > 0 Then
             Dim Ubytovani As String = String.Join(",", UbytovaniIDs)
