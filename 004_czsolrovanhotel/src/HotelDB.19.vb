@@ -130,6 +130,8 @@ Partial Public Class HotelDB
         Q.AppendLine(ZrusVyuctovaniSluzebDotaz(Where))
         RemoteDB.SQL(Q.ToString, New clsSQLDatabase.QueryParams With {.Transaction = True})
         TableBasedCollection(Of clsUbytovani, Integer).UpdateSharedTable()
+        TableBasedCollection(Of clsVyuctovaniUbytovani, Integer).UpdateSharedTable()
+        TableBasedCollection(Of clsVyuctovaniSluzby, Integer).UpdateSharedTable()
     End Sub
 
 
