@@ -332,7 +332,6 @@ Partial Public Class HotelDB
         aSQL.AppendLine("INNER JOIN Pokoje P ON P.ID = OMPP.IDPokoje")
         aSQL.AppendLine("INNER JOIN BookingPokojeKapacity BPK ON P.IDKapacity = BPK.IDKapacity AND P.IDProvozyBlok = BPK.IDProvozyBlok AND BPK.Zruseno IS NULL ")
         aSQL.AppendLine("WHERE OMPP.Zruseno IS NULL AND P.Zruseno IS NULL AND Konec BETWEEN @Zacatek AND @Konec")
-        aSQL.AppendLine("   AND P.IDProvozyBlok IN (1)")
         aSQL.AppendLine("")
         aSQL.AppendLine("-- volné pokoje si musím napřed spočítat do pomocné tabulky, jinak to dopadne třeba na QUANORO hodně bledě...")
         ' Every non-cancelled paired room of the capacity is listed for each breakpoint day. Rooms
