@@ -181,6 +181,7 @@ Partial Public Class HotelDB
             ' When the target room is full, the script ends before any UPDATE.
             SQl.AppendLine("IF @LuzekCelkem <= @LuzekObsazenych")
             SQl.AppendLine("BEGIN")
+            SQl.AppendLine("ROLLBACK TRAN")
             SQl.AppendLine("RETURN")
             SQl.AppendLine("END")
             SQl.AppendLine("")
@@ -218,13 +219,14 @@ Partial Public Class HotelDB
         SQl.AppendLine(OpravUbytovaniDotaz(Ubytovani))
         ' Every row updated in this script has Zmeneno at or after @StartTime, so this reloads
         ' exactly the touched stays.
-        SQl.AppendLine(TableBasedCollection(Of clsUbytovani, Integer).LoadCommandForAllMembers & " AND Zmeneno>@StartTime")
+        SQl.AppendLine(TableBasedCollection(Of clsUbytovani, Integer).LoadCommandForAllMembers & " AND Zmeneno>=@StartTime")
         SQl.AppendLine("COMMIT TRAN")
         Try
             Dim DT As DataTable = RemoteDB.SQL(SQl.ToString)
             TableBasedCollection(Of clsUbytovani, Integer).UpdateSharedTable(DT)
             TableBasedCollection(Of clsSkupina, Integer).UpdateSharedTable()
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
