@@ -97,10 +97,14 @@ Partial Public Class HotelDB
         ' The second stay gets the remainder of the original price, not its own calculation,
         ' so the two parts always add up to the original price. For example, 3000 before the
         ' split minus 1800 for the first part leaves 1200. A negative remainder raises an
-        ' error with severity 11.
+        ' error with severity 11 and rolls the transaction back.
         SQL &= vbTab & "DECLARE @" & PredponaPromennych & "CenaNovehoUbytovani money=@" & PredponaPromennych & "PuvodniCenaUbytovani-(SELECT Cena FROM " & DbName & "Ubytovani WHERE ID=@" & PredponaPromennych & "IDUbytovani)" & vbNewLine
         SQL &= vbTab & "IF @" & PredponaPromennych & "CenaNovehoUbytovani <0" & vbNewLine
+        SQL &= vbTab & "BEGIN" & vbNewLine
         SQL &= vbTab & vbTab & "RAISERROR('Původní cena byla nejspíše špatná',11,2)" & vbNewLine
+        SQL &= vbTab & vbTab & "ROLLBACK TRAN" & vbNewLine
+        SQL &= vbTab & vbTab & "RETURN" & vbNewLine
+        SQL &= vbTab & "END" & vbNewLine
         SQL &= vbNewLine
         SQL &= vbTab & "-- nastavím cenu nového ubytování" & vbNewLine
         SQL &= vbTab & "UPDATE " & DbName & "Ubytovani" & vbNewLine
@@ -124,7 +128,7 @@ Partial Public Class HotelDB
             ' VyuctovatDo makes the comparison false.
             SQL &= vbTab & "IF @" & PredponaPromennych & "VyuctovatDruheUbytovani=1 AND @" & PredponaPromennych & "VyuctovatDo>@" & PredponaPromennych & "Datum " & vbNewLine
             SQL &= vbTab & "BEGIN" & vbNewLine
-            SQL &= VyuctujUbytovaniDotaz("U.ID=@" & PredponaPromennych & "NoveUbytovani", "@" & PredponaPromennych & "Datum", New ParametryVyuctovani, PredponaPromennych & "nove") & vbNewLine
+            SQL &= VyuctujUbytovaniDotaz("U.ID=@" & PredponaPromennych & "NoveUbytovani", "@" & PredponaPromennych & "VyuctovatDo", New ParametryVyuctovani, PredponaPromennych & "nove") & vbNewLine
 
             SQL &= vbTab & "END" & vbNewLine
             SQL &= vbNewLine
