@@ -181,7 +181,7 @@ Partial Public Class HotelDB
         sb.AppendLine("DECLARE @PenalePriZpozdeniO AS INT = " & clsSQLDatabase.NotNull(clsParametr.Hotel.PenalePriZpozdeniO.Hodnota))
         sb.AppendLine("DECLARE @KontrolaSplatnostiZpetneO AS INT = 0")
         sb.AppendLine("")
-        If clsParametr.Hotel.PenalePriZpozdeniO.Hodnota <> 0 And Not clsParametr.Hotel.PriPrekroceniUctPenaleOdSplatnosti.Hodnota Then
+        If clsParametr.Hotel.PenalePriZpozdeniO.Hodnota <> 0 And clsParametr.Hotel.PriPrekroceniUctPenaleOdSplatnosti.Hodnota Then
             sb.AppendLine("SET @KontrolaSplatnostiZpetneO=-1 * @PenalePriZpozdeniO")
         End If
         sb.AppendLine("")
@@ -305,7 +305,7 @@ Partial Public Class HotelDB
         ' too; only zero is skipped.
         sb.AppendLine("SELECT K.IDKlienti, K.IDTypyKont, 1, K.Zmeneno, LEFT('Dobití konta ' + TK.Nazev,50), TK.NastavovatInkasemNa-K.Konto-ISNULL(P.Castka,0), " & clsSQLDatabase.NotNull(DBBase.Logged) & ", GETDATE()")
         sb.AppendLine("FROM Konta K")
-        sb.AppendLine("INNER JOIN #Temp T ON T.IDKlienti=K.ID")
+        sb.AppendLine("INNER JOIN #Temp T ON T.IDKlienti=K.IDKlienti")
         sb.AppendLine("INNER JOIN TypyKont TK ON TK.ID=K.IDTypyKont ")
         sb.AppendLine("   LEFT JOIN (SELECT IDKlienti, IDTypyKont, SUM(Castka) as Castka FROM PozadavkyNaUhrady P WHERE P.Zpracovano IS NULL AND Zruseno IS NULL GROUP BY IDKlienti, IDTypyKont) P")
         sb.AppendLine("ON P.IDKlienti=K.IDKlienti AND P.IDTypyKont=TK.ID")
