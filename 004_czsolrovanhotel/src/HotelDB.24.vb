@@ -152,13 +152,13 @@ Partial Public Class HotelDB
       sb.AppendLine("	WHERE P.IDKapacity=@IDKapacity AND P.IDProvozyBlok=@Blok AND OMPP.ID IS NULL AND P.Zruseno IS NULL) POK")
       sb.AppendLine("WHERE POK.Obsaz=0")
       sb.AppendLine("")
-      ' If the group has no stays, @PoradiPokoje stays NULL and so does the +1.
+      ' If the group has no stays, @PoradiPokoje stays NULL and the room order then starts at 1.
       sb.AppendLine("SELECT TOP(1) @PoradiPokoje=PoradiPokojeSkupina")
       sb.AppendLine("FROM Ubytovani")
       sb.AppendLine("WHERE IDSkupiny=@IDSkupiny")
       sb.AppendLine("ORDER BY PoradiPokojeSkupina DESC")
       sb.AppendLine("")
-      sb.AppendLine("SET @PoradiPokoje=@PoradiPokoje+1")
+      sb.AppendLine("SET @PoradiPokoje=ISNULL(@PoradiPokoje,0)+1")
       sb.AppendLine("")
       ' #Numbers holds one row per bed, so a capacity with 3 beds inserts three stays sharing
       ' one room order.
