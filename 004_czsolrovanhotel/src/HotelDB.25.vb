@@ -128,11 +128,11 @@ Partial Public Class HotelDB
         ' Guests and stays are paired by room order and row number: the nth guest of PoradiPokoje
         ' goes to the nth stay with the same PoradiPokojeSkupina. Surplus guests or stays on
         ' either side stay unpaired.
-        SqlBuilder.AppendLine("SELECT *, ROW_NUMBER() OVER (PARTITION BY PoradiPokoje ORDER BY PoradiPokoje) as CisloRadku")
+        SqlBuilder.AppendLine("SELECT *, ROW_NUMBER() OVER (PARTITION BY PoradiPokoje ORDER BY Zacatek, Konec, Prijmeni, Jmeno, Cena) as CisloRadku")
         SqlBuilder.AppendLine("INTO #TmpKlientiPokoje1")
         SqlBuilder.AppendLine("FROM #KlientPokoj")
         SqlBuilder.AppendLine("")
-        SqlBuilder.AppendLine("SELECT *, ROW_NUMBER() OVER (PARTITION BY PoradiPokojeSkupina ORDER BY PoradiPokojeSkupina) as CisloRadku")
+        SqlBuilder.AppendLine("SELECT *, ROW_NUMBER() OVER (PARTITION BY PoradiPokojeSkupina ORDER BY U.ID) as CisloRadku")
         SqlBuilder.AppendLine("INTO #TmpUbytovani")
         SqlBuilder.AppendLine("FROM Ubytovani U")
         SqlBuilder.AppendLine("WHERE U.IDSkupiny = @IDSkupiny AND U.Zruseno IS NULL")
