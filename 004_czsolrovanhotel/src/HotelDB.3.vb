@@ -310,6 +310,7 @@ Partial Public Class HotelDB
         Prikaz.AppendLine("FROM CenyPokoju CP")
         Prikaz.AppendLine("INNER JOIN (SELECT DISTINCT IDCenoveSkupiny, IDTypyOsob, @Datum  as Datum FROM @Zmeny ) Z ON Z.IDCenoveSkupiny=CP.IDCenoveSkupiny AND Z.IDTypyOsob=CP.IDTypyOsob AND Z.Datum=CP.Zacatek  ")
         Prikaz.AppendLine("INNER JOIN @Zmeny Z2 ON Z2.IDCenoveSkupiny=CP.IDCenoveSkupiny AND Z2.IDTypyOsob=CP.IDTypyOsob ")
+        Prikaz.AppendLine("WHERE CP.Zruseno IS NULL")
 
         Prikaz.AppendLine("COMMIT TRAN")
 
@@ -502,8 +503,9 @@ Partial Public Class HotelDB
         ' A second result set reloads the changed bed rows after the room rows.
         Prikaz.AppendLine(TableBasedCollection(Of clsCenaLuzka, Integer).LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM @Zmeny2)")
 
-        Dim Data As DataTable = RemoteDB.SQL(Prikaz.ToString)
-        TableBasedCollection(Of clsCenaPokoje, Integer).UpdateSharedTable(Data)
+        Dim Data As DataSet = RemoteDB.SQLDS(Prikaz.ToString)
+        TableBasedCollection(Of clsCenaPokoje, Integer).UpdateSharedTable(Data.Tables(0))
+        TableBasedCollection(Of clsCenaLuzka, Integer).UpdateSharedTable(Data.Tables(1))
 
     End Sub
 
