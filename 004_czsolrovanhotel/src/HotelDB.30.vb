@@ -206,7 +206,7 @@ Partial Class HotelDB
         ' A negative other-bucket balance is taken back from the gender buckets in about equal
         ' halves, with men's share computed first. For example, a deficit of 4 removes 2 beds from
         ' men and 2 from women. The clamps below then stop any bucket going under zero.
-        sql.AppendLine(vbTab & "SET VolnychMuzi=VolnychMuzi-FLOOR(((-1*VolnychOstatni)+0.5)/2), VolnychZeny=VolnychZeny-FLOOR((-1*VolnychOstatni)/2)")
+        sql.AppendLine(vbTab & "SET VolnychMuzi=VolnychMuzi-FLOOR(((-1*VolnychOstatni)+1)/2), VolnychZeny=VolnychZeny-FLOOR((-1*VolnychOstatni)/2)")
         sql.AppendLine(vbTab & "WHERE IDKolej=@lIDKolej AND VolnychOstatni<0")
         sql.AppendLine("")
         sql.AppendLine(vbTab & "UPDATE #ZbyvaVolnych")
@@ -241,13 +241,13 @@ Partial Class HotelDB
         ' other 3 and passed order M1 M2 M3 Z1 Z2 M4, the filter keeps M1 M2, then Z1, then M3 Z2
         ' M4.
         sql.AppendLine("--nechám si v předaných žádostech pouze ty, které se mi vlezou do kapacity")
-        sql.AppendLine("SELECT @VolnychMuzi=SUM(VolnychMuzi)")
+        sql.AppendLine("SELECT @VolnychMuzi=ISNULL(SUM(VolnychMuzi),0)")
         sql.AppendLine("FROM #ZbyvaVolnych")
         sql.AppendLine("")
-        sql.AppendLine("SELECT @VolnychZeny=SUM(VolnychZeny)")
+        sql.AppendLine("SELECT @VolnychZeny=ISNULL(SUM(VolnychZeny),0)")
         sql.AppendLine("FROM #ZbyvaVolnych")
         sql.AppendLine("")
-        sql.AppendLine("SELECT @VolnychOstatni=SUM(VolnychOstatni)")
+        sql.AppendLine("SELECT @VolnychOstatni=ISNULL(SUM(VolnychOstatni),0)")
         sql.AppendLine("FROM #ZbyvaVolnych ")
         sql.AppendLine("")
         sql.AppendLine("INSERT INTO @PredaneZadostiFiltrovane(ID, Poradi)")
