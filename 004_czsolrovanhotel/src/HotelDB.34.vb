@@ -254,7 +254,7 @@ Partial Public Class HotelDB
         Next
         '***ukončí a vyplní zrušené ubytování a zrušené návazné ubytování
         sql.AppendLine("")
-        ' Every 'R' row of the given requests is marked cancelled, and its room and dates are kept
+        ' Every active 'R' row of the given requests is marked cancelled, and its room and dates are kept
         ' in #ZrusenaUbytovani for the two steps that follow.
         sql.AppendLine("UPDATE U")
         sql.AppendLine("SET U.Zruseno=GETDATE(), U.IDUzivateleZrusil=@IDUzivatele, U.Zmeneno=GETDATE(), U.Zmenil=@IDUzivatele")
@@ -262,7 +262,7 @@ Partial Public Class HotelDB
         sql.AppendLine("FROM #PredaneZadosti PZ")
         sql.AppendLine("INNER JOIN Zadosti Z ON Z.ID=PZ.ID")
         sql.AppendLine("INNER JOIN Ubytovani U ON U.IDZadosti=Z.ID")
-        sql.AppendLine("WHERE U.IDkTypyUbytovani='R'")
+        sql.AppendLine("WHERE U.IDkTypyUbytovani='R' AND U.Zruseno IS NULL")
         sql.AppendLine("")
         ' Cancels active 'L' rows in the same room whose period overlaps a cancelled reservation.
         ' Both bounds are exclusive, so a reservation for days 1–10 and an 'L' row for days 10–15
