@@ -59,13 +59,6 @@ Partial Public Class HotelDB
     Sql.AppendLine("OUTPUT inserted.ID INTO @ZmenyCenyPokoju")
     Sql.AppendLine("WHERE IDCenoveSkupiny = @IDKam AND Zruseno IS NULL")
 
-    ' Bed prices of the retired target prices are kept, but set to zero rather than cancelled.
-    Sql.AppendLine("UPDATE CenyLuzek")
-    Sql.AppendLine("SET Cena = 0, Zmenil = @Uzivatel, Zmeneno = GETDATE()")
-    Sql.AppendLine("OUTPUT inserted.ID INTO @ZmenyCenyLuzek")
-    Sql.AppendLine("WHERE IDCenyPokoju IN")
-    Sql.AppendLine("   (SELECT ID FROM @KamIDs)")
-
     'Cyklus, ve kterém se ceny nakopírují
     Sql.AppendLine("DECLARE @Length AS INT = (SELECT COUNT(*) FROM @OdkudIDs)")
     Sql.AppendLine("DECLARE @Counter AS INT = 0")
@@ -138,6 +131,13 @@ Partial Public Class HotelDB
     Sql.AppendLine("END")
     Sql.AppendLine("CLOSE Kursor")
 
+    ' Bed prices of the retired target prices are kept, but set to zero rather than cancelled.
+    Sql.AppendLine("UPDATE CenyLuzek")
+    Sql.AppendLine("SET Cena = 0, Zmenil = @Uzivatel, Zmeneno = GETDATE()")
+    Sql.AppendLine("OUTPUT inserted.ID INTO @ZmenyCenyLuzek")
+    Sql.AppendLine("WHERE IDCenyPokoju IN")
+    Sql.AppendLine("   (SELECT ID FROM @KamIDs)")
+
     Sql.AppendLine("COMMIT TRAN")
 
     ' Runs after COMMIT in the same batch. Table variables keep their rows across the transaction,
@@ -146,6 +146,7 @@ Partial Public Class HotelDB
     Sql.AppendLine(TableBasedCollection(Of clsCenaLuzka, Integer).LoadCommandForAllMembers() & " AND ID IN (SELECT ID FROM @ZmenyCenyLuzek)")
     Dim dt As DataTable = RemoteDB.SQL(Sql.ToString())
     TableBasedCollection(Of clsCenaPokoje, Integer).UpdateSharedTable(dt)
+    TableBasedCollection(Of clsCenaLuzka, Integer).UpdateSharedTable()
   End Sub
 
   ''' <summary>
@@ -187,12 +188,6 @@ Partial Public Class HotelDB
     Sql.AppendLine("SET Zruseno = GETDATE(), IDUzivateleZrusil = @Uzivatel, Zmeneno = GETDATE(), Zmenil = @Uzivatel")
     Sql.AppendLine("OUTPUT inserted.ID INTO @ZmenyCenyPokoju")
     Sql.AppendLine("WHERE IDTypyOsob = @IDKam AND Zruseno IS NULL")
-
-    Sql.AppendLine("UPDATE CenyLuzek")
-    Sql.AppendLine("SET Cena = 0, Zmenil = @Uzivatel, Zmeneno = GETDATE()")
-    Sql.AppendLine("OUTPUT inserted.ID INTO @ZmenyCenyLuzek")
-    Sql.AppendLine("WHERE IDCenyPokoju IN")
-    Sql.AppendLine("   (SELECT ID FROM @KamIDs)")
 
     'Cyklus, ve kterém se ceny nakopírují
     Sql.AppendLine("DECLARE @Length AS INT = (SELECT COUNT(*) FROM @OdkudIDs)")
@@ -258,12 +253,19 @@ Partial Public Class HotelDB
     Sql.AppendLine("END")
     Sql.AppendLine("CLOSE Kursor")
 
+    Sql.AppendLine("UPDATE CenyLuzek")
+    Sql.AppendLine("SET Cena = 0, Zmenil = @Uzivatel, Zmeneno = GETDATE()")
+    Sql.AppendLine("OUTPUT inserted.ID INTO @ZmenyCenyLuzek")
+    Sql.AppendLine("WHERE IDCenyPokoju IN")
+    Sql.AppendLine("   (SELECT ID FROM @KamIDs)")
+
     Sql.AppendLine("COMMIT TRAN")
 
     Sql.AppendLine(TableBasedCollection(Of clsCenaPokoje, Integer).LoadCommandForAllMembers() & " AND ID IN (SELECT ID FROM @ZmenyCenyPokoju)")
     Sql.AppendLine(TableBasedCollection(Of clsCenaLuzka, Integer).LoadCommandForAllMembers() & " AND ID IN (SELECT ID FROM @ZmenyCenyLuzek)")
     Dim dt As DataTable = RemoteDB.SQL(Sql.ToString())
     TableBasedCollection(Of clsCenaPokoje, Integer).UpdateSharedTable(dt)
+    TableBasedCollection(Of clsCenaLuzka, Integer).UpdateSharedTable()
 
   End Sub
 
