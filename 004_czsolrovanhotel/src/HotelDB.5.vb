@@ -215,7 +215,7 @@ Partial Public Class HotelDB
         sb.AppendLine("")
         sb.AppendLine("   SELECT TOP(1) @IDElektromeru=IDElektromery")
         sb.AppendLine("   FROM Pokoje")
-        sb.AppendLine("   WHERE IDBunky=@IDBunky AND ID IN (" & PokojeIDs & ")")
+        sb.AppendLine("   WHERE IDBunky=@IDBunky AND IDElektromery IS NOT NULL AND ID IN (" & PokojeIDs & ")")
         sb.AppendLine("")
         sb.AppendLine("   IF @IDElektromeru IS NULL")
         sb.AppendLine("   BEGIN")
