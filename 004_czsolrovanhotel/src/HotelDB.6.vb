@@ -183,9 +183,9 @@ Partial Public Class HotelDB
 
         Q.AppendLine("   AND U.Zruseno IS NULL AND S.Zruseno IS NULL AND SL.Zruseno IS NULL AND TS.Zruseno IS NULL")
 
-        ' Nothing applies no group filter. An empty collection produces "IN ()", which SQL
-        ' Server rejects.
-        If ObjednavkaHotel.SkupinyProTisk IsNot Nothing Then Q.AppendLine("AND S.ID IN (" & String.Join(", ", ObjednavkaHotel.SkupinyProTisk.Select(Function(hb) hb.ID)) & ")")
+        ' Nothing applies no group filter. An empty collection produces "IN (NULL)", which
+        ' matches no group.
+        If ObjednavkaHotel.SkupinyProTisk IsNot Nothing Then Q.AppendLine("AND S.ID IN (" & If(ObjednavkaHotel.SkupinyProTisk.Any(), String.Join(", ", ObjednavkaHotel.SkupinyProTisk.Select(Function(hb) hb.ID)), "NULL") & ")")
 
         ' Grouping on SL.Zacatek and SL.Konec counts together only services with the same
         ' type, price and period, so MIN and MAX each see a single value.

@@ -333,6 +333,22 @@ Namespace Hotel
             Assert.Equal("", hodnoty("TypPokoje"))
             Assert.False(o.ZpracujCestu("clsObjednavkaHotel/Neznama", koren, Nothing))
         End Sub
+
+        <Fact>
+        Public Sub SluzbyObjednavkyBezSkupinProTisk()
+            ' H6: prázdný výběr skupin pro tisk nedá prázdný seznam IN (), který server odmítne.
+            Dim o = colObjednavkyHotel.GetItem(701)
+            Dim puvodni = o.SkupinyProTisk
+            Try
+                o.SkupinyProTisk = New List(Of clsSkupina)
+                Dim Dotaz = Assert.Single(Sys.SysTestData.OdeslaneDotazy(Sub() Assert.ThrowsAny(Of Exception)(Function() HotelTestData.Zavolej("DejSluzbyObjednavky", o, ""))),
+                                          Function(d) d.Contains("@IDObjHotel"))
+                Assert.DoesNotContain("IN ()", Dotaz)
+                Assert.Contains("AND S.ID IN (NULL)", Dotaz)
+            Finally
+                o.SkupinyProTisk = puvodni
+            End Try
+        End Sub
     End Class
 
     ''' <summary>H12: seznam ID pokojů pro elektroměry (sestavená kopie SeznamID z HotelDB.5).</summary>
