@@ -200,6 +200,7 @@ Partial Public Class HotelDB
         sb.AppendLine("UNION -- tady není UNION ALL, takže mi to zajistí, že nebudou duplicity")
         sb.AppendLine("SELECT DISTINCT A.Den, A.IDKapacity, A.IDProvozyBloky, 0  ")
         sb.AppendLine("FROM #Allot A")
+        sb.AppendLine("WHERE A.Den > @Zacatek AND A.Den < @Konec")
 
         sb.AppendLine("UNION -- tady není UNION ALL, takže mi to zajistí, že nebudou duplicity")
         sb.AppendLine("SELECT DISTINCT A.Konec, A.IDKapacity, A.IDProvozyBloky, 0")
@@ -375,8 +376,8 @@ Partial Public Class HotelDB
         sb.AppendLine("SELECT DISTINCT U.IDPokoje, U.Zacatek, U.Konec")
         sb.AppendLine("FROM #PomUbyt U")
         sb.AppendLine("INNER JOIN Pokoje P ON P.ID=U.IDPokoje")
-        ' BETWEEN includes both the arrival day and the departure day of the planned stay.
-        sb.AppendLine("INNER JOIN #Ret R ON P.IDKapacity=R.IDKapacity AND P.IDProvozyBlok=R.IDProvozyBlok AND R.Den BETWEEN U.Zacatek AND U.Konec")
+        ' The arrival day is included, the departure day of the planned stay is not.
+        sb.AppendLine("INNER JOIN #Ret R ON P.IDKapacity=R.IDKapacity AND P.IDProvozyBlok=R.IDProvozyBlok AND R.Den >= U.Zacatek AND R.Den < U.Konec")
         sb.AppendLine("WHERE R.Volnych<0")
 
         sb.AppendLine("ROLLBACK TRAN") 'kvůli tomu, že jsem tam přidal testovací řádky do ubytování
@@ -409,6 +410,7 @@ Partial Public Class HotelDB
         sb.AppendLine("SELECT MIN(Volnych) FROM #Ret")
         dt = RemoteDB.SQL(sb.ToString)
 
+        If IsDBNull(dt.Rows(0)(0)) Then Return 0
         Return CInt(dt.Rows(0)(0))
     End Function
 
