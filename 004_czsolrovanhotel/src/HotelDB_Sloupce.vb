@@ -285,7 +285,7 @@ Inherits DBBase
         query.AppendLine("                CASE WHEN A.Pocet IS NOT NULL THEN")
         ' From the selected allotment's Den on, with Volnych not negative, the result is its
         ' contracted rooms minus those its groups already occupy: 10 contracted, 3 used gives 7.
-        query.AppendLine("                  CASE WHEN Volnych < 0 THEN ISNULL(A.Pocet,0) - R.Volnych - ISNULL(S.Pocet,0) ELSE ISNULL(A.Pocet,0) - ISNULL(S.Pocet, 0) END")
+        query.AppendLine("                  CASE WHEN Volnych < 0 THEN ISNULL(A.Pocet,0) + R.Volnych - ISNULL(S.Pocet,0) ELSE ISNULL(A.Pocet,0) - ISNULL(S.Pocet, 0) END")
         query.AppendLine("			 ELSE")
         ' Before Den the selected allotment's contract (AL, counted from its Zacatek) caps the
         ' result: Volnych 4 and AL 10 gives 4; Volnych 12, AL 10 and 3 used gives 7.
