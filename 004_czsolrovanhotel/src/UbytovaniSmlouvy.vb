@@ -46,7 +46,7 @@ Public Class colUbytovaniSmlouvy
                     Dim IDUbytovaniSmlouvy As Integer = row("ID")
                     With Sablona
                         Dim Dopis As sys.clsDopis = sys.clsDopis.GenerujDopis(Sablona, New sys.clsDataProSablonu(Sablona, New Object() {Ub, sys.clsVlastnostiProSablony.DejVlastnostiSablony(Sablona.Jazyk)}))
-                        Dim PDF() As Byte = clsZpracovaniDokumentu.GenerujPDFNaWeb(Dopis.DejDopis)
+                        Dim PDF() As Byte = If(Dopis Is Nothing, Nothing, clsZpracovaniDokumentu.GenerujPDFNaWeb(Dopis.DejDopis))
                         ' A row with no letter or no PDF is left out of DSD, so it is never handed
                         ' to HotelDB.
                         If Not PDF Is Nothing AndAlso Not Dopis Is Nothing Then
