@@ -63,15 +63,15 @@ Public Class clsAllotment
 
     Public ReadOnly Property Zacatek() As Date
         Get
-            ' Min on an empty sequence of Date throws InvalidOperationException, so an allotment
-            ' with no capacity rows fails here. Konec fails the same way through Max.
-            Return AllotmentyKapacity.Min(Function(x) x.Zacatek)
+            ' An allotment with no capacity rows gives the default Date here. Konec does the same
+            ' through Max.
+            Return AllotmentyKapacity.Select(Function(x) x.Zacatek).DefaultIfEmpty().Min()
         End Get
     End Property
 
     Public ReadOnly Property Konec() As Date
         Get
-            Return AllotmentyKapacity.Max(Function(x) x.Konec)
+            Return AllotmentyKapacity.Select(Function(x) x.Konec).DefaultIfEmpty().Max()
         End Get
     End Property
 

@@ -80,6 +80,26 @@ Namespace Hotel
                 signaler.FunkceProUbytovani = puvodni
             End Try
         End Sub
+
+        ''' <summary>Allotment, který ještě nemá žádnou kapacitu (např. nově založený), má výchozí začátek i konec.</summary>
+        <Fact>
+        Public Sub AllotmentBezKapacitMaVychoziZacatekAKonec()
+            Dim a = Radek("Allotmenty", 1605)
+            a.Columns.Add("Zruseno", GetType(Date))
+            Sys.SysTestData.Vloz(Of clsAllotment, Integer)(a)
+            Dim k = Radek("AllotmentyKapacity", 1606)
+            k.Columns.Add("IDAllotmenty", GetType(Integer))
+            k.Columns.Add("Zacatek", GetType(Date))
+            k.Columns.Add("Konec", GetType(Date))
+            k.Columns.Add("Zruseno", GetType(Date))
+            k.Rows(0)("IDAllotmenty") = 1607
+            k.Rows(0)("Zacatek") = #3/1/2024#
+            k.Rows(0)("Konec") = #3/5/2024#
+            Sys.SysTestData.Vloz(Of clsAllotmentKapacity, Integer)(k)
+            Dim Allotment = TableBasedCollection(Of clsAllotment, Integer).GetItem(1605)
+            Assert.Equal(Date.MinValue, Allotment.Zacatek)
+            Assert.Equal(Date.MinValue, Allotment.Konec)
+        End Sub
     End Class
 
 End Namespace
