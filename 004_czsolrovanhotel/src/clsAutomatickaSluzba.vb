@@ -126,7 +126,7 @@ Public Class clsAutomatickaSluzba : Inherits DataRowBasedObject
   ''' <remarks>Nekontroluje hodnoty jako Nothing, které se ošetřují v podmínce "NotEmpty" nebo v nastavení DataBindingu (viz. definice uživatelského prostředí)</remarks>
   Protected Overrides Function Validace(PropertyName As String) As String
     Select Case PropertyName
-      Case "TypSluzby"
+      Case "TypUbytovaciSluzby"
         ' Missing accommodation service type reports resource text 4069.
         If Me.TypUbytovaciSluzby Is Nothing Then Return Roos.GRS(4069)
     End Select

@@ -100,6 +100,22 @@ Namespace Hotel
             Assert.Equal(Date.MinValue, Allotment.Zacatek)
             Assert.Equal(Date.MinValue, Allotment.Konec)
         End Sub
+
+        ''' <summary>Automatická služba bez typu ubytovací služby neprojde kontrolou (hláška 4069).</summary>
+        <Fact>
+        Public Sub AutomatickaSluzbaBezTypuUbytovaciSluzbyNeprojde()
+            Dim t As New DataTable("AutomatickeSluzby")
+            t.Columns.Add("ID", GetType(Integer))
+            t.Columns.Add("Nazev", GetType(String))
+            t.Columns.Add("IDTypyUbytovacichSluzeb", GetType(Short))
+            t.Columns.Add("Zmenil", GetType(Short))
+            t.Columns.Add("Zmeneno", GetType(Date))
+            t.Rows.Add(1604, "Bez typu", DBNull.Value, CShort(1), #1/2/2024#)
+            Sys.SysTestData.Vloz(Of clsAutomatickaSluzba, Integer)(t)
+            Dim Chyba = CType(TableBasedCollection(Of clsAutomatickaSluzba, Integer).GetItem(1604), ComponentModel.IDataErrorInfo)("TypUbytovaciSluzby")
+            Assert.NotEqual("", Chyba)
+            Assert.Equal(Roos.GRS(4069), Chyba)
+        End Sub
     End Class
 
 End Namespace
