@@ -85,8 +85,9 @@ Public Class clsElektromer
     '''<summary> Utilita pro zobrazení ve formuláři </summary>
     Public ReadOnly Property ProvozBlok As cz.solrovan.sys.clsProvoz
         Get
-            ' Takes the block of the first room. This needs a saved meter that has at least
-            ' one room.
+            ' Takes the block of the first room. A new meter, or one without rooms, gives
+            ' Nothing.
+            If Me.Pokoje Is Nothing OrElse Me.Pokoje.FirstOrDefault Is Nothing Then Return Nothing
             Return Me.Pokoje.FirstOrDefault.ProvozBlok
         End Get
     End Property
