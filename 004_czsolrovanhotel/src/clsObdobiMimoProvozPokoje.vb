@@ -8,7 +8,7 @@ Public Class clsObdobiMimoProvozPokoje
         ' Overrides the empty initial load set in GetLoadParams, so the shared table starts with
         ' the non-cancelled periods whose Zacatek is after the DATEADD cutoff.
         LoadParams.SharedCollectionLoadType = DataRowBasedObject.SharedCollectionLoadTypes.LargeOnDemandUpdateIfPossible
-        LoadParams.LoadCommandForInitialLoad = "SELECT * FROM ObdobiMimoProvozPokoju WHERE Zruseno IS NULL AND Zacatek > DATEADD(y, -1, GETDATE())"
+        LoadParams.LoadCommandForInitialLoad = "SELECT * FROM ObdobiMimoProvozPokoju WHERE Zruseno IS NULL AND Zacatek > DATEADD(year, -1, GETDATE())"
     End Sub
 
     Protected Overrides Function GetLoadParams() As DataRowBasedObject.LoadParams
