@@ -469,7 +469,7 @@ Public Class clsPoradnik
    "TypOsoby", _
    "Nazev", _
    "ZadavatZadostiDo", _
-   "ZadavatZadostiDo"}
+   "ZadavatZadostiOd"}
  End Function
 
  Protected Overrides Sub OnNewItem()
