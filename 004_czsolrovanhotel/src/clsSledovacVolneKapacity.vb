@@ -78,6 +78,10 @@ Public Class clsSledovacVolneKapacity
     ''' Pomocný Timer, zprostředkující příznak DataChanged, který se použije pro načtení nové sady dat z DB
     ''' </summary>
     Private WithEvents mDelayTimer As New System.Timers.Timer(200) With {.Enabled = False, .AutoReset = False}
+    ''' <summary>
+    ''' Kontext vlákna, na kterém byl objekt vytvořen; znovunačtení dat se provádí v něm.
+    ''' </summary>
+    Private mKontext As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
     Public Sub New()
 
     End Sub
@@ -285,9 +289,17 @@ Public Class clsSledovacVolneKapacity
 
     ''' <summary>
     ''' Elapsed runs on a thread-pool thread because no SynchronizingObject is set, so the reload
-    ''' and its notifications happen off the caller's thread.
+    ''' and its notifications are posted to the context the object was created on, when there is one.
     ''' </summary>
     Private Sub mDelayTimer_Elapsed(sender As Object, e As ElapsedEventArgs) Handles mDelayTimer.Elapsed
+        If mKontext IsNot Nothing Then
+            mKontext.Post(Sub(s) ObnovData(), Nothing)
+        Else
+            ObnovData()
+        End If
+    End Sub
+
+    Private Sub ObnovData()
         ' Clearing mData bypasses the range cache, so changed bookings or blocks are always
         ' reloaded.
         mData = Nothing
