@@ -122,7 +122,7 @@ Partial Public Class clsSluzba
                 PrepocitejCenuSluzby()
                 OnPropertyChanged("Delka")
                 OnPropertyChanged("ToStringP")
-            Case "TypSluzby"
+            Case "TypUbytovaciSluzby"
                 PrepocitejCenuSluzby()
                 OnPropertyChanged("ToStringP")
         End Select
