@@ -332,6 +332,7 @@ Partial Public Class clsUbytovani
     Public ReadOnly Property ProdluzujeSeUbytovani As Boolean
         Get
             Dim PuvodniKonec As Date = Date.Today.AddYears(-100)
+            If OriginalPropertyValue("Konec") Is Nothing Then Return False
             Date.TryParse(CStr(OriginalPropertyValue("Konec")), PuvodniKonec)
             Return Konec.HasValue AndAlso Konec.Value > PuvodniKonec
         End Get
@@ -587,8 +588,8 @@ Partial Public Class clsUbytovani
             ' discount or manual nightly price, where a database null counts as 0. Otherwise only
             ' a changed client triggers a recount of free beds in the room.
             If OriginalPropertyValue("Zacatek") IsNot Nothing OrElse OriginalPropertyValue("Konec") IsNot Nothing OrElse OriginalPropertyValue("IDPokoje") IsNot Nothing _
-                OrElse If(IsDBNull(OriginalPropertyValue("Sleva")), 0, OriginalPropertyValue("Sleva")) <> Sleva _
-                OrElse If(IsDBNull(OriginalPropertyValue("CenaZaNocRucne")), 0, OriginalPropertyValue("CenaZaNocRucne")) <> CenaZaNocRucne _
+                OrElse (OriginalPropertyValue("Sleva") IsNot Nothing AndAlso If(IsDBNull(OriginalPropertyValue("Sleva")), 0, OriginalPropertyValue("Sleva")) <> Sleva) _
+                OrElse (OriginalPropertyValue("CenaZaNocRucne") IsNot Nothing AndAlso If(IsDBNull(OriginalPropertyValue("CenaZaNocRucne")), 0, OriginalPropertyValue("CenaZaNocRucne")) <> CenaZaNocRucne) _
                 OrElse OriginalPropertyValue("IDTypyOsob") IsNot Nothing Then
                 SQL.AppendLine(HotelDB.OpravUbytovaniDotaz(Me))
             Else
@@ -866,8 +867,10 @@ Partial Public Class clsUbytovani
         If PrepocitatSluzby Then
             Dim AutSluzby As colAutomatickeSluzby = colAutomatickeSluzby.DejAutSluzbyPriUbytovaniBezCenikoveCeny()
             Dim OdectenePredchoziUmerak As New Dictionary(Of clsAutomatickaSluzba, Decimal)
+            Dim ZakladniCena As Decimal = CenaUbytovani
             ' Přidávání automatických služeb k ubytování
             For Each AS1 In AutSluzby
+                CenaUbytovani = ZakladniCena
 
                 ' Age limits apply only when the guest's birth date is known. Without it they do
                 ' not exclude a service.
@@ -886,7 +889,7 @@ Partial Public Class clsUbytovani
                     Dim PocetDni As Integer = (KDatu - DenUbytovani).Days
                     ' Scales the amount to the allowed number of days. Example: 3000 for 10 missed
                     ' days with MaximalniDni 4 gives 1200.
-                    CenaUbytovani = CenaUbytovani * (AS1.MaximalniDni.Value / PocetDni)
+                    If AS1.MaximalniDni.Value < PocetDni Then CenaUbytovani = CenaUbytovani * (AS1.MaximalniDni.Value / PocetDni)
                 End If
                 If AS1.ProcentZCastky IsNot Nothing Then CenaUbytovani = Math.Min(CenaUbytovani, CenaUbytovani * (AS1.ProcentZCastky.Value / 100.0))
                 If AS1.MaximalniCastka IsNot Nothing Then CenaUbytovani = Math.Min(CenaUbytovani, AS1.MaximalniCastka.Value)
@@ -952,7 +955,7 @@ Partial Public Class clsUbytovani
 
     Public ReadOnly Property JeVyuctovanoVcetneSluzeb As Boolean
         Get
-            Return JeVyuctovano And JsouVyuctovanyVsechnySluzby
+            Return JeVyuctovano AndAlso JsouVyuctovanyVsechnySluzby
         End Get
     End Property
 
@@ -977,9 +980,9 @@ Partial Public Class clsUbytovani
     ''' <remarks></remarks>
     Public ReadOnly Property JeNastavenPlatce As Boolean
         Get
-            ' A payer who is the guest does not count as a separate payer. Klient must be set
-            ' whenever KlientPlatce is.
-            Return KlientPlatce IsNot Nothing AndAlso Klient.ID <> KlientPlatce.ID
+            ' A payer who is the guest does not count as a separate payer. A payer without a
+            ' guest counts as a separate payer.
+            Return KlientPlatce IsNot Nothing AndAlso (Klient Is Nothing OrElse Klient.ID <> KlientPlatce.ID)
 
         End Get
     End Property
@@ -1160,7 +1163,7 @@ Partial Public Class clsUbytovani
                 Dim Prest = RozdelUbytovani(Kdy, Odbavit)
                 If Prest IsNot Nothing Then
                     Prest.Pokoj = Kam
-                    Prest.Cena = HotelDB.DejCenuUbytovaniDleObjektu(Me)
+                    Prest.Cena = HotelDB.DejCenuUbytovaniDleObjektu(Prest)
                     Prest.SaveMe()
                     If Odbavit Then
                         ' The first part is checked out at Kdy only when Odbavit is set. Its

@@ -116,6 +116,13 @@ Namespace Hotel
             Assert.NotEqual("", Chyba)
             Assert.Equal(Roos.GRS(4069), Chyba)
         End Sub
+
+        ''' <summary>Ubytování s nezměněným koncem se neprodlužuje.</summary>
+        <Fact>
+        Public Sub UbytovaniSNezmenenymKoncemSeNeprodluzuje()
+            Dim u = colUbytovani.GetItem(701)
+            Assert.False(u.ProdluzujeSeUbytovani)
+        End Sub
     End Class
 
 End Namespace
