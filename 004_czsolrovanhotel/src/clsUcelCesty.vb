@@ -158,7 +158,7 @@ Public Class colUcelyCesty
     End Sub
 End Class
 Public Class vcolUcelyCesty
-    Inherits ViewBasedCollection(Of clsUcelCesty, Int16)
+    Inherits ViewBasedCollection(Of clsUcelCesty, Byte)
 
     Public Shared ReadOnly Property DejUcelyCesty As vcolUcelyCesty
         Get

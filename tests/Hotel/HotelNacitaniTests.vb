@@ -123,6 +123,20 @@ Namespace Hotel
             Dim u = colUbytovani.GetItem(701)
             Assert.False(u.ProdluzujeSeUbytovani)
         End Sub
+
+        ''' <summary>Pohled na účely cesty čte sdílenou tabulku kolekce s klíčem Byte.</summary>
+        <Fact>
+        Public Sub UcelyCestyCtouSdilenouTabulkuSKlicemByte()
+            Dim t As New DataTable("UcelyCesty")
+            t.Columns.Add("ID", GetType(Byte))
+            t.Columns.Add("Ucel", GetType(String))
+            t.Columns.Add("Zruseno", GetType(Date))
+            t.Columns.Add("Zmenil", GetType(Short))
+            t.Columns.Add("Zmeneno", GetType(Date))
+            t.Rows.Add(CByte(161), "Test: studium", DBNull.Value, CShort(1), #1/2/2024#)
+            Sys.SysTestData.Vloz(Of clsUcelCesty, Byte)(t)
+            Assert.Contains("Test: studium", colUcelyCesty.DejUcelyCesty().Select(Function(u) u.Ucel))
+        End Sub
     End Class
 
 End Namespace
