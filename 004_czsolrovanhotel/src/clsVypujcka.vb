@@ -21,7 +21,7 @@ Public Class clsVypujcka
         Get
             ' A new record shows a placeholder plus the type name. A saved one shows the type name
             ' and the start date in short date format.
-            If IsNew Then Return Roos.GRS(3902) & " | " & TypVypujcky.Nazev
+            If IsNew Then Return Roos.GRS(3902) & " | " & If(TypVypujcky Is Nothing, "", TypVypujcky.Nazev)
             Return TypVypujcky.Nazev & " | " & Zacatek.ToShortDateString
         End Get
     End Property
