@@ -166,7 +166,7 @@ Public Class clsVyuctovaniSluzby
             Dim lKlient As String = "", lOddelovac As String = ""
             ' The client name and the separator appear only when the stay has a client. The result
             ' is then "client | start - end", or just "start - end".
-            If Sluzba.Ubytovani.Klient IsNot Nothing Then lKlient = Sluzba.Ubytovani.Klient.ToStringP : lOddelovac = " | "
+            If Sluzba.Ubytovani IsNot Nothing AndAlso Sluzba.Ubytovani.Klient IsNot Nothing Then lKlient = Sluzba.Ubytovani.Klient.ToStringP : lOddelovac = " | "
             Return lKlient & lOddelovac & Me.Zacatek.ToShortDateString & " - " & Me.Konec.ToShortDateString
         End Get
     End Property
