@@ -193,12 +193,15 @@ Public Class clsZadost
     Public ReadOnly Property Bonusy() As vcolBonusy
         Get
             ' A Static local in an instance property keeps one value per object. Once loaded
-            ' it is returned for the rest of the object's life.
+            ' it is returned until the object's Klient changes.
             Static mBonusy As vcolBonusy = Nothing
+            Static mBonusyIDKlienta As Integer = 0
             If Klient IsNot Nothing Then
-                If mBonusy Is Nothing Then
+                If mBonusy Is Nothing OrElse mBonusyIDKlienta <> Klient.ID Then
+                    If mBonusy IsNot Nothing Then RemoveHandler mBonusy.CollectionChanged, AddressOf Bonusy_Changed
                     colBonusy.NactiBonusy(Klient, Poradnik)
                     mBonusy = colBonusy.DejBonusy(Klient, Poradnik)
+                    mBonusyIDKlienta = Klient.ID
 
                     AddHandler mBonusy.CollectionChanged, AddressOf Bonusy_Changed
                 End If
@@ -214,10 +217,13 @@ Public Class clsZadost
     Public ReadOnly Property VsechnyBonusy() As vcolBonusy
         Get
             Static mVsechnyBonusy As vcolBonusy = Nothing
+            Static mVsechnyBonusyIDKlienta As Integer = 0
             If Klient IsNot Nothing Then
-                If mVsechnyBonusy Is Nothing Then
+                If mVsechnyBonusy Is Nothing OrElse mVsechnyBonusyIDKlienta <> Klient.ID Then
+                    If mVsechnyBonusy IsNot Nothing Then RemoveHandler mVsechnyBonusy.CollectionChanged, AddressOf Bonusy_Changed
                     colBonusy.NactiBonusy(Klient, Poradnik)
                     mVsechnyBonusy = colBonusy.DejVsechnyBonusy(Klient, Poradnik)
+                    mVsechnyBonusyIDKlienta = Klient.ID
 
                     AddHandler mVsechnyBonusy.CollectionChanged, AddressOf Bonusy_Changed
                 End If
