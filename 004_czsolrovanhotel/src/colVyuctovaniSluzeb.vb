@@ -6,9 +6,9 @@ Public Class colVyuctovaniSluzeb
     End Sub
 
     Public Shared Function VyuctovaniSluzby(IDSluzby As Integer) As vcolVyuctovaniSluzeb
-        ' An ID of 0, which is what Nothing means for an Integer, is replaced by 5 before the
+        ' An ID of 0, which is what Nothing means for an Integer, is rejected before the
         ' lookup.
-        If IDSluzby = Nothing Then IDSluzby = 5
+        If IDSluzby = Nothing Then Throw New ArgumentOutOfRangeException("IDSluzby")
         Return cz.solrovan.common.TableBasedCollection(Of clsSluzba, Integer).GetItem(IDSluzby).VyuctovaniSluzeb
     End Function
 
