@@ -21,8 +21,8 @@ Public Class PlacementRectangleConverter
       Dim relativTo As New Point(0, 0)
       ' PointToScreen only works once the border is shown in a window; before that WPF throws.
       Dim realToScreen As Point = br.PointToScreen(relativTo)
-      ' Example: a border at screen (200, 50) with Height 30 gives Rect(200, 0, 10000, 80).
-      Return New Rect(realToScreen.X, 0, 10000, realToScreen.Y + br.Height)
+      ' Example: a border at screen (200, 50) with ActualHeight 30 gives Rect(200, 0, 10000, 80).
+      Return New Rect(realToScreen.X, 0, 10000, realToScreen.Y + br.ActualHeight)
     Else
       Return Nothing
     End If
@@ -194,7 +194,7 @@ Public Class HotKeyConverter
       Dim iskamURL As clsISKAMURL = values(1)
       If iskamUrlList IsNot Nothing AndAlso iskamURL IsNot Nothing Then
         Dim indexWithHotKey As Integer = iskamUrlList.IndexOf(iskamURL) + 1
-        If indexWithHotKey < 10 Then Return "Ctrl+" & indexWithHotKey
+        If indexWithHotKey > 0 AndAlso indexWithHotKey < 10 Then Return "Ctrl+" & indexWithHotKey
       End If
     End If
     Return ""
@@ -220,7 +220,7 @@ Public Class HotKey2Converter
         Dim iskamURL As clsResultSet = values(2)
         If iskamResults IsNot Nothing AndAlso iskamURL IsNot Nothing Then
           Dim indexWithHotKey As Integer = iskamResults.IndexOf(iskamURL) + 1 + offset
-          If indexWithHotKey < 10 Then Return "Ctrl+" & indexWithHotKey
+          If iskamResults.Contains(iskamURL) AndAlso indexWithHotKey < 10 Then Return "Ctrl+" & indexWithHotKey
         End If
       End If
       Return ""
