@@ -449,7 +449,7 @@ Public Class MainWindowModel
 
     Public ReadOnly Property ComZavriAktualniZalozku As System.Windows.Input.ICommand
         Get
-            Return New clsGenericCommand(Sub() SelectedChildWindow.Closecom.Execute(Nothing))
+            Return New clsGenericCommand(Sub() If Not SelectedChildWindow Is Nothing Then SelectedChildWindow.Closecom.Execute(Nothing))
         End Get
     End Property
 
@@ -461,13 +461,13 @@ Public Class MainWindowModel
 
     Public ReadOnly Property ComDalsiHighLighted As System.Windows.Input.ICommand
         Get
-            Return New clsGenericCommand(Sub() SearchEngine.DalsiHighLightedResult())
+            Return New clsGenericCommand(Sub() If Not SearchEngine Is Nothing Then SearchEngine.DalsiHighLightedResult())
         End Get
     End Property
 
     Public ReadOnly Property ComPredchoziHighLighted As System.Windows.Input.ICommand
         Get
-            Return New clsGenericCommand(Sub() SearchEngine.PredchoziHighLightedResult())
+            Return New clsGenericCommand(Sub() If Not SearchEngine Is Nothing Then SearchEngine.PredchoziHighLightedResult())
         End Get
     End Property
 
