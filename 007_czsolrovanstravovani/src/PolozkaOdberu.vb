@@ -413,8 +413,8 @@ Public Class PolozkaOdberu
         Dim SoucinFaktura As Decimal = Me.PocetPolozek * Me.VypoctenaCena.CastkaFaktura
         ' Math.Ceiling rounds toward positive infinity, so negative amounts move toward zero. The
         ' setters raise the change events.
-        Me.Cena = Math.Ceiling(Convert.ToDouble(SoucinHotove) * Math.Pow(10, clsVydej.PocetMistZaokrouhleniPolozky)) / Math.Pow(10, clsVydej.PocetMistZaokrouhleniPolozky)
-        Me.CenaFaktura = Math.Ceiling(Convert.ToDouble(SoucinFaktura) * Math.Pow(10, clsVydej.PocetMistZaokrouhleniPolozky)) / Math.Pow(10, clsVydej.PocetMistZaokrouhleniPolozky)
+        Me.Cena = Math.Ceiling(SoucinHotove * CDec(Math.Pow(10, clsVydej.PocetMistZaokrouhleniPolozky))) / CDec(Math.Pow(10, clsVydej.PocetMistZaokrouhleniPolozky))
+        Me.CenaFaktura = Math.Ceiling(SoucinFaktura * CDec(Math.Pow(10, clsVydej.PocetMistZaokrouhleniPolozky))) / CDec(Math.Pow(10, clsVydej.PocetMistZaokrouhleniPolozky))
     End Sub
 
 End Class

@@ -220,4 +220,33 @@ Namespace Stravovani
 
     End Class
 
+    Public Class PolozkaOdberuTests
+
+        ''' <summary>
+        ''' Cena položky = jednotková cena × počet, nahoru na PocetMistZaokrouhleniPolozky míst;
+        ''' přesná částka na dvě místa (1,10 × 1) se nezvedne o haléř.
+        ''' </summary>
+        <Fact>
+        Public Sub CenaPolozkyPresneNaDveMistaSeNezvedne()
+            TableBasedCollection(Of clsLOCVypoctenaCena, Integer).SetSharedTable(Tabulka("LOCVypocteneCeny",
+                "ID:Int32, CastkaHotove:Decimal, CastkaFaktura:Decimal", {1710, 1.1D, 0.35D}))
+            Dim Puvodni = clsVydej.PocetMistZaokrouhleniPolozky
+            clsVydej.PocetMistZaokrouhleniPolozky = 2
+            Try
+                Dim Polozka As New PolozkaOdberu("Guláš", 0D, 21)
+                Polozka.VypoctenaCena = TableBasedCollection(Of clsLOCVypoctenaCena, Integer).GetItem(1710)
+                Polozka.PocetPolozek = 1
+                Assert.Equal(1.1D, Polozka.Cena)
+                Assert.Equal(0.35D, Polozka.CenaFaktura)
+                Polozka.PocetPolozek = 0.3D
+                ' 1,10 × 0,3 = 0,33 přesně; 0,35 × 0,3 = 0,105 nahoru 0,11.
+                Assert.Equal(0.33D, Polozka.Cena)
+                Assert.Equal(0.11D, Polozka.CenaFaktura)
+            Finally
+                clsVydej.PocetMistZaokrouhleniPolozky = Puvodni
+            End Try
+        End Sub
+
+    End Class
+
 End Namespace
