@@ -206,6 +206,7 @@ Public Class colLOCObjednavkyStravovani
 
     Public Overloads Shared Function DejObjednavkuStravovani(Karta As clsLOCKarta) As clsLOCObjednavkaStravovani
         Dim IDObjednavky As Integer? = StravovaniDB.DejIDObjednavkyStravovani(Karta)
+        If Not IDObjednavky.HasValue Then Return Nothing
         Dim vysl As clsLOCObjednavkaStravovani = colLOCObjednavkyStravovani.GetItem(IDObjednavky)
         Return vysl
     End Function
