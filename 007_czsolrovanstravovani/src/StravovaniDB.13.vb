@@ -25,12 +25,12 @@ Partial Public Class StravovaniDB
         Dim aTable As DataTable
 
         Dim aSQL As New StringBuilder
-        aSQL.AppendLine("SELECT IDLOCProdukty as ID")
+        aSQL.AppendLine("SELECT DISTINCT IDLOCProdukty as ID")
         aSQL.AppendLine("FROM LOCJidelnicky")
         aSQL.AppendLine("WHERE DatumVydeje=" & clsSQLDatabase.NotNull(Datum))
         aTable = LocalDB.SQL(aSQL.ToString)
-        ' The key lets callers use Rows.Find by ID. It holds only if each product appears once on
-        ' that date; otherwise setting it throws.
+        ' The key lets callers use Rows.Find by ID. DISTINCT returns each product once for the
+        ' date, even when it is served at several times.
         aTable.PrimaryKey = {aTable.Columns("ID")}
         Return aTable
     End Function
@@ -41,10 +41,9 @@ Partial Public Class StravovaniDB
         Dim aSQL As New StringBuilder
         aSQL.AppendLine("SELECT P.* ")
         aSQL.AppendLine("FROM LOCProdukty P ")
-        aSQL.AppendLine("INNER JOIN LOCJidelnicky J ON J.IDLOCProdukty = P.ID")
-        aSQL.AppendLine("WHERE J.DatumVydeje = " & clsSQLDatabase.NotNull(Datum) & "AND P.CarovyKod=" & clsSQLDatabase.NotNull(Kod))
+        aSQL.AppendLine("WHERE EXISTS (SELECT 1 FROM LOCJidelnicky J WHERE J.IDLOCProdukty = P.ID AND J.DatumVydeje = " & clsSQLDatabase.NotNull(Datum) & ") AND P.CarovyKod=" & clsSQLDatabase.NotNull(Kod))
         aTable = LocalDB.SQL(aSQL.ToString)
-        ' An ID is returned only when the join yields exactly one row. Zero or several rows give
+        ' An ID is returned only when the query yields exactly one row. Zero or several rows give
         ' Nothing.
         If aTable.Rows.Count = 1 Then
             Return aTable.Rows(0)("ID")
@@ -117,9 +116,9 @@ Partial Public Class StravovaniDB
         ' pass. The loop runs once per row counted at the start: three rows give three passes.
         aSQL.AppendLine("WHILE(@Counter < @Length) ")
         aSQL.AppendLine("BEGIN ")
-        aSQL.AppendLine("   SET @IDTypyProduktu = (SELECT TOP(1) IDTypyProduktu FROM @Zmeny)")
-        aSQL.AppendLine("   SET @IDTypyObjednavekStravovani = (SELECT TOP(1) IDTypyObjednavekStravovani FROM @Zmeny)")
-        aSQL.AppendLine("   SET @IDkSazbyDPH = (SELECT TOP(1) IDkSazbyDPH FROM @Zmeny)")
+        aSQL.AppendLine("   SET @IDTypyProduktu = (SELECT TOP(1) IDTypyProduktu FROM @Zmeny ORDER BY IDTypyProduktu, IDTypyObjednavekStravovani, IDkSazbyDPH)")
+        aSQL.AppendLine("   SET @IDTypyObjednavekStravovani = (SELECT TOP(1) IDTypyObjednavekStravovani FROM @Zmeny ORDER BY IDTypyProduktu, IDTypyObjednavekStravovani, IDkSazbyDPH)")
+        aSQL.AppendLine("   SET @IDkSazbyDPH = (SELECT TOP(1) IDkSazbyDPH FROM @Zmeny ORDER BY IDTypyProduktu, IDTypyObjednavekStravovani, IDkSazbyDPH)")
         aSQL.AppendLine("   UPDATE TypyProduktuDPH ")
         aSQL.AppendLine("   SET IDUzivateleZrusil = @Logged, Zruseno = GETDATE(), Zmenil = @Logged, Zmeneno = GETDATE() ")
         ' Only an active entry starting exactly on @Datum is cancelled. Entries with an earlier
@@ -127,7 +126,7 @@ Partial Public Class StravovaniDB
         aSQL.AppendLine("   WHERE Zacatek = @Datum AND IDTypyProduktu = @IDTypyProduktu AND IDTypyObjednavekStravovani = @IDTypyObjednavekStravovani AND Zruseno IS NULL ")
         aSQL.AppendLine("   INSERT INTO TypyProduktuDPH(IDTypyProduktu, IDTypyObjednavekStravovani, IDkSazbyDPH, Zacatek, IDUzivateleZadal, Zadano, Zmenil, Zmeneno) ")
         aSQL.AppendLine("   VALUES(@IDTypyProduktu, @IDTypyObjednavekStravovani, @IDkSazbyDPH, @Datum, @Logged, GETDATE(), @Logged, GETDATE()) ")
-        aSQL.AppendLine("   DELETE TOP(1) FROM @Zmeny")
+        aSQL.AppendLine("   DELETE TOP(1) FROM @Zmeny WHERE IDTypyProduktu = @IDTypyProduktu AND IDTypyObjednavekStravovani = @IDTypyObjednavekStravovani AND IDkSazbyDPH = @IDkSazbyDPH")
         aSQL.AppendLine("   SET @Counter += 1 ")
         aSQL.AppendLine("END ")
         aSQL.AppendLine("COMMIT TRAN")
