@@ -72,6 +72,7 @@ Partial Public Class StravovaniDB
         SQLtext.AppendLine("   SET @Counter += 1 ")
         SQLtext.AppendLine("END")
         SQLtext.AppendLine("CLOSE Kursor")
+        SQLtext.AppendLine("DEALLOCATE Kursor")
 
         SQLtext.AppendLine("COMMIT TRAN")
 
@@ -121,6 +122,8 @@ Partial Public Class StravovaniDB
         SQLtext.AppendLine("COMMIT TRAN")
 
         SQLtext.AppendLine(TableBasedCollection(Of clsSkladovaCena, Integer).LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM #Zmeny)")
+        SQLtext.AppendLine("DROP TABLE #Zkopiruj")
+        SQLtext.AppendLine("DROP TABLE #Zmeny")
         Dim result As DataTable = RemoteDB.SQL(SQLtext.ToString)
         colSkladoveCeny.UpdateSharedTable(result)
     End Sub
@@ -165,6 +168,8 @@ Partial Public Class StravovaniDB
 
         'Načtení změněných záznamů
         SQLtext.AppendLine(TableBasedCollection(Of clsSkladovaCena, Integer).LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM #Zmeny)")
+        SQLtext.AppendLine("DROP TABLE #Zkopiruj")
+        SQLtext.AppendLine("DROP TABLE #Zmeny")
         Dim result As DataTable = RemoteDB.SQL(SQLtext.ToString)
         colSkladoveCeny.UpdateSharedTable(result)
     End Sub
@@ -211,7 +216,7 @@ Partial Public Class StravovaniDB
             SQLtext.AppendLine("       FROM SkladoveCeny SC")
             SQLtext.AppendLine("       INNER JOIN #Temp T ON T.IDProdukty=SC.IDProdukty")
             SQLtext.AppendLine("           AND T.IDProvozy=SC.IDProvozy AND T.Datum=@Datum")
-            SQLtext.AppendLine("       WHERE Zacatek>=@Datum")
+            SQLtext.AppendLine("       WHERE Zacatek>=@Datum AND SC.Zruseno IS NULL")
             SQLtext.AppendLine("       AND NOT EXISTS(SELECT * FROM #Temp T2 WHERE T2.IDProdukty=SC.IDProdukty")
             SQLtext.AppendLine("           AND T2.IDProvozy=SC.IDProvozy AND T2.Datum=SC.Zacatek")
             SQLtext.AppendLine("           AND T2.SkladovaCena=SC.Cena);")
@@ -243,6 +248,7 @@ Partial Public Class StravovaniDB
             SQLtext.AppendLine("   CLOSE Datumy")
             ' Releases the cursor name so this can run again on the same connection.
             SQLtext.AppendLine("   DEALLOCATE Datumy")
+            SQLtext.AppendLine("   DROP TABLE #Temp")
             SQLtext.AppendLine("END")
 
             ' Nothing is reloaded into the shared table of clsSkladovaCena here, unlike in the
