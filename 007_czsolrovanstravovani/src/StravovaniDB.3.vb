@@ -203,7 +203,7 @@ Partial Public Class StravovaniDB
         ' Produkty is joined only for the category filter. When the filter is set, the IN
         ' condition drops rows that have no matching product.
         SQL.AppendLine("LEFT JOIN Produkty P ON P.ID = J.IDProdukty")
-        SQL.AppendLine("WHERE J.DatumVydeje = @DatumZ AND J.IDDobyVydeje = @IDDobaVydejeZ AND J.IDProvozy = @IDProvozZ")
+        SQL.AppendLine("WHERE J.DatumVydeje = @DatumZ AND J.IDDobyVydeje = @IDDobaVydejeZ AND J.IDProvozy = @IDProvozZ AND J.Zruseno IS NULL")
         ' Any existing target row for the product, cancelled or not, prevents it from being copied
         ' again.
         SQL.AppendLine("AND J.IDProdukty NOT IN (SELECT IDProdukty FROM Jidelnicky ")
