@@ -45,7 +45,7 @@ Partial Public Class StravovaniDB
         Dotaz.AppendLine("				INNER JOIN [" & ActualServerName & "].[" & ActualSystemCatalog & "].[dbo].[TypyKont] TK ON KO2.IDTypyKont=TK.ID")
         ' Only the account type with ID 0 and types whose ProTypySluzeb contains MEN are summed.
         Dotaz.AppendLine("				WHERE TK.ID=0 OR TK.ProTypySluzeb LIKE '%MEN%'")
-        Dotaz.AppendLine("				GROUP BY IDKlienti, Konto")
+        Dotaz.AppendLine("				GROUP BY KO2.IDKlienti")
         Dotaz.AppendLine("				) KO ON KO.IDKlienti=K.ID")
         ' A change to the client row or to any of its matched accounts is enough to send the
         ' client again.
