@@ -370,7 +370,7 @@ Partial Public Class StravovaniDB
                 ' An order with no start counts as started; an order with no end counts as open.
                 SQL.AppendLine("ISNULL(O.Zacatek,CONVERT(DATETIME,'1900-01-01',120))<=@Konec AND")
             Else
-                SQL.AppendLine("O.Konec >=GETDATE() AND")
+                SQL.AppendLine("ISNULL(O.Konec, CONVERT(DATETIME,'2222-01-01',120)) >=GETDATE() AND")
             End If
             If Zacatek.HasValue Then
                 SQL.AppendLine("ISNULL(O.Konec, CONVERT(DATETIME,'2222-01-01',120))>=@Zacatek AND")
