@@ -387,7 +387,7 @@ Public Class StravovaniDB
             RemoteDB.SQL(sc.ToString)
             colVypocteneCeny.UpdateSharedTable()
         Catch ex As Exception
-            'Stejně se nikdy nikam nepřihlašuje, když procedura selže....
+            Throw
         Finally
             Try
                 Dim Prikaz As New StringBuilder
