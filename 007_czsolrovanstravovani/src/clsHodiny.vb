@@ -23,10 +23,12 @@ Public Class clsHodiny
             ' The current time is cut to whole seconds plus 100 ms, so ticks fall just after
             ' each second boundary. For example, at 10:15:42.730 the first tick comes at
             ' 10:15:43.100, about 370 ms later.
-            Dim aktualniCasZaokrouhlenyNaSekundy As Date = New Date(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, Now.Second, 100, DateTimeKind.Local)
+            Dim ted As Date = Now
+            Dim aktualniCasZaokrouhlenyNaSekundy As Date = New Date(ted.Year, ted.Month, ted.Day, ted.Hour, ted.Minute, ted.Second, 100, DateTimeKind.Local)
             Dim prvniVyvolaniNaTimeru As Date = aktualniCasZaokrouhlenyNaSekundy.AddSeconds(1)
-            mTimer = New Threading.Timer(AddressOf ZmenaCasu, Nothing, prvniVyvolaniNaTimeru - Now, TimeSpan.FromSeconds(1))
+            mTimer = New Threading.Timer(AddressOf ZmenaCasu, Nothing, prvniVyvolaniNaTimeru - ted, TimeSpan.FromSeconds(1))
         Catch ex As Exception
+            Throw
         End Try
 
     End Sub
