@@ -312,12 +312,14 @@ Public Class clsLOCOdber
     End Sub
 
     ''' <summary>
-    ''' Rebuilds the total from scratch. Unlike PolozkyChanged, this sum does not skip preorders.
+    ''' Rebuilds the total from scratch. Like PolozkyChanged, this sum skips preorders.
     ''' </summary>
     Public Sub PrepoctiCelkovyOdber()
         mCelkovyOdberNeZaokr = 0
         For Each Polozka As PolozkaOdberu In PolozkyOdberu
-            mCelkovyOdberNeZaokr += Polozka.Cena
+            If Polozka.JeObjednavka = False Then
+                mCelkovyOdberNeZaokr += Polozka.Cena
+            End If
         Next
         CelkovyOdber = Math.Ceiling(mCelkovyOdberNeZaokr * (10 ^ clsVydej.PocetMistZaokrouhleni)) / (10 ^ clsVydej.PocetMistZaokrouhleni)
     End Sub
@@ -356,10 +358,10 @@ Public Class clsLOCOdber
                 Dim lPocetPolozek As Integer = PolozkaOdberu.PocetPolozek
                 Dim lZbyva As Integer = lOmezeni.Narok - lOmezeni.PocetOdebranych
                 ' Example: Narok 5 and PocetOdebranych 3 give lZbyva 2. With PocetPolozek 4, 2 < 3
-                ' holds, so the count becomes 5, PocetOdebranych becomes 4, and a split-off item
+                ' holds, so the count becomes 3, PocetOdebranych becomes 4, and a split-off item
                 ' with count 4 - 2 - 1 = 1 is added.
                 If lZbyva < lPocetPolozek - 1 Then
-                    PolozkaOdberu.PocetPolozek += 1
+                    PolozkaOdberu.PocetPolozek = lZbyva + 1
                     lOmezeni.PocetOdebranych += 1
                     Dim lCena As clsLOCVypoctenaCena = PolozkaOdberu.VypoctenaCena
                     Dim lNeni As Boolean
@@ -390,6 +392,9 @@ Public Class clsLOCOdber
             Next
             If mGuidyPohledavekNaDoklad.Count > 0 Then
                 Dim lDoklad As sys.clsDoklad
+                If mKlientVzdalena Is Nothing Then
+                    mKlientVzdalena = common.TableBasedCollection(Of sys.clsKlient, Integer).GetItem(mKlient.ID)
+                End If
                 lDoklad = sys.clsDoklad.VytvorDD(mKlientVzdalena, mGuidyPohledavekNaDoklad, Nothing, Nothing)
                 lDoklad.Tisk()
                 lDoklad.SaveMe()
