@@ -30,11 +30,13 @@ Public Class clsLOCZamestnanecNaProvoze
     End Property
 
     ''' <summary>
-    ''' Needs IDLOCKlienti to be set. With no client, LOCKlient is Nothing.
+    ''' With no client (IDLOCKlienti empty), LOCKlient is Nothing and the name is empty.
     ''' </summary>
     Public ReadOnly Property JmenoAPrijmeni() As String
         Get
-            Return LOCKlient.JmenoAPrijmeni
+            Dim Klient As clsLOCKlient = LOCKlient
+            If Klient Is Nothing Then Return String.Empty
+            Return Klient.JmenoAPrijmeni
         End Get
     End Property
 
