@@ -118,10 +118,9 @@ Public Class clsSouctyOdberuNaKartachPoDnech
             souhrnareFaktJidlo += CastkaFaktJidlo_
         Next
 
-        ' With no rows at all, nothing is added to the document. The same exit is taken when
-        ' the last card's cash and invoiced totals are both zero; that card's table and
-        ' section are then not added.
-        If (souhrnareRealJidlo = 0 AndAlso souhrnareFaktJidlo = 0) Then Exit Sub
+        ' With no rows at all, nothing is added to the document. A last card whose cash and
+        ' invoiced totals are both zero is still added with its subtotal.
+        If (Not IdKartyPredchozi.HasValue) Then Exit Sub
         'Vypisu souhrn za jednotlive stravnky         
         Dim row4 As New TableRow()
         row4.Cells.Add(New TableCell(New Paragraph()))
