@@ -13,7 +13,7 @@ Partial Public Class clsVypoctenaCena
   ''' </summary>
   Public ReadOnly Property CenaCelkem() As Decimal
     Get
-      Return CastkaHotove + CastkaFaktura
+      Return CastkaHotove + CastkaFaktura.GetValueOrDefault()
     End Get
   End Property
 

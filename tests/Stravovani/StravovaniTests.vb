@@ -249,4 +249,17 @@ Namespace Stravovani
 
     End Class
 
+    Public Class VypoctenaCenaTests
+
+        ''' <summary>Cena celkem bez částky na fakturu je jen hotovostní částka.</summary>
+        <Fact>
+        Public Sub CenaCelkemBezCastkyNaFakturu()
+            TableBasedCollection(Of clsVypoctenaCena, Integer).SetSharedTable(Tabulka("VypocteneCeny",
+                "ID:Int32, CastkaHotove:Decimal, CastkaFaktura:Decimal", {81, 80D, 20D}, {82, 45.5D, Nothing}))
+            Assert.Equal(100D, TableBasedCollection(Of clsVypoctenaCena, Integer).GetItem(81).CenaCelkem)
+            Assert.Equal(45.5D, TableBasedCollection(Of clsVypoctenaCena, Integer).GetItem(82).CenaCelkem)
+        End Sub
+
+    End Class
+
 End Namespace
