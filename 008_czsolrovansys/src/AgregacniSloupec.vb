@@ -52,8 +52,9 @@ Public Class AgregacniSloupec
 
     Public Property SQL As String
         Get
-            ' XML loading reads SQL through InnerXml, which keeps < and > escaped; they are
-            ' turned back here, so a stored "x &lt; 5" reads as "x < 5".
+            ' Turns any &lt; and &gt; left in the text into < and >, so a stored "x &lt; 5"
+            ' reads as "x < 5".
+            If mSQL Is Nothing Then Return Nothing
             Return mSQL.Replace("&gt;", ">").Replace("&lt;", "<")
         End Get
         Set(value As String)
@@ -96,9 +97,8 @@ Public Class AgregacniSloupec
         Get
             Dim xd As New System.Xml.XmlDocument, xe As System.Xml.XmlElement
             xd.LoadXml("<AGREG />")
-            ' InnerText escapes < and > on write, and the SQL getter reverses this on read.
+            ' InnerText escapes < and > on write, and InnerText reverses this on read.
             If Me.SQL <> "" Then xe = xd.DocumentElement.AppendChild(xd.CreateElement("SQL")) : xe.InnerText = Me.SQL
-            If Me.Nazev <> "" Then xd.DocumentElement.AppendChild(xd.CreateElement("NAZEV")).AppendChild(xd.CreateTextNode(Me.Nazev))
             If Me.Nazev <> "" Then xd.DocumentElement.AppendChild(xd.CreateElement("NAZEV")).AppendChild(xd.CreateTextNode(Me.Nazev))
             If Me.Format <> "" Then xd.DocumentElement.AppendChild(xd.CreateElement("FORMAT")).InnerText = Me.Format
             ' Both flags are always written, as "1" or "0", even when empty fields are
@@ -127,9 +127,9 @@ Public Class AgregacniSloupec
                 xd.LoadXml(Value)
                 ' A missing SQL or NAZEV element keeps the current value, but a missing FORMAT
                 ' clears the format.
-                xn = xd.DocumentElement.SelectSingleNode("SQL") : If xn Is Nothing = False Then Me.SQL = xn.InnerXml
-                xn = xd.DocumentElement.SelectSingleNode("NAZEV") : If xn Is Nothing = False Then Me.Nazev = xn.InnerXml
-                xn = xd.DocumentElement.SelectSingleNode("FORMAT") : If xn Is Nothing = False Then Me.Format = xn.InnerXml Else Me.Format = ""
+                xn = xd.DocumentElement.SelectSingleNode("SQL") : If xn Is Nothing = False Then Me.SQL = xn.InnerText
+                xn = xd.DocumentElement.SelectSingleNode("NAZEV") : If xn Is Nothing = False Then Me.Nazev = xn.InnerText
+                xn = xd.DocumentElement.SelectSingleNode("FORMAT") : If xn Is Nothing = False Then Me.Format = xn.InnerText Else Me.Format = ""
                 xn = xd.DocumentElement.SelectSingleNode("RAZENI")
                 If xn Is Nothing = False Then
                     ' Any value other than "asc" or "vzestupne", for example "desc", means

@@ -98,4 +98,28 @@ Namespace Sys
         End Sub
     End Class
 
+    ''' <summary>Nastavení sloupce a pole přehledu (clsPrehled pod Mono nenačte WPF, prvek bez přehledu).</summary>
+    Public Class SysAgregacniSloupecTests
+        Friend Shared Function Novy(Of T)() As T
+            Dim Prvek = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(T))
+            GetType(clsPropertyChangedBase).GetConstructor(Type.EmptyTypes).Invoke(Prvek, Nothing)
+            Return CType(Prvek, T)
+        End Function
+
+        <Fact>
+        Public Sub NovySloupecDaXMLANazevSAmpersandemPrezijeUlozeni()
+            Dim a = Novy(Of AgregacniSloupec)()
+            Assert.Contains("<RAZENI>Vzestupne</RAZENI>", a.XML)
+            a.XML = "<AGREG><SQL>P.Typ &amp; 4 = 4 AND P.Cena &lt; 5</SQL><NAZEV>Tržby &amp; DPH</NAZEV><FORMAT>N2</FORMAT></AGREG>"
+            Assert.Equal("P.Typ & 4 = 4 AND P.Cena < 5", a.SQL)
+            Assert.Equal("Tržby & DPH", a.Nazev)
+            Dim Ulozeno = a.XML
+            Assert.Single(Text.RegularExpressions.Regex.Matches(Ulozeno, "<NAZEV>"))
+            a.XML = Ulozeno
+            Assert.Equal("P.Typ & 4 = 4 AND P.Cena < 5", a.SQL)
+            Assert.Equal("Tržby & DPH", a.Nazev)
+        End Sub
+    End Class
+
+
 End Namespace
