@@ -71,6 +71,7 @@ Public Class DBBase
             sSql.AppendLine("FROM (")
             For i As Integer = 1 To FTPohledy.Length
                 If i > 1 Then sSql.AppendLine("UNION")
+                sSql.AppendLine("SELECT ID FROM (")
                 If HledamePresne Then
                     sSql.AppendLine("SELECT ID FROM " & FTPohledy(i - 1))
                 Else
@@ -102,6 +103,7 @@ Public Class DBBase
                         sSql.AppendLine("ORDER BY ID DESC")
                     End If
                 End If
+                sSql.AppendLine(") FTC" & i)
             Next
 
             sSql.AppendLine(") FT")

@@ -122,4 +122,20 @@ Namespace Sys
     End Class
 
 
+    ''' <summary>Hledání ve dvou fulltextových pohledech bez plusu: každá větev UNION má TOP a ORDER BY ve vlastní odvozené tabulce.</summary>
+    Public Class SysHledaniViceFTPohledyTests
+        <Fact>
+        Public Sub KazdaVetevUnionMaRazeniUvnitrOdvozeneTabulky()
+            SysTestData.Zajisti()
+            Dim s = CStr(GetType(DBBase).GetMethod("HledejVPohleduBase", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static, Nothing,
+                        {GetType(String), GetType(String), GetType(Dictionary(Of String, String)), GetType(DBBase.VyhledavaciVlastnosti), GetType(String()), GetType(String)}, Nothing) _
+                        .Invoke(Nothing, New Object() {"vKlienti", "novak", Nothing, DBBase.VyhledavaciVlastnosti.Zadne, New String() {"vKlientiFT", "vKlientiFT2"}, "P.ID"}))
+            Dim NL = Environment.NewLine
+            Assert.Contains("FROM (" & NL & "SELECT ID FROM (" & NL & "SELECT TOP 1000 ID FROM vKlientiFT" & NL, s)
+            Assert.Contains("ORDER BY ID DESC" & NL & ") FTC1" & NL & "UNION" & NL & "SELECT ID FROM (" & NL & "SELECT TOP 1000 ID FROM vKlientiFT2" & NL, s)
+            Assert.Contains("ORDER BY ID DESC" & NL & ") FTC2" & NL & ") FT" & NL, s)
+        End Sub
+    End Class
+
+
 End Namespace
