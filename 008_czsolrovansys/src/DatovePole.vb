@@ -30,8 +30,9 @@ Public Class DatovePole
 
     Public Property SQL As String
         Get
-            ' Undoes the &lt; and &gt; escaping that InnerXml keeps when SQL is loaded, for
+            ' Turns any &lt; and &gt; left in the text into < and >, for
             ' example "a &gt; b" becomes "a > b".
+            If mSQL Is Nothing Then Return Nothing
             Return mSQL.Replace("&gt;", ">").Replace("&lt;", "<")
         End Get
         Set(value As String)
@@ -91,10 +92,10 @@ Public Class DatovePole
                 ' No resolver is set, so loading never fetches external DTDs or entities.
                 xd.XmlResolver = Nothing
                 xd.LoadXml(value)
-                xn = xd.DocumentElement.SelectSingleNode("SQL") : If xn Is Nothing = False Then Me.SQL = xn.InnerXml
+                xn = xd.DocumentElement.SelectSingleNode("SQL") : If xn Is Nothing = False Then Me.SQL = xn.InnerText
                 ' A missing NAZEV element gives the caption "(empty)", not an empty string.
-                xn = xd.DocumentElement.SelectSingleNode("NAZEV") : If xn Is Nothing = False Then Me.Nazev = xn.InnerXml Else Me.Nazev = "(empty)"
-                xn = xd.DocumentElement.SelectSingleNode("FORMAT") : If xn Is Nothing = False Then Me.Format = xn.InnerXml Else Me.Format = ""
+                xn = xd.DocumentElement.SelectSingleNode("NAZEV") : If xn Is Nothing = False Then Me.Nazev = xn.InnerText Else Me.Nazev = "(empty)"
+                xn = xd.DocumentElement.SelectSingleNode("FORMAT") : If xn Is Nothing = False Then Me.Format = xn.InnerText Else Me.Format = ""
                 ' Parsing ignores case, so "center" works. An unknown name throws, and a
                 ' missing element gives Left.
                 xn = xd.DocumentElement.SelectSingleNode("ALIGN") : If xn Is Nothing = False Then Me.Align = [Enum].Parse(GetType(HorizontalAlignment), xn.InnerXml, True) Else Me.Align = HorizontalAlignment.Left
