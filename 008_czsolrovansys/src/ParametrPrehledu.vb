@@ -125,6 +125,7 @@ Public Class ParametrPrehledu
 				mVychoziHodnota = ""
 				OnPropertyChanged("Typ")
 				ZapisParametryPrehleduDoXML()
+				obnovKolekciSQLEnum()
 			End If
 
 		End Set
@@ -461,7 +462,7 @@ Public Class ParametrPrehledu
 					Case Typy.CeleCislo
 						OnPropertyChanged("VychoziHodnotaInt")
 					Case Typy.DateJeden, Typy.DateTimeJeden, Typy.DateMesic
-						OnPropertyChanged("VychoziHodnotaDatumZacatekEnum")
+						OnPropertyChanged("VychoziHodnotaDatumEnum")
 					Case Typy.DateRozsah, Typy.DateTimeRozsah
 						OnPropertyChanged("VychoziHodnotaDatumKonecEnum")
 						OnPropertyChanged("VychoziHodnotaDatumZacatekEnum")
@@ -734,14 +735,14 @@ Public Class ParametrPrehledu
 
 			lDokument.DocumentElement.AppendChild(lDokument.CreateElement("TYP")).InnerText = Typ.ToString
 
-			' Prompt returns Nazev when no prompt is set, so PROMPT is written whenever a name
-			' exists and equals the name after reloading.
+			' Prompt returns Nazev when no prompt is set, so the raw field is written and PROMPT
+			' is omitted when no explicit prompt exists.
 			If Not Nazev = "" Then
 				lDokument.DocumentElement.AppendChild(lDokument.CreateElement("NAZEV")).AppendChild(lDokument.CreateTextNode(Nazev))
 			End If
 
-			If Not Prompt = "" Then
-				lDokument.DocumentElement.AppendChild(lDokument.CreateElement("PROMPT")).AppendChild(lDokument.CreateTextNode(Prompt))
+			If Not String.IsNullOrEmpty(mPrompt) Then
+				lDokument.DocumentElement.AppendChild(lDokument.CreateElement("PROMPT")).AppendChild(lDokument.CreateTextNode(mPrompt))
 			End If
 
 			If Not SQLEnumDotaz = "" Then
@@ -792,12 +793,12 @@ Public Class ParametrPrehledu
 
 				lNode = lDokument.DocumentElement.SelectSingleNode("PROMPT")
 				If Not lNode Is Nothing Then
-					mPrompt = lNode.InnerXml
+					mPrompt = lNode.InnerText
 				End If
 
 				lNode = lDokument.DocumentElement.SelectSingleNode("SQLENUMDOTAZ")
 				If Not lNode Is Nothing Then
-					mSQLEnumDotaz = lNode.InnerXml
+					mSQLEnumDotaz = lNode.InnerText
 					' TYP is read before this point, so the refresh sees the new type. Reading the
 					' query element first would build the list against the previous type.
 					obnovKolekciSQLEnum()
@@ -809,7 +810,7 @@ Public Class ParametrPrehledu
 
 				lNode = lDokument.DocumentElement.SelectSingleNode("VYCHOZIHODNOTA")
 				If Not lNode Is Nothing Then
-					mVychoziHodnota = lNode.InnerXml
+					mVychoziHodnota = lNode.InnerText
 				End If
 			End If
 		End Set

@@ -138,4 +138,20 @@ Namespace Sys
     End Class
 
 
+    ''' <summary>Parametr přehledu uložený do XML: výzva, která není zadaná, a texty s ampersandem.</summary>
+    Public Class SysParametrPrehleduXMLTests
+        <Fact>
+        Public Sub VyzvaBezZadaniSeNeukladaTextySeCtouBezEntit()
+            Dim p = SysParametrPrehleduTests.Parametr("<PARAM><TYP>Text</TYP><NAZEV>Stav</NAZEV></PARAM>")
+            Assert.Equal("Stav", p.Prompt)
+            Assert.DoesNotContain("<PROMPT>", p.XML)
+
+            Dim s = SysParametrPrehleduTests.Parametr("<PARAM><TYP>Text</TYP><NAZEV>Firma</NAZEV><PROMPT>Firma &amp; fakulta</PROMPT><VYCHOZIHODNOTA>A &amp; B</VYCHOZIHODNOTA></PARAM>")
+            s = SysParametrPrehleduTests.Parametr(s.XML)
+            Assert.Equal("Firma & fakulta", s.Prompt)
+            Assert.Equal("A & B", s.VychoziHodnota)
+        End Sub
+    End Class
+
+
 End Namespace

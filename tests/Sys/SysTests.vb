@@ -294,7 +294,7 @@ Namespace Sys
     ''' <summary>S7: hodnota parametru přehledu (text z URL) čtená a zapisovaná podle typu parametru.</summary>
     Public Class SysParametrPrehleduTests
         ''' <summary>Parametr bez přehledu (clsPrehled pod Mono nenačte WPF), typ a výchozí hodnota z XML.</summary>
-        Private Shared Function Parametr(Xml As String) As ParametrPrehledu
+        Friend Shared Function Parametr(Xml As String) As ParametrPrehledu
             Dim p = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(ParametrPrehledu)), ParametrPrehledu)
             GetType(clsViewModelBase).GetConstructor(Type.EmptyTypes).Invoke(p, Nothing)
             p.XML = Xml
