@@ -273,7 +273,7 @@ Partial Class SystemDB
     End Function
 
     Friend Shared Sub PromitniPrehledyDoDB(PrehledyDT As DataTable)
-        If (PrehledyDT IsNot Nothing) AndAlso (PrehledyDT.Rows.Count > 1) Then
+        If (PrehledyDT IsNot Nothing) AndAlso (PrehledyDT.Rows.Count > 0) Then
             Dim lCmd As New Text.StringBuilder
 
             ' Rows are written with their own IDs, which IDENTITY_INSERT allows on the identity
