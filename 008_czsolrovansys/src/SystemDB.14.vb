@@ -130,6 +130,7 @@ Partial Friend Class SystemDB
         strSQL.AppendLine("SET Jednotka=Z.Jednotka, NakupValuty=Z.NakupValuty, ProdejValuty=Z.ProdejValuty, Zmeneno=GETDATE(), Zmenil=@Logged")
         strSQL.AppendLine("FROM KurzyMen KM")
         strSQL.AppendLine("INNER JOIN (SELECT DISTINCT IDMeny, Jednotka, NakupValuty, ProdejValuty, GETDATE() AS Datum FROM @Zmeny) Z ON Z.IDMeny=KM.IDMeny AND DATEDIFF(day, Z.Datum, KM.PlatnostOd)=0")
+        strSQL.AppendLine("WHERE KM.Zruseno IS NULL")
         strSQL.AppendLine("")
         strSQL.AppendLine("INSERT INTO KurzyMen (IDMeny, Jednotka, PlatnostOd, NakupValuty, ProdejValuty, Zadano, IDUzivateleZadal, Zmeneno, Zmenil )")
         strSQL.AppendLine("SELECT Z.IDMeny, Z.Jednotka, GETDATE(), Z.NakupValuty, Z.ProdejValuty, GETDATE(), @Logged, GETDATE(), @Logged ")
@@ -219,7 +220,7 @@ Partial Friend Class SystemDB
         strSQL.AppendLine("")
         strSQL.AppendLine("INSERT INTO Smeny (IDSmenyDobropisovana, IDMenyZdroj, IDMenyCil, CastkaPrijata, CastkaVyplacena, IDKlienti, IDTerminaly, Zadano, IDUzivateleZadal, Zaokrouhleni, CisloDokladu, Zmenil, Zmeneno)")
         strSQL.AppendLine("OUTPUT inserted.*")
-        strSQL.AppendLine("SELECT ID, IDMenyZdroj, IDMenyCil, -CastkaPrijata, -CastkaVyplacena, IDKlienti, IDTerminaly, GetDate(), @Logged, Zaokrouhleni, dbo.NoveCisloSmeny2(" & clsSQLDatabase.NotNull(clsParametr.Jadro.SmenarnaRadaDokladu.Hodnota) & ",@Logged,IDTerminaly), @Logged, GetDate()")
+        strSQL.AppendLine("SELECT ID, IDMenyZdroj, IDMenyCil, -CastkaPrijata, -CastkaVyplacena, IDKlienti, IDTerminaly, GetDate(), @Logged, -Zaokrouhleni, dbo.NoveCisloSmeny2(" & clsSQLDatabase.NotNull(clsParametr.Jadro.SmenarnaRadaDokladu.Hodnota) & ",@Logged,IDTerminaly), @Logged, GetDate()")
         strSQL.AppendLine("FROM Smeny")
         strSQL.AppendLine("WHERE ID=@ID AND IDSmenyDobropisovana IS NULL AND NOT EXISTS(SELECT ID FROM Smeny WHERE IDSmenyDobropisovana=@ID) AND IDTerminaly=" & clsSQLDatabase.NotNull(clsJadroISKAM.GetJadro.Terminal.ID))
 
