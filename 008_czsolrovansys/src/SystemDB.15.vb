@@ -105,8 +105,8 @@ Partial Friend Class SystemDB
         Dim SQL As New Text.StringBuilder
         SQL.AppendLine("SELECT MAX(Zmeneno) as Zmeneno FROM KurzyMen")
         Dim DT = RemoteDB.SQL(SQL.ToString)
-        ' Falls back to 1 Jan 2000 when the query returns no row.
-        If DT.Rows.Count = 0 Then
+        ' Falls back to 1 Jan 2000 when the query returns no row or no date.
+        If DT.Rows.Count = 0 OrElse IsDBNull(DT.Rows(0).Item(0)) Then
             Return #01/01/2000#
         Else
             Return DT.Rows(0).Item(0)
