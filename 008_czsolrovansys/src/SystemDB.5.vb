@@ -101,7 +101,7 @@ Partial Friend Class SystemDB
         Dim sb As New System.Text.StringBuilder
         Dim CatHotels As String = clsPripojeni.HotelCatalog
         sb.AppendLine("DECLARE @Objednavka as INT = " & clsSQLDatabase.NotNull(Objednavka.ID))
-        sb.AppendLine("SELECT COUNT(*) AS Pocet, SUM(ISNULL(S.Cena,0)) AS Cena, TUS.Nazev")
+        sb.AppendLine("SELECT COUNT(*) AS Pocet, SUM(ISNULL(ISNULL(S.CenaRucne,S.Cena),0)) AS Cena, TUS.Nazev")
         sb.AppendLine("FROM [" & CatHotels & "].[dbo].Ubytovani U")
         sb.AppendLine("INNER JOIN [" & CatHotels & "].[dbo].Skupiny SK ON SK.ID = U.IDSkupiny")
         sb.AppendLine("INNER JOIN [" & CatHotels & "].[dbo].Sluzby S ON S.IDUbytovani = U.ID")
