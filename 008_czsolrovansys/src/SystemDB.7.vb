@@ -29,7 +29,7 @@ Partial Friend Class SystemDB
         SQL.AppendLine("SELECT DISTINCT *")
         SQL.AppendLine("INTO #tmp")
         SQL.AppendLine("FROM   OPENXML (@idoc, '/Obce/O/CO/U/PSC',0)")
-        SQL.AppendLine("	WITH(PSC varchar(10) 'PSC',")
+        SQL.AppendLine("	WITH(PSC varchar(10) '.',")
         SQL.AppendLine("		CastObce varchar(50) '../../Nazev',")
         SQL.AppendLine("		CastObceKod int '../../Kod',")
         SQL.AppendLine("		Obec varchar(50) '../../../Mesto',")
@@ -61,6 +61,7 @@ Partial Friend Class SystemDB
         SQL.AppendLine("		Nazev varchar(50) 'Nazev',")
         SQL.AppendLine("		UliceKod int 'Kod',")
         SQL.AppendLine("		CastObceKod int '../Kod')")
+        SQL.AppendLine("EXEC sp_xml_removedocument @idoc")
         SQL.AppendLine("INSERT INTO Ulice (Nazev,IDCastiObce,Kod,Zmenil,Zmeneno)")
         SQL.AppendLine("SELECT DISTINCT  T.Nazev,CO.ID,T.UliceKod," & clsSQLDatabase.NotNull(Jadro.PrihlasenyUzivatel.ID) & ",GetDate()")
         SQL.AppendLine("FROM #tmpUlice T")
@@ -161,6 +162,7 @@ Partial Friend Class SystemDB
         End If
         Dim SQL As String
         Dim Builder As New System.Text.StringBuilder
+        Builder.AppendLine("SET XACT_ABORT ON")
         Builder.AppendLine("BEGIN TRAN")
         Builder.AppendLine("DECLARE @IDObjednavky AS INT =" & clsSQLDatabase.NotNull(Objednavka.ID))
         Builder.AppendLine("DECLARE @Skupiny AS TABLE (ID INT)")
@@ -206,11 +208,12 @@ Partial Friend Class SystemDB
         Builder.AppendLine("CLOSE Kursor")
         Builder.AppendLine("COMMIT TRAN")
         SQL = Builder.ToString
-        ' Failures are only logged, and the caller receives no indication.
+        ' Failures are logged and passed on to the caller.
         Try
             RemoteDB.SQL(SQL)
         Catch ex As Exception
             clsLogError.LogError(ex)
+            Throw
         End Try
     End Sub
 
@@ -307,7 +310,7 @@ Partial Friend Class SystemDB
         SQL.AppendLine("DECLARE @RC as VARCHAR(10)=" & clsSQLDatabase.NotNull(RC.Replace(" ", ""), 10))
         SQL.AppendLine("DECLARE @OP as VARCHAR(10)=" & clsSQLDatabase.NotNull(OP.Replace(" ", ""), 10))
         SQL.AppendLine("SELECT TOP 1 ID FROM Klienti")
-        SQL.AppendLine("WHERE (@RC<>'' AND RC=@RC) OR (@OP<>'' AND REPLACE(OP,' ','')=@OP) AND Zruseno IS NULL")
+        SQL.AppendLine("WHERE ((@RC<>'' AND RC=@RC) OR (@OP<>'' AND REPLACE(OP,' ','')=@OP)) AND Zruseno IS NULL")
         ' When RC and OP match different clients, the RC match is ranked first.
         SQL.AppendLine("ORDER BY CASE WHEN RC=@RC THEN 0 ELSE 1 END, CASE WHEN REPLACE(OP,' ','')=@OP THEN 0 ELSE 1 END")
         Dim Table As DataTable = RemoteDB.SQL(SQL.ToString)

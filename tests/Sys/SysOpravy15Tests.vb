@@ -154,4 +154,16 @@ Namespace Sys
     End Class
 
 
+    ''' <summary>Klient podle RČ nebo OP: zrušený klient neprojde ani shodou RČ.</summary>
+    Public Class SysKlientDleRCneboOPTests
+        <Fact>
+        Public Sub ZrusenyKlientSeVylucujeUObouShod()
+            Dim SystemDB = GetType(DBBase).Assembly.GetType("cz.solrovan.sys.SystemDB")
+            Dim s = SysDokladyPolozkyTests.Selhany(Sub() SysTestData.Zavolej(SystemDB, "NactiIDKlientaDleRCneboOP", "8001011234", ""))
+            Assert.Contains("WHERE ((@RC<>", s)
+            Assert.Contains("=@OP)) AND Zruseno IS NULL", s)
+        End Sub
+    End Class
+
+
 End Namespace
