@@ -213,7 +213,7 @@ Partial Class SystemDB
         sd.AppendLine(vbTab & vbTab & "OR ISNULL(K.IDkStupneStudia,'')<>CASE WHEN KI.StupenStudia IS NOT NULL THEN CASE KI.StupenStudia WHEN 'D' THEN 'P' WHEN 'X' THEN 'A' ELSE KI.StupenStudia END ELSE ISNULL(K.IDkStupneStudia,'') END")
         sd.AppendLine(vbTab & vbTab & "OR ISNULL(K.IDFirmy,-1)<>ISNULL(F.ID,-1)")
         sd.AppendLine(vbTab & vbTab & "OR IDkStavyStudia<>CASE WHEN F.ID IS NULL AND KI.StavStudia = 'U' THEN IDkStavyStudia ELSE KI.StavStudia END")
-        sd.AppendLine(vbTab & vbTab & "OR ISNULL(K.DatumZmenyStudia,CONVERT(date,'1900-01-01',120))<>ISNULL(KI.ZmenaStudia,CONVERT(date,'1900-01-01',120))")
+        sd.AppendLine(vbTab & vbTab & "OR ISNULL(K.DatumZmenyStudia,CONVERT(date,'1900-01-01',120))<>ISNULL(KI.ZmenaStudia,ISNULL(K.DatumZmenyStudia,CONVERT(date,'1900-01-01',120)))")
         sd.AppendLine("       OR ISNULL(K.Rocnik,0)<>ISNULL(KI.Rocnik,0)")
         sd.AppendLine("       OR ISNULL(K.IDFinancovani,-1)<>ISNULL(KI.IDFinancovani,-1)")
         sd.AppendLine("")
@@ -233,7 +233,7 @@ Partial Class SystemDB
         sd.AppendLine(vbTab & "CASE WHEN KI.Pohlavi='F' OR KI.Pohlavi='Z' THEN 'Z' ELSE 'M' END,CASE KI.StupenStudia WHEN 'D' THEN 'P' WHEN 'X' THEN 'A' ELSE KI.StupenStudia END,KI.VarSymbol,F.ID,KI.StavStudia,CASE WHEN KI.StavStudia<>'S' THEN GETDATE() ELSE NULL END,  ")
         sd.AppendLine(vbTab & "KI.IDInternal")
         sd.AppendLine("FROM #TmpKlientiImport KI")
-        sd.AppendLine("LEFT JOIN Firmy F ON F.ESID=KI.IDFakulty ")
+        sd.AppendLine("OUTER APPLY (SELECT TOP 1 ID FROM Firmy WITH (NOLOCK) WHERE ESID=KI.IDFakulty ORDER BY ISNULL(ZkratkaFakulty,'' ) DESC, ID) F")
         sd.AppendLine("WHERE KI.ID IS NULL")
         sd.AppendLine("-- vymažu výše zmiňovaný sloupec")
         sd.AppendLine("UPDATE Klienti ")
@@ -260,13 +260,13 @@ Partial Class SystemDB
         sd.AppendLine("------------------------------------------------------------------------------------------------------------")
         sd.AppendLine("UPDATE UlohyLogy")
         sd.AppendLine("SET Zprava=Zprava + CHAR(13) + CONVERT(VARCHAR,getdate(),108) + ' Špatné zkratky států: ' +")
-        sd.AppendLine("SUBSTRING((SELECT DISTINCT ', ' + KI.KodStatu")
+        sd.AppendLine("ISNULL(SUBSTRING((SELECT DISTINCT ', ' + KI.KodStatu")
         sd.AppendLine(vbTab & "FROM #TmpKlientiImport KI")
         ' ISNULL on both sides lets a missing state code match a Staty row whose Kod is empty or
         ' NULL.
         sd.AppendLine(vbTab & "LEFT JOIN Staty S ON ISNULL(S.Kod,'')=ISNULL(KI.KodStatu,'')  ")
         sd.AppendLine(vbTab & "WHERE S.ID IS NULL")
-        sd.AppendLine(vbTab & "FOR XML PATH('')),3,100000) + CHAR(13) + 'Vytvořím adresy klientům, kteří je nemají.',Zmeneno=GetDate()")
+        sd.AppendLine(vbTab & "FOR XML PATH('')),3,100000),'') + CHAR(13) + 'Vytvořím adresy klientům, kteří je nemají.',Zmeneno=GetDate()")
         sd.AppendLine("WHERE ID=@IDLogu")
         sd.AppendLine(AktulizujVarovani("@IDLogu", "SELECT COUNT(DISTINCT KI.KodStatu) FROM #TmpKlientiImport KI LEFT JOIN Staty S ON ISNULL(S.Kod,'')=ISNULL(KI.KodStatu,'') WHERE S.ID IS NULL"))
         sd.AppendLine("")
@@ -460,7 +460,7 @@ Partial Class SystemDB
         sd.AppendLine("UPDATE Klienti")
         sd.AppendLine("SET IDUcty=U.ID ")
         sd.AppendLine("FROM Klienti K")
-        sd.AppendLine("INNER JOIN Ucty U ON CAST(U.IBAN AS int)=K.ID ")
+        sd.AppendLine("INNER JOIN Ucty U ON U.IBAN=CAST(K.ID AS varchar(12)) ")
         ' Restricts the pairing to account rows created in this run, which are the only ones
         ' holding a client ID in IBAN.
         sd.AppendLine("INNER JOIN @Ucty U2 ON U2.ID=U.ID ")
