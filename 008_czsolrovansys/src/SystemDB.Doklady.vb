@@ -36,12 +36,12 @@ Partial Friend Class SystemDB
 
         SQL.AppendLine("")
         If RozdelitAviza Then
-            SQL.AppendLine("DECLARE @CastkaFaktura decimal")
+            SQL.AppendLine("DECLARE @CastkaFaktura money")
             SQL.AppendLine("SELECT @CastkaFaktura=SUM(CastkaFaktura) -- spočtu výši fakturace")
             SQL.AppendLine("FROM Pohledavky P")
             SQL.AppendLine("INNER JOIN @IDCka I ON I.ID=P.ID")
             SQL.AppendLine("")
-            SQL.AppendLine("DECLARE @Soucet decimal=0")
+            SQL.AppendLine("DECLARE @Soucet money=0")
             SQL.AppendLine("SELECT @Soucet=SUM(Castka)")
             SQL.AppendLine("FROM Aviza ")
             SQL.AppendLine("WHERE IDObjednavky=@IDObjednavky AND IDDokladyKonecny IS NULL")
