@@ -18,6 +18,7 @@ Partial Friend Class SystemDB
         ' import data older than a day never decides which clients are unused.
         sb.AppendLine("	WHERE name='KlientiZImportuUpr' AND create_date>dateadd(d,-1,getdate()))")
         sb.AppendLine("BEGIN")
+        sb.AppendLine("	ROLLBACK TRAN")
         sb.AppendLine("	RETURN")
         sb.AppendLine("END")
         sb.AppendLine("")
@@ -26,6 +27,7 @@ Partial Friend Class SystemDB
         sb.AppendLine("IF ((SELECT COUNT(*) FROM KlientiZImportuUpr WHERE ID IS NOT NULL)<1000)")
         sb.AppendLine("BEGIN")
         sb.AppendLine("    -- příliš málo dat")
+        sb.AppendLine("	ROLLBACK TRAN")
         sb.AppendLine("	RETURN ")
         sb.AppendLine("END")
         sb.AppendLine("")
@@ -320,12 +322,12 @@ Partial Friend Class SystemDB
         ' FOR XML PATH would turn CHAR(13) into an entity, so '~' separates the entries during
         ' concatenation and is swapped for CHAR(13) afterwards. Each unknown card then ends up
         ' on its own line.
-        sb.AppendLine(" REPLACE(SUBSTRING(")
+        sb.AppendLine(" ISNULL(REPLACE(SUBSTRING(")
         sb.AppendLine("(SELECT  '~'+ 'IDIS: ' + KI.IDIS + ', Číslo karty: ' + KI.CisloKarty + ', Číslo čipu: ' + KI.CisloCipu ")
         sb.AppendLine("FROM #KartyImport KI")
         sb.AppendLine("WHERE KI.IDKlienti IS NULL AND ISNULL(KI.IDIS,'')<>''")
         sb.AppendLine("   AND Zruseno=0 ") 'Karty s neznámým klientem pro jistotu nepřidávám
-        sb.AppendLine("FOR XML PATH('')),1,10000000),'~',CHAR(13)),Zmeneno=GetDate(),Zmenil=" & Logged)
+        sb.AppendLine("FOR XML PATH('')),1,10000000),'~',CHAR(13)),''),Zmeneno=GetDate(),Zmenil=" & Logged)
         sb.AppendLine("WHERE ID=@IDLogu")
         sb.AppendLine("-- spáruju podle čísla čipu")
         sb.AppendLine("UPDATE #KartyImport")
