@@ -19,7 +19,9 @@ Public Class clsAvizo
 
     Public Overrides ReadOnly Property ToStringP As String
         Get
-            Return Objednavka.Cislo
+            Dim Obj As clsObjednavka = Objednavka
+            If Obj Is Nothing Then Return String.Empty
+            Return Obj.Cislo
         End Get
     End Property
 
