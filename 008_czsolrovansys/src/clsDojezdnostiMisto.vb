@@ -157,7 +157,7 @@ Public Class clsDojezdnostiMisto
                                 Rows = Tabulka.Select("Obec LIKE '*" & ObecFormatovaná.Replace("'", "''") & "*'")
                                 PodobnostHranice = 0.8
                             Else
-                                Rows = Tabulka.Select("PSC LIKE '" & Left(PSC, j).Replace("'", "''") & "*'")
+                                Rows = Tabulka.Select("PSC LIKE '" & Left(PSC.Replace(" ", ""), j).Replace("'", "''") & "*'")
                                 PodobnostHranice = 0.5
                             End If
                             If Rows.Length > 0 Then
