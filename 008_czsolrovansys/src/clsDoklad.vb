@@ -849,7 +849,9 @@ Partial Public Class clsDoklad
 
     Public Shared Function VytvorPotvrzeniKPlatbeKartou(Platba As clsPlatba) As clsDoklad
         ' No confirmation document is created when its template is set to print zero copies.
-        If colDopisySablony.DejSablonuDokladu(TypyDokladu.PotvrzeniKPlatbeKartou, False).PocetVytisku <= 0 Then Return Nothing
+        Dim SablonaPotvrzeni As clsDopisSablona = colDopisySablony.DejSablonuDokladu(TypyDokladu.PotvrzeniKPlatbeKartou, False)
+        If SablonaPotvrzeni Is Nothing Then SablonaPotvrzeni = colDopisySablony.DejSablonuDokladu(TypyDokladu.PotvrzeniKPlatbeKartou, True)
+        If SablonaPotvrzeni.PocetVytisku <= 0 Then Return Nothing
 
         Dim Par As New SystemDB.ParametryDokladu
         Par.TypDokladu = TypyDokladu.PotvrzeniKPlatbeKartou
@@ -998,9 +1000,10 @@ Partial Public Class clsDoklad
     End Sub
 
     Friend Sub VlozDopis(ProKoho As String)
-        ' Unlike the overload without ProKoho, this one has no fallback to the other printer kind
-        ' and no check for a missing template.
+        ' Like the overload without ProKoho, a missing or empty template falls back to the other
+        ' printer kind, but there is no check for a missing template afterwards.
         Dim Sablona As clsDopisSablona = colDopisySablony.DejSablonuDokladu(Me.IDkTypyDokladu, TisknoutNaZnakove)
+        If Sablona Is Nothing OrElse Sablona.Sablona = "" Then Sablona = colDopisySablony.DejSablonuDokladu(Me.IDkTypyDokladu, Not TisknoutNaZnakove())
 
         Dim Data As New clsDataProSablonu(Sablona, New Object() {Me, clsVlastnostiProSablony.DejVlastnostiSablony}, ProKoho)
 
