@@ -128,7 +128,7 @@ Public MustInherit Class clsJadroModulu
             ' IDs below Byte.MaxValue are passed to GetItem boxed as Byte.
             If ii < Byte.MaxValue Then
                 i = CByte(i)
-            ElseIf ii = (CInt(i) >= Byte.MaxValue And CInt(i) < Short.MaxValue) Then
+            ElseIf ii >= Byte.MaxValue And ii < Short.MaxValue Then
                 i = CShort(i)
             Else
                 i = CInt(i)
