@@ -214,21 +214,14 @@ Public Class clsKlient
     ' Při změně podkont je nutné updatovat všechny závislé proměnné
     Private Sub VsechnaPodkonta_CollectionChanged(ByVal sender As Object, ByVal e As Specialized.NotifyCollectionChangedEventArgs)
         ' Hlavní konto
-        If HlavniKonto IsNot Nothing Then
-            ' A change is raised only for accounts that exist after the change. Removing the last
-            ' account of a type raises nothing for that property.
-            OnPropertyChanged("HlavniKonto")
-        End If
+        ' A change is raised for each account type, also when its last account was removed.
+        OnPropertyChanged("HlavniKonto")
 
         ' Kauce
-        If Kauce IsNot Nothing Then
-            OnPropertyChanged("Kauce")
-        End If
+        OnPropertyChanged("Kauce")
 
         ' Kauce 2
-        If Kauce2 IsNot Nothing Then
-            OnPropertyChanged("Kauce2")
-        End If
+        OnPropertyChanged("Kauce2")
     End Sub
 
     Public ReadOnly Property HlavniKonto() As clsKonto
@@ -495,6 +488,11 @@ Public Class clsKlient
                         NabitiInfo.UhradyPohledavek.Add(x.ID)
                     Next
 
+                Case clsKlient.ParametryNabiti.MoznostiUhrad.SplatnePohledavky
+                    For Each x As clsPohledavkaNeuhrazena In Me.CelkovyDluh.SplatnePohledavky
+                        NabitiInfo.UhradyPohledavek.Add(x.ID)
+                    Next
+
                 Case clsKlient.ParametryNabiti.MoznostiUhrad.VybranePohledavky
                     NabitiInfo.UhradyPohledavek.AddRange(Parametry.VybranePohledavkyKUhrade)
             End Select
@@ -665,6 +663,11 @@ Public Class clsKlient
                         NabitiInfo.UhradyPohledavek.Add(x.ID)
                     Next
 
+                Case clsKlient.ParametryNabiti.MoznostiUhrad.SplatnePohledavky
+                    For Each x As clsPohledavkaNeuhrazena In Me.CelkovyDluh.SplatnePohledavky
+                        NabitiInfo.UhradyPohledavek.Add(x.ID)
+                    Next
+
                 Case clsKlient.ParametryNabiti.MoznostiUhrad.VybranePohledavky
                     NabitiInfo.UhradyPohledavek.AddRange(Parametry.VybranePohledavkyKUhrade)
             End Select
@@ -759,6 +762,11 @@ Public Class clsKlient
                 Next
 
                 For Each x As clsPohledavkaNeuhrazena In Me.CelkovyDluh.NesplatnePohledavky
+                    NabitiInfo.UhradyPohledavek.Add(x.ID)
+                Next
+
+            Case clsKlient.ParametryNabiti.MoznostiUhrad.SplatnePohledavky
+                For Each x As clsPohledavkaNeuhrazena In Me.CelkovyDluh.SplatnePohledavky
                     NabitiInfo.UhradyPohledavek.Add(x.ID)
                 Next
 
