@@ -43,12 +43,14 @@ Public Class clsObjednavka
     ''' <remarks></remarks>
     Public Function CompareTo(ByVal Obj As Object) As Integer Implements IComparable.CompareTo
         Try
-            ' If Obj is not a clsObjednavka, TryCast gives Nothing and the call throws. The
-            ' exception is logged and CompareTo returns 0, so a foreign object counts as equal.
+            ' Nothing sorts before any order. If Obj is not a clsObjednavka, DirectCast throws;
+            ' the exception is logged and passed on to the caller.
             ' The comparison is on text, so the Cislo "10" sorts before "9".
-            CompareTo = Me.ToStringP.CompareTo(TryCast(Obj, clsObjednavka).ToStringP)
+            If Obj Is Nothing Then Return 1
+            CompareTo = String.Compare(Me.ToStringP, DirectCast(Obj, clsObjednavka).ToStringP)
         Catch ex As Exception
             clsLogError.LogError(ex)
+            Throw
         End Try
     End Function
 

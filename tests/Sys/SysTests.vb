@@ -355,4 +355,18 @@ Namespace Sys
         End Sub
     End Class
 
+    ''' <summary>Objednávky 1331 a 1332 patří tomuto testu.</summary>
+    Public Class SysObjednavkyTests
+        <Fact>
+        Public Sub ObjednavkaBezCislaSeRadiPredOstatni()
+            SysTestData.Vloz(Of clsObjednavka, Integer)(Stravovani.Tabulka("Objednavky", "ID:Int32, Cislo:String, Popis:String, Zmenil:Int16, Zmeneno:DateTime",
+                {1331, "2024/7", Nothing, 1S, #1/2/2024#}, {1332, Nothing, Nothing, 1S, #1/2/2024#}))
+            Dim o = TableBasedCollection(Of clsObjednavka, Integer).GetItem(1331)
+            Dim BezCisla = TableBasedCollection(Of clsObjednavka, Integer).GetItem(1332)
+            Assert.True(o.CompareTo(Nothing) > 0)
+            Assert.True(o.CompareTo(BezCisla) > 0)
+            Assert.True(BezCisla.CompareTo(o) < 0)
+        End Sub
+    End Class
+
 End Namespace
