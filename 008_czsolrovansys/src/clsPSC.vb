@@ -30,8 +30,8 @@ Public Class clsPSC
       'jestli je PSČ ve valídním formátu, tak ho převedeme na tvar podle lFormatu:
       'nejprve odstraním veškeré oddělovací znaky, které vůbec nevím, kde ve formátu PSČ z v něm budou:
       Dim lPSC As String = Me.PSC.Replace(".", "").Replace("-", "").Replace(" ", "")
-      ' The code is compared with the whole pattern length, separators included.
-      If lPSC.Length <= lFormat.Length Then
+      ' The code is compared with the number of # placeholders in the pattern.
+      If lPSC.Length <= lFormat.Count(Function(lZnak As Char) lZnak = "#"c) Then
         Dim lFPSC As String = ""
         Dim lIndexPSC As Integer = 0
         For lIndexFormat As Integer = 0 To lFormat.Length - 1
@@ -63,7 +63,7 @@ Public Class clsPSC
     End Get
     Set(value As String)
       'Do případných oddělovacích znaků ve formátu PSČ se nijak nevyznám, takže PSČ raději před uložením zbavím formátu:
-      Me.PSC = value.Replace(".", "").Replace("-", "").Replace(" ", "")
+      Me.PSC = value?.Replace(".", "").Replace("-", "").Replace(" ", "")
     End Set
   End Property
 
