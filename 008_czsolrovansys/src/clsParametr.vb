@@ -300,8 +300,8 @@ Partial Public Class clsParametr
                         Parametr.Data = Nothing
                     End If
                     OnPropertyChanged(NameOf(Hodnota))
-                ElseIf Parametr.Data <> value.ToString() Then
-                    Parametr.Data = value.ToString()
+                ElseIf Parametr.Data <> If(value Is Nothing, Nothing, value.ToString()) Then
+                    Parametr.Data = If(value Is Nothing, Nothing, value.ToString())
                     OnPropertyChanged(NameOf(Hodnota))
                 End If
             End Set
