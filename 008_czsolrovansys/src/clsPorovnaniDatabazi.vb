@@ -185,7 +185,7 @@ Public Class clsPorovnaniDatabazi
                                     End If
                                 Else
                                     'jiná tabulka => pokusit se ji sjednotit
-                                    Dim Oprava As String = OpravTabulku(VaseDB, RIN, T, Dotaz.ToString)
+                                    Dim Oprava As String = OpravTabulku(VaseDB, RIN, T, "USE [" & VaseDB.InitCatalog & "]" & vbCrLf & Dotaz.ToString)
                                     If Oprava Is Nothing Then
                                         clsJadroISKAM.GetJadro.ErrorDialog("Nepovedlo se sestavit dotaz pro opravu tabulky " & T)
                                         Return Nothing
@@ -241,7 +241,7 @@ Public Class clsPorovnaniDatabazi
                     Else
                         V.Append("CLUSTERED ")
                     End If
-                    V.Append("(" & DR("index_keys") & ")")
+                    V.Append("(" & CStr(DR("index_keys")).Replace("(-)", " DESC") & ")")
                 Next
                 V.AppendLine(")")
                 'indexy
@@ -256,7 +256,7 @@ Public Class clsPorovnaniDatabazi
                         V.Append("CLUSTERED ")
                     End If
                     V.Append("INDEX " & DR("index_name") & " ON [" & Nazev & "] ")
-                    V.AppendLine("(" & DR("index_keys") & ")")
+                    V.AppendLine("(" & CStr(DR("index_keys")).Replace("(-)", " DESC") & ")")
                 Next
             Else
                 V.AppendLine(")")
@@ -286,13 +286,13 @@ Public Class clsPorovnaniDatabazi
         Dim TypPromenne As String = DR("Type")
         V.Append(DR("Column_name") & " " & TypPromenne)
         Select Case TypPromenne
-            Case "varchar", "varbinary"
+            Case "varchar", "varbinary", "char", "binary"
                 If DR("Length") = -1 Then
                     V.Append("(MAX)")
                 Else
                     V.Append("(" & CStr(DR("Length")) & ")")
                 End If
-            Case "nvarchar"
+            Case "nvarchar", "nchar"
                 If DR("Length") = -1 Then
                     V.Append("(MAX)")
                 Else
@@ -300,7 +300,7 @@ Public Class clsPorovnaniDatabazi
                     ' nvarchar(50). A length of -1 means MAX.
                     V.Append("(" & CInt(DR("Length")) / 2 & ")")
                 End If
-            Case "decimal"
+            Case "decimal", "numeric"
                 V.Append("(" & CStr(DR("Prec")) & "," & CStr(DR("Scale")) & ")")
         End Select
         If DR("Nullable") = "yes" Then
@@ -328,6 +328,19 @@ Public Class clsPorovnaniDatabazi
         Return V.ToString
     End Function
 
+    Private Shared Function DefiniceSloupceProZmenu(DR As DataRow, DS As DataSet) As String
+        Dim Definice As String = RowDefinition(DR, DS)
+        Dim Nulovost As String = If(CStr(DR("Nullable")) = "yes", " NULL", " NOT NULL")
+        Return Definice.Substring(0, Definice.IndexOf(Nulovost, StringComparison.Ordinal) + Nulovost.Length)
+    End Function
+
+    Private Shared Function JeSloupecVKlicich(Klice As String, Sloupec As String) As Boolean
+        For Each K As String In Klice.Split(","c)
+            If String.Equals(K.Replace("(-)", "").Trim(), Sloupec, StringComparison.OrdinalIgnoreCase) Then Return True
+        Next
+        Return False
+    End Function
+
     ''' <summary>
     ''' Returns the statements that make RemDB's copy of Nazev match MyDB's. RemDB is inspected
     ''' after DotazProOpravuDatabaze has been applied and rolled back, so earlier fixes are taken
@@ -341,7 +354,6 @@ Public Class clsPorovnaniDatabazi
         Dim V As New StringBuilder
         Dim Data As DataSet = MyDB.SQLDS("EXEC sp_help " & clsSQLDatabase.NotNull(Nazev))
         Dim ModifikovanaData As DataSet = RemDB.SQLDS("BEGIN TRAN" & vbCrLf &
-                                                      "USE [" & MyDB.InitCatalog & "]" & vbCrLf &
                                                       DotazProOpravuDatabaze &
                                                       "EXEC sp_help " & clsSQLDatabase.NotNull(Nazev) & vbCrLf &
                                                       " ROLLBACK TRAN")
@@ -356,12 +368,13 @@ Public Class clsPorovnaniDatabazi
                     'budu mazat
 
                     'nejdříve DEFAULT NA 0
-                    For Each RR As DataRow In ModifikovanaData.Tables(6).Select("constraint_type='DEFAULT on column " & CStr(DR("Column_name")) & "'")
+                    For Each RR As DataRow In If(ModifikovanaData.Tables.Count > 6, ModifikovanaData.Tables(6).Select("constraint_type='DEFAULT on column " & CStr(DR("Column_name")) & "'"), New DataRow() {})
                         V.AppendLine("ALTER TABLE [" & Nazev & "] DROP CONSTRAINT " & CStr(RR("constraint_name")))
                     Next
 
                     'pak všechny vazby s ním v indexech (s nejvyšší pravděpodobností budou mít jen jeden)
-                    For Each RR As DataRow In ModifikovanaData.Tables(5).Select("index_keys LIKE '%" & CStr(DR("Column_name")) & "%'") 'filtruju už jen na tabulky, kterým to nenáleží
+                    For Each RR As DataRow In If(ModifikovanaData.Tables.Count > 5, ModifikovanaData.Tables(5).Select("index_keys LIKE '%" & CStr(DR("Column_name")) & "%'"), New DataRow() {}) 'filtruju už jen na tabulky, kterým to nenáleží
+                        If Not JeSloupecVKlicich(CStr(RR("index_keys")), CStr(DR("Column_name"))) Then Continue For
                         V.AppendLine("DROP INDEX " & CStr(RR("index_name")) & " ON [" & Nazev & "]")
                     Next
 
@@ -384,7 +397,7 @@ Public Class clsPorovnaniDatabazi
                         clsGlobalTools.IsNull(MyRow("Prec"), 0) <> clsGlobalTools.IsNull(DR("Prec"), 0) OrElse
                         clsGlobalTools.IsNull(MyRow("Scale"), 0) <> clsGlobalTools.IsNull(DR("Scale"), 0) OrElse
                         MyRow("Nullable") <> DR("Nullable") Then
-                        V.AppendLine("ALTER TABLE [" & Nazev & "] ALTER COLUMN " & RowDefinition(DR, Data))
+                        V.AppendLine("ALTER TABLE [" & Nazev & "] ALTER COLUMN " & DefiniceSloupceProZmenu(DR, Data))
                     End If
                 End If
             Next
@@ -395,7 +408,7 @@ Public Class clsPorovnaniDatabazi
                 'tady se neřeší
                 Return V.ToString
             Else
-                For Each DR As DataRow In Data.Tables(5).Rows
+                For Each DR As DataRow In If(Data.Tables.Count > 5, Data.Tables(5).Select(), New DataRow() {})
                     ' Indexes are matched by their key list only, so an index with the same keys
                     ' but a different name or kind is not recreated.
                     If ModifikovanaData.Tables.Count < 6 OrElse ModifikovanaData.Tables(5).Select("index_keys=" & clsSQLDatabase.NotNullFiltr(DR("index_keys"))).Length = 0 Then
@@ -403,7 +416,7 @@ Public Class clsPorovnaniDatabazi
                         V.AppendLine(DotazProVytvoreniIndexu(DR("index_description"), DR("index_keys"), DR("index_name"), Nazev))
                     End If
                 Next
-                For Each DR As DataRow In Data.Tables(6).Rows
+                For Each DR As DataRow In If(Data.Tables.Count > 6, Data.Tables(6).Select(), New DataRow() {})
                     If CStr(DR("constraint_type")).StartsWith("DEFAULT on column") Then
                         If ModifikovanaData.Tables.Count < 7 OrElse ModifikovanaData.Tables(6).Select("constraint_type=" & clsSQLDatabase.NotNullFiltr(DR("constraint_type"))).Length = 0 Then
                             'vytvořit vazbu
@@ -613,7 +626,7 @@ Public Class clsPorovnaniDatabazi
                                     End If
                                 Else
                                     'jiná tabulka => pokusit se ji sjednotit
-                                    Dim Oprava As String = OpravTabulku(VasDB, MyDB, T, Dotaz.ToString)
+                                    Dim Oprava As String = OpravTabulku(VasDB, MyDB, T, "USE [" & SeznamDBPripojeni(P.Key) & "]" & vbCrLf & Dotaz.ToString)
                                     If Oprava Is Nothing Then
                                         clsJadroISKAM.GetJadro.ErrorDialog("Nepovedlo se sestavit dotaz pro opravu tabulky " & T)
                                         Return False

@@ -369,4 +369,29 @@ Namespace Sys
         End Sub
     End Class
 
+    ''' <summary>Definice sloupce z sp_help pro příkazy porovnání databází.</summary>
+    Public Class SysPorovnaniDatabaziTests
+        <Fact>
+        Public Sub SloupecPevneDelkyANumericMajiDelkuAPresnost()
+            Dim Sloupce As New DataTable
+            For Each c In {"Column_name", "Type", "Length", "Prec", "Scale", "Nullable"}
+                Sloupce.Columns.Add(c, If(c = "Length", GetType(Integer), GetType(String)))
+            Next
+            Sloupce.Rows.Add("Kod", "char", 3, "", "", "no")
+            Sloupce.Rows.Add("Nazev", "nchar", 20, "", "", "yes")
+            Sloupce.Rows.Add("Castka", "numeric", 9, "12", "2", "no")
+            Dim Identita As New DataTable
+            Identita.Columns.Add("Identity", GetType(String))
+            Identita.Rows.Add("No identity column defined.")
+            Dim DS As New DataSet
+            DS.Tables.Add(New DataTable("Objekt"))
+            DS.Tables.Add(Sloupce)
+            DS.Tables.Add(Identita)
+            Dim Definice = Function(i As Integer) CStr(SysTestData.Zavolej(GetType(clsPorovnaniDatabazi), "RowDefinition", Sloupce.Rows(i), DS))
+            Assert.Equal("Kod char(3) NOT NULL", Definice(0))
+            Assert.Equal("Nazev nchar(10) NULL", Definice(1))
+            Assert.Equal("Castka numeric(12,2) NOT NULL", Definice(2))
+        End Sub
+    End Class
+
 End Namespace
