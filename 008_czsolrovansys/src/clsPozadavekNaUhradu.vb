@@ -27,7 +27,8 @@ Public Class clsPozadavekNaUhradu
 
     Public Overrides ReadOnly Property ToStringP As String
         Get
-            Return Klient.CeleJmeno & " | " & CastkaFormatovana
+            Dim K As clsKlient = Klient
+            Return If(K Is Nothing, String.Empty, K.CeleJmeno) & " | " & CastkaFormatovana
         End Get
     End Property
 
