@@ -289,8 +289,27 @@ Public Class clsPrehled
 
         MyBase.ReloadMe()
         Me.mParametryPrehledu = New ObjectModel.ObservableCollection(Of ParametrPrehledu)
-        ' The parameter list is dropped so the next read rebuilds it from the reloaded Data.
+        ' The parameter, aggregation and data-field lists are dropped so the next read rebuilds
+        ' them from the reloaded Data.
+        RemoveHandler mRadkoveAgregace.CollectionChanged, AddressOf mRadkoveAgregace_CollectionChanged
+        SyncLock mRadkoveAgregace
+            mRadkoveAgregace.Clear()
+        End SyncLock
+        AddHandler mRadkoveAgregace.CollectionChanged, AddressOf mRadkoveAgregace_CollectionChanged
+        RemoveHandler mSloupcoveAgregace.CollectionChanged, AddressOf mSloupcoveAgregace_CollectionChanged
+        SyncLock mSloupcoveAgregace
+            mSloupcoveAgregace.Clear()
+        End SyncLock
+        AddHandler mSloupcoveAgregace.CollectionChanged, AddressOf mSloupcoveAgregace_CollectionChanged
+        RemoveHandler mDatovaPole.CollectionChanged, AddressOf mDatovaPole_CollectionChanged
+        SyncLock mDatovaPole
+            mDatovaPole.Clear()
+        End SyncLock
+        AddHandler mDatovaPole.CollectionChanged, AddressOf mDatovaPole_CollectionChanged
         OnPropertyChanged("ParametryPrehledu")
+        OnPropertyChanged("RadkoveAgregace")
+        OnPropertyChanged("SloupcoveAgregace")
+        OnPropertyChanged("DatovaPole")
     End Sub
 
     ''' <summary>
