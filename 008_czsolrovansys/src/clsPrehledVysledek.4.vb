@@ -144,6 +144,7 @@ Partial Public Class clsPrehledVysledek
                 Next
                 lPoleHodnot.Add(Join(lPomList.ToArray, ","))
                 lPomList.Clear()
+                lRadkoveHodnoty.Clear()
                 For Each lRA In Prehled.RadkoveAgregace
                     If lRA.ZahrnoutSoucet Then
                         lPomList.Add(lSL.SQL)
@@ -217,7 +218,7 @@ Partial Public Class clsPrehledVysledek
                 ' extension.
                 lFormatStr = ", StringFormat=" & lSloupce(inx - 1).Format.Replace(" ", "\ ").Replace("{", "\{").Replace("}", "\}")
             End If
-            lGridAgregace.AppendLine("<con:DataGridAggregateColumn Header=""" & lSloupce(inx - 1).Nazev & """ Binding=""{Binding Path=SL" & inx & "}""> ")
+            lGridAgregace.AppendLine("<con:DataGridAggregateColumn Header=""" & If(Left(lSloupce(inx - 1).Nazev, 1) = "{", "{}", "") & System.Security.SecurityElement.Escape(lSloupce(inx - 1).Nazev) & """ Binding=""{Binding Path=SL" & inx & "}""> ")
             lGridAgregace.AppendLine("           <con:DataGridAggregateColumn.CellTemplate>")
             lGridAgregace.AppendLine("               <DataTemplate>")
             lGridAgregace.AppendLine("                   <Grid Background=""{Binding Path=SL" & inx & "GR, Converter={con:BlackColorConverter}}"" Margin=""3 0 2 0"">")
@@ -382,7 +383,7 @@ Partial Public Class clsPrehledVysledek
                     Dim lNazevSl As String
                     lNazevSl = Join(lHodnotyNazvu.ToArray, " ")
 
-                    lGridAgregace.AppendLine("       <con:DataGridAggregateColumn Header=""" & lNazevSl & """ Binding=""{Binding Path=" & lRadek("Nazev") & "_DA" & inx & lFormatStr & "}"">")
+                    lGridAgregace.AppendLine("       <con:DataGridAggregateColumn Header=""" & If(lNazevSl.StartsWith("{"), "{}", "") & System.Security.SecurityElement.Escape(lNazevSl) & """ Binding=""{Binding Path=" & lRadek("Nazev") & "_DA" & inx & lFormatStr & "}"">")
                     lGridAgregace.AppendLine("           <con:DataGridAggregateColumn.CellTemplate>")
                     lGridAgregace.AppendLine("               <DataTemplate>")
                     ' Total columns get a fixed dark background and bold text. They never get the
@@ -400,7 +401,7 @@ Partial Public Class clsPrehledVysledek
                         Next
                         ' The header text is passed along with SLGR and the SL values so the
                         ' detail command can tell the row group.
-                        lGridAgregace.AppendLine("                                       <Binding Converter=""{c:ConvConstant &quot; " & lNazevSl & " &quot; }"" />")
+                        lGridAgregace.AppendLine("                                       <Binding Converter=""{c:ConvConstant &quot; " & System.Security.SecurityElement.Escape(lNazevSl.Replace("\", "\\").Replace("""", "\""").Replace("{", "\{").Replace("}", "\}")) & " &quot; }"" />")
                         lGridAgregace.AppendLine("                                   </MultiBinding>")
                         lGridAgregace.AppendLine("                               </MouseBinding.CommandParameter>")
                         lGridAgregace.AppendLine("                           </MouseBinding>")
@@ -436,7 +437,7 @@ Partial Public Class clsPrehledVysledek
 
                 Dim lNazevSl As String
                 lNazevSl = lDP.Nazev
-                lGridAgregace.AppendLine("       <con:DataGridAggregateColumn Header=""" & lNazevSl & """ Binding=""{Binding Path=DA" & inx & lFormatStr & "}"">")
+                lGridAgregace.AppendLine("       <con:DataGridAggregateColumn Header=""" & If(Left(lNazevSl, 1) = "{", "{}", "") & System.Security.SecurityElement.Escape(lNazevSl) & """ Binding=""{Binding Path=DA" & inx & lFormatStr & "}"">")
                 lGridAgregace.AppendLine("           <con:DataGridAggregateColumn.CellTemplate>")
                 lGridAgregace.AppendLine("               <DataTemplate>")
                 lGridAgregace.AppendLine("                   <Grid Background=""{Binding Path=SLGR, Converter={con:BlackColorConverter}}"">")
