@@ -232,10 +232,10 @@ Inherits cz.solrovan.common.clsViewModelBase
 
 
   ''' <summary>
-  ''' Columns sized to cells or to header fall into the pixel branch with their Value.
+  ''' Columns sized to cells or to header are converted to Auto like auto columns.
   ''' </summary>
   Private Shared Function DataGridLength2GridLength(ByVal DGL As System.Windows.Controls.DataGridLength) As Windows.GridLength
-    If DGL.IsAuto Then
+    If DGL.IsAuto OrElse DGL.IsSizeToCells OrElse DGL.IsSizeToHeader Then
       Return New Windows.GridLength(DGL.Value, Windows.GridUnitType.Auto)
     ElseIf DGL.IsStar Then
       Return New Windows.GridLength(DGL.Value, Windows.GridUnitType.Star)
