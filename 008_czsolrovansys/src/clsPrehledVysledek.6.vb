@@ -280,10 +280,11 @@ Partial Public Class clsPrehledVysledek
             Loop
             'Radky, které přikládáme k spodku záhlaví
             If Not mHodnotyAgregace Is Nothing Then
-                For Each RadekMrizka In mHodnotyAgregace.Select("", "RA1GR ASC, RA1 ASC")
+                For Each RadekMrizka In mHodnotyAgregace.Select("", Join(RadkoveAgregaceZahlavi.ToArray, ","))
                     Dim VysledekMrizkaAgregace = ""
                     For Citac = 1 To Prehled.DatovaPole.Count
                         Dim PomocnePole As DatovePole = Prehled.DatovaPole(Citac - 1)
+                        VysledekMrizkaAgregace = ""
                         ' The value column is the aggregation row's NAZEV plus "_DA" and the field
                         ' number. Example: NAZEV "X" and the second field give "X_DA2".
                         If Not IsDBNull(Radek.Item(RadekMrizka("NAZEV") & "_DA" & Citac)) Then
