@@ -154,7 +154,7 @@ Partial Public Class clsPrehledVysledek
         Next
         ' Only the widest column absorbs any overflow. Example: widths 100, 250 and 150 total 500
         ' against 400 printable, so the 250 column becomes 150.
-        If MenjiSloupec > SirkaTisknutelneOblasti Then t.Columns(MenjiIndex).Width = New GridLength(t.Columns(MenjiIndex).Width.Value - (MenjiSloupec - SirkaTisknutelneOblasti))
+        If MenjiSloupec > SirkaTisknutelneOblasti Then t.Columns(MenjiIndex).Width = New GridLength(Math.Max(0, t.Columns(MenjiIndex).Width.Value - (MenjiSloupec - SirkaTisknutelneOblasti)))
 
         ' Star columns share what absolute columns leave. Example: printable 500 and absolute 200
         ' leave 300, so 1* and 2* become 100 and 200, truncated to whole units. When nothing is
@@ -189,7 +189,10 @@ Partial Public Class clsPrehledVysledek
             Dim t As Table = TabulkaProTisk
 
             ' The optional opening section is added before the table, so it prints above it.
-            If Me.ZacatekDokumentu IsNot Nothing Then d.Blocks.Add(Me.ZacatekDokumentu)
+            If Me.ZacatekDokumentu IsNot Nothing Then
+                If Me.ZacatekDokumentu.SiblingBlocks IsNot Nothing Then Me.ZacatekDokumentu.SiblingBlocks.Remove(Me.ZacatekDokumentu)
+                d.Blocks.Add(Me.ZacatekDokumentu)
+            End If
 
             d.PagePadding = clsZpracovaniDokumentu.OkrajeStranky
             d.PageWidth = clsZpracovaniDokumentu.VelikostA4.Width
