@@ -42,6 +42,7 @@ Partial Public Class clsPrehledVysledek
 
 				For Each Podminka As String In pcast.Split(";"c)
 					Podminka = Podminka.Trim()
+					Negace = False
 
 					If (Podminka.StartsWith("<>")) Then
 						Negace = True
@@ -74,11 +75,16 @@ Partial Public Class clsPrehledVysledek
 						' their regex meaning.
 						Podminka = "^" + Podminka.Replace("*", ".*") + "$"		' Hvìzdičku nahradí za jakýkoliv znak, a hledá pøesnou shodu.
 
-						If (Negace) Then
-							VysledekBloku = VysledekBloku AndAlso Not Regex.IsMatch(TextBunky, Podminka, RegexOptions.CultureInvariant Or RegexOptions.IgnoreCase)
-						Else
-							VysledekBloku = VysledekBloku AndAlso Regex.IsMatch(TextBunky, Podminka, RegexOptions.CultureInvariant Or RegexOptions.IgnoreCase)
-						End If
+						Try
+							If (Negace) Then
+								VysledekBloku = VysledekBloku AndAlso Not Regex.IsMatch(TextBunky, Podminka, RegexOptions.CultureInvariant Or RegexOptions.IgnoreCase)
+							Else
+								VysledekBloku = VysledekBloku AndAlso Regex.IsMatch(TextBunky, Podminka, RegexOptions.CultureInvariant Or RegexOptions.IgnoreCase)
+							End If
+						Catch ex As ArgumentException
+							common.clsLogError.LogError(ex)
+							Return True
+						End Try
 					End If
 
 					' Once one condition in an AND block fails, the block cannot become true
@@ -113,6 +119,7 @@ Partial Public Class clsPrehledVysledek
 
 				For Each Podminka As String In Cast.Split(";"c)
 					Podminka = Podminka.Trim()
+					Negace = False
 					' Doubling the apostrophe keeps it inside the quoted literal, so O'Brien
 					' becomes 'O''Brien'.
 					Podminka = Podminka.Replace("'", "''")
