@@ -120,10 +120,10 @@ Public Class clsTerminal
                 ' Abychom vychytali, když hodota UbytovaniProBloky je nastaveno v konstruktoru dříve než objekt
                 ' požádá vyvolávajícího o collection pro tento sloupeček, tj. v objektu je nastavena hodnota 
                 ' UbytovaniProBlokyKolekce, pak by se nenaplnila kolekce z UbytovaniProBloky a nikdy se už nesynchronizovala
-                If Not Me.UbytovaniProBlokyKolekce Is Nothing Then Return
+                If Me.UbytovaniProBlokyKolekce Is Nothing Then Return
                 Dim uProBloky As ObservableCollection(Of clsProvoz) = clsGlobalTools.NactiObjektyZRetezce(Of clsProvoz)(Me.UbytovaniProBloky)
                 For Each Provoz As clsProvoz In uProBloky
-                    If Not uProBloky.Contains(Provoz) Then uProBloky.Add(Provoz)
+                    If Not Me.UbytovaniProBlokyKolekce.Contains(Provoz) Then Me.UbytovaniProBlokyKolekce.Add(Provoz)
                 Next
 
                 ' Removals are collected first and done after the loop, because removing items

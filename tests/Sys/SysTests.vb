@@ -394,4 +394,21 @@ Namespace Sys
         End Sub
     End Class
 
+    ''' <summary>Terminál 1401 a provozy 1321 až 1323 patří tomuto testu.</summary>
+    Public Class SysTerminalBlokyTests
+        <Fact>
+        Public Sub KolekceProvozuSledujeZmenuRetezce()
+            SysTestData.Vloz(Of clsProvoz, Short)(Stravovani.Tabulka("Provozy", "ID:Int16, Nazev:String, Zmenil:Int16, Zmeneno:DateTime",
+                {1321S, "Blok A", 1S, #1/2/2024#}, {1322S, "Blok B", 1S, #1/2/2024#}, {1323S, "Blok C", 1S, #1/2/2024#}))
+            TableBasedCollection(Of clsProvoz, Short).RegistrujTypeInfo("Jadro")
+            SysTestData.Vloz(Of clsTerminal, Short)(Stravovani.Tabulka("Terminaly", "ID:Int16, Nazev:String, UbytovaniProBloky:String, Zmenil:Int16, Zmeneno:DateTime",
+                {1401S, "Test: bloky", "1321,1322", 1S, #1/2/2024#}))
+            Dim t = TableBasedCollection(Of clsTerminal, Short).GetItem(1401S)
+            Dim Bloky = Function() t.UbytovaniProBlokyKolekce.Select(Function(p) p.ID).ToArray
+            Assert.Equal({1321S, 1322S}, Bloky())
+            t.UbytovaniProBloky = "1322,1323"
+            Assert.Equal({1322S, 1323S}, Bloky())
+        End Sub
+    End Class
+
 End Namespace
