@@ -37,6 +37,7 @@ Public Class clsTestLocalDB
 
         ' Only the 11.0 key is looked for, so another client version gives False.
         If Not klic Is Nothing Then
+            klic.Close()
             Return True
         Else
             Return False
@@ -94,6 +95,9 @@ Public Class clsTestLocalDB
                 VysledekTestu = True
             Catch ex As Exception
             End Try
+
+            sockIPv4.Close()
+            sockIPv6.Close()
 
         End If
 
