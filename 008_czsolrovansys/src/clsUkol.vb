@@ -71,7 +71,7 @@ Public Class clsUkol
         Dim WaitMS As Integer = 0
         If KdyZobrazit.HasValue AndAlso KdyZobrazit.Value.Subtract(Now).TotalDays < 5 Then
 
-            WaitMS = CInt(KdyZobrazit.Value.Subtract(Now).TotalMilliseconds)
+            WaitMS = CInt(Math.Max(100, KdyZobrazit.Value.Subtract(Now).TotalMilliseconds))
             ' A due time already passed gives a negative or tiny wait. For example, -5000 ms
             ' or 20 ms both become 100 ms, so the timer still fires almost at once.
             If WaitMS < 100 Then WaitMS = 100
@@ -93,6 +93,7 @@ Public Class clsUkol
                 ' no case here.
                 Dim PT As Boolean = PoTerminu
                 If PT Then
+                    If mPoTerminuTimer IsNot Nothing Then mPoTerminuTimer.Dispose()
                     mPoTerminuTimer = Nothing
                 Else
                     StartPoTerminuTimer()
