@@ -464,7 +464,7 @@ Public Class clsUlohaPlan
 				End While
 				' Only the daily frequency is limited by the PouzeOd/PouzeDo day range and the
 				' selected weekdays.
-				Vysledek = DatumZRozmezi2(Vysledek)
+				If Me.DnyVTydnu2.Any(Function(x) x.Vybran) Then Vysledek = DatumZRozmezi2(Vysledek)
 
 			Case Frekvence.TedASmaz
 				Dim Nyni = Now()
