@@ -57,7 +57,7 @@ Public Class colKarty
         Catch ex As Exception
             Log.Status += 1
             Log.VlozZaznam("Nastala vyjímka v úloze: " & vbNewLine)
-            Log.VlozZaznam(ex.InnerException.StackTrace)
+            Log.VlozZaznam(If(ex.InnerException, ex).StackTrace)
         End Try
     End Sub
     Public Sub New(ByVal DT As DataTable)
