@@ -127,7 +127,7 @@ Public Class colKlienti
             ' the stack trace.
             Log.Status += 1
             Log.VlozZaznam("Nastala výjimka v úloze: " & vbNewLine)
-            Log.VlozZaznam(ex.InnerException.StackTrace)
+            Log.VlozZaznam(If(ex.InnerException, ex).StackTrace)
         End Try
     End Sub
 
