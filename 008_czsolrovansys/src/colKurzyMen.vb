@@ -229,9 +229,9 @@ Public Class colKurzyMen
                     Dim doc As New System.Xml.XmlDocument
                     doc.XmlResolver = Nothing
                     doc.Load(KurzyPath)
-                    ' The first node of the document is taken as the element holding the currency
+                    ' The root element of the document is taken as the element holding the currency
                     ' and date nodes.
-                    Dim Rodic As System.Xml.XmlNode = doc.FirstChild
+                    Dim Rodic As System.Xml.XmlNode = doc.DocumentElement
                     Dim Nazev As String = New String("")
 
                     For Each DataKurz As System.Xml.XmlNode In Rodic.ChildNodes
