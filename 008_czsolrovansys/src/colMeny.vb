@@ -57,6 +57,6 @@ Public Class vcolMeny
 
   Friend Sub New(ByVal JenPouzivane As Boolean, ByVal IDVychoziMeny As Short)
     'vcolMeny implicitně řadíme podle poradi, nikoliv podle nazev jako colMeny
-    MyBase.New("Zruseno IS NULL AND Pouzivat=" & clsSQLDatabase.NotNullFiltr(JenPouzivane) & " AND ID<>" & clsSQLDatabase.NotNullFiltr(IDVychoziMeny), "Poradi, Zkratka")
+    MyBase.New("Zruseno IS NULL" & If(JenPouzivane, " AND Pouzivat=" & clsSQLDatabase.NotNullFiltr(JenPouzivane), "") & " AND ID<>" & clsSQLDatabase.NotNullFiltr(IDVychoziMeny), "Poradi, Zkratka")
   End Sub
 End Class

@@ -411,4 +411,19 @@ Namespace Sys
         End Sub
     End Class
 
+    ''' <summary>Měny 1311 (používaná) a 1312 (nepoužívaná) patří tomuto testu.</summary>
+    Public Class SysMenyTests
+        <Fact>
+        Public Sub VsechnyMenyZahrnujiIPouzivane()
+            SysTestData.Vloz(Of clsMena, Short)(Stravovani.Tabulka("Meny", "ID:Int16, Zkratka:String, Pouzivat:Boolean, Poradi:Int16, Zruseno:DateTime, Zmenil:Int16, Zmeneno:DateTime",
+                {1311S, "USD", True, 1S, Nothing, 1S, #1/2/2024#}, {1312S, "GBP", False, 2S, Nothing, 1S, #1/2/2024#}))
+            Dim Meny = Function(JenPouzivane As Boolean) CType(Activator.CreateInstance(GetType(vcolMeny), BindingFlags.NonPublic Or BindingFlags.Instance, Nothing,
+                                                                                        New Object() {JenPouzivane, -1S}, Nothing), vcolMeny).Select(Function(m) m.ID).ToList
+            Assert.Contains(1311S, Meny(True))
+            Assert.DoesNotContain(1312S, Meny(True))
+            Assert.Contains(1311S, Meny(False))
+            Assert.Contains(1312S, Meny(False))
+        End Sub
+    End Class
+
 End Namespace
