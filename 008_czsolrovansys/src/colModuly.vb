@@ -26,11 +26,11 @@ Public Class colModuly
   End Function
 
   Public Shared Function DejInstalovaneModulyPodleDLL(VybraneModuly As String) As vcolModuly
-    ' VybraneModuly is inserted verbatim into IN (...), so it must already be a quoted list. Only
-    ' the first call's list is kept.
+    ' VybraneModuly is inserted verbatim into IN (...), so it must already be a quoted list. A new
+    ' view is built for each call's list.
     Dim Filtr As String = "Instalovan=1 AND DLL IN (" & VybraneModuly & ")"
     If Not clsJadroISKAM.GetJadro.PrihlasenyUzivatel.IsRemote Then Filtr &= " AND Skryty=0"
-    Static R As New vcolModuly(Filtr, "Nazev")
+    Dim R As New vcolModuly(Filtr, "Nazev")
     Return R
   End Function
 
