@@ -188,13 +188,13 @@ Partial Public Class HotelDB
 
         'Nakolik předpisů je třeba převést na faktury
         SQL.AppendLine("USE [" & clsPripojeni.ActualSystemCatalog & "]")
-        SQL.AppendLine("DECLARE @" & PredponaPromennych & "PrevodyNaFakturu TABLE (ID INT, IDPlatce INT, IDObjednavky INT, Mesic DATE, NaFakturu MONEY)")
+        SQL.AppendLine("DECLARE @" & PredponaPromennych & "PrevodyNaFakturu TABLE (ID UNIQUEIDENTIFIER, IDPlatce INT, IDObjednavky INT, Mesic DATE, NaFakturu MONEY)")
         SQL.AppendLine("INSERT INTO @" & PredponaPromennych & "PrevodyNaFakturu")
         ' Mesic is the first day of the month of the interval end (style 120 cut to yyyy-mm). With
         ' no limit the whole price goes to invoice, and a limit at or below the price caps it. A
         ' higher limit moves the whole price only when NefakturovatMeneNezLimit is 0. Otherwise
         ' the CASE yields NULL and the row is dropped below, so the price stays cash.
-        SQL.AppendLine("SELECT I.ID, I.IDPlatce, S.IDObjednavky, CONVERT(datetime,CONVERT(VARCHAR(7),I.Konec,120)+'-01',120), CASE WHEN ISNULL(OH.MesicniFakturacniLimitNaKlienta,0)=0")
+        SQL.AppendLine("SELECT I.IDPohledavky, I.IDPlatce, S.IDObjednavky, CONVERT(datetime,CONVERT(VARCHAR(7),I.Konec,120)+'-01',120), CASE WHEN ISNULL(OH.MesicniFakturacniLimitNaKlienta,0)=0")
         SQL.AppendLine("                       THEN I.CastkaHotove")
         SQL.AppendLine("                  WHEN OH.MesicniFakturacniLimitNaKlienta<=I.CastkaHotove")
         SQL.AppendLine("                       THEN OH.MesicniFakturacniLimitNaKlienta")
@@ -215,7 +215,7 @@ Partial Public Class HotelDB
         SQL.AppendLine("WHERE ISNULL(NaFakturu,0)=0")
 
         'doplnění těch, které ho překročili, ale neměly by
-        SQL.AppendLine("DECLARE @" & PredponaPromennych & "Navic TABLE (IDPlatce INT, IDObjednavky INT, Mesic DATE, Navic MONEY, IDPrevody INT NULL, KolikOdecist MONEY NULL)")
+        SQL.AppendLine("DECLARE @" & PredponaPromennych & "Navic TABLE (IDPlatce INT, IDObjednavky INT, Mesic DATE, Navic MONEY, IDPrevody UNIQUEIDENTIFIER NULL, KolikOdecist MONEY NULL)")
         SQL.AppendLine("INSERT INTO @" & PredponaPromennych & "Navic (IDPlatce, IDObjednavky, Mesic, Navic)")
         SQL.AppendLine("SELECT IDPlatce, P.IDObjednavky, P.Mesic, ")
         SQL.AppendLine("   SUM(NaFakturu)+ISNULL((SELECT SUM(CastkaFaktura) FROM Pohledavky WHERE DATEDIFF(m,P.Mesic,DUZP)=0 AND IDKlienti=P.IDPlatce AND IDObjednavky=P.IDObjednavky),0)-OH.MesicniFakturacniLimitNaKlienta as Navic")
@@ -256,7 +256,7 @@ Partial Public Class HotelDB
         ' without a transfer keep CastkaFaktura NULL, read as 0 further on.
         SQL.AppendLine("SET CastkaFaktura=P.NaFakturu, CastkaHotove=I.CastkaHotove-P.NaFakturu")
         SQL.AppendLine("FROM #" & PredponaPromennych & "Intervaly I")
-        SQL.AppendLine("INNER JOIN @" & PredponaPromennych & "PrevodyNaFakturu P ON P.ID=I.ID")
+        SQL.AppendLine("INNER JOIN @" & PredponaPromennych & "PrevodyNaFakturu P ON P.ID=I.IDPohledavky")
 
 
         SQL.AppendLine("DECLARE @" & PredponaPromennych & "DP as dbo.DoPohledavky")
@@ -304,11 +304,11 @@ Partial Public Class HotelDB
         ' due now. OUTPUT collects the changed IDs so PohledavkyNeuhrazene is updated for the same
         ' rows.
         If Parametry.ZesplatnitVse Then
-            SQL.AppendLine("DECLARE @PohledavkySluzbyID AS TABLE (ID UNIQUEIDENTIFIER)")
+            SQL.AppendLine("DECLARE @" & PredponaPromennych & "PohledavkySluzbyID AS TABLE (ID UNIQUEIDENTIFIER)")
             SQL.AppendLine("")
             SQL.AppendLine("UPDATE P")
             SQL.AppendLine("SET P.Splatnost=GETDATE(), P.Zmeneno=GETDATE(), P.Zmenil=" & DBBase.Logged)
-            SQL.AppendLine("OUTPUT INSERTED.ID INTO @PohledavkySluzbyID")
+            SQL.AppendLine("OUTPUT INSERTED.ID INTO @" & PredponaPromennych & "PohledavkySluzbyID")
             SQL.AppendLine("FROM Pohledavky P")
             SQL.AppendLine("INNER JOIN PohledavkyNeuhrazene PN ON PN.ID=P.ID")
             SQL.AppendLine("INNER JOIN [" & IDInit & "].dbo.Ubytovani U ON U.IDKlienti=PN.IDKlienti")
@@ -322,7 +322,7 @@ Partial Public Class HotelDB
             SQL.AppendLine("SET PN.Splatnost=GETDATE(), PN.Zmeneno=GETDATE(), PN.Zmenil=" & DBBase.Logged)
             SQL.AppendLine("FROM PohledavkyNeuhrazene PN")
             SQL.AppendLine("INNER JOIN Pohledavky P ON P.ID=PN.ID")
-            SQL.AppendLine("INNER JOIN @PohledavkySluzbyID PID ON PID.ID=PN.ID")
+            SQL.AppendLine("INNER JOIN @" & PredponaPromennych & "PohledavkySluzbyID PID ON PID.ID=PN.ID")
         End If
 
 

@@ -473,15 +473,17 @@ Namespace Hotel
 
         <Fact>
         Public Sub DveVyuctovaniSeZesplatnenimVJedneDavce()
-            ' H15: dva skripty vyúčtování s předponami A a B a se zesplatněním v jedné dávce
-            ' nedeklarují žádnou proměnnou dvakrát; smyčka limitu bere jen nevyčerpané převody.
+            ' H15, H27: dva skripty vyúčtování ubytování i služeb s různými předponami a se
+            ' zesplatněním v jedné dávce nedeklarují žádnou proměnnou dvakrát; smyčka limitu bere
+            ' jen nevyčerpané převody.
             Dim p As New HotelDB.ParametryVyuctovani With {.ZesplatnitVse = True}
-            Dim davka = CStr(HotelTestData.Zavolej("VyuctujUbytovaniDotaz", "U.ID=701", "'20240331'", p, "A")) &
-                        CStr(HotelTestData.Zavolej("VyuctujUbytovaniDotaz", "U.ID=702", "'20240331'", p, "B"))
+            Dim Skripty = (From Nazev In {"VyuctujUbytovaniDotaz", "VyuctujSluzbyDotaz"}, Predpona In {"A", "B"}
+                           Select CStr(HotelTestData.Zavolej(Nazev, "U.ID=701", "'20240331'", p, Nazev.Substring(7, 1) & Predpona))).ToList
+            Dim davka = String.Concat(Skripty)
             Dim Deklarace = Text.RegularExpressions.Regex.Matches(davka, "DECLARE\s+(@\w+)", Text.RegularExpressions.RegexOptions.IgnoreCase) _
                 .Cast(Of Text.RegularExpressions.Match).Select(Function(m) m.Groups(1).Value.ToUpperInvariant)
             Assert.Empty(Deklarace.GroupBy(Function(d) d).Where(Function(g) g.Count > 1).Select(Function(g) g.Key))
-            Assert.Contains("P.Mesic=N.Mesic AND P.NaFakturu > 0", davka)
+            Assert.All(Skripty, Sub(Skript) Assert.Contains("P.Mesic=N.Mesic AND P.NaFakturu > 0", Skript))
         End Sub
     End Class
 
