@@ -222,9 +222,9 @@ Partial Public Class HotelDB
             ' smaller of the nights and @PocetDni, times the percentage. Example: CelkovaCena 6000
             ' over 6 nights, @PocetDni 3, 50 % gives 1000*3*0.5 = 1500. This branch uses
             ' CelkovaCena and the other uses Cena.
-            sbSQL.AppendLine("SELECT U.ID, ISNULL(U.IDKlientiPlatce, U.IDKlienti) AS Platce, K.IDUcty AS UcetPlatce, U.Zacatek, U.Konec, ISNULL(KON.Konto, 0) AS Konto, (U.Cena/DATEDIFF(d, U.Zacatek, U.Konec)) AS CenaZaNoc, CASE WHEN TOS.Kauce IS NOT NULL THEN TOS.Kauce WHEN DATEDIFF(D, U.Zacatek, U.Konec)<@PocetDni THEN (U.CelkovaCena/DATEDIFF(d, U.Zacatek, U.Konec))*DATEDIFF(D, U.Zacatek, U.Konec)*(@Procenta/100) ELSE (U.CelkovaCena/DATEDIFF(d, U.Zacatek, U.Konec))*@PocetDni*(@Procenta/100) END AS PozadovanaKauce, ISNULL(PNU.Castka, 0) AS Pozadavky")
+            sbSQL.AppendLine("SELECT U.ID, ISNULL(U.IDKlientiPlatce, U.IDKlienti) AS Platce, K.IDUcty AS UcetPlatce, U.Zacatek, U.Konec, ISNULL(KON.Konto, 0) AS Konto, (U.Cena/NULLIF(DATEDIFF(d, U.Zacatek, U.Konec), 0)) AS CenaZaNoc, CASE WHEN TOS.Kauce IS NOT NULL THEN TOS.Kauce WHEN DATEDIFF(D, U.Zacatek, U.Konec)<@PocetDni THEN (U.CelkovaCena/NULLIF(DATEDIFF(d, U.Zacatek, U.Konec), 0))*DATEDIFF(D, U.Zacatek, U.Konec)*(@Procenta/100) ELSE (U.CelkovaCena/NULLIF(DATEDIFF(d, U.Zacatek, U.Konec), 0))*@PocetDni*(@Procenta/100) END AS PozadovanaKauce, ISNULL(PNU.Castka, 0) AS Pozadavky")
         Else
-            sbSQL.AppendLine("SELECT U.ID, ISNULL(U.IDKlientiPlatce, U.IDKlienti) AS Platce, K.IDUcty AS UcetPlatce, U.Zacatek, U.Konec, ISNULL(KON.Konto, 0) AS Konto, (U.Cena/DATEDIFF(d, U.Zacatek, U.Konec)) AS CenaZaNoc, CASE WHEN TOS.Kauce IS NOT NULL THEN TOS.Kauce WHEN DATEDIFF(D, U.Zacatek, U.Konec)<@PocetDni THEN (U.Cena/DATEDIFF(d, U.Zacatek, U.Konec))*DATEDIFF(D, U.Zacatek, U.Konec)*(@Procenta/100) ELSE (U.Cena/DATEDIFF(d, U.Zacatek, U.Konec))*@PocetDni*(@Procenta/100) END AS PozadovanaKauce, ISNULL(PNU.Castka, 0) AS Pozadavky")
+            sbSQL.AppendLine("SELECT U.ID, ISNULL(U.IDKlientiPlatce, U.IDKlienti) AS Platce, K.IDUcty AS UcetPlatce, U.Zacatek, U.Konec, ISNULL(KON.Konto, 0) AS Konto, (U.Cena/NULLIF(DATEDIFF(d, U.Zacatek, U.Konec), 0)) AS CenaZaNoc, CASE WHEN TOS.Kauce IS NOT NULL THEN TOS.Kauce WHEN DATEDIFF(D, U.Zacatek, U.Konec)<@PocetDni THEN (U.Cena/NULLIF(DATEDIFF(d, U.Zacatek, U.Konec), 0))*DATEDIFF(D, U.Zacatek, U.Konec)*(@Procenta/100) ELSE (U.Cena/NULLIF(DATEDIFF(d, U.Zacatek, U.Konec), 0))*@PocetDni*(@Procenta/100) END AS PozadovanaKauce, ISNULL(PNU.Castka, 0) AS Pozadavky")
         End If
 
         sbSQL.AppendLine("INTO #TmpUbytovani")
@@ -309,7 +309,7 @@ Partial Public Class HotelDB
 
         ' The reservation deposit is one fixed parameter amount, checked against account type 2.
         ' Only open requests without direct debit count.
-        sbSQL.AppendLine("SELECT U.ID, ISNULL(U.IDKlientiPlatce, U.IDKlienti) AS Platce, K.IDUcty AS UcetPlatce, U.Zacatek, U.Konec, ISNULL(KON.Konto, 0) AS Konto, ISNULL(U.CenaZaNocRucne, (U.Cena/DATEDIFF(d, U.Zacatek, U.Konec))) AS CenaZaNoc, @RezKauce AS PozadovanaKauce, ISNULL(PNU.Castka, 0) AS Pozadavky")
+        sbSQL.AppendLine("SELECT U.ID, ISNULL(U.IDKlientiPlatce, U.IDKlienti) AS Platce, K.IDUcty AS UcetPlatce, U.Zacatek, U.Konec, ISNULL(KON.Konto, 0) AS Konto, ISNULL(U.CenaZaNocRucne, (U.Cena/NULLIF(DATEDIFF(d, U.Zacatek, U.Konec), 0))) AS CenaZaNoc, @RezKauce AS PozadovanaKauce, ISNULL(PNU.Castka, 0) AS Pozadavky")
         sbSQL.AppendLine("INTO #TmpUbytovani")
         sbSQL.AppendLine("FROM Ubytovani U")
         sbSQL.AppendLine("INNER JOIN " & RemoteDBCatalog & ".dbo.Klienti K ON K.ID=ISNULL(U.IDKlientiPlatce, U.IDKlienti)")

@@ -485,6 +485,20 @@ Namespace Hotel
             Assert.Empty(Deklarace.GroupBy(Function(d) d).Where(Function(g) g.Count > 1).Select(Function(g) g.Key))
             Assert.All(Skripty, Sub(Skript) Assert.Contains("P.Mesic=N.Mesic AND P.NaFakturu > 0", Skript))
         End Sub
+
+        <Fact>
+        Public Sub PredpisKauciNedeliNulouNoci()
+            ' H12 (jako H13): rezervace se začátkem i koncem v týž den mezi ID nesmí dělit cenu
+            ' nulovým počtem nocí (dělení nulou by zrušilo celou dávku předpisu kaucí).
+            Dim Dotazy = Sys.SysTestData.OdeslaneDotazy(
+                Sub()
+                    For Each ZahrnoutSluzby In {True, False}
+                        Assert.ThrowsAny(Of Exception)(Function() HotelTestData.Zavolej("HromadnePredepisUbytovaciKauci", "701", 30, 50D, ZahrnoutSluzby, False))
+                    Next
+                End Sub).Where(Function(d) d.Contains("INTO #TmpUbytovani")).ToList
+            Assert.Equal(2, Dotazy.Count)
+            Assert.All(Dotazy, Sub(d) Assert.DoesNotContain("/DATEDIFF(", d))
+        End Sub
     End Class
 
 End Namespace
