@@ -19,9 +19,10 @@ Public Class clsHodiny
         Try
             ' First tick lands 100 ms after the next whole minute, so the new minute is already
             ' showing. Example: created at 10:41:37, the first tick is at 10:42:00.100.
-            Dim pristiOkamzik As DateTime = New DateTime(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day, DateTime.Now.Hour, DateTime.Now.Minute, 0, 100) _
+            Dim ted As DateTime = DateTime.Now
+            Dim pristiOkamzik As DateTime = New DateTime(ted.Year, ted.Month, ted.Day, ted.Hour, ted.Minute, 0, 100) _
                                            .AddMinutes(1)
-            mTimer = New Timer(AddressOf ZmenaCasu, Nothing, pristiOkamzik - DateTime.Now, TimeSpan.FromMinutes(1))
+            mTimer = New Timer(AddressOf ZmenaCasu, Nothing, pristiOkamzik - ted, TimeSpan.FromMinutes(1))
         Catch ex As Exception
             'nechavam plavat jak je
         End Try
