@@ -249,6 +249,7 @@ Inherits cz.solrovan.common.clsViewModelBase
 
     ' ZacatekDokumentu comes from ParametryDoHlavicky. The title and filters go before the table.
     If ZacatekDokumentu IsNot Nothing Then
+      If ZacatekDokumentu.SiblingBlocks IsNot Nothing Then ZacatekDokumentu.SiblingBlocks.Remove(ZacatekDokumentu)
       FlowDocument.Blocks.Add(ZacatekDokumentu)
     End If
     FlowDocument.Blocks.Add(TabulkaZAgregaci)
