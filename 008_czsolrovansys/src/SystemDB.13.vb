@@ -40,8 +40,8 @@ Partial Class SystemDB
     Dim Dotaz As New StringBuilder()
     Dotaz.AppendLine("DECLARE @IDTerminaly SMALLINT = " + clsSQLDatabase.NotNull(IDTerminalu))
     Dotaz.AppendLine("DECLARE @Posledni as DATETIME = convert(Datetime,'2000-01-01',120)")
-    Dotaz.AppendLine("DECLARE @StavPoPosledni as DECIMAL = 0")
-    Dotaz.AppendLine("DECLARE @Hotovost as DECIMAL")
+    Dotaz.AppendLine("DECLARE @StavPoPosledni as MONEY = 0")
+    Dotaz.AppendLine("DECLARE @Hotovost as MONEY")
     Dotaz.AppendLine("")
     ' If the terminal has no record, SELECT TOP 1 assigns nothing, so the state stays 0 and the
     ' start stays 2000-01-01. NULL parts count as 0, so StavPred 5000 and Castka -2000 give 3000.
