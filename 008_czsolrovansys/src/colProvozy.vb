@@ -41,8 +41,8 @@ Public Class colProvozy
       ' Only cancelled-free blocks the user may read. IDs {3, 7} give "ID IN (3,7)".
       Return New colProvozy(SharedDataTable.Select($"IDkTypyProvozu='B' AND Zruseno IS NULL AND ID IN ({String.Join(",", lBloky)})", "Nazev").CopyToDataTable)
     Else
-      ' "0=1" matches no row, so no blocks are listed when there is no read permission.
-      Return New colProvozy(SharedDataTable.Select("0=1", "Nazev").CopyToDataTable)
+      ' An empty copy of the table's schema, so no blocks are listed when there is no read permission.
+      Return New colProvozy(SharedDataTable.Clone())
     End If
   End Function
 #End Region
@@ -60,7 +60,11 @@ Public Class colProvozy
   End Function
   Public Shared Function DejStravovaciProvozyCteni() As colProvozy
     Dim lProvozy As ObservableCollection(Of Short) = clsOpravneniProvozy.DejProvozyCteni
-    Return New colProvozy(SharedDataTable.Select("IDkTypyProvozu='M' AND Zruseno IS NULL ", "Nazev").CopyToDataTable)
+    If lProvozy?.Count > 0 Then
+      Return New colProvozy(SharedDataTable.Select($"IDkTypyProvozu='M' AND Zruseno IS NULL AND ID IN ({String.Join(",", lProvozy)})", "Nazev").CopyToDataTable)
+    Else
+      Return New colProvozy(SharedDataTable.Clone())
+    End If
   End Function
 
   Public Shared Function Bloky() As vcolProvozy
@@ -69,13 +73,13 @@ Public Class colProvozy
   End Function
 
   Public Shared Function Bloky(ByVal Where As String) As vcolProvozy
-    Static mBlokySFiltrem As vcolProvozy = New vcolProvozy("IDkTypyProvozu='B' AND Zruseno IS NULL AND " & Where, "Nazev")
+    Dim mBlokySFiltrem As vcolProvozy = New vcolProvozy("IDkTypyProvozu='B' AND Zruseno IS NULL AND " & Where, "Nazev")
     Return mBlokySFiltrem
   End Function
 
   Public Shared Function BlokyCteni(ByVal Where As String) As vcolProvozy
     Dim lBloky As ObservableCollection(Of Short) = clsOpravneniProvozy.DejBlokyCteniKomplet
-    Static mBlokyCteniSFiltrem As vcolProvozy = New vcolProvozy("IDkTypyProvozu='B' AND Zruseno IS NULL AND ID IN (" & If(lBloky IsNot Nothing AndAlso lBloky.Count > 0, String.Join(",", lBloky), "''") & ")", "Nazev")
+    Dim mBlokyCteniSFiltrem As vcolProvozy = New vcolProvozy("IDkTypyProvozu='B' AND Zruseno IS NULL AND ID IN (" & If(lBloky IsNot Nothing AndAlso lBloky.Count > 0, String.Join(",", lBloky), "''") & ") AND " & Where, "Nazev")
     Return mBlokyCteniSFiltrem
   End Function
 

@@ -409,6 +409,24 @@ Namespace Sys
             t.UbytovaniProBloky = "1322,1323"
             Assert.Equal({1322S, 1323S}, Bloky())
         End Sub
+
+        ''' <summary>Terminál 1402 bez bloků, nikdo nepřihlášen: žádný blok ke čtení.</summary>
+        <Fact>
+        Public Sub BezPravaKeCteniJeSeznamBlokuPrazdny()
+            SysTestData.Vloz(Of clsProvoz, Short)(Stravovani.Tabulka("Provozy", "ID:Int16, Nazev:String, Zmenil:Int16, Zmeneno:DateTime", {1324S, "Blok D", 1S, #1/2/2024#}))
+            SysTestData.Vloz(Of clsTerminal, Short)(Stravovani.Tabulka("Terminaly", "ID:Int16, Nazev:String, UbytovaniProBloky:String, Zmenil:Int16, Zmeneno:DateTime",
+                {1402S, "Test: bez bloků", "", 1S, #1/2/2024#}))
+            Dim Jadro = clsJadroISKAM.GetJadro
+            Dim Pole = GetType(clsJadroISKAM).GetFields(BindingFlags.NonPublic Or BindingFlags.Instance).Single(Function(f) f.FieldType Is GetType(clsTerminal))
+            Dim Puvodni = Pole.GetValue(Jadro)
+            Pole.SetValue(Jadro, TableBasedCollection(Of clsTerminal, Short).GetItem(1402S))
+            Try
+                Assert.Null(Jadro.PrihlasenyUzivatel)
+                Assert.Empty(colProvozy.DejBlokyCteni)
+            Finally
+                Pole.SetValue(Jadro, Puvodni)
+            End Try
+        End Sub
     End Class
 
     ''' <summary>Měny 1311 (používaná) a 1312 (nepoužívaná) patří tomuto testu.</summary>
