@@ -15,7 +15,7 @@ Public Class colUzivatele
     ''' Privátní sdílená proměnná sloužící pro uložení připravené kolekce
     ''' </summary>
     ''' <remarks></remarks>
-    Private Shared ReadOnly mMycollection As colUzivatele
+    Private Shared mMycollection As colUzivatele
 #End Region
 
 #Region "Konstruktory a samotné načtení kolekce"
@@ -25,7 +25,7 @@ Public Class colUzivatele
     ''' <remarks></remarks>
     Shared Sub New()
         ' Failures are only logged. The type initialiser then completes, but mMycollection stays
-        ' Nothing, and DejUzivatele returns Nothing.
+        ' Nothing until DejUzivatele loads it again.
         Try
             ' Nascitani kolekci uzivatelu již při startu aplikace
             colUzivatele.LzeNacistZLokalni = (clsJadroISKAM.GetJadro.Terminal IsNot Nothing AndAlso clsJadroISKAM.GetJadro.Terminal.LocalDB)
@@ -62,6 +62,11 @@ Public Class colUzivatele
     ''' <remarks></remarks>
     Public Shared ReadOnly Property DejUzivatele() As colUzivatele
         Get
+            If mMycollection Is Nothing Then
+                colUzivatele.LzeNacistZLokalni = (clsJadroISKAM.GetJadro.Terminal IsNot Nothing AndAlso clsJadroISKAM.GetJadro.Terminal.LocalDB)
+                mMycollection = New colUzivatele(SharedDataTable)
+                SharedDataTable.DefaultView.Sort = "Prijmeni, Jmeno, Login"
+            End If
             Return mMycollection
         End Get
     End Property
