@@ -97,11 +97,11 @@ Public Class colDoklady
   ''' <remarks>Má podobu property, protože používám index vazby 1:n, vazba n:1 nebude existovat </remarks>
   Public Shared Function DejPrvniDokladSDopisem(ByVal IDTypuDokladu As Integer) As clsDoklad
     Try
-      ' Rows with ID 0 or below are never returned. Any exception becomes Nothing, so a failed
-      ' query looks the same as no match.
+      ' Rows with ID 0 or below are never returned. Any exception is passed on to the caller,
+      ' so a failed query does not look the same as no match.
       Return (New colDoklady(clsSQLDatabase.GetDatabase("System").SQL("SELECT TOP 1 * FROM Doklady WHERE ID > 0 AND IDDopisy IS NOT NULL AND IDkTypyDokladu=" & IDTypuDokladu))).FirstOrDefault
     Catch ex As Exception
-      Return Nothing
+      Throw
     End Try
   End Function
 
@@ -115,15 +115,18 @@ Public Class colDoklady
       UpdateSharedTable("IDDopisy Is NULL")
       Dim colD As New vcolDoklady
       Dim Cislo As Integer = 0
-      ' The loop ends only when the view is empty. Each pass takes the first remaining document by
-      ' ID, so a processed document has to leave the IDDopisy IS NULL filter.
+      Dim Chybne As New System.Collections.Generic.HashSet(Of Integer)
+      ' The loop ends when the view is empty or holds only documents that already failed. Each pass
+      ' takes the first remaining document by ID that has not failed, so a processed document has to
+      ' leave the IDDopisy IS NULL filter.
       While colD.Count > 0
         Cislo += 1
-        Dim Doklad As clsDoklad = colD.FirstOrDefault
+        Dim Doklad As clsDoklad = colD.FirstOrDefault(Function(d) Not Chybne.Contains(d.ID))
         If Doklad Is Nothing Then Exit While
         Try
           Doklad.VlozDopis()
         Catch
+          Chybne.Add(Doklad.ID)
           sLog.AppendLine("#" & Cislo & "; " & Now & ": " & GRS(4076, Doklad.ID.ToString, Doklad.CisloDokladu)) 'Chyba #{0} při generování dopisu k dokladu {1}.
           Log.Varovani += 1
           ' Flushes the buffer when Cislo+1 is a multiple of 50. That is at Cislo 49, 99, …, so
