@@ -28,16 +28,20 @@ Public Class colUzivatele
         ' Nothing until DejUzivatele loads it again.
         Try
             ' Nascitani kolekci uzivatelu již při startu aplikace
-            colUzivatele.LzeNacistZLokalni = (clsJadroISKAM.GetJadro.Terminal IsNot Nothing AndAlso clsJadroISKAM.GetJadro.Terminal.LocalDB)
-            mMycollection = New colUzivatele(SharedDataTable)
-            ' The sort is set on the shared table's default view, so it applies to every view that
-            ' uses it.
-            SharedDataTable.DefaultView.Sort = "Prijmeni, Jmeno, Login"
+            Nacti()
 
         Catch ex As Exception
             clsLogError.LogError(ex)
             ' Neřešíme chybu v tomto konstruktoru, bude vyřešena v době, kdy se bude pracovat s kolekcí! 
         End Try
+    End Sub
+
+    Private Shared Sub Nacti()
+        colUzivatele.LzeNacistZLokalni = (clsJadroISKAM.GetJadro.Terminal IsNot Nothing AndAlso clsJadroISKAM.GetJadro.Terminal.LocalDB)
+        mMycollection = New colUzivatele(SharedDataTable)
+        ' The sort is set on the shared table's default view, so it applies to every view that
+        ' uses it.
+        SharedDataTable.DefaultView.Sort = "Prijmeni, Jmeno, Login"
     End Sub
 
     ''' <summary>
@@ -62,11 +66,7 @@ Public Class colUzivatele
     ''' <remarks></remarks>
     Public Shared ReadOnly Property DejUzivatele() As colUzivatele
         Get
-            If mMycollection Is Nothing Then
-                colUzivatele.LzeNacistZLokalni = (clsJadroISKAM.GetJadro.Terminal IsNot Nothing AndAlso clsJadroISKAM.GetJadro.Terminal.LocalDB)
-                mMycollection = New colUzivatele(SharedDataTable)
-                SharedDataTable.DefaultView.Sort = "Prijmeni, Jmeno, Login"
-            End If
+            If mMycollection Is Nothing Then Nacti()
             Return mMycollection
         End Get
     End Property
