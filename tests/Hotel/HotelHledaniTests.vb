@@ -6,7 +6,7 @@ Imports Xunit
 Namespace Hotel
 
     ''' <summary>
-    ''' Hledání z pole Hledat (S18, C7): clsCommonSignaler.Hledej dojde ke zdrojům hledání v pohledech
+    ''' Hledání z pole Hledat: clsCommonSignaler.Hledej dojde ke zdrojům hledání v pohledech
     ''' ubytování, jak je jádro modulu přihlásí (clsJadroModuluHotel.Inicializace, jejíž třídu Mono
     ''' nenačte). Server tu není: příkaz, který by zdroj poslal, zaloguje clsSQLDatabase a LogError ho na
     ''' nedostupném připojení odloží mezi odložené dotazy, odkud ho test čte.

@@ -26,7 +26,7 @@ Namespace Hotel
             Return t
         End Function
 
-        ''' <summary>H7, H1/H9: nový řádek objednávky či kapacity, který sdílená tabulka ještě nemá, GetItem načte z databáze.</summary>
+        ''' <summary>Nový řádek objednávky či kapacity, který sdílená tabulka ještě nemá, GetItem načte z databáze.</summary>
         <Fact>
         Public Sub NovyRadekObjednavkyAKapacityHledaGetItemVDatabazi()
             ' Jako colObjednavkyHotel.VytvorNovouObjednavku po INSERTu; dřív GetItem bez dotazu vrátil Nothing.
@@ -35,13 +35,13 @@ Namespace Hotel
             Assert.ThrowsAny(Of Exception)(Function() TableBasedCollection(Of clsKapacita, Integer).GetItem(1601))
         End Sub
 
-        ''' <summary>H8: volná lůžka pořadníku se před zobrazením načtou z databáze (sdílená tabulka začíná prázdná).</summary>
+        ''' <summary>Volná lůžka pořadníku se před zobrazením načtou z databáze (sdílená tabulka začíná prázdná).</summary>
         <Fact>
         Public Sub VolnaLuzkaPoradnikuSeNactouZDatabaze()
             Assert.ThrowsAny(Of Exception)(Function() colPoradniky.GetItem(801).VolnaLuzka)
         End Sub
 
-        ''' <summary>H2: ceny lůžek ceny pokoje obsahují i cenu, která do sdílené tabulky přibyla po prvním čtení.</summary>
+        ''' <summary>Ceny lůžek ceny pokoje obsahují i cenu, která do sdílené tabulky přibyla po prvním čtení.</summary>
         <Fact>
         Public Sub CenyLuzekNaPokojiSledujiSdilenouTabulku()
             Dim cena = colCenyPokoju.GetItem(7011)

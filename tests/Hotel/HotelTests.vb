@@ -208,7 +208,7 @@ Namespace Hotel
         End Sub
     End Class
 
-    ''' <summary>H3: délka pobytu a průměrná cena za noc.</summary>
+    ''' <summary>Délka pobytu a průměrná cena za noc.</summary>
     Public Class HotelUbytovaniTests
         Public Sub New()
             HotelTestData.Zajisti()
@@ -239,7 +239,7 @@ Namespace Hotel
         End Sub
     End Class
 
-    ''' <summary>H1: pokoj mimo provoz v období (platná, nezrušená období; hranice se nepřekrývají).</summary>
+    ''' <summary>Pokoj mimo provoz v období (platná, nezrušená období; hranice se nepřekrývají).</summary>
     Public Class HotelPokojeTests
         Public Sub New()
             HotelTestData.Zajisti()
@@ -254,7 +254,7 @@ Namespace Hotel
         End Sub
     End Class
 
-    ''' <summary>H2: platná cena pokoje podle cenové skupiny, typu osoby a data.</summary>
+    ''' <summary>Platná cena pokoje podle cenové skupiny, typu osoby a data.</summary>
     Public Class HotelCenikTests
         Public Sub New()
             HotelTestData.Zajisti()
@@ -270,7 +270,7 @@ Namespace Hotel
         End Sub
     End Class
 
-    ''' <summary>H4: konec výpůjčky podle standardní doby, jinak podle konce pobytu.</summary>
+    ''' <summary>Konec výpůjčky podle standardní doby, jinak podle konce pobytu.</summary>
     Public Class HotelVypujckyTests
         Public Sub New()
             HotelTestData.Zajisti()
@@ -289,7 +289,7 @@ Namespace Hotel
         End Sub
     End Class
 
-    ''' <summary>H6: požadovaná kauce z ceny za noc, parametrů a pevné kauce typu osoby; seznam rezervací.</summary>
+    ''' <summary>Požadovaná kauce z ceny za noc, parametrů a pevné kauce typu osoby; seznam rezervací.</summary>
     Public Class HotelKauceTests
         Public Sub New()
             HotelTestData.Zajisti()
@@ -312,7 +312,7 @@ Namespace Hotel
         End Sub
     End Class
 
-    ''' <summary>H7: data skupin objednávky pro šablonu tisku.</summary>
+    ''' <summary>Data skupin objednávky pro šablonu tisku.</summary>
     Public Class HotelObjednavkaTests
         Public Sub New()
             HotelTestData.Zajisti()
@@ -336,7 +336,7 @@ Namespace Hotel
 
         <Fact>
         Public Sub SluzbyObjednavkyBezSkupinProTisk()
-            ' H6: prázdný výběr skupin pro tisk nedá prázdný seznam IN (), který server odmítne.
+            ' Prázdný výběr skupin pro tisk nedá prázdný seznam IN (), který server odmítne.
             Dim o = colObjednavkyHotel.GetItem(701)
             Dim puvodni = o.SkupinyProTisk
             Try
@@ -351,7 +351,7 @@ Namespace Hotel
         End Sub
     End Class
 
-    ''' <summary>H12: seznam ID pokojů pro elektroměry (sestavená kopie SeznamID z HotelDB.5).</summary>
+    ''' <summary>Seznam ID pokojů pro elektroměry (sestavená kopie SeznamID z HotelDB.5).</summary>
     Public Class HotelElektromeryTests
         <Fact>
         Public Sub SeznamIDPokojuBezPrazdnychAUvozovek()
@@ -360,7 +360,7 @@ Namespace Hotel
         End Sub
     End Class
 
-    ''' <summary>H8: plánovaná délka pobytu žádosti a volná lůžka pořadníku.</summary>
+    ''' <summary>Plánovaná délka pobytu žádosti a volná lůžka pořadníku.</summary>
     Public Class HotelZadostTests
         Public Sub New()
             HotelTestData.Zajisti()
@@ -384,7 +384,7 @@ Namespace Hotel
         End Sub
     End Class
 
-    ''' <summary>H5: datum hromadného vyúčtování podle módu a sledování změn nastavení.</summary>
+    ''' <summary>Datum hromadného vyúčtování podle módu a sledování změn nastavení.</summary>
     Public Class HotelHromadneVyuctovaniTests
         Public Sub New()
             HotelTestData.Zajisti()
@@ -424,7 +424,7 @@ Namespace Hotel
 
         <Fact>
         Public Sub SplatnostUbytovaniISluzebPosunutaStejne()
-            ' H5: splatnost 15. den měsíce konce období posunutá o tolik měsíců, kolik pro uložený
+            ' Splatnost 15. den měsíce konce období posunutá o tolik měsíců, kolik pro uložený
             ' VyuctovaniMesic dává Select v HotelDB.15 (první commit), v obou dotazech.
             Dim posuny As New Dictionary(Of clsVyuctovaniUbytovani.MesicVyuctovani, Integer) From {
                 {clsVyuctovaniUbytovani.MesicVyuctovani.Predchazejici, 0}, {clsVyuctovaniUbytovani.MesicVyuctovani.Aktualni, -1},
@@ -459,7 +459,7 @@ Namespace Hotel
 
         <Fact>
         Public Sub VolnePokojeKapacitatoruJenZCiselBloku()
-            ' H9: #Ret (Den, IDKapacity, IDProvozyBlok, Volnych), ze kterého počítá clsSledovacVolneKapacity.
+            ' #Ret (Den, IDKapacity, IDProvozyBlok, Volnych), ze kterého počítá clsSledovacVolneKapacity.
             Dim s = CStr(HotelTestData.Zavolej("DejVolnePokojeProKapacitatorDotaz", #3/1/2024#, #3/8/2024#, " 3, x,5", ""))
             Assert.Contains("CREATE TABLE #Ret (Den DATE, IDKapacity INT, IDProvozyBlok SMALLINT, Volnych INT)", s)
             Assert.Contains("AND P.IDProvozyBlok IN (3,5)", s)

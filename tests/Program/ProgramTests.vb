@@ -6,7 +6,7 @@ Imports Xunit
 Namespace Program
 
     ''' <summary>
-    ''' P3 (-noui): jobworker provede zapsané spuštění plánu, jehož úlohu zaregistrovalo jádro modulu.
+    ''' Jobworker provede zapsané spuštění plánu, jehož úlohu zaregistrovalo jádro modulu.
     ''' clsJadroModulu má skryté pole typu ResourceDictionary, pod Mono se tedy jádro modulu nenačte;
     ''' test proto registruje tělo úlohy modulu stejným voláním jako clsJadroModuluStravovani.
     ''' </summary>

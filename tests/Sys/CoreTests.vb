@@ -99,7 +99,7 @@ Namespace Sys
         End Sub
     End Class
 
-    ''' <summary>P2: přihlášení přes clsOvereniUzivatele a jádro (bez serveru a bez WPF).</summary>
+    ''' <summary>Přihlášení přes clsOvereniUzivatele a jádro (bez serveru a bez WPF).</summary>
     Public Class CorePrihlaseniTests
 
         <Fact>
@@ -148,7 +148,7 @@ Namespace Sys
         End Sub
     End Class
 
-    ''' <summary>P1: ukončení aplikace (ComZavrit i Application.OnExit volají OnExitApplication).</summary>
+    ''' <summary>Ukončení aplikace (ComZavrit i Application.OnExit volají OnExitApplication).</summary>
     Public Class CoreKonecTests
 
         <Fact>
@@ -169,7 +169,7 @@ Namespace Sys
         End Sub
     End Class
 
-    ''' <summary>P3: jobworker provede registrovanou úlohu zapsaného spuštění plánu.</summary>
+    ''' <summary>Jobworker provede registrovanou úlohu zapsaného spuštění plánu.</summary>
     Public Class CoreJobworkerTests
 
         <Fact>

@@ -103,7 +103,7 @@ Namespace Sys
         End Function
     End Class
 
-    ''' <summary>S1: heslo ověřené na řádku uživatele (SHA1 v Passwd).</summary>
+    ''' <summary>Heslo ověřené na řádku uživatele (SHA1 v Passwd).</summary>
     Public Class SysUzivatelTests
         <Fact>
         Public Sub HesloSeOveriProtiHashiVRadku()
@@ -117,7 +117,7 @@ Namespace Sys
         End Sub
     End Class
 
-    ''' <summary>S9: soubor stlačený do textu tabulky Updater a zpět.</summary>
+    ''' <summary>Soubor stlačený do textu tabulky Updater a zpět.</summary>
     Public Class SysUpdaterTests
         <Fact>
         Public Sub SouborProjdeKompresiDoTextuAZpet()
@@ -145,7 +145,7 @@ Namespace Sys
         End Sub
     End Class
 
-    ''' <summary>S11: clsINI zapíše a přečte hodnoty sekcí v XML souboru.</summary>
+    ''' <summary>clsINI zapíše a přečte hodnoty sekcí v XML souboru.</summary>
     Public Class SysINITests
         <Fact>
         Public Sub HodnotySeZapisouAPrectouPoSekcich()
@@ -171,7 +171,7 @@ Namespace Sys
         End Sub
     End Class
 
-    ''' <summary>S12: rozsah dat parametru a jeho textový tvar "dd.MM.yyyy;dd.MM.yyyy".</summary>
+    ''' <summary>Rozsah dat parametru a jeho textový tvar "dd.MM.yyyy;dd.MM.yyyy".</summary>
     Public Class SysRozsahDatTests
         <Fact>
         Public Sub RozsahSeZapiseAPrectePresText()
@@ -189,7 +189,7 @@ Namespace Sys
         End Sub
     End Class
 
-    ''' <summary>S13: data pro šablonu dopisu z XML a zpět.</summary>
+    ''' <summary>Data pro šablonu dopisu z XML a zpět.</summary>
     Public Class SysDataProSablonuTests
         <Fact>
         Public Sub DataSeNactouZXMLAVratiStejne()
@@ -205,7 +205,7 @@ Namespace Sys
         End Sub
     End Class
 
-    ''' <summary>S14: telefonní číslo pro SMS bránu (předvolba, povolené předvolby).</summary>
+    ''' <summary>Telefonní číslo pro SMS bránu (předvolba, povolené předvolby).</summary>
     Public Class SysSMSTests
         Private Shared Function Over(Cislo As String) As String
             Return CStr(SysTestData.Zavolej(GetType(clsSMS), "validPhoneNumber", Cislo))
@@ -250,7 +250,7 @@ Namespace Sys
         End Sub
     End Class
 
-    ''' <summary>S18 a text T-SQL: fulltextové hledání a volání vkládání a storna plateb.</summary>
+    ''' <summary>Text T-SQL: fulltextové hledání a volání vkládání a storna plateb.</summary>
     Public Class SysTSQLTests
         Private Shared Function Hledej(Pohled As String, Co As String, Vlastnosti As DBBase.VyhledavaciVlastnosti, FTPohledy As String()) As String
             Return CStr(GetType(DBBase).GetMethod("HledejVPohleduBase", BindingFlags.NonPublic Or BindingFlags.Static, Nothing,
@@ -291,7 +291,7 @@ Namespace Sys
         End Sub
     End Class
 
-    ''' <summary>S7: hodnota parametru přehledu (text z URL) čtená a zapisovaná podle typu parametru.</summary>
+    ''' <summary>Hodnota parametru přehledu (text z URL) čtená a zapisovaná podle typu parametru.</summary>
     Public Class SysParametrPrehleduTests
         ''' <summary>Parametr bez přehledu (clsPrehled pod Mono nenačte WPF), typ a výchozí hodnota z XML.</summary>
         Friend Shared Function Parametr(Xml As String) As ParametrPrehledu
@@ -327,7 +327,7 @@ Namespace Sys
         End Sub
     End Class
 
-    ''' <summary>S19: soubor dojezdnosti (CHAPS, pevné sloupce podle značek v záhlaví).</summary>
+    ''' <summary>Soubor dojezdnosti (CHAPS, pevné sloupce podle značek v záhlaví).</summary>
     Public Class SysDojezdnostTests
         <Fact>
         Public Sub SouborDojezdnostiSeRozdeliNaSloupce()

@@ -13,7 +13,7 @@ Namespace Sys
     Public Class TerminalZarizeniTests
 
         ''' <summary>
-        ''' C5/C6: zařízení z nastavení řádku terminálu jdou přes clsComputer dál a čtečky čárových kódů
+        ''' Zařízení z nastavení řádku terminálu jdou přes clsComputer dál a čtečky čárových kódů
         ''' a dokladů poslouchá signaler systému (náhrady v stubs/ žádné zařízení nenajdou). Čtečku karet
         ''' Mono nevytvoří (clsCtecka má pole typů WPF a SerialPort tam nemá ReceivedBytesThreshold):
         ''' ostatní zařízení se připojí i bez ní.

@@ -6,7 +6,7 @@ Imports Xunit
 
 Namespace Sys
 
-    ''' <summary>S4: položky a rekapitulace DPH dokladu čtou stejnou dvojici sloupců pohledávek.</summary>
+    ''' <summary>Položky a rekapitulace DPH dokladu čtou stejnou dvojici sloupců pohledávek.</summary>
     Public Class SysDokladyPolozkyTests
         ''' <summary>T-SQL, který Akce bez serveru neúspěšně poslala.</summary>
         Friend Shared Function Selhany(Akce As Action) As String
@@ -36,7 +36,7 @@ Namespace Sys
         End Sub
     End Class
 
-    ''' <summary>S17 a S13: nevyplněný typ provozu nebo šablony neprojde, skutečné typy ano.</summary>
+    ''' <summary>Nevyplněný typ provozu nebo šablony neprojde, skutečné typy ano.</summary>
     Public Class SysValidaceTypuTests
         Private Shared Function Chyba(Objekt As Object, Sloupec As String) As String
             Return CType(Objekt, IDataErrorInfo)(Sloupec)
