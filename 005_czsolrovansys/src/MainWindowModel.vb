@@ -346,22 +346,22 @@ Public Class MainWindowModel
     End Property
 
     Private Sub Prihlas()
-        Dim mLogin As String = Login
-        Dim mPasswd As String = Passwd
+        Dim uzivatel As String = Login
+        Dim heslo As String = Passwd
 
         If RestartRequired And Not mAutoLogin And Not Noui Then
             Dim FileName As String = mJadroISKAM.AplikacniSlozka & "\iskam.exe"
-            Dim Params As String = "-u " & mLogin & ":" & mPasswd
+            Dim Params As String = "-u " & uzivatel & ":" & heslo
             If JadroISKAM.TestMode Then Params += " -test"
 
-            clsLogZabezpeceni.NovyZaznam("AUTORESTART", mLogin & If(JadroISKAM.TestMode, "Test", ""), Nothing)
+            clsLogZabezpeceni.NovyZaznam("AUTORESTART", uzivatel & If(JadroISKAM.TestMode, "Test", ""), Nothing)
 
             Process.Start(FileName, Params)
             End
         End If
 
 
-        JadroISKAM.SetPrihlasenyUzivatel(clsOvereniUzivatele.OverUzivateleProtiDB(Login, IIf(Noui OrElse Orders, Nothing, mPasswd)))
+        JadroISKAM.SetPrihlasenyUzivatel(clsOvereniUzivatele.OverUzivateleProtiDB(Login, IIf(Noui OrElse Orders, Nothing, heslo)))
 
         If clsGlobalParams.GetParams.IDPrihlasenehoUzivatele Is Nothing Then
             mNeuspesnePrihlaseni = True
@@ -370,9 +370,9 @@ Public Class MainWindowModel
             If Noui Then
                 clsJadroISKAM.GetJadro.ParametrProPrihlaseniUzivatele = "-noui"
             ElseIf Orders Then
-                clsJadroISKAM.GetJadro.ParametrProPrihlaseniUzivatele = "-" & mLogin
+                clsJadroISKAM.GetJadro.ParametrProPrihlaseniUzivatele = "-" & uzivatel
             Else
-                clsJadroISKAM.GetJadro.ParametrProPrihlaseniUzivatele = "-u " & mLogin & ":" & mPasswd
+                clsJadroISKAM.GetJadro.ParametrProPrihlaseniUzivatele = "-u " & uzivatel & ":" & heslo
             End If
         End If
     End Sub
