@@ -392,7 +392,7 @@ Public Class MainWindowModel
         End Get
     End Property
     Private Sub Hledej()
-        Dim mEditusKeyCode As Boolean = False
+        Dim modalni As Boolean = False
         Dim url As clsISKAMURL
         If Hledat.StartsWith(" ") Then
             If Hledat.Contains("#") Then
@@ -404,7 +404,7 @@ Public Class MainWindowModel
                     If adresni_radek.Contains("=") Then
                         url.AddValue(adresni_radek.Split("="c)(0), adresni_radek.Split("="c)(1))
                     Else
-                        If adresni_radek.ToLower = "edit" Then mEditusKeyCode = True
+                        If adresni_radek.ToLower = "edit" Then modalni = True
                     End If
                 Next
             Else
@@ -414,7 +414,7 @@ Public Class MainWindowModel
         ElseIf Hledat.StartsWith("<clsISKAMURL>") And Hledat.EndsWith("</clsISKAMURL>") Then
             Try
                 url = clsISKAMURL.DeserializeXML(Hledat)
-                mEditusKeyCode = False
+                modalni = False
             Catch ex As Exception
                 clsLogError.LogError(ex)
                 url = Nothing
@@ -425,7 +425,7 @@ Public Class MainWindowModel
             url.AddValue("Co", Hledat)
         End If
 
-        JadroISKAM.ZobrazOkno(url, mEditusKeyCode)
+        JadroISKAM.ZobrazOkno(url, modalni)
     End Sub
 
     Public Property VyhledavaniFocused As Boolean
