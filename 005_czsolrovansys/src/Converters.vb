@@ -42,13 +42,13 @@ Public Class PripojeniIkonaConverter
   ''' </summary>
   Private Shared mRD As System.Windows.ResourceDictionary
   Public Function Convert(ByVal value As Object, ByVal targetType As System.Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
-    Dim jeOnline As clsSQLDatabase.States = value
+    Dim stav As clsSQLDatabase.States = value
 
     If PripojeniIkonaConverter.mRD Is Nothing Then
       PripojeniIkonaConverter.mRD = New System.Windows.ResourceDictionary
       PripojeniIkonaConverter.mRD.Source = New Uri("/iskam;Component/ResourceDictionaries/rdHodinyBar.xaml", UriKind.Relative)
     End If
-    Select Case jeOnline
+    Select Case stav
       Case clsSQLDatabase.States.Connected
         Return PripojeniIkonaConverter.mRD.Item("rdHodinyBar_Pripojeno")
       ' Every state other than Connected, including unknown ones, shows the not-connected icon.
