@@ -217,10 +217,10 @@ Public Class HotKey2Converter
       If values IsNot Nothing AndAlso values.Length = 3 Then
         Dim offset As Integer = values(0)
         Dim iskamResults As System.Collections.ObjectModel.ObservableCollection(Of clsResultSet) = values(1)
-        Dim iskamURL As clsResultSet = values(2)
-        If iskamResults IsNot Nothing AndAlso iskamURL IsNot Nothing Then
-          Dim indexWithHotKey As Integer = iskamResults.IndexOf(iskamURL) + 1 + offset
-          If iskamResults.Contains(iskamURL) AndAlso indexWithHotKey < 10 Then Return "Ctrl+" & indexWithHotKey
+        Dim iskamResult As clsResultSet = values(2)
+        If iskamResults IsNot Nothing AndAlso iskamResult IsNot Nothing Then
+          Dim indexWithHotKey As Integer = iskamResults.IndexOf(iskamResult) + 1 + offset
+          If iskamResults.Contains(iskamResult) AndAlso indexWithHotKey < 10 Then Return "Ctrl+" & indexWithHotKey
         End If
       End If
       Return ""
