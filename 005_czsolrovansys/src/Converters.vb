@@ -156,19 +156,19 @@ Public Class SirkaMenuConverter
   ''' </summary>
   Public Function Convert(ByVal values() As Object, ByVal targetType As System.Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IMultiValueConverter.Convert
     Dim vysledek As Double
-    Dim dbx As Double
+    Dim dbCelkem As Double
     Dim dbOstatni As Double
     Dim dbOstatni2 As Double
     If values IsNot Nothing AndAlso values.Length = 3 Then
       Try
-        dbx = values(0)
+        dbCelkem = values(0)
         dbOstatni = values(1)
         dbOstatni2 = values(2)
       Catch ex As Exception
 
       End Try
 
-      vysledek = dbx - dbOstatni - dbOstatni2 - 40
+      vysledek = dbCelkem - dbOstatni - dbOstatni2 - 40
       ' When the space left is negative, 640 is used instead.
       Return CDbl(IIf(vysledek < 0, 640, vysledek))
     End If
