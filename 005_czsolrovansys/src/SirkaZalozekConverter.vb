@@ -6,11 +6,11 @@ Public Class SirkaZalozekConverter
     Try
 
       If values.Length = 2 Then
-        Dim pocetZaloze As Integer = values(0)
+        Dim pocetZalozek As Integer = values(0)
         Dim sirkaObalu As Double = values(1)
         ' Tab width shares the container width minus 1 among the tabs, plus 14 for every tab but
         ' one, spread across all tabs. Example: 3 tabs in 301 give 100 + 28/3 = 109.33.
-        Dim vysledek As Double = ((sirkaObalu - 1) / pocetZaloze) + (((pocetZaloze - 1) * 14) / pocetZaloze)
+        Dim vysledek As Double = ((sirkaObalu - 1) / pocetZalozek) + (((pocetZalozek - 1) * 14) / pocetZalozek)
         ' Tabs never grow wider than 150.
         Return IIf(vysledek > 150, 150.0, vysledek)
       Else
