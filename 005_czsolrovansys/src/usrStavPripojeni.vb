@@ -6,7 +6,7 @@ Public Class usrStavPripojeni
 
 
     ''' <summary>
-    ''' DependencyProperty pro StateProperty
+    ''' DependencyProperty pro SqlStavPripojeni
     ''' </summary>
     Public Shared SqlStavPripojeniProperty As DependencyProperty = _
          DependencyProperty.Register("SqlStavPripojeni", GetType(clsSQLDatabase.States), _
