@@ -121,7 +121,7 @@ Partial Public Class StravovaniDB
 
         ' The table copy is appended after the time check, so it only runs in the batches that
         ' follow GO.
-        sbScript.Append(DejSkriptJildenicekSync())
+        sbScript.Append(DejSkriptJidelnicekSync())
 
         Try
             Dim res As DataTable = LocalDB.SQL(sbScript.ToString)

@@ -11,7 +11,7 @@ Partial Public Class StravovaniDB
     ''' time from Synchronizace. It copies server rows changed after that time, replaces the
     ''' local copies in a transaction, and then moves the sync time forward.
     ''' </summary>
-    Private Shared Function DejSkriptJildenicekSync() As String
+    Private Shared Function DejSkriptJidelnicekSync() As String
 
         Dim StravovaniCatalog As String = clsPripojeni.StravovaniCatalog
         Dim ActualSystemCatalog As String = clsPripojeni.ActualSystemCatalog

@@ -594,7 +594,7 @@ Partial Public Class StravovaniDB
             sql.AppendLine("GO")
             sql.AppendLine("")
 
-            sql.Append(DejSkriptJildenicekSync())
+            sql.Append(DejSkriptJidelnicekSync())
 
 
             'LOG CHYB
