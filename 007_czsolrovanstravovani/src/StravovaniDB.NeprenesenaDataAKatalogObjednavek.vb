@@ -225,7 +225,7 @@ Partial Public Class StravovaniDB
     ''' First deletes, for every terminal, the sync rows whose ID is already booked in Pohledavky.
     ''' Then it counts what is left for this terminal only.
     ''' </summary>
-    Friend Shared Function DejPocetNazauctovanychOdberu() As Integer
+    Friend Shared Function DejPocetNezauctovanychOdberu() As Integer
         Dim ActualSystemCatalog As String = clsPripojeni.ActualSystemCatalog
         Dim Terminal As Short = Jadro.Terminal.ID
         Dim Dotaz As New Text.StringBuilder

@@ -4,7 +4,7 @@ Imports cz.solrovan.common.clsSQLDatabase
 Partial Public Class StravovaniDB
     Inherits sys.DBBase
 
-    Friend Overloads Shared Sub StrornujPohledavkuOdberu(Pohledavka As sys.clsPohledavka)
+    Friend Overloads Shared Sub StornujPohledavkuOdberu(Pohledavka As sys.clsPohledavka)
         Dim SQL As New Text.StringBuilder
         Dim DB As String
         Dim Server As String
@@ -67,7 +67,7 @@ Partial Public Class StravovaniDB
         RemoteDB.SQL(SQL.ToString, A)
     End Sub
 
-    Friend Overloads Shared Sub StrornujPohledavkyOdberu(TabulkaIDPohledavek As String, CastkaHotovePohledavek As Decimal, Klient As sys.clsKlient, karta As sys.clsKarta)
+    Friend Overloads Shared Sub StornujPohledavkyOdberu(TabulkaIDPohledavek As String, CastkaHotovePohledavek As Decimal, Klient As sys.clsKlient, karta As sys.clsKarta)
         Dim SQL As New Text.StringBuilder
         Dim DB As String
         Dim Server As String

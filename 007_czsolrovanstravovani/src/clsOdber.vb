@@ -27,7 +27,7 @@ Public Class clsOdber
 	''' </summary>
 	Sub StrornujPohledavku()
 		Try
-			StravovaniDB.StrornujPohledavkuOdberu(Me.Pohledavka)
+			StravovaniDB.StornujPohledavkuOdberu(Me.Pohledavka)
 			Me.Stornovano = DateTime.Now
 			SaveMe()
 		Catch ex As Exception

@@ -399,7 +399,7 @@ Public Class clsVydej
         Dim odbery As Integer = 0
 
         platby = StravovaniDB.DejPocetNezauctovanychPlateb
-        odbery = StravovaniDB.DejPocetNazauctovanychOdberu
+        odbery = StravovaniDB.DejPocetNezauctovanychOdberu
 
         Return odbery + platby
     End Function
