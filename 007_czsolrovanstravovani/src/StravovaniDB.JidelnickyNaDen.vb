@@ -178,9 +178,7 @@ Partial Public Class StravovaniDB
         SQL.AppendLine("")
         SQL.AppendLine("")
 
-        Dim DT As New DataTable
-        DT = RemoteDB.SQL(SQL.ToString)
-        Return DT
+        Return RemoteDB.SQL(SQL.ToString)
     End Function
 
 

@@ -196,9 +196,7 @@ Partial Public Class StravovaniDB
         Dim Dotaz As String = TableBasedCollection(Of clsLOCKarta, Integer).LoadCommandForAllMembers _
                                                                            & " AND CisloCipu=" & NotNull(CisloCipu)
 
-        Dim datKarta As DataTable = LocalDB.SQL(Dotaz)
-
-        Return datKarta
+        Return LocalDB.SQL(Dotaz)
     End Function
 
     Friend Shared Function DejPocetNeprenesenychOdberuAPohledavek() As Integer

@@ -75,9 +75,7 @@ Partial Public Class StravovaniDB
         SQL.AppendLine("SELECT * FROM KartyObjednavek")
         SQL.AppendLine("WHERE IDObjednavkyStravovani = @IDObjednavkyStravovani")
 
-        Dim DT As DataTable = RemoteDB.SQL(SQL.ToString)
-
-        Return DT
+        Return RemoteDB.SQL(SQL.ToString)
     End Function
 
     ''' <summary>

@@ -314,7 +314,6 @@ Partial Public Class StravovaniDB
     End Function
 
     Friend Shared Function DejProduktyVJidelnicku(ByVal Datum As Date, ByVal Provoz As clsProvoz, ByVal JeZobrazovano As Boolean) As DataTable
-        Dim tbl As New DataTable
         Dim query As New StringBuilder
         query.AppendLine("DECLARE @Provoz AS SMALLINT = " & NotNull(Provoz.ID))
         query.AppendLine("DECLARE @Datum AS DATE = " & NotNull(Datum))
@@ -323,8 +322,7 @@ Partial Public Class StravovaniDB
         query.AppendLine("WHERE DatumVydeje=@Datum AND IDProvozy=@Provoz")
         ' When JeZobrazovano is False, no filter is applied, so hidden items are listed too.
         If JeZobrazovano Then query.AppendLine("AND JeZobrazovano=1")
-        tbl = RemoteDB.SQL(query.ToString)
-        Return tbl
+        Return RemoteDB.SQL(query.ToString)
     End Function
 
     Friend Shared Function DejProduktyRazenyDleTypu() As DataTable

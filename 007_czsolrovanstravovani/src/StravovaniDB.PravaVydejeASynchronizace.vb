@@ -124,7 +124,7 @@ Partial Public Class StravovaniDB
         sbScript.Append(DejSkriptJidelnicekSync())
 
         Try
-            Dim res As DataTable = LocalDB.SQL(sbScript.ToString)
+            LocalDB.SQL(sbScript.ToString)
 
 
         Catch ex As Exception
@@ -177,7 +177,7 @@ Partial Public Class StravovaniDB
         sbScript.Append(DejSkriptKontoAOmezeni())
 
         Try
-            Dim res As DataTable = LocalDB.SQL(sbScript.ToString)
+            LocalDB.SQL(sbScript.ToString)
 
 
         Catch ex As Exception
@@ -230,7 +230,7 @@ Partial Public Class StravovaniDB
         sbScript.Append(DejSkriptObjednavkyJednorazove())
 
         Try
-            Dim res As DataTable = LocalDB.SQL(sbScript.ToString)
+            LocalDB.SQL(sbScript.ToString)
 
 
         Catch ex As Exception

@@ -323,8 +323,7 @@ Partial Public Class StravovaniDB
         If JeFiltr Then SQLtext.AppendLine("AND P.IDStromProduktu IN (SELECT * FROM @VybranyStromProduktu)")
         SQLtext.AppendLine("ORDER BY P.Nazev")
 
-        Dim result As DataTable = RemoteDB.SQL(SQLtext.ToString)
-        Return result
+        Return RemoteDB.SQL(SQLtext.ToString)
     End Function
 
 #End Region

@@ -6,7 +6,6 @@ Partial Public Class StravovaniDB
     Inherits cz.solrovan.sys.DBBase
 
     Friend Shared Function DejProduktyVJidelnickuLOC(Datum As Date, DobaVydeje As clsLOCDobaVydeje, JeZobrazovano As Boolean) As DataTable
-        Dim aTable As New DataTable
         Dim aSQL As New StringBuilder
         aSQL.AppendLine("DECLARE @Datum AS DATE = " & clsSQLDatabase.NotNull(Datum))
         aSQL.AppendLine("DECLARE @DobaVydeje AS SMALLINT = " & clsSQLDatabase.NotNull(DobaVydeje.ID))
@@ -17,8 +16,7 @@ Partial Public Class StravovaniDB
         aSQL.AppendLine("WHERE DatumVydeje=@Datum AND IDLOCDobyVydeje=@DobaVydeje")
         ' False means no filter: shown and hidden items are both returned.
         If JeZobrazovano Then aSQL.AppendLine("AND JeZobrazovano=1")
-        aTable = LocalDB.SQL(aSQL.ToString)
-        Return aTable
+        Return LocalDB.SQL(aSQL.ToString)
     End Function
 
     Friend Shared Function DejProduktyVJidelnickuLOCNaCelyDen(Datum As Date) As DataTable
@@ -53,8 +51,6 @@ Partial Public Class StravovaniDB
     End Function
 
     Friend Shared Function DejPruchodyKlienta(KlientID As Integer, DatumOd As Date, DatumDo As Date, Optional JenomMnouZadane As Boolean = False) As DataTable
-        Dim aTable As DataTable
-
         Dim aSQL As New StringBuilder
         aSQL.AppendLine("")
         aSQL.AppendLine(" DECLARE @IDKlient AS INT  = " & clsSQLDatabase.NotNull(KlientID))
@@ -73,8 +69,7 @@ Partial Public Class StravovaniDB
         aSQL.AppendLine("WHERE P.IDKlienti = @IDKlient AND P.DatumPruchodu BETWEEN @DatumOD AND DATEADD(d, 1, @DatumDO)")
         If JenomMnouZadane Then aSQL.AppendLine("AND P.Zmenil = @Uzivatel")
         aSQL.AppendLine("ORDER BY P.DatumPruchodu DESC")
-        aTable = RemoteDB.SQL(aSQL.ToString)
-        Return aTable
+        Return RemoteDB.SQL(aSQL.ToString)
     End Function
     Public Shared Function UlozPruchod(Pruchod As clsLOCPruchod) As clsLOCPruchod
         Dim aTable As DataTable
@@ -296,7 +291,6 @@ Partial Public Class StravovaniDB
         aSQL.AppendLine("WHERE IDkSazbyDPH=@IDkSazby AND Zacatek <= GetDate() AND Zruseno IS NULL")
         aSQL.AppendLine("ORDER BY  Zacatek DESC")
         Dim aTable As DataTable = RemoteDB.SQL(aSQL.ToString)
-        Dim aSazba As Integer?
         If aTable.Rows.Count > 0 Then
             If (IsDBNull(aTable.Rows(0)(0))) Then
                 Return Nothing
@@ -318,7 +312,6 @@ Partial Public Class StravovaniDB
         aSQL.AppendLine("WHERE IDkSazbyDPH=@IDkSazby AND Zacatek <= GetDate() AND Zruseno IS NULL")
         aSQL.AppendLine("ORDER BY  Zacatek DESC")
         Dim aTable As DataTable = LocalDB.SQL(aSQL.ToString)
-        Dim aSazba As Integer?
         If aTable.Rows.Count > 0 Then
             If (IsDBNull(aTable.Rows(0)(0))) Then
                 Return Nothing
@@ -363,8 +356,6 @@ Partial Public Class StravovaniDB
     ''' Datum. Pairs whose entries all start later are absent.
     ''' </summary>
     Public Shared Function DejAktualniTabulkuSkladovychCen(Datum As Date) As DataTable
-        Dim aTable As DataTable
-
         Dim aSQL As New StringBuilder
         aSQL.AppendLine("DECLARE @Datum DATE = " & clsSQLDatabase.NotNull(Datum))
         aSQL.AppendLine("")
@@ -377,9 +368,7 @@ Partial Public Class StravovaniDB
         ' with the same Zacatek from being returned beside the active one.
         aSQL.AppendLine("WHERE SC.Zruseno IS NULL")
         aSQL.AppendLine("")
-        aTable = RemoteDB.SQL(aSQL.ToString)
-
-        Return aTable
+        Return RemoteDB.SQL(aSQL.ToString)
 
     End Function
     ''' <summary>

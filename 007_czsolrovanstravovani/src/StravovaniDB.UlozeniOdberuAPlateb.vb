@@ -138,7 +138,6 @@ Partial Public Class StravovaniDB
     ''' </summary>
     Friend Overloads Shared Function UlozPolozku(Polozka As clsLOCOdberAPohledavka) As Guid
         Dim SQL As New Text.StringBuilder
-        Dim T As DataTable
         Dim MyID As Guid = Guid.NewGuid
 
         ' Product, card and passage variables are declared only when present. The VALUES list
@@ -181,7 +180,7 @@ Partial Public Class StravovaniDB
         SQL.AppendLine("@DatumOdberu, @TypSluzby, @Zkratka, @Popis, @IDZdroje, @CastkaHotove,  @CastkaFaktura,")
         SQL.AppendLine("@DUZP, @SazbaDPH, @KartaRucne, 0 , @IDUzivateleZadal, 0)")
 
-        T = LocalDB.SQL(SQL.ToString)
+        LocalDB.SQL(SQL.ToString)
 
         Return MyID
     End Function
@@ -193,7 +192,6 @@ Partial Public Class StravovaniDB
     ''' </summary>
     Public Shared Sub UlozObjednavkuJednorazovu(Polozka As clsLOCOdberAPohledavka)
         Dim SQL As New Text.StringBuilder
-        Dim T As DataTable
         Dim MyID As Guid = Guid.NewGuid
 
         If Not Polozka.LOCProdukt Is Nothing Then SQL.AppendLine("DECLARE @IDLOCProdukty as INT = " & NotNull(Polozka.LOCProdukt.ID))
@@ -230,7 +228,7 @@ Partial Public Class StravovaniDB
         ' The values 0, user, 1, 0 fill IDTypKontaUhrazeno, IDUzivateleZadal, JenomOdber and
         ' JePreneseno in that order.
         SQL.AppendLine("@DUZP, @SazbaDPH, @KartaRucne, 0 , @IDUzivateleZadal, 1 , 0)")
-        T = LocalDB.SQL(SQL.ToString)
+        LocalDB.SQL(SQL.ToString)
     End Sub
 
     ''' <summary>
@@ -352,7 +350,6 @@ Partial Public Class StravovaniDB
     ''' </summary>
     Friend Shared Function VypoctiCenuMenu(TabulkaCeny As String, VzorecMenu As clsLOCVzorecMenu) As DataTable
         Dim SQL As New Text.StringBuilder
-        Dim D As DataTable
 
         SQL.AppendLine("DECLARE @IDVzorceMenu as SMALLINT = " & NotNull(VzorecMenu.ID))
         SQL.AppendLine("DECLARE @CenaCelkemHotove as MONEY")
@@ -390,8 +387,6 @@ Partial Public Class StravovaniDB
         SQL.AppendLine("")
         SQL.AppendLine("SELECT * FROM @Ceny")
         SQL.AppendLine("")
-        D = LocalDB.SQL(SQL.ToString)
-
-        Return D
+        Return LocalDB.SQL(SQL.ToString)
     End Function
 End Class

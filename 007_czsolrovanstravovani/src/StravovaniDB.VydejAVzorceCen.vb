@@ -111,9 +111,7 @@ Partial Public Class StravovaniDB
         Dim sb As New StringBuilder
 
         sb.AppendLine(TableBasedCollection(Of clsLOCKarta, Integer).LoadCommandForAllMembers() & "AND REPLACE(CisloKarty,' ','') LIKE '" & Replace(CisloKarty, "'", "''") & "%' COLLATE CZECH_CI_AI")
-        Dim dt As DataTable = LocalDB.SQL(sb.ToString)
-
-        Return dt
+        Return LocalDB.SQL(sb.ToString)
     End Function
 
 
@@ -133,11 +131,7 @@ Partial Public Class StravovaniDB
             sb.AppendLine("SELECT PPV.ID, PPV.IDProdukty, P.Nazev FROM ProduktyProVydej PPV")
             sb.AppendLine("   JOIN Produkty P ON PPV.IDProdukty=P.ID")
             sb.AppendLine("WHERE IDStanice = " & IDStanice)
-            Dim data As DataTable = RemoteDB.SQL(sb.ToString)
-            If data Is Nothing Then
-                Return Nothing
-            End If
-            Return data
+            Return RemoteDB.SQL(sb.ToString)
         Catch ex As Exception
             clsLogError.LogError(ex)
             Return Nothing
@@ -213,9 +207,7 @@ Partial Public Class StravovaniDB
         sb.AppendLine("           GROUP BY IDProdukty, IDCeniky, IDProvozy) AS VC2 ON VC2.IDProdukty = VC.IDProdukty AND VC2.IDProvozy = VC.IDProvozy AND VC2.IDCeniky = VC.IDCeniky AND VC2.PlatiOd = VC.PlatiOd ")
         sb.AppendLine("WHERE VC.Zruseno IS NULL")
         sb.AppendLine("")
-        Dim dt As DataTable = RemoteDB.SQL(sb.ToString)
-
-        Return dt
+        Return RemoteDB.SQL(sb.ToString)
     End Function
 
     Friend Shared Function DejCenyProduktuProCeniky(ByVal IDProduktu As Integer, ByVal Ceniky As String, ByVal Datum As DateTime, ByVal IDProvozy As Integer) As DataTable
@@ -240,9 +232,7 @@ Partial Public Class StravovaniDB
         sb.AppendLine("ORDER BY C.Zkratka")
         sb.AppendLine("")
         sb.AppendLine("")
-        Dim dt As DataTable = RemoteDB.SQL(sb.ToString)
-
-        Return dt
+        Return RemoteDB.SQL(sb.ToString)
     End Function
 
     ''' <summary>
@@ -261,9 +251,6 @@ Partial Public Class StravovaniDB
             sb.AppendLine("SELECT (" & vzorec2 & ")")
             Dim ds As DataSet = RemoteDB.SQLDS(sb.ToString, New clsSQLDatabase.QueryParams)
 
-
-            Dim hodnota1 As Object = ds.Tables(0).Rows(0)(0)
-            Dim hodnota2 As Object = ds.Tables(1).Rows(0)(0)
 
             Return IsNumeric(ds.Tables(0).Rows(0)(0)) And IsNumeric(ds.Tables(1).Rows(0)(0))
 
