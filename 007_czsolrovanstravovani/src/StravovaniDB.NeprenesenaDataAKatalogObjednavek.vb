@@ -158,8 +158,7 @@ Partial Public Class StravovaniDB
         Dotaz.AppendLine("WHERE LJ.DatumVydeje = @Datum AND LJ.IDLOCDobyVydeje = @DobaVydeje)")
         Dotaz.AppendLine("DROP TABLE #JidelnicekZobrazovan")
 
-        Dim Poruzenosti As DataTable = LocalDB.SQL(Dotaz.ToString)
-        Return Poruzenosti.Rows.Count
+        Return LocalDB.SQL(Dotaz.ToString).Rows.Count
     End Function
     ''' <summary>
     ''' Any failure is logged and returns False, so a database error looks the same as a card with
@@ -206,8 +205,7 @@ Partial Public Class StravovaniDB
         Dotaz.AppendLine("WHERE JePreneseno = 0")
         Dotaz.AppendLine("")
 
-        Dim Poruzenosti As DataTable = LocalDB.SQL(Dotaz.ToString)
-        Return Poruzenosti.Rows.Count
+        Return LocalDB.SQL(Dotaz.ToString).Rows.Count
     End Function
 
     Friend Shared Function DejPocetNeprenesenychPlateb() As Integer
@@ -215,8 +213,7 @@ Partial Public Class StravovaniDB
         Dotaz.AppendLine("SELECT * FROM LOCPlatby")
         Dotaz.AppendLine("WHERE JePreneseno = 0")
 
-        Dim Poruzenosti As DataTable = LocalDB.SQL(Dotaz.ToString)
-        Return Poruzenosti.Rows.Count
+        Return LocalDB.SQL(Dotaz.ToString).Rows.Count
     End Function
 
     ''' <summary>
@@ -235,8 +232,7 @@ Partial Public Class StravovaniDB
         Dotaz.AppendLine("WHERE IDTerminaly = " & NotNull(Terminal))
 
 
-        Dim Poruzenosti As DataTable = RemoteDB.SQL(Dotaz.ToString)
-        Return Poruzenosti.Rows.Count
+        Return RemoteDB.SQL(Dotaz.ToString).Rows.Count
     End Function
 
     ''' <summary>
@@ -255,8 +251,7 @@ Partial Public Class StravovaniDB
         Dotaz.AppendLine("WHERE IDTerminaly = " & NotNull(Terminal))
 
 
-        Dim Poruzenosti As DataTable = RemoteDB.SQL(Dotaz.ToString)
-        Return Poruzenosti.Rows.Count
+        Return RemoteDB.SQL(Dotaz.ToString).Rows.Count
     End Function
 
     Friend Shared Function DejPocetNeprenesenychPruchodu() As Integer
@@ -264,8 +259,7 @@ Partial Public Class StravovaniDB
         Dotaz.AppendLine("SELECT * FROM LOCPruchody")
         Dotaz.AppendLine("WHERE JePreneseno = 0")
 
-        Dim Poruzenosti As DataTable = LocalDB.SQL(Dotaz.ToString)
-        Return Poruzenosti.Rows.Count
+        Return LocalDB.SQL(Dotaz.ToString).Rows.Count
     End Function
 
     ''' <summary>
@@ -278,8 +272,7 @@ Partial Public Class StravovaniDB
         Dotaz.AppendLine("SELECT * FROM " & ActualSystemCatalog & ".dbo.SyncPruchody ")
         Dotaz.AppendLine("WHERE IDTerminaly = " & NotNull(Terminal))
 
-        Dim Poruzenosti As DataTable = RemoteDB.SQL(Dotaz.ToString)
-        Return Poruzenosti.Rows.Count
+        Return RemoteDB.SQL(Dotaz.ToString).Rows.Count
     End Function
 
     Friend Shared Function DejPocetNeprenesenychSlozenychVydeju() As Integer
@@ -287,8 +280,7 @@ Partial Public Class StravovaniDB
         Dotaz.AppendLine("SELECT * FROM LOCSlozeneVydeje")
         Dotaz.AppendLine("WHERE JePreneseno = 0")
 
-        Dim Poruzenosti As DataTable = LocalDB.SQL(Dotaz.ToString)
-        Return Poruzenosti.Rows.Count
+        Return LocalDB.SQL(Dotaz.ToString).Rows.Count
     End Function
 
     Friend Shared Function DejPocetNezauctovanychSlozenychVydeju() As Integer
@@ -298,8 +290,7 @@ Partial Public Class StravovaniDB
         Dotaz.AppendLine("SELECT * FROM " & ActualSystemCatalog & ".dbo.SyncSlozeneVydeje")
         Dotaz.AppendLine("WHERE IDTerminaly = " & NotNull(Terminal))
 
-        Dim Poruzenosti As DataTable = RemoteDB.SQL(Dotaz.ToString)
-        Return Poruzenosti.Rows.Count
+        Return RemoteDB.SQL(Dotaz.ToString).Rows.Count
     End Function
 
     ''' <summary>
@@ -310,8 +301,7 @@ Partial Public Class StravovaniDB
         Dotaz.AppendLine("SELECT * FROM LOCOmezeniOdberu")
         Dotaz.AppendLine("WHERE PocetOdebranych > 0")
 
-        Dim Poruzenosti As DataTable = LocalDB.SQL(Dotaz.ToString)
-        Return Poruzenosti.Rows.Count
+        Return LocalDB.SQL(Dotaz.ToString).Rows.Count
     End Function
 
     ''' <summary>
@@ -327,8 +317,7 @@ Partial Public Class StravovaniDB
         Dotaz.AppendLine("INNER JOIN  [" & ActualServerName & "]." & StravovaniDB & ".dbo.ObjednavkyJednorazove OJ")
         Dotaz.AppendLine("ON LOJ.ID = OJ.ID AND LOJ.Odebrano <> OJ.Odebrano")
 
-        Dim Poruzenosti As DataTable = LocalDB.SQL(Dotaz.ToString)
-        Return Poruzenosti.Rows.Count
+        Return LocalDB.SQL(Dotaz.ToString).Rows.Count
     End Function
 
 
