@@ -14,12 +14,12 @@ Partial Public Class StravovaniDB
     ''' must run in one session that already holds #ServerovyCas.
     ''' </summary>
     Private Shared Function DejSkriptKontoAOmezeni() As String
-        Dim StravovaniDB As String = clsPripojeni.StravovaniCatalog
+        Dim StravovaniCatalog As String = clsPripojeni.StravovaniCatalog
         Dim ActualSystemCatalog As String = clsPripojeni.ActualSystemCatalog
         Dim ActualServerName As String = clsPripojeni.ActualServerName
         ' Only the limit part reads this catalogue; the client part reads the system catalogue.
-        If StravovaniDB Is Nothing Then Throw New Exception("Není zadán název stravovací DB. Synchronizace lokální DB neproběhla.")
-        Dim LoggedID As Integer = Jadro.Terminal.ID
+        If StravovaniCatalog Is Nothing Then Throw New Exception("Není zadán název stravovací DB. Synchronizace lokální DB neproběhla.")
+        Dim TerminalID As Integer = Jadro.Terminal.ID
         Dim Logged As Integer = DBBase.Logged
         Dim ProvozID As Short = Jadro.Terminal.Provoz.ID
 
@@ -309,12 +309,12 @@ Partial Public Class StravovaniDB
     ''' of the inner join, an order that does not exist on the server is not counted.
     ''' </summary>
     Friend Shared Function DejPocetNeprenesenychObjednavek() As Integer
-        Dim StravovaniDB As String = clsPripojeni.StravovaniCatalog
+        Dim StravovaniCatalog As String = clsPripojeni.StravovaniCatalog
         Dim ActualServerName As String = clsPripojeni.ActualServerName
 
         Dim Dotaz As New Text.StringBuilder
         Dotaz.AppendLine("SELECT * FROM LOCObjednavkyJednorazove LOJ")
-        Dotaz.AppendLine("INNER JOIN  [" & ActualServerName & "]." & StravovaniDB & ".dbo.ObjednavkyJednorazove OJ")
+        Dotaz.AppendLine("INNER JOIN  [" & ActualServerName & "]." & StravovaniCatalog & ".dbo.ObjednavkyJednorazove OJ")
         Dotaz.AppendLine("ON LOJ.ID = OJ.ID AND LOJ.Odebrano <> OJ.Odebrano")
 
         Return LocalDB.SQL(Dotaz.ToString).Rows.Count
