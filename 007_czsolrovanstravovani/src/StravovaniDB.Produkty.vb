@@ -141,9 +141,7 @@ Partial Public Class StravovaniDB
 
         Command.AppendLine("SELECT * FROM Vzorce WHERE Zruseno IS NULL AND JeZobrazen = 1 ORDER BY Nazev")
 
-        Dim Data As DataTable = RemoteDB.SQL(Command.ToString)
-
-        Return Data
+        Return RemoteDB.SQL(Command.ToString)
 
     End Function
 
