@@ -61,23 +61,23 @@ Public Class GarmeNixNumericBox
     ''' 100. To raise both limits, set Maximum first.
     ''' </summary>
     Public Shared ReadOnly MinimumProperty As DependencyProperty = DependencyProperty.Register("Minimum", GetType(Decimal), GetType(GarmeNixNumericBox), _
-               New FrameworkPropertyMetadata(CType(0D, Decimal), AddressOf zmenaMinima, AddressOf coerceMinimum))
+               New FrameworkPropertyMetadata(0D, AddressOf zmenaMinima, AddressOf coerceMinimum))
     ''' <summary>
     ''' Maximum is coerced so it is never below Minimum. Both change callbacks re-coerce Value into
     ''' the new range.
     ''' </summary>
     Public Shared ReadOnly MaximumProperty As DependencyProperty = DependencyProperty.Register("Maximum", GetType(Decimal), GetType(GarmeNixNumericBox), _
-               New FrameworkPropertyMetadata(CType(100D, Decimal), AddressOf zmenaMaxima, AddressOf coerceMaximum))
+               New FrameworkPropertyMetadata(100D, AddressOf zmenaMaxima, AddressOf coerceMaximum))
     Public Shared ReadOnly StepProperty As DependencyProperty = DependencyProperty.Register("Step", GetType(Decimal), GetType(GarmeNixNumericBox), _
-               New PropertyMetadata(CType(1D, Decimal)))
+               New PropertyMetadata(1D))
     ''' <summary>
     ''' Value binds two-way by default and is always clamped to Minimum..Maximum. With 0..100,
     ''' assigning 150 stores 100.
     ''' </summary>
     Public Shared ReadOnly ValueProperty As DependencyProperty = DependencyProperty.Register("Value", GetType(Decimal), GetType(GarmeNixNumericBox), _
-               New FrameworkPropertyMetadata(CType(0D, Decimal), FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, AddressOf Value_Changed, AddressOf CoerceValue2))
+               New FrameworkPropertyMetadata(0D, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, AddressOf Value_Changed, AddressOf CoerceValue2))
     Public Shared ReadOnly UpDownProperty As DependencyProperty = DependencyProperty.Register("UpDown", GetType(Boolean), GetType(GarmeNixNumericBox), _
-               New PropertyMetadata(CType(True, Boolean)))
+               New PropertyMetadata(True))
     Public Shared ReadOnly MaxLengthProperty As DependencyProperty = DependencyProperty.Register("MaxLength", GetType(Integer), GetType(GarmeNixNumericBox), _
                New PropertyMetadata(Integer.MaxValue))
     Public Shared ReadOnly SchovavatSipkyProperty As DependencyProperty = DependencyProperty.Register("SchovavatSipky", GetType(Boolean), GetType(GarmeNixNumericBox), _
