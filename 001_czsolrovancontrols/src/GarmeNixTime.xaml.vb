@@ -315,8 +315,8 @@ Public Class GarmeNixTime
         ' With both shown the length is 8 ("09:05:07"); with minutes only it is 2.
         If mTextBox.Text.Length = IIf(ZobrazovatHodiny, 1, 0) * 3 + 2 + IIf(ZobrazovatSekundy, 1, 0) * 3 Then
             Dim Hod As Integer = CInt(IIf(ZobrazovatHodiny, CInt(mTextBox.Text.Substring(0, 2)), 0))
-            Dim Min As Integer = CInt(If(ZobrazovatHodiny, CInt(mTextBox.Text.Substring(3, 2)), CInt(mTextBox.Text.Substring(0, 2))))
-            Dim Sek As Integer = CInt(If(ZobrazovatSekundy, CInt(mTextBox.Text.Substring(IIf(ZobrazovatHodiny, 6, 3), 2)), 0))
+            Dim Min As Integer = If(ZobrazovatHodiny, CInt(mTextBox.Text.Substring(3, 2)), CInt(mTextBox.Text.Substring(0, 2)))
+            Dim Sek As Integer = If(ZobrazovatSekundy, CInt(mTextBox.Text.Substring(IIf(ZobrazovatHodiny, 6, 3), 2)), 0)
             ' Set before writing Value so OnValueChanged leaves the text alone; otherwise the text
             ' would be rebuilt from Value, dropping the selection and a half-typed segment.
             ' The flag is cleared again after the write.
