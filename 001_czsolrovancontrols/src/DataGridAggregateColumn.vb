@@ -10,8 +10,7 @@ Public Class DataGridAggregateColumn
 
     Private mBinding As Windows.Data.Binding
     Protected Overrides Function GenerateElement(cell As System.Windows.Controls.DataGridCell, dataItem As Object) As System.Windows.FrameworkElement
-        Dim lElement = MyBase.GenerateElement(cell, dataItem)
-        Return lElement
+        Return MyBase.GenerateElement(cell, dataItem)
     End Function
 
     Public Property Binding As Windows.Data.Binding Implements sys.BindingColumn.Binding

@@ -55,8 +55,7 @@ Public Class GarmeNixVyhledavaniKlienta
         If e.Klient IsNot Nothing Then
             Me.Vyber = e.Klient
         Else
-            Dim k As clsKlient = colKlienti.VytvorKlientaDleNactenehoDokladu(e.Doklad)
-            Me.Vyber = k
+            Me.Vyber = colKlienti.VytvorKlientaDleNactenehoDokladu(e.Doklad)
         End If
         e.Handled = True
     End Sub

@@ -38,7 +38,6 @@ Public Class GarmeNixWrapPanel
         ' 4 columns; total height 900 then gives a target of 225 per column.
         Dim col As Integer = Math.Max(1, Fix(finalSize.Width / maxwidth))
         Dim rows As Integer = totalHeight / col
-        Dim x As Integer = col
         Dim i As Integer = 0
 
         Dim prev As Integer
@@ -49,7 +48,7 @@ Public Class GarmeNixWrapPanel
             ' no larger than the overshoot. Example: target 225, prev 200, height 60 gives 25
             ' <= 35, so it moves on. With no more children than columns, each child after the
             ' first gets its own column.
-            If d = 0 OrElse (x < Me.InternalChildren.Count _
+            If d = 0 OrElse (col < Me.InternalChildren.Count _
                                  AndAlso Not (prev + child.DesiredSize.Height >= rows _
                                               AndAlso (rows - prev) <= prev + child.DesiredSize.Height - rows)) Then
 

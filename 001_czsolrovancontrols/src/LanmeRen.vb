@@ -244,8 +244,7 @@ Ingorovat:
     Private Property Rok As Integer
         Get
             Try
-                Dim nrok As Integer = Me.mTextBox.Text.Substring(IndexOf(Me.mTextBox.Text, "."c, 2) + 1)
-                Return nrok
+                Return Me.mTextBox.Text.Substring(IndexOf(Me.mTextBox.Text, "."c, 2) + 1)
             Catch ex As Exception
                 ' Any failure to read the year gives 2000.
                 Return 2000
@@ -425,8 +424,7 @@ Ingorovat:
     ''' </summary>
     Private Function maxDay(ByVal Rok As Integer, ByVal Mesic As Integer) As Integer
         Dim datum As Date = New DateTime(Rok, Mesic, 1)
-        Dim Kopie As Date = datum
-        Return Kopie.AddMonths(1).AddDays(-1).Day
+        Return datum.AddMonths(1).AddDays(-1).Day
     End Function
 
     ''' <summary>
