@@ -196,7 +196,7 @@ Public Class SelveTor
         MyBase.OnApplyTemplate()
         If mRTB IsNot Nothing Then
             mRTB.CommandBindings.Clear()
-            RemoveHandler mRTB.SelectionChanged, AddressOf mTRB_SelectionChanged
+            RemoveHandler mRTB.SelectionChanged, AddressOf mRTB_SelectionChanged
         End If
         mRTB = CType(Me.GetTemplateChild("PART_RTB"), Microsoft.Windows.Controls.RichTextBox)
 
@@ -206,7 +206,7 @@ Public Class SelveTor
             mRTB.CommandBindings.Add(New System.Windows.Input.CommandBinding(Documents.EditingCommands.ToggleBold, New System.Windows.Input.ExecutedRoutedEventHandler(AddressOf OnToggleBold), New System.Windows.Input.CanExecuteRoutedEventHandler(AddressOf OnCanExecute)))
             mRTB.CommandBindings.Add(New System.Windows.Input.CommandBinding(Documents.EditingCommands.ToggleItalic, New System.Windows.Input.ExecutedRoutedEventHandler(AddressOf OnToggleItalic), New System.Windows.Input.CanExecuteRoutedEventHandler(AddressOf OnCanExecute)))
             mRTB.CommandBindings.Add(New System.Windows.Input.CommandBinding(Documents.EditingCommands.ToggleUnderline, New System.Windows.Input.ExecutedRoutedEventHandler(AddressOf OnToggleUnderline), New System.Windows.Input.CanExecuteRoutedEventHandler(AddressOf OnCanExecute)))
-            AddHandler mRTB.SelectionChanged, AddressOf mTRB_SelectionChanged
+            AddHandler mRTB.SelectionChanged, AddressOf mRTB_SelectionChanged
         End If
 
         ' Queued actions run in the order they were added. Each is removed only after it
@@ -538,8 +538,8 @@ DependencyProperty.RegisterReadOnly("IsUlozCommand", GetType(Boolean), GetType(S
     ''' so its own Select calls do not re-enter it. Finally removes before adding, so the
     ''' handler is never attached twice.
     ''' </summary>
-    Private Sub mTRB_SelectionChanged(sender As Object, e As RoutedEventArgs)
-        RemoveHandler mRTB.SelectionChanged, AddressOf mTRB_SelectionChanged
+    Private Sub mRTB_SelectionChanged(sender As Object, e As RoutedEventArgs)
+        RemoveHandler mRTB.SelectionChanged, AddressOf mRTB_SelectionChanged
         Try
             Dim PocatekSlo = common.clsZpracovaniDokumentu.najdiPosledniVyskyt(mRTB.Document.ContentStart, mRTB.Selection.Start, "«")
             Dim KonecSlo = common.clsZpracovaniDokumentu.najdiPosledniVyskyt(mRTB.Document.ContentStart, mRTB.Selection.Start, "»")
@@ -572,8 +572,8 @@ DependencyProperty.RegisterReadOnly("IsUlozCommand", GetType(Boolean), GetType(S
                 mRTB.Selection.Select(PocatekSlo, KonecSlo.GetPositionAtOffset(1))
             End If
         Finally
-            RemoveHandler mRTB.SelectionChanged, AddressOf mTRB_SelectionChanged
-            AddHandler mRTB.SelectionChanged, AddressOf mTRB_SelectionChanged
+            RemoveHandler mRTB.SelectionChanged, AddressOf mRTB_SelectionChanged
+            AddHandler mRTB.SelectionChanged, AddressOf mRTB_SelectionChanged
         End Try
     End Sub
 
