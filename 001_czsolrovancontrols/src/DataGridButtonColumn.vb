@@ -9,14 +9,14 @@ Imports System.Windows.Data
 Public Class DataGridButtonColumn
     Inherits DataGridBoundColumn
 
-    Private ReadOnly _e As New Notifier
+    Private ReadOnly _notifier As New Notifier
 
     Private _visibilityBinding As Binding
 
     Public Property VisibilityBinding As Binding
         Set(value As Binding)
             _visibilityBinding = value
-            _e.SetBinding(Notifier.MyVisibilityProperty, _visibilityBinding)
+            _notifier.SetBinding(Notifier.MyVisibilityProperty, _visibilityBinding)
         End Set
         Get
             Return _visibilityBinding
@@ -24,7 +24,7 @@ Public Class DataGridButtonColumn
     End Property
 
     Public Sub New()
-        AddHandler _e.PropertyChanged, AddressOf Me.ToggleVisibility
+        AddHandler _notifier.PropertyChanged, AddressOf Me.ToggleVisibility
     End Sub
 
     ''' <summary>
@@ -32,7 +32,7 @@ Public Class DataGridButtonColumn
     ''' </summary>
     Private Sub ToggleVisibility(sender As Object, e As PropertyChangedEventArgs)
         If e.PropertyName = "Visibility" Then
-            Visibility = _e.MyVisibility
+            Visibility = _notifier.MyVisibility
         End If
     End Sub
 
