@@ -137,11 +137,11 @@ Public Class GarmeNixMoneyTextBox
     End Property
 
     Private Shared Sub OnTextAlignmentChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-        Dim tFontSizeTextBox As GarmeNixMoneyTextBox
-        tFontSizeTextBox = CType(d, GarmeNixMoneyTextBox)
+        Dim tMoneyTextBox As GarmeNixMoneyTextBox
+        tMoneyTextBox = CType(d, GarmeNixMoneyTextBox)
 
-        If Not tFontSizeTextBox.mTextBox Is Nothing Then
-            tFontSizeTextBox.mTextBox.TextAlignment = DirectCast(e.NewValue, TextAlignment)
+        If Not tMoneyTextBox.mTextBox Is Nothing Then
+            tMoneyTextBox.mTextBox.TextAlignment = DirectCast(e.NewValue, TextAlignment)
         End If
     End Sub
 
