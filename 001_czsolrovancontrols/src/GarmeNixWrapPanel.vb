@@ -37,7 +37,7 @@ Public Class GarmeNixWrapPanel
         ' Column count and target column height. Example: width 500 and widest child 120 give
         ' 4 columns; total height 900 then gives a target of 225 per column.
         Dim col As Integer = Math.Max(1, Fix(finalSize.Width / maxwidth))
-        Dim rows As Integer = totalHeight / col
+        Dim columnHeight As Integer = totalHeight / col
         Dim i As Integer = 0
 
         Dim prev As Integer
@@ -49,8 +49,8 @@ Public Class GarmeNixWrapPanel
             ' <= 35, so it moves on. With no more children than columns, each child after the
             ' first gets its own column.
             If d = 0 OrElse (col < Me.InternalChildren.Count _
-                                 AndAlso Not (prev + child.DesiredSize.Height >= rows _
-                                              AndAlso (rows - prev) <= prev + child.DesiredSize.Height - rows)) Then
+                                 AndAlso Not (prev + child.DesiredSize.Height >= columnHeight _
+                                              AndAlso (columnHeight - prev) <= prev + child.DesiredSize.Height - columnHeight)) Then
 
                 child.Arrange(New Rect(i * maxwidth, prev, maxwidth, child.DesiredSize.Height))
                 prev += child.DesiredSize.Height
