@@ -139,18 +139,18 @@ Public Class GarmeNixMultiselectListBox
     ''' no selection gives "".
     ''' </summary>
     Private Shared Sub nastavText(MLB As GarmeNixMultiselectListBox)
-        Dim sDelka As String = ""
+        Dim sVysledek As String = ""
         Dim sCarka As String = ""
         Dim p(MLB.SelectedItems.Count - 1) As String
         For n As Integer = 0 To MLB.SelectedItems.Count - 1
             p(n) = MLB.SelectedItems(n).ToString
         Next
         For Each x In From t As String In p Order By t
-            sDelka = sDelka + sCarka + x.ToString
+            sVysledek = sVysledek + sCarka + x.ToString
             sCarka = ","
         Next
 
-        MLB.SelectedItemsText = sDelka
+        MLB.SelectedItemsText = sVysledek
     End Sub
 
     Private Shared Sub SelectedItems2_PropertyChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
@@ -182,7 +182,7 @@ Public Class GarmeNixMultiselectListBox
     ''' e.g. items with IDs 3 and 7 give "3,7".
     ''' </summary>
     Private Shared Sub nastavSelectedIDs(MLB As GarmeNixMultiselectListBox)
-        Dim sDelka As String = ""
+        Dim sVysledek As String = ""
         Dim sCarka As String = ""
         Dim t As clsTypeInfo = Nothing
         For Each x In MLB.SelectedItems
@@ -191,14 +191,14 @@ Public Class GarmeNixMultiselectListBox
             If p Is Nothing Then Exit Sub
 
             If p.PropertyType.IsEnum Then
-                sDelka = sDelka + sCarka + CStr(CInt(p.GetValue(x, Nothing)))
+                sVysledek = sVysledek + sCarka + CStr(CInt(p.GetValue(x, Nothing)))
             Else
-                sDelka = sDelka + sCarka + clsSQLDatabase.NotNull(p.GetValue(x, Nothing))
+                sVysledek = sVysledek + sCarka + clsSQLDatabase.NotNull(p.GetValue(x, Nothing))
             End If
             sCarka = ","
         Next
 
-        MLB.SelectedIDs = sDelka
+        MLB.SelectedIDs = sVysledek
     End Sub
 
     ''' <summary>
@@ -226,7 +226,7 @@ Public Class GarmeNixMultiselectListBox
         ' ID 5.
         Dim p As String() = e.NewValue.ToString.Split(",")
 
-        Dim pozici As IID = Nothing
+        Dim prvniPolozka As IID = Nothing
         ' Only the first item of ItemsSource is checked; if it is not an IID the selection is left
         ' as it was.
         If MLB.ItemsSource Is Nothing OrElse CType(MLB.ItemsSource, IEnumerable)(0) Is Nothing Then
@@ -234,8 +234,8 @@ Public Class GarmeNixMultiselectListBox
             Exit Sub
         End If
 
-        pozici = TryCast(CType(MLB.ItemsSource, IEnumerable)(0), IID)
-        If pozici Is Nothing Then
+        prvniPolozka = TryCast(CType(MLB.ItemsSource, IEnumerable)(0), IID)
+        If prvniPolozka Is Nothing Then
             MLB.nastavHandler_SelectionChanged()
             Exit Sub
         End If
