@@ -321,10 +321,10 @@ Partial Public Class clsPrehledVysledek
 
             ' The comparison keeps the index of the widest column, or the first of several equal
             ' ones.
-            Dim IndexNejmensihoSloupce As Integer = 0
+            Dim IndexNejsirsihoSloupce As Integer = 0
             For n As Integer = 0 To docTABLE.Columns.Count - 1
-                If docTABLE.Columns(IndexNejmensihoSloupce).Width.Value < docTABLE.Columns(n).Width.Value Then
-                    IndexNejmensihoSloupce = n
+                If docTABLE.Columns(IndexNejsirsihoSloupce).Width.Value < docTABLE.Columns(n).Width.Value Then
+                    IndexNejsirsihoSloupce = n
                 End If
                 CelkovaSirkaTabulky += docTABLE.Columns(n).Width.Value
             Next
@@ -333,20 +333,20 @@ Partial Public Class clsPrehledVysledek
             ' to 10, and the table then stays wider than the page.
             If CelkovaSirkaTabulky > VelikostTisknutelneOblasti.Width Then
                 Dim NovaSirka As Double
-                NovaSirka = docTABLE.Columns(IndexNejmensihoSloupce).Width.Value - (CelkovaSirkaTabulky - VelikostTisknutelneOblasti.Width)
+                NovaSirka = docTABLE.Columns(IndexNejsirsihoSloupce).Width.Value - (CelkovaSirkaTabulky - VelikostTisknutelneOblasti.Width)
                 If NovaSirka < 10 Then NovaSirka = 10
-                docTABLE.Columns(IndexNejmensihoSloupce).Width = New GridLength(NovaSirka)
+                docTABLE.Columns(IndexNejsirsihoSloupce).Width = New GridLength(NovaSirka)
             End If
 
-            Dim SirkaBezEts As Double
+            Dim SirkaAutoSloupcu As Double
             Dim MohuRoztahnoutCelkem As Double
 
             'Roztahování sloupců s nastavenou šířkou na plochu stránky
-            SirkaBezEts = mSirkySloupcu.Keys.Where(Function(X) X.Width.IsAuto = True).Sum(Function(key) key.Width.Value)
+            SirkaAutoSloupcu = mSirkySloupcu.Keys.Where(Function(X) X.Width.IsAuto = True).Sum(Function(key) key.Width.Value)
             ' Page width left after the auto columns. Fixed-width columns are scaled to fill it in
             ' proportion. For example, page 700 and auto columns 200 leave 500; fixed columns of
             ' 100 and 150 (250 in all) become 200 and 300. Results are truncated to whole units.
-            Dim MohuRoztahnout As Double = VelikostTisknutelneOblasti.Width - SirkaBezEts
+            Dim MohuRoztahnout As Double = VelikostTisknutelneOblasti.Width - SirkaAutoSloupcu
             MohuRoztahnoutCelkem = mSirkySloupcu.Keys.Where(Function(X) X.Width.IsAuto = False).Sum(Function(key) key.Width.Value)
             ' When the auto columns already fill the page, fixed widths are kept as they are. With
             ' no fixed columns the loop is empty, so the zero total is never divided by.
