@@ -313,9 +313,9 @@ Partial Public Class clsDoklad
             ' Client comes before company here, the reverse of Odberatel. Line breaks are replaced
             ' so the name fits on one line.
             If Klient IsNot Nothing Then
-                Return DirectCast(Klient, clsKlient).CeleJmeno.Replace(ControlChars.NewLine, " ")
+                Return Klient.CeleJmeno.Replace(ControlChars.NewLine, " ")
             ElseIf Firma IsNot Nothing Then
-                Return DirectCast(Firma, clsFirma).NazevBezEnteru
+                Return Firma.NazevBezEnteru
             Else
                 Return String.Empty
             End If
@@ -325,9 +325,9 @@ Partial Public Class clsDoklad
     Public ReadOnly Property ESID As String
         Get
             If Klient IsNot Nothing Then
-                Return DirectCast(Klient, clsKlient).ESID
+                Return Klient.ESID
             ElseIf Firma IsNot Nothing Then
-                Return DirectCast(Firma, clsFirma).ESID
+                Return Firma.ESID
             Else
                 Return String.Empty
             End If
