@@ -139,11 +139,11 @@ Inherits cz.solrovan.common.clsViewModelBase
 
       Dim UlozitPrehled As Boolean = False
 
-      ' Orientation 1 sets TiskNaSirku and 0 clears it. Other values leave it unchanged.
-      If CInt(Me.mOrientaceStranky) = 1 And Me.Prehled.TiskNaSirku = False Then
+      ' Landscape sets TiskNaSirku and portrait clears it. Other values leave it unchanged.
+      If Me.mOrientaceStranky = cz.solrovan.common.clsZpracovaniDokumentu.OrientaceStranky.NaSirku And Me.Prehled.TiskNaSirku = False Then
         UlozitPrehled = True
         Me.Prehled.TiskNaSirku = True
-      ElseIf CInt(Me.mOrientaceStranky) = 0 And Me.Prehled.TiskNaSirku = True Then
+      ElseIf Me.mOrientaceStranky = cz.solrovan.common.clsZpracovaniDokumentu.OrientaceStranky.NaVysku And Me.Prehled.TiskNaSirku = True Then
         UlozitPrehled = True
         Me.Prehled.TiskNaSirku = False
       End If
