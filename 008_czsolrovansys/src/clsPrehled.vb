@@ -898,8 +898,7 @@ Public Class clsPrehled
                         For Each XmlAgreg As System.Xml.XmlNode In XN.SelectNodes("AGREG")
                             Dim Agreg As New AgregacniSloupec(Me)
                             Agreg.XML = XmlAgreg.OuterXml
-                            Dim agreg2 As AgregacniSloupec = Agreg
-                            mRadkoveAgregace.Add(agreg2)
+                            mRadkoveAgregace.Add(Agreg)
                         Next
                     End If
                 End SyncLock
@@ -981,8 +980,7 @@ Public Class clsPrehled
                         For Each XmlAgreg As System.Xml.XmlNode In XN.SelectNodes("AGREG")
                             Dim Agreg As New AgregacniSloupec(Me)
                             Agreg.XML = XmlAgreg.OuterXml
-                            Dim agreg2 As AgregacniSloupec = Agreg
-                            mSloupcoveAgregace.Add(agreg2)
+                            mSloupcoveAgregace.Add(Agreg)
                         Next
                     End If
 
