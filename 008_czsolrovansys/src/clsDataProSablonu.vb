@@ -228,90 +228,90 @@ Public Class clsDataProSablonu
     ''' changes to the tree.
     ''' </summary>
     Public Function dejPolozkyDokladu() As IEnumerable(Of clsUzelDatProSablonu)
-        Dim vXristoroDoklad As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsDoklad")
-        If vXristoroDoklad Is Nothing Then Throw New Exception("Nejsou vyplněny data pro doklad.")
-        Return vXristoroDoklad.Potomci.Where(Function(f) f.NazevParametru = "PolozkaDokladu")
+        Dim vUzelDokladu As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsDoklad")
+        If vUzelDokladu Is Nothing Then Throw New Exception("Nejsou vyplněny data pro doklad.")
+        Return vUzelDokladu.Potomci.Where(Function(f) f.NazevParametru = "PolozkaDokladu")
     End Function
 
     Public Function dejPolozkyDokladuBezDPH() As IEnumerable(Of clsUzelDatProSablonu)
-        Dim vXristoroDoklad As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsDoklad")
-        If vXristoroDoklad Is Nothing Then Throw New Exception("Nejsou vyplněna data pro doklad.")
-        Return vXristoroDoklad.Potomci.Where(Function(f) f.NazevParametru = "PolozkaDokladuBezDPH")
+        Dim vUzelDokladu As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsDoklad")
+        If vUzelDokladu Is Nothing Then Throw New Exception("Nejsou vyplněna data pro doklad.")
+        Return vUzelDokladu.Potomci.Where(Function(f) f.NazevParametru = "PolozkaDokladuBezDPH")
     End Function
 
     Public Function dejPolozkyRekapitulaceDPH() As IEnumerable(Of clsUzelDatProSablonu)
-        Dim vXristoroDoklad As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsDoklad")
-        If vXristoroDoklad Is Nothing Then Throw New Exception("Nejsou vyplněny data pro doklad.")
-        Return vXristoroDoklad.Potomci.Where(Function(f) f.NazevParametru = "PolozkaRekapDPH")
+        Dim vUzelDokladu As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsDoklad")
+        If vUzelDokladu Is Nothing Then Throw New Exception("Nejsou vyplněny data pro doklad.")
+        Return vUzelDokladu.Potomci.Where(Function(f) f.NazevParametru = "PolozkaRekapDPH")
     End Function
 
     Public Function dejAviza() As IEnumerable(Of clsUzelDatProSablonu)
-        Dim vXristoroDoklad As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsDoklad")
-        If vXristoroDoklad Is Nothing Then Throw New Exception("Nejsou vyplněny data pro doklad.")
-        Return vXristoroDoklad.Potomci.Where(Function(f) f.NazevParametru = "Avizo")
+        Dim vUzelDokladu As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsDoklad")
+        If vUzelDokladu Is Nothing Then Throw New Exception("Nejsou vyplněny data pro doklad.")
+        Return vUzelDokladu.Potomci.Where(Function(f) f.NazevParametru = "Avizo")
     End Function
 
     Public Function dejAvizaDPH() As IEnumerable(Of clsUzelDatProSablonu)
-        Dim vXristoroDoklad As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsDoklad")
-        If vXristoroDoklad Is Nothing Then Throw New Exception("Nejsou vyplněny data pro doklad.")
-        Return vXristoroDoklad.Potomci.Where(Function(f) f.NazevParametru = "AvizoDan")
+        Dim vUzelDokladu As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsDoklad")
+        If vUzelDokladu Is Nothing Then Throw New Exception("Nejsou vyplněny data pro doklad.")
+        Return vUzelDokladu.Potomci.Where(Function(f) f.NazevParametru = "AvizoDan")
     End Function
 
     Public Function dejSkupinyObjednavky() As IEnumerable(Of clsUzelDatProSablonu)
-        Dim vXristoroDoklad As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsObjednavkaHotel")
-        If vXristoroDoklad Is Nothing Then Throw New Exception("Nejsou vyplněny data pro doklad.")
-        Return vXristoroDoklad.Potomci.Where(Function(f) f.NazevParametru = "PolozkaSkupina")
+        Dim vUzelDokladu As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsObjednavkaHotel")
+        If vUzelDokladu Is Nothing Then Throw New Exception("Nejsou vyplněny data pro doklad.")
+        Return vUzelDokladu.Potomci.Where(Function(f) f.NazevParametru = "PolozkaSkupina")
     End Function
     Public Function dejSkupinyObjednavky2() As IEnumerable(Of clsUzelDatProSablonu)
-        Dim vXristoroDoklad As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsObjednavkaHotel")
-        If vXristoroDoklad Is Nothing Then Throw New Exception("Nejsou vyplněny data pro doklad.")
-        Return vXristoroDoklad.Potomci.Where(Function(f) f.NazevParametru = "PolozkaSkupina2")
+        Dim vUzelDokladu As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsObjednavkaHotel")
+        If vUzelDokladu Is Nothing Then Throw New Exception("Nejsou vyplněny data pro doklad.")
+        Return vUzelDokladu.Potomci.Where(Function(f) f.NazevParametru = "PolozkaSkupina2")
     End Function
     Public Function dejSkupinyObjednavky3() As IEnumerable(Of clsUzelDatProSablonu)
-        Dim vXristoroDoklad As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsObjednavkaHotel")
-        If vXristoroDoklad Is Nothing Then Throw New Exception("Nejsou vyplněna data pro doklad.")
-        Return vXristoroDoklad.Potomci.Where(Function(f) f.NazevParametru = "PolozkaSkupina3")
+        Dim vUzelDokladu As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsObjednavkaHotel")
+        If vUzelDokladu Is Nothing Then Throw New Exception("Nejsou vyplněna data pro doklad.")
+        Return vUzelDokladu.Potomci.Where(Function(f) f.NazevParametru = "PolozkaSkupina3")
     End Function
 
     Public Function dejUbytovaniObjednavky() As IEnumerable(Of clsUzelDatProSablonu)
-        Dim vXristoroDoklad As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsObjednavkaHotel")
-        If vXristoroDoklad Is Nothing Then Throw New Exception("Nejsou vyplněny data pro doklad.")
-        Return vXristoroDoklad.Potomci.Where(Function(f) f.NazevParametru = "PolozkaUbytovani")
+        Dim vUzelDokladu As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsObjednavkaHotel")
+        If vUzelDokladu Is Nothing Then Throw New Exception("Nejsou vyplněny data pro doklad.")
+        Return vUzelDokladu.Potomci.Where(Function(f) f.NazevParametru = "PolozkaUbytovani")
     End Function
 
     Public Function dejSluzbyObjednavky() As IEnumerable(Of clsUzelDatProSablonu)
-        Dim vXristoroDoklad As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsObjednavkaHotel")
-        If vXristoroDoklad Is Nothing Then Throw New Exception("Nejsou vyplněna data pro doklad.")
-        Return vXristoroDoklad.Potomci.Where(Function(f) f.NazevParametru = "PolozkaSluzba")
+        Dim vUzelDokladu As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsObjednavkaHotel")
+        If vUzelDokladu Is Nothing Then Throw New Exception("Nejsou vyplněna data pro doklad.")
+        Return vUzelDokladu.Potomci.Where(Function(f) f.NazevParametru = "PolozkaSluzba")
     End Function
     Public Function dejUbytovaciSluzbyStravovaniObjednavky() As IEnumerable(Of clsUzelDatProSablonu)
-        Dim vXristoroDoklad As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsObjednavkaHotel")
-        If vXristoroDoklad Is Nothing Then Throw New Exception("Nejsou vyplněny data pro doklad.")
-        Return vXristoroDoklad.Potomci.Where(Function(f) f.NazevParametru = "PolozkaSluzba")
+        Dim vUzelDokladu As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsObjednavkaHotel")
+        If vUzelDokladu Is Nothing Then Throw New Exception("Nejsou vyplněny data pro doklad.")
+        Return vUzelDokladu.Potomci.Where(Function(f) f.NazevParametru = "PolozkaSluzba")
     End Function
 
     Public Function dejUbytovaniObjednavkyProDoklad() As IEnumerable(Of clsUzelDatProSablonu)
-        Dim vXristoroDoklad As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsDoklad")
-        If vXristoroDoklad Is Nothing Then Throw New Exception("Nejsou vyplněna data pro doklad.")
+        Dim vUzelDokladu As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsDoklad")
+        If vUzelDokladu Is Nothing Then Throw New Exception("Nejsou vyplněna data pro doklad.")
         ' Items sit one level deeper, under the UbytovaniSeznam list node, and both levels must
         ' exist.
-        Dim vSeznamUbytovaniSeznam As clsUzelDatProSablonu = vXristoroDoklad.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "UbytovaniSeznam")
+        Dim vSeznamUbytovaniSeznam As clsUzelDatProSablonu = vUzelDokladu.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "UbytovaniSeznam")
         If vSeznamUbytovaniSeznam Is Nothing Then Throw New Exception("Nejsou vyplněna data pro doklad.")
         Return vSeznamUbytovaniSeznam.Potomci.Where(Function(f) f.NazevParametru = "PolozkaUbytovaniProDoklad")
     End Function
     Public Function dejSluzbyObjednavkyProDoklad() As IEnumerable(Of clsUzelDatProSablonu)
-        Dim vXristoroDoklad As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsDoklad")
-        If vXristoroDoklad Is Nothing Then Throw New Exception("Nejsou vyplněna data pro doklad.")
+        Dim vUzelDokladu As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsDoklad")
+        If vUzelDokladu Is Nothing Then Throw New Exception("Nejsou vyplněna data pro doklad.")
         ' Items sit under the SluzbySeznam list node, and both levels must exist.
-        Dim vSeznamUbytovaniSeznam As clsUzelDatProSablonu = vXristoroDoklad.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "SluzbySeznam")
+        Dim vSeznamUbytovaniSeznam As clsUzelDatProSablonu = vUzelDokladu.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "SluzbySeznam")
         If vSeznamUbytovaniSeznam Is Nothing Then Throw New Exception("Nejsou vyplněna data pro doklad.")
         Return vSeznamUbytovaniSeznam.Potomci.Where(Function(f) f.NazevParametru = "SluzbaUbytovaniProDoklad")
     End Function
 
     Public Function dejSeznamHostu() As IEnumerable(Of clsUzelDatProSablonu)
-        Dim vXristoroDoklad As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsDoklad")
-        If vXristoroDoklad Is Nothing Then Throw New Exception("Nejsou vyplněna data pro doklad.")
-        Return vXristoroDoklad.Potomci.Where(Function(f) f.NazevParametru = "JmenoHosta")
+        Dim vUzelDokladu As clsUzelDatProSablonu = mData.Potomci.SingleOrDefault(Function(f) f.NazevParametru = "clsDoklad")
+        If vUzelDokladu Is Nothing Then Throw New Exception("Nejsou vyplněna data pro doklad.")
+        Return vUzelDokladu.Potomci.Where(Function(f) f.NazevParametru = "JmenoHosta")
     End Function
 
 #End Region
