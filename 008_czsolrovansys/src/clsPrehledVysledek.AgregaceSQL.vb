@@ -363,14 +363,14 @@ Partial Public Class clsPrehledVysledek
 
                     Dim lHodnotyNazvu As List(Of String)
                     lHodnotyNazvu = New List(Of String)
-                    Dim lCementoatCelkem As Boolean
-                    lCementoatCelkem = False
+                    Dim lJeCelkem As Boolean
+                    lJeCelkem = False
                     For ra = 1 To Prehled.RadkoveAgregace.Count
                         ' A grouped-away row aggregate is shown as CELKEM, and a null group value
                         ' as the text "null".
                         If lRadek("RA" & ra & "GR") = 1 Then
                             lHodnotyNazvu.Add("CELKEM")
-                            lCementoatCelkem = True
+                            lJeCelkem = True
                         Else
                             lHodnotyNazvu.Add(If(IsDBNull(lRadek("RA" & ra)), "null", lRadek("RA" & ra).ToString))
                         End If
@@ -388,9 +388,9 @@ Partial Public Class clsPrehledVysledek
                     lGridAgregace.AppendLine("               <DataTemplate>")
                     ' Total columns get a fixed dark background and bold text. They never get the
                     ' double-click detail binding.
-                    lGridAgregace.AppendLine("                   <Grid " & If(lCementoatCelkem, " Background=""#212121"" ", " Background=""{Binding Path=SLGR, Converter={con:BlackColorConverter}}"" ") & ">")
-                    lGridAgregace.AppendLine("                       <TextBlock Margin=""3 0 2 0"" " & If(lCementoatCelkem, " FontWeight=""Bold"" ", " FontWeight=""{Binding Path=SLGR, Converter={con:FontWeightConverter}}"" ") & " Text=""{Binding Path=" & lRadek("Nazev") & "_DA" & inx & lFormatStr & "}"" TextAlignment=""" & lDP.Align.ToString & """ />")
-                    If Not lCementoatCelkem Then
+                    lGridAgregace.AppendLine("                   <Grid " & If(lJeCelkem, " Background=""#212121"" ", " Background=""{Binding Path=SLGR, Converter={con:BlackColorConverter}}"" ") & ">")
+                    lGridAgregace.AppendLine("                       <TextBlock Margin=""3 0 2 0"" " & If(lJeCelkem, " FontWeight=""Bold"" ", " FontWeight=""{Binding Path=SLGR, Converter={con:FontWeightConverter}}"" ") & " Text=""{Binding Path=" & lRadek("Nazev") & "_DA" & inx & lFormatStr & "}"" TextAlignment=""" & lDP.Align.ToString & """ />")
+                    If Not lJeCelkem Then
                         lGridAgregace.AppendLine("                       <Grid.InputBindings>")
                         lGridAgregace.AppendLine("                           <MouseBinding Gesture=""LeftDoubleClick"" Command=""{StaticResource ZobrazDetail}"" >")
                         lGridAgregace.AppendLine("                               <MouseBinding.CommandParameter>")

@@ -142,19 +142,18 @@ Partial Public Class clsPrehledVysledek
         Next
 
         'nejdříve najdu nejširší sloupec
-        Dim MenjiSloupec As Double = 0
-        Dim MenjiIndex As Integer = 0
+        Dim CelkovaSirkaSloupcu As Double = 0
+        Dim IndexNejsirsihoSloupce As Integer = 0
         For i As Integer = 0 To t.Columns.Count - 1
-            ' This finds the widest column despite the variable names; MenjiSloupec collects the
-            ' total width of all columns.
-            If t.Columns(MenjiIndex).Width.Value < t.Columns(i).Width.Value Then
-                MenjiIndex = i
+            ' CelkovaSirkaSloupcu collects the total width of all columns.
+            If t.Columns(IndexNejsirsihoSloupce).Width.Value < t.Columns(i).Width.Value Then
+                IndexNejsirsihoSloupce = i
             End If
-            MenjiSloupec += t.Columns(i).Width.Value
+            CelkovaSirkaSloupcu += t.Columns(i).Width.Value
         Next
         ' Only the widest column absorbs any overflow. Example: widths 100, 250 and 150 total 500
         ' against 400 printable, so the 250 column becomes 150.
-        If MenjiSloupec > SirkaTisknutelneOblasti Then t.Columns(MenjiIndex).Width = New GridLength(Math.Max(0, t.Columns(MenjiIndex).Width.Value - (MenjiSloupec - SirkaTisknutelneOblasti)))
+        If CelkovaSirkaSloupcu > SirkaTisknutelneOblasti Then t.Columns(IndexNejsirsihoSloupce).Width = New GridLength(Math.Max(0, t.Columns(IndexNejsirsihoSloupce).Width.Value - (CelkovaSirkaSloupcu - SirkaTisknutelneOblasti)))
 
         ' Star columns share what absolute columns leave. Example: printable 500 and absolute 200
         ' leave 300, so 1* and 2* become 100 and 200, truncated to whole units. When nothing is

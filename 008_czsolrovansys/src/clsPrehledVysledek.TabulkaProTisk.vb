@@ -182,9 +182,9 @@ Partial Public Class clsPrehledVysledek
                             End If
                         End If
 
-                        Dim ParagpraphY As New Windows.Documents.Paragraph(New Documents.Run(HodnotaBunky))
-                        ParagpraphY.TextAlignment = dict.ElementAt(n).Value.TextAlignment
-                        Dim BunkaX As New Documents.TableCell(ParagpraphY)
+                        Dim OdstavecBunky As New Windows.Documents.Paragraph(New Documents.Run(HodnotaBunky))
+                        OdstavecBunky.TextAlignment = dict.ElementAt(n).Value.TextAlignment
+                        Dim BunkaX As New Documents.TableCell(OdstavecBunky)
                         RadaTabulky.Cells.Add(BunkaX)
 
                         If RadaTabulky.Cells.Count = 1 Then
@@ -236,9 +236,9 @@ Partial Public Class clsPrehledVysledek
                                 Hodnota = 0.0D
                             End Try
                         End If
-                        Dim ParagpraphY As New Windows.Documents.Paragraph(New Documents.Run(HodnotaBunky))
-                        ParagpraphY.TextAlignment = Vlastnosti.TextAlignment
-                        Dim BunkaX As New Documents.TableCell(ParagpraphY)
+                        Dim OdstavecBunky As New Windows.Documents.Paragraph(New Documents.Run(HodnotaBunky))
+                        OdstavecBunky.TextAlignment = Vlastnosti.TextAlignment
+                        Dim BunkaX As New Documents.TableCell(OdstavecBunky)
                         RadaTabulky.Cells.Add(BunkaX)
 
                         If RadaTabulky.Cells.Count = 1 Then
@@ -288,9 +288,9 @@ Partial Public Class clsPrehledVysledek
                             TextSouctu = clsGlobalTools.StringDoPrehledu(Soucet, Vlastnosti.StringFormat)
                         End If
                     End If
-                    Dim ParagpraphY As New Windows.Documents.Paragraph(New Documents.Run(TextSouctu))
-                    ParagpraphY.TextAlignment = Vlastnosti.TextAlignment
-                    Dim BunkaX As New Documents.TableCell(ParagpraphY)
+                    Dim OdstavecBunky As New Windows.Documents.Paragraph(New Documents.Run(TextSouctu))
+                    OdstavecBunky.TextAlignment = Vlastnosti.TextAlignment
+                    Dim BunkaX As New Documents.TableCell(OdstavecBunky)
                     RadaTabulky.Cells.Add(BunkaX)
 
                     If RadaTabulky.Cells.Count = 1 Then

@@ -250,7 +250,7 @@ Partial Public Class clsPrehledVysledek
             'Radky Hlavniho prehledu
             RadekZahlavi.Cells.Capacity = CInt(Tabulka.Columns.Count / 2) 'Víc prostoru ušetříme tím, že tam půjde jiný typ a půjde to vytvořit hromadně, ne po jedné. Přímo by to nepomohlo v nastaveném zarovnání
 
-            Dim ZvyraznenyRadkieXXZ As Boolean = False
+            Dim ZvyraznenyRadek As Boolean = False
 
             Dim CisSloupce As Integer = 0
             ' Only the leading run of SL columns is read. The loop stops at the first column not
@@ -264,7 +264,7 @@ Partial Public Class clsPrehledVysledek
                     ' above 0, the row stays highlighted, so this cell and every later cell get
                     ' the colour while earlier cells keep none. An SL value column must therefore
                     ' never be the first column.
-                    If (Not IsDBNull(Radek.Item(CisSloupce - 1)) AndAlso CInt(Radek.Item(CisSloupce - 1)) > 0) Then ZvyraznenyRadkieXXZ = True
+                    If (Not IsDBNull(Radek.Item(CisSloupce - 1)) AndAlso CInt(Radek.Item(CisSloupce - 1)) > 0) Then ZvyraznenyRadek = True
                     If RadekZahlavi.Cells.Count = 0 Then
                         Bunka.BorderThickness = New Thickness(1, 0, 1, 1)  'Změna podbarvení, obtahy buňky a obrys
                     Else
@@ -272,7 +272,7 @@ Partial Public Class clsPrehledVysledek
                     End If
                     Bunka.BorderBrush = Brushes.Black
 
-                    If ZvyraznenyRadkieXXZ Then Bunka.Background = mTiskBarvaZvyraznenehoRadku  'Podbarvení buňky
+                    If ZvyraznenyRadek Then Bunka.Background = mTiskBarvaZvyraznenehoRadku  'Podbarvení buňky
 
                     RadekZahlavi.Cells.Add(Bunka)
                 End If
@@ -316,8 +316,8 @@ Partial Public Class clsPrehledVysledek
                         ' The first item of the aggregation row acts as a highlight flag. The
                         ' background is still applied to the cell already added, and the flag
                         ' stays set for the rest of the row.
-                        If (Not IsDBNull(RadekMrizka.ItemArray(0))) AndAlso CInt(RadekMrizka.ItemArray(0)) > 0 Then ZvyraznenyRadkieXXZ = True
-                        If ZvyraznenyRadkieXXZ Then Bunka.Background = mTiskBarvaZvyraznenehoRadku  'Podbarvení buňky
+                        If (Not IsDBNull(RadekMrizka.ItemArray(0))) AndAlso CInt(RadekMrizka.ItemArray(0)) > 0 Then ZvyraznenyRadek = True
+                        If ZvyraznenyRadek Then Bunka.Background = mTiskBarvaZvyraznenehoRadku  'Podbarvení buňky
                     Next
 
                 Next
@@ -350,7 +350,7 @@ Partial Public Class clsPrehledVysledek
 
                     RadekZahlavi.Cells.Add(Bunka)
 
-                    If ZvyraznenyRadkieXXZ Then Bunka.Background = mTiskBarvaZvyraznenehoRadku  'Podbarvení buňky
+                    If ZvyraznenyRadek Then Bunka.Background = mTiskBarvaZvyraznenehoRadku  'Podbarvení buňky
                     DA += 1
                 Next
             End If
