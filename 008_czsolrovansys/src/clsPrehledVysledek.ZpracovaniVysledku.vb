@@ -159,15 +159,15 @@ Partial Public Class clsPrehledVysledek
 
         If dgVysledek Is Nothing Then Exit Sub
 
-        Dim prv As Boolean = False
+        Dim maSoucty As Boolean = False
         For Each column In dgVysledek.Columns
             If cz.solrovan.common.ColumnPropertiesExtension.GetSoucet(column) Then
-                prv = True
+                maSoucty = True
                 Exit For
             End If
 
         Next
-        If prv Then
+        If maSoucty Then
             mSouctySloupcu = New List(Of NastaveniSouctuSloupce)
 
             For Each column In dgVysledek.Columns
@@ -194,23 +194,23 @@ Partial Public Class clsPrehledVysledek
         Get
 
             Dim sb As New StringBuilder
-            For Each plp In Parametry
-                If Not String.IsNullOrEmpty(plp.ParametrPrehledu.Prompt) And Not String.IsNullOrEmpty(plp.Hodnota) Then
-                    sb.Append(plp.ParametrPrehledu.Prompt & ": ")
+            For Each Parametr In Parametry
+                If Not String.IsNullOrEmpty(Parametr.ParametrPrehledu.Prompt) And Not String.IsNullOrEmpty(Parametr.Hodnota) Then
+                    sb.Append(Parametr.ParametrPrehledu.Prompt & ": ")
 
-                    Select Case plp.ParametrPrehledu.Typ
+                    Select Case Parametr.ParametrPrehledu.Typ
                         Case ParametrPrehledu.Typy.DateTimeJeden, ParametrPrehledu.Typy.DateJeden
-                            sb.AppendLine(plp.HodnotaDatumZacatek)
+                            sb.AppendLine(Parametr.HodnotaDatumZacatek)
                         Case ParametrPrehledu.Typy.DateMesic
 
-                            sb.AppendLine(plp.HodnotaDatumZacatek.ToString("MMMM yyyy"))
+                            sb.AppendLine(Parametr.HodnotaDatumZacatek.ToString("MMMM yyyy"))
 
                         Case ParametrPrehledu.Typy.DateTimeRozsah, ParametrPrehledu.Typy.DateRozsah
-                            sb.AppendLine(plp.HodnotaDatumZacatek & " - " & plp.HodnotaDatumKonec)
+                            sb.AppendLine(Parametr.HodnotaDatumZacatek & " - " & Parametr.HodnotaDatumKonec)
 
                         Case ParametrPrehledu.Typy.Terminaly
                             Dim Lomitko As String = ""
-                            For Each item As String In plp.Hodnota.Split(",")
+                            For Each item As String In Parametr.Hodnota.Split(",")
                                 Dim IItem = CType(item, Short)
                                 sb.Append(Lomitko & TableBasedCollection(Of clsTerminal, Short).GetItem(IItem).Nazev)
                                 Lomitko = ", "
@@ -219,7 +219,7 @@ Partial Public Class clsPrehledVysledek
 
                         Case ParametrPrehledu.Typy.Provozy, ParametrPrehledu.Typy.Provozy, ParametrPrehledu.Typy.Provozy
                             Dim Lomitko As String = ""
-                            For Each item As String In plp.Hodnota.Split(",")
+                            For Each item As String In Parametr.Hodnota.Split(",")
                                 Dim IItem = CType(item, Short)
                                 sb.Append(Lomitko & TableBasedCollection(Of clsProvoz, Short).GetItem(IItem).Nazev)
                                 Lomitko = ", "
@@ -228,7 +228,7 @@ Partial Public Class clsPrehledVysledek
 
                         Case ParametrPrehledu.Typy.SQLEnum
                             Dim Lomitko As String = ""
-                            For Each item As String In plp.Hodnota.Split(",")
+                            For Each item As String In Parametr.Hodnota.Split(",")
                                 Dim IItem = CType(item, Short)
                                 sb.Append(Lomitko & TableBasedCollection(Of clsProvoz, Short).GetItem(IItem).Nazev)
                                 Lomitko = ", "
@@ -236,15 +236,15 @@ Partial Public Class clsPrehledVysledek
                             sb.AppendLine()
 
                         Case ParametrPrehledu.Typy.SQLEnum
-                            If Not String.IsNullOrEmpty(plp.Hodnota) Then
+                            If Not String.IsNullOrEmpty(Parametr.Hodnota) Then
                                 Dim Lomitko As String = ""
-                                For Each radka In plp.Hodnota.Split(",")
+                                For Each radka In Parametr.Hodnota.Split(",")
                                     Dim sp As New clsPrehledVysledek.PorovnaniHodnoty
                                     sp.Hodnota = radka
                                     If sp.Hodnota.StartsWith("N'") And sp.Hodnota.EndsWith("'") Then
                                         sp.Hodnota = sp.Hodnota.Substring(2, sp.Hodnota.Length - 3)
                                     End If
-                                    Dim enumka = plp.ParametrPrehledu.KolekceSQLEnum.SingleOrDefault(AddressOf sp.Porovnej)
+                                    Dim enumka = Parametr.ParametrPrehledu.KolekceSQLEnum.SingleOrDefault(AddressOf sp.Porovnej)
                                     If Not enumka Is Nothing AndAlso Not String.IsNullOrEmpty(enumka.Popis) Then
                                         sb.Append(Lomitko & enumka.Popis)
                                         Lomitko = ", "
@@ -253,21 +253,21 @@ Partial Public Class clsPrehledVysledek
                                 sb.AppendLine()
                             End If
                         Case ParametrPrehledu.Typy.Logicke
-                            If plp.HodnotaLogicke Then
+                            If Parametr.HodnotaLogicke Then
                                 sb.AppendLine(cz.solrovan.common.Roos.GRS(473))
                             Else
                                 sb.AppendLine(cz.solrovan.common.Roos.GRS(474))
                             End If
 
                         Case ParametrPrehledu.Typy.CeleCislo
-                            Debug.Print(plp.ParametrPrehledu.Nazev)
-                            Dim n = plp.ParametrPrehledu.Nazev
+                            Debug.Print(Parametr.ParametrPrehledu.Nazev)
+                            Dim n = Parametr.ParametrPrehledu.Nazev
                             Dim Val As String = ""
                             If n.StartsWith("ID") Then
                                 For Each ele As cz.solrovan.common.clsTypeInfo In cz.solrovan.common.clsTypeInfo.GetAllInfos
                                     If n.StartsWith("ID" & ele.NazevTabulky) Then
                                         Try
-                                            Val = CType(ele.DejItem, Func(Of String, Object)).Invoke(plp.Hodnota).ToString
+                                            Val = CType(ele.DejItem, Func(Of String, Object)).Invoke(Parametr.Hodnota).ToString
                                             Exit For
                                         Catch ex As Exception
 
@@ -276,10 +276,10 @@ Partial Public Class clsPrehledVysledek
                                     End If
                                 Next
                             End If
-                            If Val = "" Then Val = plp.Hodnota
+                            If Val = "" Then Val = Parametr.Hodnota
                             sb.AppendLine(Val)
                         Case Else
-                            sb.AppendLine(plp.Hodnota)
+                            sb.AppendLine(Parametr.Hodnota)
                     End Select
 
                 End If
@@ -426,12 +426,12 @@ Partial Public Class clsPrehledVysledek
     End Sub
 
     Private Sub ZpracujVysledekPrehleduKolekceMetoda()
-        Dim ppe = Prehled.DatovyTyp
-        If ppe Is Nothing Then Exit Sub
+        Dim datovyTyp = Prehled.DatovyTyp
+        If datovyTyp Is Nothing Then Exit Sub
 
         Dim nazevMetody As String = Prehled.NazevMetody
 
-        Dim minfo As System.Reflection.MethodInfo = ppe.GetMethod(nazevMetody)
+        Dim minfo As System.Reflection.MethodInfo = datovyTyp.GetMethod(nazevMetody)
         Dim pocet = Prehled.ParametryPrehledu.Count
         If Not minfo.GetParameters.Count = pocet Then
             clsJadroISKAM.GetJadro.ErrorDialog("Počet parametrů metody (" & minfo.GetParameters.Count & ") neodpovídá počtu parametrů přehledu (" & pocet & ").")
