@@ -35,8 +35,7 @@ Partial Public Class clsPrehledVysledek
                         ' An end value of exactly midnight means the whole day, so it is moved to
                         ' 23:59:59 of that same day. A value with a time part is kept as it is.
                         If pKon.Date = pKon Then
-                            Dim dcon As Date = pKon.AddDays(1)
-                            pKon = dcon.AddSeconds(-1)
+                            pKon = pKon.AddDays(1).AddSeconds(-1)
                         End If
                         SB.AppendLine("SET @" + Parametr.ParametrPrehledu.Nazev + "Zacatek=" + clsSQLDatabase.NotNull(pZac))
                         SB.AppendLine("SET @" + Parametr.ParametrPrehledu.Nazev + "Konec=" + clsSQLDatabase.NotNull(pKon))
