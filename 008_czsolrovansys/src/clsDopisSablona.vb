@@ -116,7 +116,7 @@ Public Class clsDopisSablona
     ''' <summary>
     ''' Built on first read and kept per instance, not shared between templates.
     ''' </summary>
-    Private il As List(Of JazykSablon)
+    Private mJazykySablony As List(Of JazykSablon)
 
     Structure JazykSablon
         Property Value As String
@@ -130,18 +130,18 @@ Public Class clsDopisSablona
 
     Public ReadOnly Property JazykySablony As List(Of JazykSablon)
         Get
-            If il Is Nothing Then
-                il = New List(Of JazykSablon)
+            If mJazykySablony Is Nothing Then
+                mJazykySablony = New List(Of JazykSablon)
                 ' The first entry has Value Nothing and an empty label, which gives a choice for
                 ' no language. The other codes are 5 characters, the limit Jazyk cuts to.
-                il.Add(New JazykSablon(Nothing, ""))
-                il.Add(New JazykSablon("cs-CZ", "Čeština"))
-                il.Add(New JazykSablon("sk-SK", "Slovenčina"))
-                il.Add(New JazykSablon("en-US", "English"))
-                il.Add(New JazykSablon("de-DE", "Deutsch"))
-                il.Add(New JazykSablon("ru-RU", "Pусский"))
+                mJazykySablony.Add(New JazykSablon(Nothing, ""))
+                mJazykySablony.Add(New JazykSablon("cs-CZ", "Čeština"))
+                mJazykySablony.Add(New JazykSablon("sk-SK", "Slovenčina"))
+                mJazykySablony.Add(New JazykSablon("en-US", "English"))
+                mJazykySablony.Add(New JazykSablon("de-DE", "Deutsch"))
+                mJazykySablony.Add(New JazykSablon("ru-RU", "Pусский"))
             End If
-            Return il
+            Return mJazykySablony
         End Get
     End Property
 #End Region

@@ -97,7 +97,7 @@ Public Class clsSMS
         End Try
     End Sub
 
-    Private Shared bx As Collection
+    Private Shared mBranySeznam As Collection
 
     ''' <summary>
     ''' Built once. The key is the enum value as a string and the item is its name, e.g. key "0"
@@ -105,17 +105,17 @@ Public Class clsSMS
     ''' </summary>
     Public Shared ReadOnly Property BranySeznam() As Collection
         Get
-            If bx Is Nothing Then
-                bx = New Collection
+            If mBranySeznam Is Nothing Then
+                mBranySeznam = New Collection
                 Dim fields As FieldInfo() = GetType(SMSBranaEnum).GetFields()
                 For Each field As FieldInfo In fields
                     ' GetFields also returns the enum's backing instance field value__, which is
                     ' not a member.
                     If field.Name.Equals("value__") Then Continue For
-                    bx.Add(field.Name, CStr(field.GetRawConstantValue))
+                    mBranySeznam.Add(field.Name, CStr(field.GetRawConstantValue))
                 Next
             End If
-            Return bx
+            Return mBranySeznam
         End Get
     End Property
 
