@@ -302,7 +302,7 @@ Partial Public Class HotelDB
     colAutomatickeSluzbyBloky.UpdateSharedTable()
   End Sub
 
-#If False Then ' HotelDB.5.vb holds the SeznamID that is built (it also takes quoted and empty items)
+#If False Then ' HotelDB.Elektromery.vb holds the SeznamID that is built (it also takes quoted and empty items)
   ''' <summary>
   ''' Each comma-separated part must parse as a whole number. An empty part, as in "1,,2", or text
   ''' throws. " 1, 2" comes back as "1,2".
