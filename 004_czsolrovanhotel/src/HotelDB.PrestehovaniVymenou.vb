@@ -338,7 +338,7 @@ Partial Public Class HotelDB
             TableBasedCollection(Of clsVyuctovaniSluzby, Integer).UpdateSharedTable()
             TableBasedCollection(Of clsUbytovani, Integer).UpdateSharedTable()
             For Each Radek As DataRow In VystupNovychUbytovani.Rows
-                Vysledek.Add(CType(CType(Radek("IDNovehoUbytovani"), Object), Integer))
+                Vysledek.Add(CType(Radek("IDNovehoUbytovani"), Integer))
             Next
             Return Vysledek
         Else

@@ -49,7 +49,7 @@ Public Class colPokoje
         Dim Data = TableBasedCollection(Of clsPokoj, Integer).SharedDataTable
         ' When no readable blocks are returned, the quoted placeholder keeps the IN list
         ' non-empty, because an empty IN () would not parse as a filter expression.
-        Dim Filtr = "IDProvozyBlok IN (" & CStr(If(Provoz IsNot Nothing AndAlso Provoz.Count > 0, String.Join(",", Provoz), "''")) & ") AND Zruseno IS NULL"
+        Dim Filtr = "IDProvozyBlok IN (" & If(Provoz IsNot Nothing AndAlso Provoz.Count > 0, String.Join(",", Provoz), "''") & ") AND Zruseno IS NULL"
 
         ' CopyToDataTable throws when no row matches, so an empty result here raises an exception
         ' instead of returning an empty collection. Rows are ordered by block, then floor, then
