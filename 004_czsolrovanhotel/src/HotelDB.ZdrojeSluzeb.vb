@@ -93,8 +93,7 @@ Partial Public Class HotelDB
         Text.AppendLine("INNER JOIN Ubytovani U ON U.ID=S.IDUbytovani")
         ' There is no Zruseno filter, so cancelled services of the group are returned too.
         Text.AppendLine("WHERE U.IDSkupiny=" & NotNull(Skupina.ID))
-        Dim DT As DataTable = RemoteDB.SQL(Text.ToString)
-        Return DT
+        Return RemoteDB.SQL(Text.ToString)
     End Function
 
     Friend Shared Function KontrolaJednorocni(ByVal TypSluzby As clsTypUbytovaciSluzby, ByVal Klient As clsKlient) As Boolean
