@@ -25,7 +25,7 @@ Public Class clsTypUbytovaciSluzbyDPH
         Params.LoadCommandForAllMembers = "SELECT * FROM TypyUbytovacichSluzebDPH WHERE 1=1"
         Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM TypyUbytovacichSluzebDPH"
         Params.PrimaryKeyNameForQuery = "ID"
-        Params.SharedCollectionLoadType = CType(1, cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes)
+        Params.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadWhenNeeded
         Params.ConnectionName = "Hotel"
         Params.TableName = "TypyUbytovacichSluzebDPH"
         Params.HasValue = True

@@ -23,7 +23,7 @@ Public Class clsTypUbytovaciSluzbyZdroj
         ' Replaced by the query set in UpravLoadParams.
         Params.LoadCommandForInitialLoad = "SELECT TOP 0 * FROM TypyUbytovacichSluzebZdroje"
         Params.PrimaryKeyNameForQuery = "ID"
-        Params.SharedCollectionLoadType = CType(1, cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes)
+        Params.SharedCollectionLoadType = cz.solrovan.common.DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadWhenNeeded
         Params.ConnectionName = "Hotel"
         Params.TableName = "TypyUbytovacichSluzebZdroje"
         Params.HasValue = True
