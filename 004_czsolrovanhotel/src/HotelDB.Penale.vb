@@ -140,13 +140,13 @@ Partial Public Class HotelDB
         DBData = RemoteDB.SQL(sb.ToString)
 
         If Not DBData Is Nothing AndAlso DBData.Rows.Count > 0 Then
-            Dim MalaItemsColl As New ObjectModel.ObservableCollection(Of Integer)
+            Dim IDNovychSluzeb As New ObjectModel.ObservableCollection(Of Integer)
             For Each dRec As DataRow In DBData.Rows
-                MalaItemsColl.Add(CInt(dRec("ID")))
+                IDNovychSluzeb.Add(CInt(dRec("ID")))
             Next
             ' The IN list holds only the integer IDs read back above. The row check keeps an empty
             ' list from reaching here.
-            Dim sDoFiltr As String = "SL.ID IN (" & String.Join(",", MalaItemsColl) & ")"
+            Dim sDoFiltr As String = "SL.ID IN (" & String.Join(",", IDNovychSluzeb) & ")"
             Dim dtDo As Date = Date.Today
             Dim PV As New ParametryVyuctovani()
             ' Single-stay billing runs with MergeResultsBack on; the batch job runs with it off.
@@ -258,11 +258,11 @@ Partial Public Class HotelDB
         DBData = RemoteDB.SQL(sb.ToString, 150)
 
         If Not DBData Is Nothing AndAlso DBData.Rows.Count > 0 Then
-            Dim qqwMalaItemsColl As New ObjectModel.ObservableCollection(Of Integer)
+            Dim IDNovychSluzeb As New ObjectModel.ObservableCollection(Of Integer)
             For Each dRec As DataRow In DBData.Rows
-                qqwMalaItemsColl.Add(CInt(dRec("ID")))
+                IDNovychSluzeb.Add(CInt(dRec("ID")))
             Next
-            Dim sDoFiltr As String = "SL.ID IN (" & String.Join(",", qqwMalaItemsColl) & ")"
+            Dim sDoFiltr As String = "SL.ID IN (" & String.Join(",", IDNovychSluzeb) & ")"
             Dim dtDo As Date = Date.Today
             Dim PV As New ParametryVyuctovani()
             PV.MergeResultsBack = False

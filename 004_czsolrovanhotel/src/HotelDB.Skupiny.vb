@@ -126,7 +126,7 @@ Partial Public Class HotelDB
    ''' group's dates.
    ''' </summary>
    Friend Shared Function PridatPokojDoSkupiny(Skupina As clsSkupina) As Boolean
-      Dim Poskozeno As DataSet
+      Dim DS As DataSet
       Dim NavratKod As Integer
       Dim sb As New StringBuilder
 
@@ -189,11 +189,11 @@ Partial Public Class HotelDB
       ' holds the new stays.
       sb.AppendLine(TableBasedCollection(Of clsUbytovani, Integer).LoadCommandForAllMembers & " AND ID IN (SELECT ID FROM #Ubyt)")
       NavratKod = 0
-      Poskozeno = RemoteDB.SQLDS(sb.ToString, New clsSQLDatabase.QueryParams())
-      TableBasedCollection(Of clsUbytovani, Integer).UpdateSharedTable(Poskozeno.Tables(1))
+      DS = RemoteDB.SQLDS(sb.ToString, New clsSQLDatabase.QueryParams())
+      TableBasedCollection(Of clsUbytovani, Integer).UpdateSharedTable(DS.Tables(1))
       TableBasedCollection(Of clsSkupina, Integer).UpdateSharedTable()
-      If Not IsDBNull(Poskozeno.Tables(0).Rows(0)("NavratKod")) Then
-         NavratKod = CInt(Poskozeno.Tables(0).Rows(0)("NavratKod"))
+      If Not IsDBNull(DS.Tables(0).Rows(0)("NavratKod")) Then
+         NavratKod = CInt(DS.Tables(0).Rows(0)("NavratKod"))
       End If
       If NavratKod = 1 Then 'mam volny pokoj
          Return True

@@ -249,11 +249,11 @@ Public Class clsCenovaSkupina
             Return CType(Me.Item("Luzek"), Int16?)
         End Get
         Set(ByVal value As Int16?)
-            Dim vvv As Int16? = value
-            ' The value stored is vvv, so any change MenimHodnotuPropertky makes to it
+            Dim NovaHodnota As Int16? = value
+            ' The value stored is NovaHodnota, so any change MenimHodnotuPropertky makes to it
             ' applies. When it returns False, the row is not touched.
-            If MyBase.MenimHodnotuPropertky("Luzek", vvv) Then
-                Me.Item("Luzek") = vvv
+            If MyBase.MenimHodnotuPropertky("Luzek", NovaHodnota) Then
+                Me.Item("Luzek") = NovaHodnota
             End If
         End Set
     End Property
@@ -263,8 +263,8 @@ Public Class clsCenovaSkupina
             Return CStr(MyBase.Item("Nazev"))
         End Get
         Set(ByVal value As [String])
-            Dim vvv As [String] = value
-            If MyBase.MenimHodnotuPropertky("Nazev", vvv) Then value = vvv Else Return
+            Dim NovaHodnota As [String] = value
+            If MyBase.MenimHodnotuPropertky("Nazev", NovaHodnota) Then value = NovaHodnota Else Return
 
             ' Cut to 50 characters, matching DelkyRetezcu.Nazev.
             If value IsNot Nothing Then value = Left(value, 50)
@@ -278,8 +278,8 @@ Public Class clsCenovaSkupina
             Return CStr(MyBase.Item("Zkratka"))
         End Get
         Set(ByVal value As [String])
-            Dim vvv As [String] = value
-            If MyBase.MenimHodnotuPropertky("Zkratka", vvv) Then value = vvv Else Return
+            Dim NovaHodnota As [String] = value
+            If MyBase.MenimHodnotuPropertky("Zkratka", NovaHodnota) Then value = NovaHodnota Else Return
 
             ' Cut to 10 characters, matching DelkyRetezcu.Zkratka.
             If value IsNot Nothing Then value = Left(value, 10)
@@ -306,9 +306,9 @@ Public Class clsCenovaSkupina
             Return CType(Me.Item("Zruseno"), DateTime?)
         End Get
         Set(ByVal value As DateTime?)
-            Dim vvv As DateTime? = value
-            If MyBase.MenimHodnotuPropertky("Zruseno", vvv) Then
-                Me.Item("Zruseno") = vvv
+            Dim NovaHodnota As DateTime? = value
+            If MyBase.MenimHodnotuPropertky("Zruseno", NovaHodnota) Then
+                Me.Item("Zruseno") = NovaHodnota
             End If
         End Set
     End Property

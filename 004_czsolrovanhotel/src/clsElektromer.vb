@@ -145,8 +145,8 @@ Public Class clsElektromer
             Return CStr(MyBase.Item("Nazev"))
         End Get
         Set(ByVal value As [String])
-            Dim vvv As [String] = value
-            If MyBase.MenimHodnotuPropertky("Nazev", vvv) Then value = vvv Else Return
+            Dim NovaHodnota As [String] = value
+            If MyBase.MenimHodnotuPropertky("Nazev", NovaHodnota) Then value = NovaHodnota Else Return
 
             If value IsNot Nothing Then value = Left(value, 50)
 
@@ -159,8 +159,8 @@ Public Class clsElektromer
             Return CStr(MyBase.Item("NazevSkrine"))
         End Get
         Set(ByVal value As [String])
-            Dim vvv As [String] = value
-            If MyBase.MenimHodnotuPropertky("NazevSkrine", vvv) Then value = vvv Else Return
+            Dim NovaHodnota As [String] = value
+            If MyBase.MenimHodnotuPropertky("NazevSkrine", NovaHodnota) Then value = NovaHodnota Else Return
 
             If value IsNot Nothing Then value = Left(value, 50)
 

@@ -53,10 +53,10 @@ Public Class clsElektromerOdecet
             Return CDec(MyBase.Item("CenaZaOsobu"))
         End Get
         Set(ByVal value As [Decimal])
-            Dim vvv As [Decimal] = value
-            ' The value stored is vvv, so any change MenimHodnotuPropertky makes to it
+            Dim NovaHodnota As [Decimal] = value
+            ' The value stored is NovaHodnota, so any change MenimHodnotuPropertky makes to it
             ' applies. When it returns False, the row is not touched.
-            If MyBase.MenimHodnotuPropertky("CenaZaOsobu", vvv) Then value = vvv Else Return
+            If MyBase.MenimHodnotuPropertky("CenaZaOsobu", NovaHodnota) Then value = NovaHodnota Else Return
 
             Me.Item("CenaZaOsobu") = value
         End Set
@@ -67,8 +67,8 @@ Public Class clsElektromerOdecet
             Return CDate(MyBase.Item("DatumOdectu"))
         End Get
         Set(ByVal value As DateTime)
-            Dim vvv As DateTime = value
-            If MyBase.MenimHodnotuPropertky("DatumOdectu", vvv) Then value = vvv Else Return
+            Dim NovaHodnota As DateTime = value
+            If MyBase.MenimHodnotuPropertky("DatumOdectu", NovaHodnota) Then value = NovaHodnota Else Return
 
             Me.Item("DatumOdectu") = value
         End Set
@@ -79,8 +79,8 @@ Public Class clsElektromerOdecet
             Return CDbl(MyBase.Item("Hodnota"))
         End Get
         Set(ByVal value As [Double])
-            Dim vvv As [Double] = value
-            If MyBase.MenimHodnotuPropertky("Hodnota", vvv) Then value = vvv Else Return
+            Dim NovaHodnota As [Double] = value
+            If MyBase.MenimHodnotuPropertky("Hodnota", NovaHodnota) Then value = NovaHodnota Else Return
 
             Me.Item("Hodnota") = value
         End Set
@@ -135,8 +135,8 @@ Public Class clsElektromerOdecet
             Return CShort(MyBase.Item("PocetOsob"))
         End Get
         Set(ByVal value As Int16)
-            Dim vvv As Int16 = value
-            If MyBase.MenimHodnotuPropertky("PocetOsob", vvv) Then value = vvv Else Return
+            Dim NovaHodnota As Int16 = value
+            If MyBase.MenimHodnotuPropertky("PocetOsob", NovaHodnota) Then value = NovaHodnota Else Return
 
             Me.Item("PocetOsob") = value
         End Set
@@ -147,8 +147,8 @@ Public Class clsElektromerOdecet
             Return CDbl(MyBase.Item("Rozdil"))
         End Get
         Set(ByVal value As [Double])
-            Dim vvv As [Double] = value
-            If MyBase.MenimHodnotuPropertky("Rozdil", vvv) Then value = vvv Else Return
+            Dim NovaHodnota As [Double] = value
+            If MyBase.MenimHodnotuPropertky("Rozdil", NovaHodnota) Then value = NovaHodnota Else Return
 
             Me.Item("Rozdil") = value
         End Set
@@ -159,8 +159,8 @@ Public Class clsElektromerOdecet
             Return CDate(MyBase.Item("Zadano"))
         End Get
         Set(ByVal value As DateTime)
-            Dim vvv As DateTime = value
-            If MyBase.MenimHodnotuPropertky("Zadano", vvv) Then value = vvv Else Return
+            Dim NovaHodnota As DateTime = value
+            If MyBase.MenimHodnotuPropertky("Zadano", NovaHodnota) Then value = NovaHodnota Else Return
 
             Me.Item("Zadano") = value
         End Set

@@ -405,7 +405,7 @@ Partial Public Class clsObjednavkaHotel
         End Get
     End Property
 
-    Private Const XFSkupinaYY As String = "PolozkaSkupina"
+    Private Const NazevUzluSkupiny As String = "PolozkaSkupina"
 
     Public Function ZpracujCestu(ByVal Cesta As String, ByRef Uzel As clsUzelDatProSablonu, ByVal DalsiParametry As Object) As Boolean Implements sys.IObjektProSablonu.ZpracujCestu
         ' Fills the shared statistics slot with the receivable filter, so a Statistiky read for
@@ -447,7 +447,7 @@ Partial Public Class clsObjednavkaHotel
             ' Every group node gets the same six children, with "" when type data is missing, so a
             ' template always finds every field.
             For Each S As clsSkupina In If(SkupinyProTisk Is Nothing, Skupiny, SkupinyProTisk)
-                Dim UzelSkupina As New clsUzelDatProSablonu(XFSkupinaYY, Nothing)
+                Dim UzelSkupina As New clsUzelDatProSablonu(NazevUzluSkupiny, Nothing)
                 UzelObjektu.Potomci.Add(UzelSkupina)
                 UzelSkupina.Potomci.Add(New clsUzelDatProSablonu("PocetOsob", S.PocetOsob))
                 UzelSkupina.Potomci.Add(New clsUzelDatProSablonu("PocetPokoju", S.PocetPokoju))
@@ -483,7 +483,7 @@ Partial Public Class clsObjednavkaHotel
                 Uzel.Potomci.Add(UzelObjektu)
             End If
             For Each P As PolozkaSkupiny In PolozkySkupiny(WherePohledavky, SCenouZaNoc)
-                Dim UzelSkupina As New clsUzelDatProSablonu(XFSkupinaYY, Nothing)
+                Dim UzelSkupina As New clsUzelDatProSablonu(NazevUzluSkupiny, Nothing)
                 UzelObjektu.Potomci.Add(UzelSkupina)
                 UzelSkupina.Potomci.Add(New clsUzelDatProSablonu("PocetOsob", CStr(P.PocetOsob)))
                 UzelSkupina.Potomci.Add(New clsUzelDatProSablonu("PocetPokoju", CStr(P.PocetPokoju)))

@@ -28,7 +28,7 @@ Public Class vcolSkupiny
         ' NastavData call can change the range it uses.
         clsLogError.RunAsLoggedBackgroundThread( _
             Sub()
-                Dim Vypnuti As New colSkupiny( _
+                Dim Nacteni As New colSkupiny( _
                     "Konec>=" & clsSQLDatabase.NotNull(mZacatek) & _
                     " AND Zacatek<=" & clsSQLDatabase.NotNull(mKonec) & _
                     " AND Zruseno IS NULL")
@@ -48,7 +48,7 @@ Public Class vcolSkupiny
                 " AND Zruseno IS NULL"
             clsLogError.RunAsLoggedBackgroundThread( _
                 Sub()
-                    Dim Vypnuti As New colSkupiny( _
+                    Dim Nacteni As New colSkupiny( _
                             "Konec>=" & clsSQLDatabase.NotNull(mZacatek) & _
                             " AND Zacatek<=" & clsSQLDatabase.NotNull(mKonec) & _
                             " AND Zruseno IS NULL")
