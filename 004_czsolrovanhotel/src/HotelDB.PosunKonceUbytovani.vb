@@ -266,18 +266,18 @@ Partial Public Class HotelDB
         Return DT.Rows.Count
     End Function
 
-    Friend Shared Function UbytovaniKHromadnemuVyuctovani(ByVal Paramtery As clsNastaveniHromadnehoVyuctovani) As DataTable
+    Friend Shared Function UbytovaniKHromadnemuVyuctovani(ByVal Parametry As clsNastaveniHromadnehoVyuctovani) As DataTable
         Dim SQL As New StringBuilder
         SQL.AppendLine("SELECT U.ID, U.Zmeneno")
         SQL.AppendLine("FROM Ubytovani U")
         SQL.AppendLine("LEFT JOIN TypyOsob TOs ON TOs.ID=U.IDTypyOsob ")
         SQL.AppendLine("WHERE U.IDkTypyUbytovani=" & NotNull(TypyUbytovani.Ubytovani))
         ' VyuctovatDo is exclusive for the start date.
-        SQL.AppendLine("   AND Zacatek<" & NotNull(Paramtery.VyuctovatDo))
+        SQL.AppendLine("   AND Zacatek<" & NotNull(Parametry.VyuctovatDo))
         ' Without VcetneDriveKoncicich, stays ending before VyuctovatDo are left out.
-        If Not Paramtery.VcetneDriveKoncicich Then SQL.AppendLine("   AND Konec>=" & NotNull(Paramtery.VyuctovatDo))
+        If Not Parametry.VcetneDriveKoncicich Then SQL.AppendLine("   AND Konec>=" & NotNull(Parametry.VyuctovatDo))
         ' The minimum length is counted in days. For example, 1 to 8 March gives DATEDIFF 7.
-        SQL.AppendLine("   AND DATEDIFF(d,Zacatek,Konec)>=" & NotNull(Paramtery.DelkaUbytovani))
+        SQL.AppendLine("   AND DATEDIFF(d,Zacatek,Konec)>=" & NotNull(Parametry.DelkaUbytovani))
         SQL.AppendLine("   AND TOs.AutomatickaVyuctovani=1 AND U.Zruseno IS NULL")
         Return RemoteDB.SQL(SQL.ToString)
     End Function
