@@ -247,11 +247,11 @@ Public Class colCenyPokoju
   End Sub
 
   ''' <summary>
-  ''' Rooms go through ZkopirovatZeSloupce3 and services through ZkopirovatZeSloupce2. Both take
+  ''' Rooms go through ZkopirovatZeSloupceCenPokoju and services through ZkopirovatZeSloupceCenSluzeb. Both take
   ''' clsTypOsoby, so the method name, not the argument type, separates them.
   ''' </summary>
   Public Shared Sub ZkopirovatZeSloupce(Odkud As clsTypOsoby, Kam As clsTypOsoby)
-    HotelDB.ZkopirovatZeSloupce3(Odkud, Kam)
+    HotelDB.ZkopirovatZeSloupceCenPokoju(Odkud, Kam)
   End Sub
 
   Public Shared Function DejTabulkuAktualnichCenPokojuKDatu(Datum As Date) As DataTable

@@ -230,9 +230,9 @@ Public Class colCenySluzeb
     End Sub
 
     Public Shared Sub ZkopirovatZeSloupce(Odkud As clsTypOsoby, Kam As clsTypOsoby)
-        ' Goes through ZkopirovatZeSloupce2, while room prices use ZkopirovatZeSloupce3 with the
+        ' Goes through ZkopirovatZeSloupceCenSluzeb, while room prices use ZkopirovatZeSloupceCenPokoju with the
         ' same argument types.
-        HotelDB.ZkopirovatZeSloupce2(Odkud, Kam)
+        HotelDB.ZkopirovatZeSloupceCenSluzeb(Odkud, Kam)
     End Sub
 
 

@@ -65,7 +65,7 @@ Partial Public Class HotelDB
     ''' <param name="Odkud">Typ osoby, ze kterého se budou data kopírovat</param>
     ''' <param name="Kam">Typ osoby, do kterého budou data kopírována</param>
     ''' <remarks></remarks>
-    Friend Shared Sub ZkopirovatZeSloupce2(ByVal Odkud As clsTypOsoby, ByVal Kam As clsTypOsoby)
+    Friend Shared Sub ZkopirovatZeSloupceCenSluzeb(ByVal Odkud As clsTypOsoby, ByVal Kam As clsTypOsoby)
         ' nejdříve se smažou existující
         Dim sb As New Text.StringBuilder
         sb.AppendLine("BEGIN TRAN")

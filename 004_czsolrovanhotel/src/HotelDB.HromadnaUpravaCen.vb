@@ -157,7 +157,7 @@ Partial Public Class HotelDB
   ''' <param name="Odkud">Kopírují se z</param>
   ''' <param name="Kam">Kopírují se do</param>
   ''' <remarks></remarks>
-  Friend Shared Sub ZkopirovatZeSloupce3(ByVal Odkud As clsTypOsoby, ByVal Kam As clsTypOsoby)
+  Friend Shared Sub ZkopirovatZeSloupceCenPokoju(ByVal Odkud As clsTypOsoby, ByVal Kam As clsTypOsoby)
     Dim Sql As New Text.StringBuilder
     Sql.AppendLine("BEGIN TRAN")
     Sql.AppendLine("DECLARE @IDOdkud AS INT =" & clsSQLDatabase.NotNull(Odkud.ID))
