@@ -65,7 +65,7 @@ Partial Public Class HotelDB
 
     End Function
 
-    Friend Shared Function DejBookingPokejeKapacity() As colBookingPokojeKapacity
+    Friend Shared Function DejBookingPokojeKapacity() As colBookingPokojeKapacity
         Return New colBookingPokojeKapacity(RemoteDB.SQL("SELECT * FROM BookingPokojeKapacity WHERE Zruseno IS NULL"))
     End Function
 

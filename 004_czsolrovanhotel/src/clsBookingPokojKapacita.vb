@@ -195,7 +195,7 @@ Public Class colBookingPokojeKapacity
     Private Shared ReadOnly mMyCollection As New colBookingPokojeKapacity(SharedDataTable)
 
     Public Shared Function DejVsechny() As colBookingPokojeKapacity
-        Return HotelDB.DejBookingPokejeKapacity()
+        Return HotelDB.DejBookingPokojeKapacity()
     End Function
 
     ''' <summary>
