@@ -351,7 +351,7 @@ Namespace Hotel
         End Sub
     End Class
 
-    ''' <summary>Seznam ID pokojů pro elektroměry (sestavená kopie SeznamID z HotelDB.5).</summary>
+    ''' <summary>Seznam ID pokojů pro elektroměry (sestavená kopie SeznamID z HotelDB.Elektromery.vb).</summary>
     Public Class HotelElektromeryTests
         <Fact>
         Public Sub SeznamIDPokojuBezPrazdnychAUvozovek()
@@ -425,7 +425,7 @@ Namespace Hotel
         <Fact>
         Public Sub SplatnostUbytovaniISluzebPosunutaStejne()
             ' Splatnost 15. den měsíce konce období posunutá o tolik měsíců, kolik pro uložený
-            ' VyuctovaniMesic dává Select v HotelDB.15 (první commit), v obou dotazech.
+            ' VyuctovaniMesic dává Select v HotelDB.VyuctovaniUbytovani.vb, v obou dotazech.
             Dim posuny As New Dictionary(Of clsVyuctovaniUbytovani.MesicVyuctovani, Integer) From {
                 {clsVyuctovaniUbytovani.MesicVyuctovani.Predchazejici, 0}, {clsVyuctovaniUbytovani.MesicVyuctovani.Aktualni, -1},
                 {clsVyuctovaniUbytovani.MesicVyuctovani.Nasledujici, 0}, {clsVyuctovaniUbytovani.MesicVyuctovani.Dalsi, 1}}
@@ -473,7 +473,7 @@ Namespace Hotel
 
         <Fact>
         Public Sub DveVyuctovaniSeZesplatnenimVJedneDavce()
-            ' H15, H27: dva skripty vyúčtování ubytování i služeb s různými předponami a se
+            ' Dva skripty vyúčtování ubytování i služeb s různými předponami a se
             ' zesplatněním v jedné dávce nedeklarují žádnou proměnnou dvakrát; smyčka limitu bere
             ' jen nevyčerpané převody.
             Dim p As New HotelDB.ParametryVyuctovani With {.ZesplatnitVse = True}
@@ -488,7 +488,7 @@ Namespace Hotel
 
         <Fact>
         Public Sub PredpisKauciNedeliNulouNoci()
-            ' H12 (jako H13): rezervace se začátkem i koncem v týž den mezi ID nesmí dělit cenu
+            ' Rezervace se začátkem i koncem v týž den mezi ID nesmí dělit cenu
             ' nulovým počtem nocí (dělení nulou by zrušilo celou dávku předpisu kaucí).
             Dim Dotazy = Sys.SysTestData.OdeslaneDotazy(
                 Sub()
