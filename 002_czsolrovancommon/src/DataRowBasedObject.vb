@@ -652,13 +652,13 @@ Public MustInherit Class DataRowBasedObject
     ''' <remarks></remarks>
     Friend Function MyRowChanged() As String()
         Dim lResult As New List(Of String)
-        For Each mDataColumn As DataColumn In mRow.Table.Columns
+        For Each lColumn As DataColumn In mRow.Table.Columns
             ' A column counts as changed when exactly one of Current and Original is empty. It
             ' also counts when they are not both empty and JsouStejne finds them different.
-            If (mRow.HasVersion(DataRowVersion.Original)) AndAlso (((IsNullOrEmpty(mRow(mDataColumn, DataRowVersion.Current))) Xor (IsNullOrEmpty(mRow(mDataColumn, DataRowVersion.Original)))) OrElse (Not ((IsNullOrEmpty(mRow(mDataColumn, DataRowVersion.Current))) And (IsNullOrEmpty(mRow(mDataColumn, DataRowVersion.Original)))) AndAlso (Not JsouStejne(mRow(mDataColumn, DataRowVersion.Current), mRow(mDataColumn, DataRowVersion.Original))))) Then
-                ChangeToCollection(mDataColumn.ColumnName, mRow(mDataColumn, DataRowVersion.Original), mRow(mDataColumn, DataRowVersion.Current))
+            If (mRow.HasVersion(DataRowVersion.Original)) AndAlso (((IsNullOrEmpty(mRow(lColumn, DataRowVersion.Current))) Xor (IsNullOrEmpty(mRow(lColumn, DataRowVersion.Original)))) OrElse (Not ((IsNullOrEmpty(mRow(lColumn, DataRowVersion.Current))) And (IsNullOrEmpty(mRow(lColumn, DataRowVersion.Original)))) AndAlso (Not JsouStejne(mRow(lColumn, DataRowVersion.Current), mRow(lColumn, DataRowVersion.Original))))) Then
+                ChangeToCollection(lColumn.ColumnName, mRow(lColumn, DataRowVersion.Original), mRow(lColumn, DataRowVersion.Current))
 
-                lResult.AddRange(TranslateColumnNameToProperty(mDataColumn.ColumnName))
+                lResult.AddRange(TranslateColumnNameToProperty(lColumn.ColumnName))
             End If
         Next
 

@@ -226,7 +226,7 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
             End If
         Next
         If DuplikatuDT.Rows.Count > 0 Then
-            UpdateSharedTable2(DuplikatuDT)
+            UpdateSharedTableByIDs(DuplikatuDT)
         End If
     End Sub
 
@@ -737,7 +737,7 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
         End Get
     End Property
 
-    Private mCollectionDelayedThreadThread As Threading.Thread = Nothing
+    Private mCollectionChangedDelayedThread As Threading.Thread = Nothing
 
     Protected Shared LzeNacistZLokalni As Boolean = False
 
@@ -751,10 +751,10 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
             If mDontFireCollectionChanged Then
                 Exit Sub
             End If
-            If mCollectionDelayedThreadThread Is Nothing Then
-                mCollectionDelayedThreadThread = New Threading.Thread(AddressOf Me.OnCollectionChangedDelayed)
-                mCollectionDelayedThreadThread.IsBackground = True
-                mCollectionDelayedThreadThread.Start()
+            If mCollectionChangedDelayedThread Is Nothing Then
+                mCollectionChangedDelayedThread = New Threading.Thread(AddressOf Me.OnCollectionChangedDelayed)
+                mCollectionChangedDelayedThread.IsBackground = True
+                mCollectionChangedDelayedThread.Start()
             End If
         Catch ex As Exception
             clsLogError.LogError(ex)
@@ -766,7 +766,7 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
             Threading.Thread.Sleep(100)
             ' The field is cleared before raising, so a change made during the raise starts a
             ' new delayed notification instead of being lost.
-            mCollectionDelayedThreadThread = Nothing
+            mCollectionChangedDelayedThread = Nothing
             Dim e = New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Reset)
             OnCollectionChanged(e)
         Catch ex As Exception
@@ -783,10 +783,10 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
                 If mDontFireCollectionChanged Then
                     Exit Sub
                 End If
-                If mCollectionDelayedThreadThread Is Nothing Then
-                    mCollectionDelayedThreadThread = New Threading.Thread(AddressOf Me.OnCollectionChangedDelayed)
-                    mCollectionDelayedThreadThread.IsBackground = True
-                    mCollectionDelayedThreadThread.Start()
+                If mCollectionChangedDelayedThread Is Nothing Then
+                    mCollectionChangedDelayedThread = New Threading.Thread(AddressOf Me.OnCollectionChangedDelayed)
+                    mCollectionChangedDelayedThread.IsBackground = True
+                    mCollectionChangedDelayedThread.Start()
                 End If
             End If
         Catch ex As Exception
@@ -902,7 +902,7 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
                 End If
             Next
             If DuplikatuDT.Rows.Count > 0 Then
-                UpdateSharedTable2(DuplikatuDT)
+                UpdateSharedTableByIDs(DuplikatuDT)
             End If
         End If
     End Sub
@@ -978,7 +978,7 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
     ''' the all-members command. The #Tmp ID type is uniqueidentifier for Guid keys and integer
     ''' for all other types.
     ''' </summary>
-    Private Shared Sub UpdateSharedTable2(ByVal TableIDs As DataTable)
+    Private Shared Sub UpdateSharedTableByIDs(ByVal TableIDs As DataTable)
         Dim d As DataTable
         Dim ids As String = ""
         Dim where As String = ""

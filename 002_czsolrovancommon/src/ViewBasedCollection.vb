@@ -52,8 +52,8 @@ Public MustInherit Class ViewBasedCollection(Of ItemType As {New, DataRowBasedOb
             ' Rows are loaded for the filter only under LargeLoadWhenNeeded, and before the
             ' view is built, so the view includes them.
             If FilterForLoad <> "" Then
-                Dim mLoadParams As DataRowBasedObject.LoadParams = GetLoadParams()
-                Select Case mLoadParams.SharedCollectionLoadType
+                Dim Params As DataRowBasedObject.LoadParams = GetLoadParams()
+                Select Case Params.SharedCollectionLoadType
                     Case DataRowBasedObject.SharedCollectionLoadTypes.LargeLoadWhenNeeded
                         UpdateSharedTable(FilterForLoad)
                 End Select
