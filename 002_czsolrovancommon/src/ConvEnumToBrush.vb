@@ -58,13 +58,13 @@ Public Class ConvEnumToBrush
     ''' <remarks></remarks>
     Protected Function GetBrushEnum(ByVal MyEnum As [Enum]) As Brush
         If Brushes IsNot Nothing Then
-            Dim ivychod As Integer = 0
+            Dim Pozice As Integer = 0
             ' Matching is by position in GetValues order, sorted by underlying value. For A=0,
             ' B=5, C=10, C picks Brushes(2). Members past the array end get White.
             For Each o As [Enum] In [Enum].GetValues(MyEnum.GetType())
-                If ivychod >= Brushes.Length Then Exit For
-                If (o.Equals(MyEnum)) Then Return Brushes(ivychod)
-                ivychod += 1
+                If Pozice >= Brushes.Length Then Exit For
+                If (o.Equals(MyEnum)) Then Return Brushes(Pozice)
+                Pozice += 1
             Next
         End If
         Return System.Windows.Media.Brushes.White

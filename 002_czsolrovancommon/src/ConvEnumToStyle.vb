@@ -25,11 +25,11 @@ Public Class ConvEnumToStyle
     ''' </summary>
     Private Function GetStyle(MyEnum As [Enum]) As Style
         If Styles IsNot Nothing Then
-            Dim ivychod As Integer = 0
+            Dim Pozice As Integer = 0
             For Each o As [Enum] In [Enum].GetValues(MyEnum.GetType())
-                If ivychod >= Styles.Length Then Exit For
-                If (o.Equals(MyEnum)) Then Return Styles(ivychod)
-                ivychod += 1
+                If Pozice >= Styles.Length Then Exit For
+                If (o.Equals(MyEnum)) Then Return Styles(Pozice)
+                Pozice += 1
             Next
         End If
         Return Nothing

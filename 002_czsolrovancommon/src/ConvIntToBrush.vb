@@ -31,8 +31,8 @@ Public Class ConvIntToBrush
     Private Function IntToBrush(Value As Object) As Brush
         If Value IsNot Nothing Then
             ' CInt rounds, so -0.4 becomes 0 and is not below a threshold of 0.
-            Dim ValueDbl As Integer = CInt(Value)
-            If ValueDbl < Threshold Then
+            Dim ValueInt As Integer = CInt(Value)
+            If ValueInt < Threshold Then
                 Return ColorLessThanVal
             Else
                 Return ColorMoreThanVal

@@ -3,14 +3,14 @@ Public Class ConvOrientaceStrankyToSize
 
     Sub New()
         MyBase.New(Nothing)
-        MyBase.Funct = New Func(Of Object, Object)(AddressOf PridejTexty)
+        MyBase.Funct = New Func(Of Object, Object)(AddressOf DejVelikostStranky)
     End Sub
 
     ''' <summary>
     ''' NaVysku keeps VelikostA4 as Width × Height. Every other value swaps the two to give the
     ''' rotated page.
     ''' </summary>
-    Private Function PridejTexty(Hodnota As Object) As Windows.Size
+    Private Function DejVelikostStranky(Hodnota As Object) As Windows.Size
         Dim orientace As clsZpracovaniDokumentu.OrientaceStranky = Hodnota
 
         If orientace = clsZpracovaniDokumentu.OrientaceStranky.NaVysku Then

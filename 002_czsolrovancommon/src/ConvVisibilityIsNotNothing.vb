@@ -4,8 +4,8 @@ Public Class ConvVisibilityIsNotNothing
 
     Private Shared Function ObjectToVisibility(value As Object) As Visibility
         ' Only null and DBNull hide, so an empty string still shows.
-        Dim isEmpty As Integer = If(value Is Nothing OrElse IsDBNull(value), 0, 1)
-        Return If(isEmpty <> 0, Visibility.Visible, Visibility.Collapsed)
+        Dim isSet As Integer = If(value Is Nothing OrElse IsDBNull(value), 0, 1)
+        Return If(isSet <> 0, Visibility.Visible, Visibility.Collapsed)
     End Function
 
     Public Sub New()

@@ -7,7 +7,7 @@ Imports System.Windows
 Public Class ConvVisibilityToGridLength
     Inherits ConvFunctionWithParam
 
-    Private Shared Function Visbility2GridLength(ByVal value As Object, ByVal param As Object) As GridLength
+    Private Shared Function Visibility2GridLength(ByVal value As Object, ByVal param As Object) As GridLength
         Try
             Dim isv As Visibility = DirectCast(CByte(value), Visibility)
             If isv = Visibility.Collapsed Then
@@ -27,7 +27,7 @@ Public Class ConvVisibilityToGridLength
     End Function
 
     Public Sub New()
-        MyBase.New(AddressOf Visbility2GridLength)
+        MyBase.New(AddressOf Visibility2GridLength)
     End Sub
 
 End Class

@@ -29,8 +29,8 @@ Public Class MultiConvAND
 
     Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IMultiValueConverter.Convert
         Try
-            For Each rita In values
-                If Not CBool(rita) Then Return False
+            For Each value In values
+                If Not CBool(value) Then Return False
             Next
 
             Return True

@@ -18,8 +18,8 @@ Public Class MultiConvVisibilityUkoly
         Try
             Dim dnes As Boolean = values(0)
             ' CInt rounds to even, so 0.4 and 0.5 count as zero and 0.6 as one.
-            Dim poce = CInt(values(1))
-            If dnes And poce > 0 Then
+            Dim pocet = CInt(values(1))
+            If dnes And pocet > 0 Then
                 Return Visibility.Visible
             Else
                 Return Visibility.Collapsed
