@@ -154,8 +154,7 @@ Public Class ConvARGBInteger
             ' The integer is read as 0xAARRGGBB, alpha included. Input that fails to convert gives
             ' black.
             Dim c = System.Drawing.Color.FromArgb(value)
-            Dim Barva = New Media.SolidColorBrush(Media.Color.FromArgb(c.A, c.R, c.G, c.B))
-            Return Barva
+            Return New Media.SolidColorBrush(Media.Color.FromArgb(c.A, c.R, c.G, c.B))
         Catch ex As Exception
             Return New Media.SolidColorBrush(Media.Colors.Black)
         End Try
@@ -192,8 +191,7 @@ Public Class ConvBrushInteger
             ' A value above 0xFFFFFF or below zero makes CByte throw, and the result is black.
             Cerven = CByte(Current)
             Dim cl = Media.Color.FromRgb(Cerven, Zelen, Modr)
-            Dim ret = New Media.SolidColorBrush(cl)
-            Return ret
+            Return New Media.SolidColorBrush(cl)
         Catch ex As Exception
             Return Media.Brushes.Black
         End Try
@@ -201,11 +199,9 @@ Public Class ConvBrushInteger
 
     Private Shared Function PrevedZBarvy(ByVal Barva As Media.SolidColorBrush) As Integer
         Try
-            Dim Vysledek As Integer
             ' This is the inverse of PrevedNaBarvu, so alpha is ignored. R=16, G=32, B=48 gives
             ' 1056816.
-            Vysledek = Barva.Color.R * 256 * 256 + Barva.Color.G * 256 + Barva.Color.B
-            Return Vysledek
+            Return Barva.Color.R * 256 * 256 + Barva.Color.G * 256 + Barva.Color.B
         Catch Ex As Exception
             Return Nothing
         End Try

@@ -18,9 +18,7 @@ Public Class ConvNullableIntToInt
 
     Private Shared Function ConvIntToNullableInt(Value As Object) As Integer?
         ' Nothing becomes an empty Integer?, so null goes back to the source.
-        Dim t As Integer? = Value
-
-        Return t
+        Return Value
     End Function
 
 

@@ -18,9 +18,7 @@ Public Class ConvNullableShortToShort
 
     Private Shared Function ConvShortToNullableShort(Value As Object) As Short?
         ' Nothing becomes an empty Short?. Values outside the Short range throw on conversion.
-        Dim t As Short? = Value
-
-        Return t
+        Return Value
     End Function
 
 End Class

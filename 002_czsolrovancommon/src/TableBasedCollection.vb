@@ -799,8 +799,7 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
             If mDontFireCollectionChanged Then
                 Exit Sub
             End If
-            Dim evnet = New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Reset)
-            OnCollectionChanged(evnet)
+            OnCollectionChanged(New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Reset))
         Catch ex As Exception
             clsLogError.LogError(ex)
         End Try

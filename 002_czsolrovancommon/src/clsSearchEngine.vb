@@ -411,8 +411,7 @@ Public Class clsSearchEngine
         Try
             Dim pocet As Integer = 0
 
-            Dim cnt = mSearchThreadsLock
-            SyncLock cnt
+            SyncLock mSearchThreadsLock
                 mSearchThreads.Remove(Threading.Thread.CurrentThread)
                 pocet = mSearchThreads.Count
                 If pocet = 0 Then mSearchInProgress = False
@@ -439,10 +438,9 @@ Public Class clsSearchEngine
             ' back to judge the thread's age.
             Thread.Name = Now.ToFileTimeUtc.ToString
             Dim pocet As Integer = 0
-            Dim cnt = mSearchThreadsLock
             Dim bylSpusten As Boolean = False
 
-            SyncLock cnt
+            SyncLock mSearchThreadsLock
                 mSearchThreads.Add(Thread)
                 pocet = mSearchThreads.Count
                 bylSpusten = mSearchInProgress
@@ -646,8 +644,7 @@ Public Class clsSearchEngine
             Dim mindate = Now.AddSeconds(-20).ToFileTimeUtc
             Dim pocet As Integer = 0
 
-            Dim cnt = mSearchThreadsLock
-            SyncLock cnt
+            SyncLock mSearchThreadsLock
                 mSearchThreads.RemoveWhere(Function(x) x Is Nothing OrElse (IsNumeric(x.Name) AndAlso CLng(x.Name) < mindate OrElse Not x.IsAlive))
                 ' If any dead thread remains, the set is rebuilt from live threads only.
                 If JsouVSearchThreadsPotvory() Then

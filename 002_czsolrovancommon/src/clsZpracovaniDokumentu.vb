@@ -125,8 +125,7 @@ Partial Public Class clsZpracovaniDokumentu
         ' Every "¤" is read as ";" before parsing. serializujDokument does not perform the reverse
         ' replacement.
         Using MS As New MemoryStream(System.Text.Encoding.UTF8.GetBytes(Retezec.Replace("¤", ";")))
-            Dim ReturnValue = CType(XamlReader.Load(MS), FlowDocument)
-            Return ReturnValue
+            Return CType(XamlReader.Load(MS), FlowDocument)
         End Using
     End Function
     Public Shared Function deserializujFixedDocument(ByVal Retezec As String) As Windows.Documents.FixedDocument
@@ -134,8 +133,7 @@ Partial Public Class clsZpracovaniDokumentu
             Return New Windows.Documents.FixedDocument()
         End If
         Using MS As New MemoryStream(System.Text.Encoding.UTF8.GetBytes(Retezec.Replace("¤", ";")))
-            Dim ReturnValue = CType(XamlReader.Load(MS), Windows.Documents.FixedDocument)
-            Return ReturnValue
+            Return CType(XamlReader.Load(MS), Windows.Documents.FixedDocument)
 
         End Using
     End Function

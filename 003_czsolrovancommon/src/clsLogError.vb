@@ -166,7 +166,7 @@ Public Class clsLogError
     ''' thread is returned without being started.
     ''' </summary>
     Public Shared Function GetLoggedThread(ByVal Action As Action) As Threading.Thread
-        Dim x As New Threading.Thread(
+        Return New Threading.Thread(
                 Sub()
                     Try
                         ' Gives up the rest of the time slice before Action runs.
@@ -177,7 +177,6 @@ Public Class clsLogError
                     End Try
                 End Sub
             )
-        Return x
     End Function
 
     Public Shared Sub RunAsLoggedThread(ByVal Action As Action)
