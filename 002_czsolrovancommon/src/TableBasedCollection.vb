@@ -1044,7 +1044,7 @@ Public MustInherit Class TableBasedCollection(Of ItemType As {New, DataRowBasedO
     End Sub
 
     Public Sub CopyTo(ByVal array As System.Array, ByVal index As Integer) Implements System.Collections.ICollection.CopyTo
-        System.Array.Copy(DirectCast(Me.ToArray, System.Array), 0, array, index, Count)
+        System.Array.Copy(Me.ToArray, 0, array, index, Count)
     End Sub
 
     Private ReadOnly Property System_Collections_ICollection_Count() As Integer Implements System.Collections.ICollection.Count

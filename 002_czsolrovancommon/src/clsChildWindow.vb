@@ -235,7 +235,7 @@ Public Class clsChildWindow
 
             Dim aProperty = aDC.GetType.GetProperty("ReloadCommand")
 
-            Dim aComm As clsGenericCommand = TryCast(aProperty.GetValue(DirectCast(Content.DataContext, Object), Nothing), clsGenericCommand)
+            Dim aComm As clsGenericCommand = TryCast(aProperty.GetValue(Content.DataContext, Nothing), clsGenericCommand)
 
             If aComm IsNot Nothing AndAlso aComm.CanExecute(Nothing) Then
                 If mSignaler.ReloadChildWindow.Invoke(Nothing) Then

@@ -207,7 +207,7 @@ Public Class clsCteckaDokladu
                                         ' A female birth month gets 50 added. For example,
                                         ' 1985-03-07 gives "85" & 53 & "07" = "855307", and the
                                         ' next line appends up to 4 more chars.
-                                        Struct.RC = Struct.DatumNarozeni.ToString("yy") & CInt(Struct.DatumNarozeni.Month) + 50 & Struct.DatumNarozeni.ToString("dd")
+                                        Struct.RC = Struct.DatumNarozeni.ToString("yy") & Struct.DatumNarozeni.Month + 50 & Struct.DatumNarozeni.ToString("dd")
                                     Else
                                         Struct.RC = Struct.DatumNarozeni.ToString("yyMMdd")
                                     End If
