@@ -115,14 +115,14 @@ Public Class clsLocalDB
             pa(2) = New ProcessStartInfo("netsh.exe", "advfirewall firewall delete rule name=""DTC MSDTC TCP-In (ISKaM)""")
             ' Each netsh call gets at most 10000 ms; a slower call is not stopped, and the loop
             ' moves on.
-            Dim nads As Integer = 10000
+            Dim TimeOut As Integer = 10000
             For Each poi As ProcessStartInfo In pa
                 poi.RedirectStandardOutput = True
                 poi.UseShellExecute = False
                 poi.CreateNoWindow = True
                 p.StartInfo = poi
                 p.Start()
-                p.WaitForExit(nads)
+                p.WaitForExit(TimeOut)
             Next
 
             ' Three inbound TCP rules limited to the server address: RPC dynamic ports and the
@@ -139,7 +139,7 @@ Public Class clsLocalDB
                 poi.CreateNoWindow = True
                 p.StartInfo = poi
                 p.Start()
-                p.WaitForExit(nads)
+                p.WaitForExit(TimeOut)
             Next
 
         Catch ex As Exception

@@ -18,12 +18,12 @@ Public Class clsLogError
     Private Shared Function UpravStackTrace(ByVal StackTrace As String) As String
         Try
             Do
-                Dim idxZacatkuChyby As Integer = StackTrace.IndexOf("\Sources\")
-                If idxZacatkuChyby <= 0 Then Return StackTrace
-                Dim idxPoslLomitka As Integer = StackTrace.LastIndexOf(" in ", idxZacatkuChyby)
-                If idxPoslLomitka <= 0 Then Return StackTrace
-                Dim Nazev As String = StackTrace.Substring(idxPoslLomitka + 4, idxZacatkuChyby - idxPoslLomitka - 4)
-                StackTrace = StackTrace.Replace(Nazev, "")
+                Dim idxSources As Integer = StackTrace.IndexOf("\Sources\")
+                If idxSources <= 0 Then Return StackTrace
+                Dim idxIn As Integer = StackTrace.LastIndexOf(" in ", idxSources)
+                If idxIn <= 0 Then Return StackTrace
+                Dim Cesta As String = StackTrace.Substring(idxIn + 4, idxSources - idxIn - 4)
+                StackTrace = StackTrace.Replace(Cesta, "")
             Loop
         Catch ex As Exception
             Return StackTrace
@@ -47,12 +47,12 @@ Public Class clsLogError
 
             ' detailní popis chyby
             Dim popis As String = ex.Message
-            Dim exif As Exception = ex
+            Dim exCurrent As Exception = ex
             Dim lp As Integer = 0
             ' At most 10 inner exception messages are added, so a very deep chain stays bounded.
-            While Not exif.InnerException Is Nothing And lp < 10
-                popis &= vbCrLf & "Inner exception: " & exif.InnerException.Message
-                exif = exif.InnerException
+            While Not exCurrent.InnerException Is Nothing And lp < 10
+                popis &= vbCrLf & "Inner exception: " & exCurrent.InnerException.Message
+                exCurrent = exCurrent.InnerException
                 lp += 1
             End While
             sb.AppendLine(clsSQLDatabase.NotNull(popis, 1000) & ",")
