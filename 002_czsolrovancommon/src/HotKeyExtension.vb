@@ -57,16 +57,16 @@ Public Class HotKeyExtension
         ' Bindings go on an ancestor, so the element tree must exist first. Before load the setup
         ' waits for Loaded, and that handler runs again on every Loaded.
         If uie.IsLoaded Then
-            NastavHanderyFunction(uie, e).Invoke()
+            NastavHandleryFunction(uie, e).Invoke()
         Else
             AddHandler uie.Loaded, Sub(sender As Object, er As RoutedEventArgs)
-                                       NastavHanderyFunction(uie, e).Invoke()
+                                       NastavHandleryFunction(uie, e).Invoke()
                                    End Sub
         End If
 
     End Sub
 
-    Private Shared Function NastavHanderyFunction(ByVal uie As FrameworkElement, ByVal e As DependencyPropertyChangedEventArgs) As Action
+    Private Shared Function NastavHandleryFunction(ByVal uie As FrameworkElement, ByVal e As DependencyPropertyChangedEventArgs) As Action
         Return Sub()
 
                    Dim el As FrameworkElement
@@ -82,8 +82,8 @@ Public Class HotKeyExtension
                    End If
 
                    ' The gesture string is parsed here; a string the serializer rejects throws.
-                   Dim hok = CType(New KeyGestureValueSerializer().ConvertFromString(CStr(e.NewValue), Nothing), KeyGesture)
-                   Dim ik = New KeyBinding(New clsGenericCommand(
+                   Dim gesture = CType(New KeyGestureValueSerializer().ConvertFromString(CStr(e.NewValue), Nothing), KeyGesture)
+                   Dim hotKeyBinding = New KeyBinding(New clsGenericCommand(
                                            Sub()
                                                ' Focus is set first. A UserControl then moves focus
                                                ' on to the next element in tab order.
@@ -104,7 +104,7 @@ Public Class HotKeyExtension
                                                    Try
                                                        ' Compared by equality, so Ctrl+Shift gestures leave
                                                        ' this False.
-                                                       mIsFromCtrlHotKey = hok.Modifiers = ModifierKeys.Control
+                                                       mIsFromCtrlHotKey = gesture.Modifiers = ModifierKeys.Control
                                                        button.Command.Execute(button.CommandParameter)
                                                    Finally
                                                        mIsFromCtrlHotKey = False
@@ -128,11 +128,11 @@ Public Class HotKeyExtension
                                                    End If
 
                                                End If
-                                           End Sub), hok)
+                                           End Sub), gesture)
 
                    ' Ctrl gestures are bound on the main window rather than on the scope found
                    ' above. If there is no main window, nothing is bound at all.
-                   If hok.Modifiers = ModifierKeys.Control Then
+                   If gesture.Modifiers = ModifierKeys.Control Then
                        If clsChildWindow.JadroISKAM Is Nothing Then
                            Exit Sub
                        End If
@@ -141,14 +141,14 @@ Public Class HotKeyExtension
                            Exit Sub
                        End If
                    End If
-                   el.InputBindings.Add(ik)
+                   el.InputBindings.Add(hotKeyBinding)
                    ' Alt arrives as SystemKey and Ctrl as Key, which is why they are read from
                    ' different properties. Gestures with combined modifiers never show a label.
                    AddHandler el.KeyDown, Sub(sender As Object, ekey As KeyEventArgs)
                                               Dim ok As Boolean = False
-                                              If hok.Modifiers = ModifierKeys.Alt Then
+                                              If gesture.Modifiers = ModifierKeys.Alt Then
                                                   ok = (ekey.SystemKey = Key.LeftAlt) Or (ekey.SystemKey = Key.RightAlt)
-                                              ElseIf hok.Modifiers = ModifierKeys.Control Then
+                                              ElseIf gesture.Modifiers = ModifierKeys.Control Then
                                                   ok = (ekey.Key = Key.LeftCtrl) Or (ekey.Key = Key.RightCtrl)
                                               End If
                                               ' Hidden or disabled elements show no label.
@@ -172,15 +172,15 @@ Public Class HotKeyExtension
                                                       mp.PlacementTarget = uie
                                                       mp.Placement = Primitives.PlacementMode.Left
                                                       popup = mp
-                                                      Dim s As String = hok.Key.ToString
+                                                      Dim s As String = gesture.Key.ToString
                                                       ' Digit keys are named D0 to D9, so the leading "D"
                                                       ' is dropped; Key.D5 shows "5". Arrows show as arrow
                                                       ' signs, and other keys show their enum name.
-                                                      If (hok.Key >= Key.D0) AndAlso (hok.Key <= Key.D9) Then
-                                                          s = hok.Key.ToString.Substring(1)
-                                                      ElseIf (hok.Key = Key.Left) Then
+                                                      If (gesture.Key >= Key.D0) AndAlso (gesture.Key <= Key.D9) Then
+                                                          s = gesture.Key.ToString.Substring(1)
+                                                      ElseIf (gesture.Key = Key.Left) Then
                                                           s = "←"
-                                                      ElseIf (hok.Key = Key.Right) Then
+                                                      ElseIf (gesture.Key = Key.Right) Then
                                                           s = "→"
                                                       End If
 
@@ -193,7 +193,7 @@ Public Class HotKeyExtension
                                               End If
                                           End Sub
                    ' Releasing any key closes every hint label, not only this element's.
-                   AddHandler el.KeyUp, AddressOf gr
+                   AddHandler el.KeyUp, AddressOf ClosePopupsOnKeyUp
 
                End Sub
     End Function
@@ -213,7 +213,7 @@ Public Class HotKeyExtension
         End If
     End Sub
 
-    Private Shared Sub gr(ByVal sender As Object, ByVal ekey As KeyEventArgs)
+    Private Shared Sub ClosePopupsOnKeyUp(ByVal sender As Object, ByVal ekey As KeyEventArgs)
         ClosePopups()
     End Sub
 
@@ -226,7 +226,7 @@ Public Class MyPopup
 
     Private WithEvents mTimer As New System.Timers.Timer With {.Interval = 500, .Enabled = False}
 
-    Private mDispather As Dispatcher = Nothing
+    Private mDispatcher As Dispatcher = Nothing
 
     <DllImport("user32", EntryPoint:="SetWindowPos")>
     Private Shared Function SetWindowPos(ByVal hwnd As IntPtr, ByVal hwndInsertAfter As Integer, ByVal x As Integer, ByVal y As Integer, ByVal cx As Integer, ByVal cy As Integer, ByVal wFlags As Integer) As Integer
@@ -236,7 +236,7 @@ Public Class MyPopup
         MyBase.OnOpened(e)
         ' System.Timers.Timer fires on a thread-pool thread, so the opening thread's dispatcher is
         ' kept for closing the popup.
-        mDispather = Dispatcher.CurrentDispatcher
+        mDispatcher = Dispatcher.CurrentDispatcher
 
         Me.mTimer.Start()
     End Sub
@@ -248,7 +248,7 @@ Public Class MyPopup
         ' the element.
         If Not (My.Computer.Keyboard.AltKeyDown Or My.Computer.Keyboard.CtrlKeyDown) Then
             mTimer.Stop()
-            mDispather.BeginInvoke(Sub()
+            mDispatcher.BeginInvoke(Sub()
                                        Me.IsOpen = False
                                    End Sub)
         End If

@@ -219,13 +219,13 @@ Public Class clsCommonSignaler
             mFunkceProUbytovani = value
         End Set
     End Property
-    Private mRealoadChildWindow As Func(Of Object, Boolean)
+    Private mReloadChildWindow As Func(Of Object, Boolean)
     Public Property ReloadChildWindow As Func(Of Object, Boolean)
         Get
-            Return mRealoadChildWindow
+            Return mReloadChildWindow
         End Get
         Set(value As Func(Of Object, Boolean))
-            mRealoadChildWindow = value
+            mReloadChildWindow = value
         End Set
     End Property
 

@@ -38,7 +38,7 @@ Public Class clsComputer
     Private mDisplej As iDisplej = Nothing
     Private mCteckaDokladu As clsCteckaDokladu
 
-    Private mCteckaCarova As clsCteckaCarKodu
+    Private mCteckaCarKodu As clsCteckaCarKodu
 
     ''' <summary>
     ''' Returns the first non-null ProcessorID. Returns "" when there is none or WMI fails.
@@ -209,12 +209,12 @@ Public Class clsComputer
 
     Public ReadOnly Property CteckaCarKodu As clsCteckaCarKodu
         Get
-            Return mCteckaCarova
+            Return mCteckaCarKodu
         End Get
     End Property
 
     Public Sub SetCteckaCarovychKodu(Ctecka As clsCteckaCarKodu)
-        mCteckaCarova = Ctecka
+        mCteckaCarKodu = Ctecka
     End Sub
 
     Public ReadOnly Property PokladniZasuvka() As iPokladniZasuvka
@@ -233,8 +233,8 @@ Public Class clsComputer
         End Get
     End Property
 
-    Public Sub SetDisplej(Zasuvka As iDisplej)
-        mDisplej = Zasuvka
+    Public Sub SetDisplej(Displej As iDisplej)
+        mDisplej = Displej
     End Sub
 
 End Class

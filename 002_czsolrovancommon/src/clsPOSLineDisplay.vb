@@ -55,28 +55,28 @@ Public Class clsPOSLineDisplay : Implements iDisplej
   Private Sub VypisCore(ByVal Radek As Integer, ByVal Text As String, ByVal Zarovnani As System.Windows.TextAlignment)
     Try
 
-      Dim punto As String
-      punto = clsGlobalTools.OdstranDiakritiku(Text)
+      Dim Vystup As String
+      Vystup = clsGlobalTools.OdstranDiakritiku(Text)
       Select Case Zarovnani
         Case TextAlignment.Right
           ' Pads on the left and keeps the last mDelkaRadku characters, so overlong text loses
           ' its start.
-          punto = Right$(Space(mDelkaRadku) & punto, mDelkaRadku)
+          Vystup = Right$(Space(mDelkaRadku) & Vystup, mDelkaRadku)
         Case TextAlignment.Center
           ' Truncating first keeps z from going negative; 15 characters give z = 5, so 2 spaces
           ' before and 3 after.
-          punto = Left(punto, mDelkaRadku)
-          Dim z As Integer = mDelkaRadku - punto.Length
-          punto = Left(Space(CInt(Math.Floor(z / 2))) _
-                      & punto _
+          Vystup = Left(Vystup, mDelkaRadku)
+          Dim z As Integer = mDelkaRadku - Vystup.Length
+          Vystup = Left(Space(CInt(Math.Floor(z / 2))) _
+                      & Vystup _
                       & Space(CInt(Math.Ceiling(z / 2))), mDelkaRadku)
         ' Left, Justify and any other value pad on the right and cut to the line width.
         Case Else
-          punto = Left(punto & Space(mDelkaRadku), mDelkaRadku)
+          Vystup = Left(Vystup & Space(mDelkaRadku), mDelkaRadku)
       End Select
 
       ' The string is always full width, so it overwrites all of the previous text on that line.
-      mDisplay.DisplayTextAt(Radek, 0, punto)
+      mDisplay.DisplayTextAt(Radek, 0, Vystup)
 
     Catch ex As Exception
       clsLogError.LogError(ex)
