@@ -66,29 +66,29 @@ Public Class clsGlobalTools
     ''' is not reflected. Both lists start on Monday, because 3 January 2000 fell on a Monday.
     ''' </summary>
     Public Shared Function DnyVTydnu(Typ As DnyVTydnuEnum) As ReadOnlyCollection(Of String)
-        Static TridyDnuVTydnu As List(Of String)
-        Static CzTridyDnuVTydnu As List(Of String)
+        Static KratkeNazvyDnu As List(Of String)
+        Static DlouheNazvyDnu As List(Of String)
         Select Case Typ
             Case DnyVTydnuEnum.Kratke
-                If TridyDnuVTydnu Is Nothing Then
-                    TridyDnuVTydnu = New List(Of String)
+                If KratkeNazvyDnu Is Nothing Then
+                    KratkeNazvyDnu = New List(Of String)
                     Dim PocatecniDen As Date = New Date(2000, 1, 3)
                     For i As Integer = 0 To 6
-                        TridyDnuVTydnu.Add(PocatecniDen.AddDays(i).ToString("ddd"))
+                        KratkeNazvyDnu.Add(PocatecniDen.AddDays(i).ToString("ddd"))
                     Next
                 End If
-                Return TridyDnuVTydnu.AsReadOnly
+                Return KratkeNazvyDnu.AsReadOnly
             Case DnyVTydnuEnum.Dlouhe
-                If CzTridyDnuVTydnu Is Nothing Then
-                    CzTridyDnuVTydnu = New List(Of String)
+                If DlouheNazvyDnu Is Nothing Then
+                    DlouheNazvyDnu = New List(Of String)
                     Dim PocatecniDen As Date = New Date(2000, 1, 3)
                     For i As Integer = 0 To 6
                         ' ProperCase capitalises the first letter, e.g. "pondělí" becomes
                         ' "Pondělí".
-                        CzTridyDnuVTydnu.Add(StrConv(PocatecniDen.AddDays(i).ToString("dddd"), VbStrConv.ProperCase))
+                        DlouheNazvyDnu.Add(StrConv(PocatecniDen.AddDays(i).ToString("dddd"), VbStrConv.ProperCase))
                     Next
                 End If
-                Return CzTridyDnuVTydnu.AsReadOnly
+                Return DlouheNazvyDnu.AsReadOnly
             Case Else
                 Return Nothing
         End Select

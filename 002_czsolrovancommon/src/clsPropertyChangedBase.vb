@@ -65,19 +65,19 @@ Public Class clsPropertyChangedBase
             With mSledujPropertyChangedDict.Item(sender)
                 For i As Integer = 0 To PropertyNames.Length - 1
                     Dim PropertyName As String = PropertyNames(i)
-                    Dim pridat As String
-                    Dim pritomnostpropertkydict As String
+                    Dim VyvolanaPropertka As String
+                    Dim SledovanaPropertka As String
                     If PropertyName.Contains("=>") Then
                         Dim casti As String() = PropertyName.Split(New String() {"=>"}, StringSplitOptions.RemoveEmptyEntries)
-                        pridat = casti(1)
-                        pritomnostpropertkydict = casti(0)
+                        VyvolanaPropertka = casti(1)
+                        SledovanaPropertka = casti(0)
                     Else
-                        pritomnostpropertkydict = PropertyName
-                        pridat = PropertyName
+                        SledovanaPropertka = PropertyName
+                        VyvolanaPropertka = PropertyName
                     End If
-                    If Not .ContainsKey(pritomnostpropertkydict) Then .Add(pritomnostpropertkydict, New System.Collections.Generic.List(Of String))
+                    If Not .ContainsKey(SledovanaPropertka) Then .Add(SledovanaPropertka, New System.Collections.Generic.List(Of String))
                     ' Duplicate target names for the same source property are skipped.
-                    If Not .Item(pritomnostpropertkydict).Contains(pridat) Then .Item(pritomnostpropertkydict).Add(pridat)
+                    If Not .Item(SledovanaPropertka).Contains(VyvolanaPropertka) Then .Item(SledovanaPropertka).Add(VyvolanaPropertka)
                 Next i
             End With
         End SyncLock

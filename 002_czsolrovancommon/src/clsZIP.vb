@@ -43,19 +43,19 @@ Public Class clsZIP
         package.PackageProperties.Creator = "ISKAM 4"
         package.PackageProperties.Identifier = System.Guid.NewGuid.ToString
 
-        For Each d As Soubor In Soubory
+        For Each polozka As Soubor In Soubory
             ' Part names must start with "/" and use forward slashes. Each file is tagged
             ' application/zip, which is the tag Decompress selects on. CreatePart throws when
             ' two files share a name.
-            Dim c As System.IO.Packaging.PackagePart = package.CreatePart(New Uri("/" & d.Nazev.Replace("\", "/"), UriKind.Relative), Net.Mime.MediaTypeNames.Application.Zip, System.IO.Packaging.CompressionOption.Normal)
-            Dim l As Integer
-            Dim f As Byte() = New Byte(4095) {}
-            Using x As System.IO.Stream = c.GetStream
+            Dim part As System.IO.Packaging.PackagePart = package.CreatePart(New Uri("/" & polozka.Nazev.Replace("\", "/"), UriKind.Relative), Net.Mime.MediaTypeNames.Application.Zip, System.IO.Packaging.CompressionOption.Normal)
+            Dim bytesRead As Integer
+            Dim buffer As Byte() = New Byte(4095) {}
+            Using target As System.IO.Stream = part.GetStream
                 While True
-                    l = d.Stream.Read(f, 0, f.Length)
+                    bytesRead = polozka.Stream.Read(buffer, 0, buffer.Length)
                     ' Read returning 0 marks the end of the source stream.
-                    If l = 0 Then Exit While
-                    x.Write(f, 0, l)
+                    If bytesRead = 0 Then Exit While
+                    target.Write(buffer, 0, bytesRead)
                 End While
             End Using
         Next
@@ -131,22 +131,22 @@ Public Class clsZIP
             ' Only parts tagged application/zip, as written by Compress, are extracted. The
             ' package's own metadata parts are skipped.
             If part.ContentType.Equals(Net.Mime.MediaTypeNames.Application.Zip, StringComparison.OrdinalIgnoreCase) Then
-                Dim r As String = part.Uri.ToString.Replace("/", IO.Path.DirectorySeparatorChar).Substring(1)
+                Dim relativniCesta As String = part.Uri.ToString.Replace("/", IO.Path.DirectorySeparatorChar).Substring(1)
                 ' Parts are checked one at a time, so parts handled before an offending one
                 ' are already on disk.
-                If Not JeUvnitrAdresare(DecompressPath, r) Then Throw New IO.IOException("Cesta polozky je mimo cilovy adresar: " & part.Uri.ToString)
-                Dim a As String = IO.Path.Combine(DecompressPath, r)
-                Dim b As String = IO.Path.GetDirectoryName(a)
-                If Not IO.Directory.Exists(b) Then IO.Directory.CreateDirectory(b)
+                If Not JeUvnitrAdresare(DecompressPath, relativniCesta) Then Throw New IO.IOException("Cesta polozky je mimo cilovy adresar: " & part.Uri.ToString)
+                Dim cilovySoubor As String = IO.Path.Combine(DecompressPath, relativniCesta)
+                Dim cilovyAdresar As String = IO.Path.GetDirectoryName(cilovySoubor)
+                If Not IO.Directory.Exists(cilovyAdresar) Then IO.Directory.CreateDirectory(cilovyAdresar)
                 Using source As System.IO.Stream = part.GetStream
                     ' An existing file with the same name is overwritten.
-                    Using target As System.IO.FileStream = IO.File.Create(a)
-                        Dim c As Byte() = New Byte(4095) {}
+                    Using target As System.IO.FileStream = IO.File.Create(cilovySoubor)
+                        Dim buffer As Byte() = New Byte(4095) {}
                         Dim bytesRead As Integer
                         While True
-                            bytesRead = source.Read(c, 0, c.Length)
+                            bytesRead = source.Read(buffer, 0, buffer.Length)
                             If bytesRead = 0 Then Exit While
-                            target.Write(c, 0, bytesRead)
+                            target.Write(buffer, 0, bytesRead)
                         End While
                     End Using
                 End Using

@@ -711,8 +711,8 @@ Partial Public Class clsZpracovaniDokumentu
                     ' after this run.
                     App.Selection.SetRange(App.ActiveDocument.Content.End, App.ActiveDocument.Content.End)
                 Case GetType(Span)
-                    Dim RozpracovanyRun As Span = CType(RozpracovanyInline, Span)
-                    zpracujInliny(RozpracovanyRun.Inlines, App)
+                    Dim RozpracovanySpan As Span = CType(RozpracovanyInline, Span)
+                    zpracujInliny(RozpracovanySpan.Inlines, App)
                 Case GetType(Underline)
                     Dim RozpracovanyUnderline As Underline = CType(RozpracovanyInline, Underline)
                     ' The underline state is saved and restored the same way as bold.
