@@ -73,14 +73,12 @@ Public Class colProvozy
   End Function
 
   Public Shared Function Bloky(ByVal Where As String) As vcolProvozy
-    Dim mBlokySFiltrem As vcolProvozy = New vcolProvozy("IDkTypyProvozu='B' AND Zruseno IS NULL AND " & Where, "Nazev")
-    Return mBlokySFiltrem
+    Return New vcolProvozy("IDkTypyProvozu='B' AND Zruseno IS NULL AND " & Where, "Nazev")
   End Function
 
   Public Shared Function BlokyCteni(ByVal Where As String) As vcolProvozy
     Dim lBloky As ObservableCollection(Of Short) = clsOpravneniProvozy.DejBlokyCteniKomplet
-    Dim mBlokyCteniSFiltrem As vcolProvozy = New vcolProvozy("IDkTypyProvozu='B' AND Zruseno IS NULL AND ID IN (" & If(lBloky IsNot Nothing AndAlso lBloky.Count > 0, String.Join(",", lBloky), "''") & ") AND " & Where, "Nazev")
-    Return mBlokyCteniSFiltrem
+    Return New vcolProvozy("IDkTypyProvozu='B' AND Zruseno IS NULL AND ID IN (" & If(lBloky IsNot Nothing AndAlso lBloky.Count > 0, String.Join(",", lBloky), "''") & ") AND " & Where, "Nazev")
   End Function
 
   Public Shared Function BlokyZapis() As vcolProvozy

@@ -17,9 +17,7 @@ Public Class colSmeny
     ''' The exchange is recorded by systemdb.ProvedSmenuValut, which returns the new row.
     ''' </summary>
     Public Shared Function ProvedSmenuValut(ByVal MenaZdroj As clsMena, ByVal MenaCil As clsMena, ByVal CastkaPrijata As Decimal, ByVal Klient As clsKlient, ByVal Doklad As Boolean) As clsSmena
-        Dim Smena As clsSmena = cz.solrovan.sys.systemdb.ProvedSmenuValut(MenaZdroj, MenaCil, CastkaPrijata, Klient)
-
-        Return Smena
+        Return cz.solrovan.sys.systemdb.ProvedSmenuValut(MenaZdroj, MenaCil, CastkaPrijata, Klient)
     End Function
 
     ''' <summary>
