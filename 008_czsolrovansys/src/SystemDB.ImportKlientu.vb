@@ -119,7 +119,7 @@ Partial Class SystemDB
         ' @@ROWCOUNT.
         sd.AppendLine("DECLARE @Pocet as INT = @@ROWCOUNT")
         sd.AppendLine(PridejTextDoLogu("'Nalezeno ' + CAST(@Pocet as varchar) + ' záznamů bez IDISu a RČ. Dále se nebudou zpracovávat.'"))
-        sd.AppendLine(AktulizujVarovani("@IDLogu", "@Pocet"))
+        sd.AppendLine(AktualizujVarovani("@IDLogu", "@Pocet"))
         sd.AppendLine("-- kontrola, zda není nějaký záznam obsažen vícekrát")
         ' A client ID shared by several import rows collects all of them, not only the extra ones.
         ' Every such row is logged and then removed below.
@@ -139,7 +139,7 @@ Partial Class SystemDB
         sd.AppendLine("INNER JOIN #KolidujiciKlienti GKI ON GKI.ID=KI.ID")
         sd.AppendLine("FOR XML PATH('')),4,10000000),'~','; ' + CHAR(13)),Zmeneno=GetDate(),Zmenil=" & Logged)
         sd.AppendLine("WHERE ID=@IDLogu")
-        sd.AppendLine(AktulizujVarovani("@IDLogu", "(SELECT COUNT(*) FROM #KolidujiciKlienti)"))
+        sd.AppendLine(AktualizujVarovani("@IDLogu", "(SELECT COUNT(*) FROM #KolidujiciKlienti)"))
         sd.AppendLine("")
         sd.AppendLine("DELETE #TmpKlientiImport ")
         sd.AppendLine("FROM #TmpKlientiImport KI")
@@ -163,7 +163,7 @@ Partial Class SystemDB
         sd.AppendLine("FROM #NevalidniEmaily NE")
         sd.AppendLine("FOR XML PATH('')),4,10000000),'~','; ' + CHAR(13)),Zmeneno=GetDate(),Zmenil=" & Logged)
         sd.AppendLine("WHERE ID=@IDLogu")
-        sd.AppendLine(AktulizujVarovani("@IDLogu", "(SELECT COUNT(*) FROM #NevalidniEmaily)"))
+        sd.AppendLine(AktualizujVarovani("@IDLogu", "(SELECT COUNT(*) FROM #NevalidniEmaily)"))
         sd.AppendLine("")
         sd.AppendLine("-- nevalidní emaily smažu z importních dat")
         ' Invalid emails are blanked rather than dropping the row, so the client is still
@@ -268,7 +268,7 @@ Partial Class SystemDB
         sd.AppendLine(vbTab & "WHERE S.ID IS NULL")
         sd.AppendLine(vbTab & "FOR XML PATH('')),3,100000),'') + CHAR(13) + 'Vytvořím adresy klientům, kteří je nemají.',Zmeneno=GetDate()")
         sd.AppendLine("WHERE ID=@IDLogu")
-        sd.AppendLine(AktulizujVarovani("@IDLogu", "SELECT COUNT(DISTINCT KI.KodStatu) FROM #TmpKlientiImport KI LEFT JOIN Staty S ON ISNULL(S.Kod,'')=ISNULL(KI.KodStatu,'') WHERE S.ID IS NULL"))
+        sd.AppendLine(AktualizujVarovani("@IDLogu", "SELECT COUNT(DISTINCT KI.KodStatu) FROM #TmpKlientiImport KI LEFT JOIN Staty S ON ISNULL(S.Kod,'')=ISNULL(KI.KodStatu,'') WHERE S.ID IS NULL"))
         sd.AppendLine("")
         sd.AppendLine("-- Vytvořím nové adresy pro klienty, kteří je nemají")
         sd.AppendLine("INSERT INTO Adresy(Zamek,Zmeneno,Zmenil,IDPSC,Ulice )")

@@ -418,7 +418,7 @@ Partial Friend Class SystemDB
     End Function
 
     'Zvyšuje počet varování u úlohy s ID předaným v parametru
-    Private Shared Function AktulizujVarovani(ByVal IDUlohyLogy As String, ByVal Inkrement As String) As String
+    Private Shared Function AktualizujVarovani(ByVal IDUlohyLogy As String, ByVal Inkrement As String) As String
         ' Both arguments are inserted as SQL text, and the parentheses make a compound or negative
         ' increment add as a whole.
         Return "UPDATE UlohyProvedene SET Varovani=Varovani+(" & Inkrement & "), Zmeneno=GetDate() WHERE IDUlohyLogy=" & IDUlohyLogy

@@ -233,9 +233,9 @@ Partial Friend Class SystemDB
 
     End Function
 
-    Private Shared Function AktualniStavHotovostiSmenarnyDotaz(ByVal IDTeminaly As Integer) As String
+    Private Shared Function AktualniStavHotovostiSmenarnyDotaz(ByVal IDTerminaly As Integer) As String
         Dim strSQL = New StringBuilder
-        strSQL.AppendLine("DECLARE @IDTerminaly AS SMALLINT = " & clsSQLDatabase.NotNull(IDTeminaly))
+        strSQL.AppendLine("DECLARE @IDTerminaly AS SMALLINT = " & clsSQLDatabase.NotNull(IDTerminaly))
         strSQL.AppendLine("DECLARE @IDPosledniHotovostiPokladny as INT ")
         strSQL.AppendLine("DECLARE @CasPosledniHotovostiPokladny as DATETIME=convert(datetime,'2000-01-01',120)")
         strSQL.AppendLine("SELECT TOP 1 @IDPosledniHotovostiPokladny=ID,@CasPosledniHotovostiPokladny=Zadano FROM SmenarnaHotovostPokladny WHERE IDTerminaly=@IDTerminaly ORDER BY Zadano DESC")

@@ -364,7 +364,7 @@ Partial Friend Class SystemDB
     ''' Only builds SQL. SELECT INTO creates the local table, so it must not exist yet. The sync
     ''' time is recorded right after the copy.
     ''' </summary>
-    Private Shared Function vyvtorLokalniTabulku(ByVal Tabulka As String) As String
+    Private Shared Function vytvorLokalniTabulku(ByVal Tabulka As String) As String
         Dim SB As New System.Text.StringBuilder
 
         SB.AppendLine("	SELECT * INTO " & Tabulka)
