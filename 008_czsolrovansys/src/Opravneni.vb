@@ -88,7 +88,7 @@ Public Class colPrava
         ' The rights and the groups both read the same XML string. Each table keeps only the rows
         ' named after it.
         Dim reader As System.IO.StringReader = New System.IO.StringReader(clsOpravneni.DejData())
-        NewTable.ReadXml(CType(reader, System.IO.TextReader))
+        NewTable.ReadXml(reader)
         ' Loaded rows are marked Unchanged, so they never count as pending edits.
         NewTable.AcceptChanges()
 
@@ -209,7 +209,7 @@ Public Class colSkupinyPrav
         NewTable.TableName = "Skupiny"
 
         Dim reader As System.IO.StringReader = New System.IO.StringReader(clsOpravneni.DejData())
-        NewTable.ReadXml(CType(reader, System.IO.TextReader))
+        NewTable.ReadXml(reader)
         NewTable.AcceptChanges()
 
         Return NewTable

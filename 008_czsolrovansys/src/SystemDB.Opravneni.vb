@@ -422,7 +422,7 @@ Partial Class SystemDB
         ' No rows means neither the user nor the group has any record for this site.
         If dt.Rows.Count = 0 Then Return TypyOpravneni.Zadna
         Try
-            Dim cOpravneni As New String(TryCast(dt.Rows(0)("Opravneni"), String))
+            Dim cOpravneni As String = TryCast(dt.Rows(0)("Opravneni"), String)
             If cOpravneni IsNot Nothing Then
                 ' Only "W" and "R" grant access; "N" and every other code give Zadna.
                 Select Case cOpravneni
