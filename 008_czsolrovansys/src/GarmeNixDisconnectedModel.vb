@@ -42,11 +42,11 @@ Public Class GarmeNixDisconnectedModel
     ''' </summary>
     Public ReadOnly Property ZavritCommand As Windows.Input.ICommand
         Get
-            Return New clsGenericCommand(AddressOf ZavritApplikaci)
+            Return New clsGenericCommand(AddressOf ZavritAplikaci)
         End Get
     End Property
 
-    Private Sub ZavritApplikaci(ByVal par As Object)
+    Private Sub ZavritAplikaci(ByVal par As Object)
         clsJadroISKAM.GetJadro.MainWindow.Close()
     End Sub
 

@@ -418,11 +418,11 @@ Partial Friend Class SystemDB
             If IDsUzivatele.Length > 0 Then
                 SQL.AppendLine("INSERT INTO UkolyPrirazeni (IDUkoly, IDUzivatele)")
                 SQL.Append("VALUES ")
-                Dim Zarazka As String = ""
+                Dim Oddelovac As String = ""
                 For Each ID As Short In IDsUzivatele
-                    SQL.Append(Zarazka & "(" & clsSQLDatabase.NotNull(IDUkoly) & "," & clsSQLDatabase.NotNull(ID) & ")")
+                    SQL.Append(Oddelovac & "(" & clsSQLDatabase.NotNull(IDUkoly) & "," & clsSQLDatabase.NotNull(ID) & ")")
                     ' From the second pair on, each VALUES pair is preceded by a comma.
-                    Zarazka = ","
+                    Oddelovac = ","
                 Next
             End If
 
