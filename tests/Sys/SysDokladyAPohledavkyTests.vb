@@ -69,7 +69,7 @@ Namespace Sys
         End Sub
     End Class
 
-    ''' <summary>Požadavky k inkasu a změna pohledávky (SystemDB.16); klient 2201, účet provozovatele 2202 a pohledávka 22...03 patří těmto testům.</summary>
+    ''' <summary>Požadavky k inkasu a změna pohledávky (SystemDB.PohledavkyAVypisy.vb); klient 2201, účet provozovatele 2202 a pohledávka 22...03 patří těmto testům.</summary>
     Public Class SysInkasoAPohledavkyTests
 
         <Fact>
