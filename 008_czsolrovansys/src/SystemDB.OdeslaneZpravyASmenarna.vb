@@ -102,7 +102,7 @@ Partial Friend Class SystemDB
         End Try
     End Sub
 
-    Public Shared Sub NahrajVlakuKMene(ByVal Cesta As String, ByVal Mena As String)
+    Public Shared Sub NahrajVlajkuKMene(ByVal Cesta As String, ByVal Mena As String)
         Try
             Dim strSQL = New StringBuilder
             strSQL.AppendLine("DECLARE @Zkratka VARCHAR(3) = " & clsSQLDatabase.NotNull(Mena))

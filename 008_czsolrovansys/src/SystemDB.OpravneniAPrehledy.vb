@@ -161,7 +161,7 @@ Partial Class SystemDB
     ''' <summary>
     ''' Needs a logged-in user and a terminal. Jadro.PrihlasenyUzivatel being Nothing throws here.
     ''' </summary>
-    Friend Shared Function ZaplatFaktutuHotove(Klient As clsKlient, Doklad As clsDoklad) As Guid?
+    Friend Shared Function ZaplatFakturuHotove(Klient As clsKlient, Doklad As clsDoklad) As Guid?
         Dim lDT As DataTable
         Dim IDK As Integer
         Dim Ogranizator As Integer

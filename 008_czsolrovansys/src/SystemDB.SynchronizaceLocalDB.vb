@@ -8,7 +8,7 @@ Partial Friend Class SystemDB
     ''' Brings the terminal's local database to schema version 9. Errors are only logged, so the
     ''' caller is never told whether the upgrade failed.
     ''' </summary>
-    Friend Shared Sub KotrolaVerzeLocalDB(ByVal TestMode As Boolean)
+    Friend Shared Sub KontrolaVerzeLocalDB(ByVal TestMode As Boolean)
         Dim Katalog As String
         Try
             If TestMode Then

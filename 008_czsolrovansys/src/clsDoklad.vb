@@ -781,7 +781,7 @@ Partial Public Class clsDoklad
             ' DialogResult is a nullable Boolean. Only an explicit True records the payment;
             ' Nothing or False leaves the invoice unpaid.
             If R IsNot Nothing AndAlso R.DialogResult IsNot Nothing AndAlso CBool(R.DialogResult) Then
-                Dim IDPlatby As Guid? = SystemDB.ZaplatFaktutuHotove(Platce, Me)
+                Dim IDPlatby As Guid? = SystemDB.ZaplatFakturuHotove(Platce, Me)
                 If IDPlatby IsNot Nothing Then
                     Dim P As clsPlatba = colPlatby.GetItem(CType(IDPlatby, Guid))
                     Dim PrijmovyDoklad As clsDoklad = VytvorPrijmovyPokladniDoklad(P)

@@ -382,7 +382,7 @@ Public Class clsJadroISKAM
         ElseIf SystemDB.JePotrebaReattachLocalDB(TestMode) Then
             SystemDB.ReattachLocalDB(TestMode)
         End If
-        SystemDB.KotrolaVerzeLocalDB(TestMode)
+        SystemDB.KontrolaVerzeLocalDB(TestMode)
         colLogChyb.NastartujSynchronizaciLoguChyb()
     End Sub
 

@@ -16,7 +16,7 @@ Public Class clsMena
   End Sub
 
   Sub NahrajVlajku(ByVal Cesta As String)
-    SystemDB.NahrajVlakuKMene(Cesta, Zkratka)
+    SystemDB.NahrajVlajkuKMene(Cesta, Zkratka)
   End Sub
 
   Public Overrides ReadOnly Property ToStringP() As String
