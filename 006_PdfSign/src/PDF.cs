@@ -37,7 +37,7 @@ namespace PdfSign
             appearance.Acro6Layers = true;
 
             iTextSharp.text.pdf.PdfSignature dic =
-            new iTextSharp.text.pdf.PdfSignature(iTextSharp.text.pdf.PdfName.AdobePpkms, iTextSharp.text.pdf.PdfName.AdbePkcs7Sha1);
+            new iTextSharp.text.pdf.PdfSignature(iTextSharp.text.pdf.PdfName.AdobePpkms, iTextSharp.text.pdf.PdfName.AdbePkcs7Detached);
             dic.Date = new iTextSharp.text.pdf.PdfDate(appearance.SignDate);
             dic.Name = Certificate.SubjectName.Name;
             dic.Cert = Certificate.RawData;
@@ -53,19 +53,18 @@ namespace PdfSign
 
             //
             // Step 1 
-            // Calculate the hash and sign it 
+            // Sign the byte ranges (detached PKCS#7, SHA-256) 
             //
-            HashAlgorithm sha = new SHA1CryptoServiceProvider();
+            MemoryStream signedBytes = new MemoryStream();
             Stream data = appearance.RangeStream;
             int read = 0;
             byte[] buff = new byte[8192];
             while ((read = data.Read(buff, 0, 8192)) > 0)
             {
-                sha.TransformBlock(buff, 0, read, buff, 0);
+                signedBytes.Write(buff, 0, read);
 
             }
-            sha.TransformFinalBlock(buff, 0, 0);
-            byte[] pk = SignMsg(sha.Hash, Certificate, false);
+            byte[] pk = SignMsg(signedBytes.ToArray(), Certificate, true);
 
             //
             //  Step 2 
@@ -82,6 +81,7 @@ namespace PdfSign
             ContentInfo contentInfo = new ContentInfo(Message);
             SignedCms signedCms = new SignedCms(contentInfo, Detached);
             CmsSigner cmsSigner = new CmsSigner(SignerCertificate);
+            cmsSigner.DigestAlgorithm = new Oid("2.16.840.1.101.3.4.2.1"); // SHA-256
             cmsSigner.IncludeOption = X509IncludeOption.EndCertOnly;            
             signedCms.ComputeSignature(cmsSigner, false); 
 

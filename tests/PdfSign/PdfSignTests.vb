@@ -37,22 +37,20 @@ Public Class PdfSignTests
             Dim Podpis As PdfDictionary = Pole.GetSignatureDictionary(CStr(Jmena(0)))
             Assert.Equal("Podpis smlouvy", Podpis.GetAsString(PdfName.Reason).ToUnicodeString())
             Assert.Equal("Praha", Podpis.GetAsString(PdfName.Location).ToUnicodeString())
-            Assert.Equal(PdfName.AdbePkcs7Sha1, Podpis.GetAsName(PdfName.Subfilter))
+            Assert.Equal(PdfName.AdbePkcs7Detached, Podpis.GetAsName(PdfName.Subfilter))
             Dim Rozsah As PdfArray = Podpis.GetAsArray(PdfName.Byterange)
             Reader.Close()
 
-            ' The PKCS#7 container in the gap of /ByteRange holds the SHA-1 of the signed bytes and a valid signature.
+            ' The detached PKCS#7 container in the gap of /ByteRange signs the bytes of /ByteRange with SHA-256.
             Dim Bajty As Byte() = File.ReadAllBytes(Cil)
             Dim R As Integer() = Enumerable.Range(0, 4).Select(Function(i) Rozsah.GetAsNumber(i).IntValue).ToArray()
             Dim Podepsane As Byte() = Bajty.Skip(R(0)).Take(R(1)).Concat(Bajty.Skip(R(2)).Take(R(3))).ToArray()
             Dim Hex As String = Text.Encoding.ASCII.GetString(Bajty, R(0) + R(1) + 1, R(2) - R(0) - R(1) - 2)
             Dim Obsah As Byte() = Enumerable.Range(0, Hex.Length \ 2).Select(Function(i) Convert.ToByte(Hex.Substring(i * 2, 2), 16)).ToArray()
-            Dim Cms As New SignedCms()
+            Dim Cms As New SignedCms(New ContentInfo(Podepsane), True)
             Cms.Decode(Obsah.Take(DelkaDer(Obsah)).ToArray())
             Cms.CheckSignature(True)
-            Using Sha As SHA1 = SHA1.Create()
-                Assert.Equal(Sha.ComputeHash(Podepsane), Cms.ContentInfo.Content)
-            End Using
+            Assert.Equal("2.16.840.1.101.3.4.2.1", Cms.SignerInfos(0).DigestAlgorithm.Value)
         Finally
             Directory.Delete(Slozka, True)
         End Try
