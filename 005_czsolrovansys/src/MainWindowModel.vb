@@ -91,6 +91,8 @@ Public Class MainWindowModel
                         Dim uzivatel, heslo As String
                         uzivatel = autoLogin.Substring(0, autoLogin.IndexOf(":"c))
                         heslo = autoLogin.Substring(autoLogin.IndexOf(":"c) + 1)
+                        If heslo = "" Then heslo = Environment.GetEnvironmentVariable("ISKAM_HESLO")
+                        Environment.SetEnvironmentVariable("ISKAM_HESLO", Nothing)
                         Login = uzivatel
                         Passwd = heslo
                         If ComPrihlas.CanExecute(Nothing) Then
@@ -351,12 +353,14 @@ Public Class MainWindowModel
 
         If RestartRequired And Not mAutoLogin And Not Noui Then
             Dim FileName As String = mJadroISKAM.AplikacniSlozka & "\iskam.exe"
-            Dim Params As String = "-u " & uzivatel & ":" & heslo
+            Dim Params As String = "-u " & uzivatel & ":"
             If JadroISKAM.TestMode Then Params += " -test"
 
             clsLogZabezpeceni.NovyZaznam("AUTORESTART", uzivatel & If(JadroISKAM.TestMode, "Test", ""), Nothing)
 
-            Process.Start(FileName, Params)
+            Dim Start As New ProcessStartInfo(FileName, Params) With {.UseShellExecute = False}
+            Start.EnvironmentVariables("ISKAM_HESLO") = heslo
+            Process.Start(Start)
             End
         End If
 
@@ -372,7 +376,8 @@ Public Class MainWindowModel
             ElseIf Orders Then
                 clsJadroISKAM.GetJadro.ParametrProPrihlaseniUzivatele = "-" & uzivatel
             Else
-                clsJadroISKAM.GetJadro.ParametrProPrihlaseniUzivatele = "-u " & uzivatel & ":" & heslo
+                clsJadroISKAM.GetJadro.ParametrProPrihlaseniUzivatele = "-u " & uzivatel & ":"
+                clsJadroISKAM.GetJadro.HesloProPrihlaseniUzivatele = heslo
             End If
         End If
     End Sub

@@ -196,6 +196,8 @@ Public Class clsJadroISKAM
     Public Property PrehashovatHeslo As Boolean
     ''' <summary>Parametr příkazové řádky, se kterým se program spustí znovu pod stejným uživatelem.</summary>
     Public Property ParametrProPrihlaseniUzivatele As String = ""
+    ''' <summary>Heslo k parametru -u login:; nový proces ho dostane v proměnné prostředí ISKAM_HESLO, ne na příkazové řádce.</summary>
+    Public Property HesloProPrihlaseniUzivatele As String = ""
     Public Property Orders As Boolean
     Public Property FoodOut As Boolean
     Public Property AccountView As Boolean
@@ -959,12 +961,14 @@ Public Class clsJadroISKAM
     End Sub
 
     ''' <summary>
-    ''' Spustí program znovu se stejným parametrem přihlášení (-noui, -orders, -u login:heslo, ...)
+    ''' Spustí program znovu se stejným parametrem přihlášení (-noui, -orders, -u login: s heslem v ISKAM_HESLO, ...)
     ''' a tento ukončí; po aktualizaci, která potřebuje restart.
     ''' </summary>
     Public Sub RestartujISKAMPodStejnymUzivatelem()
         Dim Parametry As String = ParametrProPrihlaseniUzivatele & If(TestMode, " -test", "")
-        Process.Start(AplikacniSlozka & "\iskam.exe", Parametry.Trim)
+        Dim Start As New ProcessStartInfo(AplikacniSlozka & "\iskam.exe", Parametry.Trim) With {.UseShellExecute = False}
+        Start.EnvironmentVariables("ISKAM_HESLO") = HesloProPrihlaseniUzivatele
+        Process.Start(Start)
         Ukonci()
     End Sub
 #End Region
