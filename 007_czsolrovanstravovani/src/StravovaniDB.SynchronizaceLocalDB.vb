@@ -424,8 +424,9 @@ Partial Public Class StravovaniDB
             sql.AppendLine("																			ELSE 0  END AS JePlatna")
             sql.AppendLine("INTO #TmpKarty")
             sql.AppendLine("FROM [" & ServerName & "].[" & dbSystem & "].[dbo].[Karty] K")
-            ' Only cards that have a chip number are fetched.
-            sql.AppendLine("WHERE K.Zmeneno>@POSLEDNIZMENA AND K.CisloCipu IS NOT NULL")
+            ' Only cards that have a chip number are fetched. A card whose start or end has come
+            ' since the last run is fetched too, so that JePlatna is worked out again.
+            sql.AppendLine("WHERE (K.Zmeneno>@POSLEDNIZMENA OR K.Zacatek>@POSLEDNIZMENA AND K.Zacatek<=@NOW OR K.Konec>@POSLEDNIZMENA AND K.Konec<=@NOW) AND K.CisloCipu IS NOT NULL")
             sql.AppendLine("")
             sql.AppendLine("BEGIN TRANSACTION")
             sql.AppendLine("")
@@ -438,7 +439,7 @@ Partial Public Class StravovaniDB
             sql.AppendLine("	FROM #TmpKarty TK")
             ' A card is inserted only if its client already exists in LOCKlienti. The stamp still
             ' moves on, so a card skipped here is fetched again only after its own Zmeneno
-            ' changes.
+            ' changes or its start or end comes.
             sql.AppendLine("	INNER JOIN LOCKlienti LKL ON LKL.ID=TK.IDKlienti")
             sql.AppendLine("	WHERE NOT EXISTS (	SELECT LK.ID")
             sql.AppendLine("												FROM LOCKarty LK")
