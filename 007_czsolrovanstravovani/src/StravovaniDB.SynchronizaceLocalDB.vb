@@ -555,7 +555,10 @@ Partial Public Class StravovaniDB
             sql.AppendLine("SELECT SOK.ID, SOK.IDKarty, SOK.IDObjednavkyStravovani, SOK.PlatiOd")
             sql.AppendLine("INTO #TmpSpocteneObjednavkyKaret")
             sql.AppendLine("FROM [" & ServerName & "].[" & clsPripojeni.StravovaniCatalog & "].[dbo].[SpocteneObjednavkyKaret] SOK")
-            sql.AppendLine("WHERE SOK.Zmeneno > @POSLEDNIZMENA")
+            ' Every row of a card is fetched when any of its rows changed or reached its PlatiOd
+            ' since the last run, so the delete by card below is followed by the card's whole
+            ' current set.
+            sql.AppendLine("WHERE SOK.IDKarty IN (SELECT IDKarty FROM [" & ServerName & "].[" & clsPripojeni.StravovaniCatalog & "].[dbo].[SpocteneObjednavkyKaret] WHERE Zmeneno > @POSLEDNIZMENA OR PlatiOd > @POSLEDNIZMENA AND PlatiOd <= @NOW)")
             sql.AppendLine("")
             sql.AppendLine("BEGIN TRANSACTION")
             sql.AppendLine("")
