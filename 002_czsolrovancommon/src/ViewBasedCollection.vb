@@ -67,12 +67,12 @@ Public MustInherit Class ViewBasedCollection(Of ItemType As {New, DataRowBasedOb
             Do While attempt > 0
                 attempt -= 1
                 Try
-                    ' OriginalRows shows unchanged rows and the original versions of modified
-                    ' and deleted rows; added rows not yet accepted are left out.
-                    mView = New System.Data.DataView(SharedDataTable, RowFilter, Sort, DataViewRowState.OriginalRows)
+                    ' CurrentRows shows unchanged rows, added rows and the current versions of
+                    ' modified rows; deleted rows are left out.
+                    mView = New System.Data.DataView(SharedDataTable, RowFilter, Sort, DataViewRowState.CurrentRows)
                     Exit Do
                 Catch ex As System.InvalidOperationException
-                    If attempt = 1 Then mView = New System.Data.DataView(SharedDataTable, RowFilter, Sort, DataViewRowState.OriginalRows)
+                    If attempt = 1 Then mView = New System.Data.DataView(SharedDataTable, RowFilter, Sort, DataViewRowState.CurrentRows)
                 End Try
             Loop
 

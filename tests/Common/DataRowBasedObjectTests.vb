@@ -29,6 +29,18 @@ Namespace TestyCommon
         End Sub
     End Class
 
+    ''' <summary>Tentýž řádek nad vlastní sdílenou tabulkou, pro kolekci nad jejím pohledem.</summary>
+    Public Class clsTestPohledRadek
+        Inherits clsTestRadek
+    End Class
+
+    Public Class vcolTestPohled
+        Inherits ViewBasedCollection(Of clsTestPohledRadek, Integer)
+        Public Sub New(RowFilter As String)
+            MyBase.New(RowFilter, "ID")
+        End Sub
+    End Class
+
     Public Class DataRowBasedObjectTests
 
         Private Shared ReadOnly mInit As Boolean = Inicializuj()
@@ -142,6 +154,18 @@ Namespace TestyCommon
             Assert.Same(TableBasedCollection(Of clsTestRadek, Integer).GetItem(2), col(2))
             Assert.Equal("Petr", col(2)("Jmeno"))
             Assert.True(col.Contains(TableBasedCollection(Of clsTestRadek, Integer).GetItem(1)))
+        End Sub
+
+        <Fact>
+        Public Sub PohledUkazujePridanyRadekASmazanyVynecha()
+            Dim dt = clsSQLDatabase.TableFromXML(mXML, "Testy")
+            TableBasedCollection(Of clsTestPohledRadek, Integer).SetSharedTable(dt)
+            Dim v As New vcolTestPohled("Castka IS NOT NULL")
+            Assert.Equal({1, 3}, v.Select(Function(o) CInt(o.ID)).ToArray)
+            dt.Rows.Add(4, "Nový", 2D, 5, #1/3/2024#)
+            dt.Rows.Find(1).Delete()
+            Assert.Equal(2, v.Count)
+            Assert.Equal({3, 4}, v.Select(Function(o) CInt(o.ID)).ToArray)
         End Sub
 
         <Fact>
