@@ -10,8 +10,9 @@ Public Class clsUzaverka
     '----------------------tady vsechny metody------------------------
 
     Protected Overrides Sub UpravLoadParams(ByRef LoadParams As LoadParams)
-        ' Nothing is loaded up front. The initial query returns only the table schema.
-        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallWithTimestampNoUpdates
+        ' All closings are loaded at start and the timer keeps them current, so AktualniUzaverka
+        ' and PredchoziUzaverka see the closings already stored.
+        LoadParams.SharedCollectionLoadType = SharedCollectionLoadTypes.SmallStatic
         LoadParams.LoadCommandForInitialLoad = "SELECT * FROM Uzaverky WHERE 0=1"
     End Sub
 

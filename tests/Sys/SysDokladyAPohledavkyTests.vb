@@ -98,6 +98,22 @@ Namespace Sys
         End Sub
     End Class
 
+    ''' <summary>Uzávěrky: sdílená tabulka se načte celá.</summary>
+    Public Class SysUzaverkyTests
+        Private Class Inicializator
+            Inherits TableBasedCollection(Of clsUzaverka, Integer)
+
+            Public Shared Function Spust() As DataTable
+                Return mSharedTableInitializator()
+            End Function
+        End Class
+
+        <Fact>
+        Public Sub UzaverkySeNactouCele()
+            Assert.Contains("System: SELECT * FROM Uzaverky WHERE 1=1'", SysDokladyPolozkyTests.Selhany(Sub() Inicializator.Spust()))
+        End Sub
+    End Class
+
     ''' <summary>Nastavení sloupce a pole přehledu (clsPrehled pod Mono nenačte WPF, prvek bez přehledu).</summary>
     Public Class SysAgregacniSloupecTests
         Friend Shared Function Novy(Of T)() As T
