@@ -318,10 +318,10 @@ Public Class clsPohledavka
         SystemDB.UhradNesplatnePohledavky(Log.UlohaLogy.ID)
     End Sub
     Public Sub PrevestMeNaHotove()
-        ' Conversion happens only for a saved receivable dated after the current closing date,
-        ' with a positive invoiced amount and no document issued yet. Otherwise it returns
-        ' silently.
-        If Me.IsNew OrElse Me.DUZP <= colUzaverky.AktualniUzaverka.Datum OrElse Me.CastkaFaktura <= 0 OrElse Me.DokladFaktura IsNot Nothing OrElse Me.DokladHotove IsNot Nothing Then
+        ' Conversion happens only for a saved receivable dated after the current closing date
+        ' (any date while there is no closing), with a positive invoiced amount and no document
+        ' issued yet. Otherwise it returns silently.
+        If Me.IsNew OrElse (colUzaverky.AktualniUzaverka IsNot Nothing AndAlso Me.DUZP <= colUzaverky.AktualniUzaverka.Datum) OrElse Me.CastkaFaktura <= 0 OrElse Me.DokladFaktura IsNot Nothing OrElse Me.DokladHotove IsNot Nothing Then
             Exit Sub
         End If
         SystemDB.PrevestPohledavkuNaHotove(Me)

@@ -98,7 +98,7 @@ Namespace Sys
         End Sub
     End Class
 
-    ''' <summary>Uzávěrky: sdílená tabulka se načte celá.</summary>
+    ''' <summary>Uzávěrky: sdílená tabulka se načte celá; pohledávka 22...04 patří tomuto testu.</summary>
     Public Class SysUzaverkyTests
         Private Class Inicializator
             Inherits TableBasedCollection(Of clsUzaverka, Integer)
@@ -109,8 +109,16 @@ Namespace Sys
         End Class
 
         <Fact>
-        Public Sub UzaverkySeNactouCele()
+        Public Sub UzaverkySeNactouCeleAPrevodBezUzaverkyProjde()
             Assert.Contains("System: SELECT * FROM Uzaverky WHERE 1=1'", SysDokladyPolozkyTests.Selhany(Sub() Inicializator.Spust()))
+
+            TableBasedCollection(Of clsUzaverka, Integer).SetSharedTable(Stravovani.Tabulka("Uzaverky", "ID:Int32, Datum:DateTime, Zruseno:DateTime, Zmenil:Int16, Zmeneno:DateTime"))
+            Assert.Null(colUzaverky.AktualniUzaverka)
+            Dim ID As New Guid("22000000-0000-0000-0000-000000000004")
+            SysTestData.Vloz(Of clsPohledavka, Guid)(Stravovani.Tabulka("Pohledavky", "ID:Guid, DUZP:DateTime, CastkaFaktura:Decimal, IDDokladyFaktura:Int32, IDDokladyHotove:Int32, Zmenil:Int16, Zmeneno:DateTime",
+                {ID, #3/1/2024#, 100D, Nothing, Nothing, 1S, #1/2/2024#}))
+            Dim Pohledavka = TableBasedCollection(Of clsPohledavka, Guid).GetItem(ID)
+            Assert.Contains("UPDATE Pohledavky SET CastkaHotove=CastkaHotove+CastkaFaktura", SysDokladyPolozkyTests.Selhany(Sub() Pohledavka.PrevestMeNaHotove()))
         End Sub
     End Class
 
