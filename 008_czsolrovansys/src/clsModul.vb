@@ -78,8 +78,8 @@ Public Class clsModul
   Public ReadOnly Property VPoradkuCRC As Boolean
     Get
       ' This becomes False when DLL, Instalovan, Skryty or the server name change without a
-      ' SaveMe.
-      Return CRC = DejSpravneCRC()
+      ' SaveMe. A CRC stored by a 32-bit or by a 64-bit process is accepted.
+      Return CRC = DejSpravneCRC(False) OrElse CRC = DejSpravneCRC(True)
     End Get
   End Property
   Public Sub ReloadPrehledu()
@@ -88,16 +88,49 @@ Public Class clsModul
     OnPropertyChanged("Prehledy")
   End Sub
 
-  Private Function DejSpravneCRC() As Integer
+  Private Function DejSpravneCRC(ByVal Sirka64 As Boolean) As Integer
     ' DLL must not be Nothing here. Each flag adds one of two fixed constants, so flipping
     ' Instalovan or Skryty changes the result.
-    Return DLL.GetHashCode Xor clsPripojeni.ServerName.GetHashCode Xor (If(Instalovan, 431242423, 603423232)) Xor (If(Skryty, 278489263, 982937412))
+    Return HashRetezce(DLL, Sirka64) Xor HashRetezce(clsPripojeni.ServerName, Sirka64) Xor (If(Instalovan, 431242423, 603423232)) Xor (If(Skryty, 278489263, 982937412))
+  End Function
+
+  ''' <summary>
+  ''' String.GetHashCode of .NET Framework (without randomized hashing) as a 64-bit or a 32-bit
+  ''' process gives it, computed alike in every process, so that any client can check a stored CRC.
+  ''' </summary>
+  Private Shared Function HashRetezce(ByVal Text As String, ByVal Sirka64 As Boolean) As Integer
+    Dim Orez = Function(x As Long) CInt((x And &H7FFFFFFFL) - (x And &H80000000L))
+    Dim n As Integer = Text.Length
+    Dim z As String = Text & ChrW(0)
+    Dim h1 As Integer = If(Sirka64, 5381, Orez((5381L << 16) + 5381))
+    Dim h2 As Integer = h1
+    Dim i As Integer = 0
+    If Sirka64 Then
+      ' Characters go alternately to h1 and h2, up to the first NUL.
+      Do While z(i) <> ChrW(0)
+        h1 = Orez(((CLng(h1) << 5) + h1) Xor AscW(z(i)))
+        If z(i + 1) = ChrW(0) Then Exit Do
+        h2 = Orez(((CLng(h2) << 5) + h2) Xor AscW(z(i + 1)))
+        i += 2
+      Loop
+    Else
+      ' Two characters are read as one Int32 (the first in the low half), four a round.
+      Dim Par = Function(j As Integer) AscW(z(j)) Or (AscW(z(j + 1)) << 16)
+      Do While n > 2
+        h1 = Orez(((CLng(h1) << 5) + h1 + (h1 >> 27)) Xor Par(i))
+        h2 = Orez(((CLng(h2) << 5) + h2 + (h2 >> 27)) Xor Par(i + 2))
+        i += 4
+        n -= 4
+      Loop
+      If n > 0 Then h1 = Orez(((CLng(h1) << 5) + h1 + (h1 >> 27)) Xor Par(i))
+    End If
+    Return Orez(h1 + CLng(h2) * 1566083941)
   End Function
 
   Public Overrides Sub SaveMe()
     ' The CRC is recomputed before the base save, so the stored row always matches its current
     ' values.
-    CRC = DejSpravneCRC()
+    CRC = DejSpravneCRC(Environment.Is64BitProcess)
     MyBase.SaveMe()
   End Sub
 #End Region

@@ -215,6 +215,27 @@ Namespace Sys
                 {2101S, "Jadro", 1S, #1/2/2024#}))
             Assert.Equal(clsPodmenu.StylyPodmenu.Sprava, TableBasedCollection(Of clsModul, Short).GetItem(2101).StylPodmenu)
         End Sub
+
+        ''' <summary>
+        ''' CRC uložené 32bitovým (2102) i 64bitovým (2103) klientem .NET Framework je v pořádku v každém
+        ''' procesu; 2104 má CRC 2103, ale jiný příznak Skryty.
+        ''' </summary>
+        <Fact>
+        Public Sub CRCUlozeneJinymKlientemJeVPoradku()
+            SysTestData.Vloz(Of clsModul, Short)(Stravovani.Tabulka("Moduly", "ID:Int16, DLL:String, Instalovan:Boolean, Skryty:Boolean, CRC:Int32, Zmenil:Int16, Zmeneno:DateTime",
+                {2102S, "Hotel", True, False, 1590159251, 1S, #1/2/2024#}, {2103S, "Hotel", True, False, -260470764, 1S, #1/2/2024#},
+                {2104S, "Hotel", True, True, -260470764, 1S, #1/2/2024#}))
+            Dim Server = GetType(clsPripojeni).GetProperty("ServerName")
+            Dim Puvodni = clsPripojeni.ServerName
+            Server.SetValue(Nothing, "sqlserver.test")
+            Try
+                Assert.True(TableBasedCollection(Of clsModul, Short).GetItem(2102).VPoradkuCRC)
+                Assert.True(TableBasedCollection(Of clsModul, Short).GetItem(2103).VPoradkuCRC)
+                Assert.False(TableBasedCollection(Of clsModul, Short).GetItem(2104).VPoradkuCRC)
+            Finally
+                Server.SetValue(Nothing, Puvodni)
+            End Try
+        End Sub
     End Class
 
 End Namespace
