@@ -298,7 +298,7 @@ Partial Public Class clsPrehledVysledek
             Case clsPrehled.TypyPrehledu.KolekceObjektuSQL, clsPrehled.TypyPrehledu.KolekceObjektuMetoda
                 Return VysledekPrehledu
             Case clsPrehled.TypyPrehledu.SQLTabulka
-                If Me.Prehled.DatovyTyp Is Nothing OrElse Not Me.VysledekPrehleduTabulka.Columns.Contains("ID") OrElse Not Me.VysledekPrehleduTabulka.Columns.Contains("Zmeneno") Then Return Nothing
+                If Me.Prehled.DatovyTyp Is Nothing OrElse Me.VysledekPrehleduTabulka Is Nothing OrElse Not Me.VysledekPrehleduTabulka.Columns.Contains("ID") OrElse Not Me.VysledekPrehleduTabulka.Columns.Contains("Zmeneno") Then Return Nothing
                 Dim VstupníParametr As Type = Nothing
                 Dim ctor As System.Reflection.ConstructorInfo = Nothing
                 VstupníParametr = Prehled.DatovyTyp
