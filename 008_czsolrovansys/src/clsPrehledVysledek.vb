@@ -350,7 +350,7 @@ Partial Public Class clsPrehledVysledek
                 If Me.VysledekPrehleduTabulka IsNot Nothing Then
                     iPocetZobrazenychZaznamu = Me.VysledekPrehleduTabulka.DefaultView.Count
                 Else
-                    iPocetZobrazenychZaznamu = Me.VysledekPrehledu.Count 'PROTOŽE VysledekPrehledu nemusí být až do naplnění DataTable typu DataTable
+                    iPocetZobrazenychZaznamu = If(Me.VysledekPrehledu?.Count, 0) 'PROTOŽE VysledekPrehledu nemusí být až do naplnění DataTable typu DataTable
                 End If
             End If
             Return iPocetZobrazenychZaznamu
