@@ -47,14 +47,14 @@ Public Class colPokoje
         ' Limits the result to the blocks the current user may read.
         Dim Provoz = clsOpravneniProvozy.DejBlokyCteniKomplet
         Dim Data = TableBasedCollection(Of clsPokoj, Integer).SharedDataTable
-        ' When no readable blocks are returned, the quoted placeholder keeps the IN list
-        ' non-empty, because an empty IN () would not parse as a filter expression.
-        Dim Filtr = "IDProvozyBlok IN (" & If(Provoz IsNot Nothing AndAlso Provoz.Count > 0, String.Join(",", Provoz), "''") & ") AND Zruseno IS NULL"
+        ' When no readable blocks are returned, the NULL placeholder keeps the IN list non-empty,
+        ' because an empty IN () would not parse as a filter expression; it matches no room.
+        Dim Filtr = "IDProvozyBlok IN (" & If(Provoz IsNot Nothing AndAlso Provoz.Count > 0, String.Join(",", Provoz), "NULL") & ") AND Zruseno IS NULL"
 
-        ' CopyToDataTable throws when no row matches, so an empty result here raises an exception
-        ' instead of returning an empty collection. Rows are ordered by block, then floor, then
-        ' name.
-        Return New colPokoje((From Radek In Data.Select(Filtr) Order By Radek("IDProvozyBlok") Ascending, Radek("Patro") Ascending, Radek("Nazev") Ascending).CopyToDataTable())
+        ' CopyToDataTable throws when no row matches, so an empty result takes an empty copy of
+        ' the table instead. Rows are ordered by block, then floor, then name.
+        Dim Radky = From Radek In Data.Select(Filtr) Order By Radek("IDProvozyBlok") Ascending, Radek("Patro") Ascending, Radek("Nazev") Ascending
+        Return New colPokoje(If(Radky.Any, Radky.CopyToDataTable(), Data.Clone))
     End Function
 
     Public Shared Function DejPokojeNaBlocichProTypOsoby(ByVal BlokyIDs As IEnumerable(Of Short), ByVal TypOsoby As clsTypOsoby, ByVal Zacatek As Date, ByVal Konec As Date) As colPokoje

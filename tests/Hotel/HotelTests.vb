@@ -153,9 +153,12 @@ Namespace Hotel
             Dim pk As New DataTable("Pokoje")
             pk.Columns.Add("ID", GetType(Integer))
             pk.Columns.Add("Nazev", GetType(String))
+            pk.Columns.Add("IDProvozyBlok", GetType(Short))
+            pk.Columns.Add("Patro", GetType(Short))
+            pk.Columns.Add("Zruseno", GetType(Date))
             pk.Columns.Add("Zmenil", GetType(Short))
             pk.Columns.Add("Zmeneno", GetType(Date))
-            pk.Rows.Add(701, "Test: 101", CShort(1), #1/2/2024#)
+            pk.Rows.Add(701, "Test: 101", CShort(701), CShort(1), DBNull.Value, CShort(1), #1/2/2024#)
             Sys.SysTestData.Vloz(Of clsPokoj, Integer)(pk)
 
             Dim mp As New DataTable("ObdobiMimoProvozPokoju")
@@ -251,6 +254,23 @@ Namespace Hotel
             Assert.True(p.JePokojMimoProvoz(#3/12/2024#, #3/13/2024#))
             Assert.False(p.JePokojMimoProvoz(#3/15/2024#, #3/20/2024#))
             Assert.False(p.JePokojMimoProvoz(#4/2/2024#, #4/3/2024#))
+        End Sub
+
+        <Fact>
+        Public Sub BezBlokuKeCteniPrazdnaKolekcePokoju()
+            ' Terminál 701 bez bloků, nikdo nepřihlášen: žádný blok ke čtení, tedy prázdná kolekce.
+            Sys.SysTestData.Vloz(Of clsTerminal, Short)(Stravovani.Tabulka("Terminaly", "ID:Int16, Nazev:String, UbytovaniProBloky:String, Zmenil:Int16, Zmeneno:DateTime",
+                {701S, "Test: bez bloků", "", 1S, #1/2/2024#}))
+            Dim Jadro = clsJadroISKAM.GetJadro
+            Dim Pole = GetType(clsJadroISKAM).GetFields(BindingFlags.NonPublic Or BindingFlags.Instance).Single(Function(f) f.FieldType Is GetType(clsTerminal))
+            Dim Puvodni = Pole.GetValue(Jadro)
+            Pole.SetValue(Jadro, TableBasedCollection(Of clsTerminal, Short).GetItem(701S))
+            Try
+                Assert.Null(Jadro.PrihlasenyUzivatel)
+                Assert.Empty(colPokoje.DejVsechnyPokojeProCteni)
+            Finally
+                Pole.SetValue(Jadro, Puvodni)
+            End Try
         End Sub
     End Class
 
