@@ -39,7 +39,8 @@ Public Class clsVyuctovaniSluzby
     End Function
     Private Overloads Sub ZrusMe(ByVal param As Object)
         ' Billing already on an invoice document is refused before the user is asked to confirm.
-        If Me.Pohledavka.DokladFaktura IsNot Nothing Then
+        ' Billing with no receivable has no invoice.
+        If Me.Pohledavka IsNot Nothing AndAlso Me.Pohledavka.DokladFaktura IsNot Nothing Then
             sys.clsJadroISKAM.GetJadro.ErrorDialog(Roos.GRS(5188), False, 5000)
             Exit Sub
         End If

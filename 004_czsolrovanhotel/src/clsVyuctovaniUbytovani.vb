@@ -35,8 +35,9 @@ Public Class clsVyuctovaniUbytovani
     End Function
 
     Private Sub ZrusMe_Execute()
-        ' An entry whose receivable already has an invoice document cannot be cancelled.
-        If Pohledavka.DokladFaktura IsNot Nothing Then
+        ' An entry whose receivable already has an invoice document cannot be cancelled. One with
+        ' no receivable has no invoice.
+        If Pohledavka IsNot Nothing AndAlso Pohledavka.DokladFaktura IsNot Nothing Then
             clsJadroISKAM.GetJadro().ErrorDialog(Roos.GRS(5188), False, 5000)
         Else
             If clsJadroISKAM.GetJadro().YesNoDialog(Roos.GRS(3945)) Then ZrusMe()

@@ -436,6 +436,28 @@ Namespace Hotel
         End Sub
     End Class
 
+    ''' <summary>Příkaz zrušení vyúčtování ubytování a služby, jehož pohledávka je prázdná.</summary>
+    Public Class HotelZruseniVyuctovaniTests
+        <Fact>
+        Public Sub BezPohledavkyNepadaNaFakture()
+            ' Bez pohledávky není faktura: příkaz nespadne na prázdné pohledávce a jde k potvrzení.
+            Sys.SysTestData.Zajisti()
+            Dim Sloupce = "ID:Int32, IDPohledavky:Guid, Zacatek:DateTime, Konec:DateTime, Castka:Decimal, Zruseno:DateTime, Zmenil:Int16, Zmeneno:DateTime"
+            Sys.SysTestData.Vloz(Of clsVyuctovaniUbytovani, Integer)(Stravovani.Tabulka("VyuctovaniUbytovani", "IDUbytovani:Int32, " & Sloupce,
+                {701, 701, DBNull.Value, #3/1/2024#, #3/4/2024#, 4500D, DBNull.Value, 1S, #1/2/2024#}))
+            Sys.SysTestData.Vloz(Of clsVyuctovaniSluzby, Integer)(Stravovani.Tabulka("VyuctovaniSluzeb", "IDSluzby:Int32, " & Sloupce,
+                {701, 701, DBNull.Value, #3/1/2024#, #3/4/2024#, 100D, DBNull.Value, 1S, #1/2/2024#}))
+            For Each Vyuctovani As DataRowBasedObject In {TableBasedCollection(Of clsVyuctovaniUbytovani, Integer).GetItem(701),
+                                                          TableBasedCollection(Of clsVyuctovaniSluzby, Integer).GetItem(701)}
+                Assert.Null(CallByName(Vyuctovani, "Pohledavka", CallType.Get))
+                Dim Prikaz = Vyuctovani.GetType.GetMethods(BindingFlags.NonPublic Or BindingFlags.Instance).Single(Function(m) m.Name.StartsWith("ZrusMe") AndAlso m.ReturnType Is GetType(Void))
+                Dim Chyba = Record.Exception(Sub() Prikaz.Invoke(Vyuctovani, Prikaz.GetParameters.Select(Function(p) CObj(Nothing)).ToArray))
+                ' Za kontrolou faktury je jen potvrzovací dialog jádra, který Mono nesestaví (Dispatcher.Invoke(Of T)).
+                Assert.False(TypeOf Chyba?.InnerException Is NullReferenceException, Chyba?.InnerException?.ToString)
+            Next
+        End Sub
+    End Class
+
     ''' <summary>T-SQL, které HotelDB jen sestaví.</summary>
     Public Class HotelDotazyTests
         Public Sub New()
