@@ -243,10 +243,11 @@ Public Class vcolVyuctovaniUbytovani
     End Sub
 
     Public Sub ZrusVsechnyVyuctovani()
-        ' Each ZrusMe call must make the entry leave this view, because the loop ends only when
-        ' Count reaches 0.
-        While Count > 0
-            ItemAt(0).ZrusMe()
-        End While
+        ' ZrusMe runs once for each entry, over a copy of the view. It does nothing for an unsaved
+        ' entry and marks a billing cancelled only when its receivable is reversed, so an entry
+        ' may stay in the view.
+        For Each Vyuctovani In Me.ToList
+            Vyuctovani.ZrusMe()
+        Next
     End Sub
 End Class
