@@ -259,18 +259,7 @@ Namespace Hotel
         <Fact>
         Public Sub BezBlokuKeCteniPrazdnaKolekcePokoju()
             ' Terminál 701 bez bloků, nikdo nepřihlášen: žádný blok ke čtení, tedy prázdná kolekce.
-            Sys.SysTestData.Vloz(Of clsTerminal, Short)(Stravovani.Tabulka("Terminaly", "ID:Int16, Nazev:String, UbytovaniProBloky:String, Zmenil:Int16, Zmeneno:DateTime",
-                {701S, "Test: bez bloků", "", 1S, #1/2/2024#}))
-            Dim Jadro = clsJadroISKAM.GetJadro
-            Dim Pole = GetType(clsJadroISKAM).GetFields(BindingFlags.NonPublic Or BindingFlags.Instance).Single(Function(f) f.FieldType Is GetType(clsTerminal))
-            Dim Puvodni = Pole.GetValue(Jadro)
-            Pole.SetValue(Jadro, TableBasedCollection(Of clsTerminal, Short).GetItem(701S))
-            Try
-                Assert.Null(Jadro.PrihlasenyUzivatel)
-                Assert.Empty(colPokoje.DejVsechnyPokojeProCteni)
-            Finally
-                Pole.SetValue(Jadro, Puvodni)
-            End Try
+            Sys.SysTerminalBlokyTests.NaTerminaluBezBloku(701S, Sub() Assert.Empty(colPokoje.DejVsechnyPokojeProCteni))
         End Sub
     End Class
 

@@ -414,15 +414,20 @@ Namespace Sys
         <Fact>
         Public Sub BezPravaKeCteniJeSeznamBlokuPrazdny()
             SysTestData.Vloz(Of clsProvoz, Short)(Stravovani.Tabulka("Provozy", "ID:Int16, Nazev:String, Zmenil:Int16, Zmeneno:DateTime", {1324S, "Blok D", 1S, #1/2/2024#}))
+            NaTerminaluBezBloku(1402S, Sub() Assert.Empty(colProvozy.DejBlokyCteni))
+        End Sub
+
+        ''' <summary>Spustí Akce s terminálem ID bez bloků jako terminálem jádra, když nikdo není přihlášen.</summary>
+        Friend Shared Sub NaTerminaluBezBloku(ByVal ID As Short, ByVal Akce As Action)
             SysTestData.Vloz(Of clsTerminal, Short)(Stravovani.Tabulka("Terminaly", "ID:Int16, Nazev:String, UbytovaniProBloky:String, Zmenil:Int16, Zmeneno:DateTime",
-                {1402S, "Test: bez bloků", "", 1S, #1/2/2024#}))
+                {ID, "Test: bez bloků", "", 1S, #1/2/2024#}))
             Dim Jadro = clsJadroISKAM.GetJadro
             Dim Pole = GetType(clsJadroISKAM).GetFields(BindingFlags.NonPublic Or BindingFlags.Instance).Single(Function(f) f.FieldType Is GetType(clsTerminal))
             Dim Puvodni = Pole.GetValue(Jadro)
-            Pole.SetValue(Jadro, TableBasedCollection(Of clsTerminal, Short).GetItem(1402S))
+            Pole.SetValue(Jadro, TableBasedCollection(Of clsTerminal, Short).GetItem(ID))
             Try
                 Assert.Null(Jadro.PrihlasenyUzivatel)
-                Assert.Empty(colProvozy.DejBlokyCteni)
+                Akce()
             Finally
                 Pole.SetValue(Jadro, Puvodni)
             End Try
