@@ -300,15 +300,20 @@ Public Class GarmeNixMultiselectListBox
     End Property
 
     ''' <summary>
-    ''' Subscribes on every DataContext change; once any view model reports Closing, mZavirani stays
-    ''' True for the life of the control.
+    ''' Listens to the Closing of the current view model only; a new view model starts with syncing
+    ''' on, and once it reports Closing, mZavirani stays True until the DataContext changes again.
     ''' </summary>
     Private Sub GarmeNixMultiselectListBox_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
+        Dim stary As clsViewModelBase = TryCast(e.OldValue, clsViewModelBase)
+        If stary IsNot Nothing Then RemoveHandler stary.Closing, AddressOf ViewModel_Closing
         Dim z As clsViewModelBase = TryCast(Me.DataContext, clsViewModelBase)
         If z IsNot Nothing Then
-            AddHandler z.Closing, Sub()
-                                      mZavirani = True
-                                  End Sub
+            mZavirani = False
+            AddHandler z.Closing, AddressOf ViewModel_Closing
         End If
+    End Sub
+
+    Private Sub ViewModel_Closing(sender As Object)
+        mZavirani = True
     End Sub
 End Class

@@ -518,7 +518,9 @@ Partial Public Class clsZpracovaniDokumentu
                 End If
             End If
         Catch ex As Exception
+            ' The error is logged and rethrown, so the caller knows that no PDF was written.
             clsLogError.LogError(ex)
+            Throw
         Finally
             If Not XpsModel Is Nothing Then
                 XpsModel.Close()
